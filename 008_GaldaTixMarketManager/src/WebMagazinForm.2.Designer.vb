@@ -1,0 +1,52 @@
+Partial Class WebMagazinForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents lblWebMagazinName As System.Windows.Forms.Label
+    Friend WithEvents webMagazinNameTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents lblUrl As System.Windows.Forms.Label
+    Friend WithEvents mySqlUrlTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents mySqlLoginTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents lblPassword As System.Windows.Forms.Label
+    Friend WithEvents mySqlPasswordTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents createOrChangeButton As System.Windows.Forms.Button
+    Friend WithEvents cancelCreateOrChangeButton As System.Windows.Forms.Button
+    Friend WithEvents mySqlDbNameTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents lblUrlForFtp As System.Windows.Forms.Label
+    Friend WithEvents showPasswordCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents mySqlPortNumericUpDown As System.Windows.Forms.NumericUpDown
+    Friend WithEvents webMagazinTabControl As System.Windows.Forms.TabControl
+    Friend WithEvents commonTabPage As System.Windows.Forms.TabPage
+    Friend WithEvents ftpPortNumericUpDown As System.Windows.Forms.NumericUpDown
+    Friend WithEvents ftpUrlTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents ftpLoginTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents ftpPasswordTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents ftpDirectoryTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents exchangeOnCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents localExchangeDirectoryTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents browseLocalExchangeDirectoryButton As System.Windows.Forms.Button
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents checkFtpButton As System.Windows.Forms.Button
+    Friend WithEvents checkMySqlButton As System.Windows.Forms.Button
+    Friend WithEvents infoToolTip As System.Windows.Forms.ToolTip
+    Friend WithEvents marketUsersBindingSource As System.Windows.Forms.BindingSource
+    Friend WithEvents exportTabPage As System.Windows.Forms.TabPage
+    Friend WithEvents importTabPage As System.Windows.Forms.TabPage
+    Friend WithEvents filterClientComboBox As System.Windows.Forms.ComboBox
+    Friend WithEvents filterTovarComboBox As System.Windows.Forms.ComboBox
+    Friend WithEvents changeFilterClientButton As System.Windows.Forms.Button
+    Friend WithEvents changeFilterTovarButton As System.Windows.Forms.Button
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents exportScheduleControl As GaldaTix.Controls.ScheduleEditor.ScheduleControl
+    Friend WithEvents workWithAgentsCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents agentAndContractUserCheckBox As System.Windows.Forms.CheckBox
+End Class

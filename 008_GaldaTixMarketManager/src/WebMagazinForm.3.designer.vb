@@ -1,0 +1,52 @@
+Partial Class WebMagazinForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents importScheduleControl As GaldaTix.Controls.ScheduleEditor.ScheduleControl
+    Friend WithEvents changeUserPasswordButton As System.Windows.Forms.Button
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents marketUserComboBox As System.Windows.Forms.ComboBox
+    Friend WithEvents filterStoreComboBox As System.Windows.Forms.ComboBox
+    Friend WithEvents changeFilterStoreButton As System.Windows.Forms.Button
+    Friend WithEvents exportNowButton As System.Windows.Forms.Button
+    Friend WithEvents importNowButton As System.Windows.Forms.Button
+    Friend WithEvents resetDocumentsCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents withoutOrderLimitationCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents setupSiteButton As System.Windows.Forms.Button
+    Friend WithEvents siteUrlTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents Label16 As System.Windows.Forms.Label
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents guestPriceComboBox As System.Windows.Forms.ComboBox
+    Friend WithEvents noticeTabPage As System.Windows.Forms.TabPage
+    Friend WithEvents notifyStatusChangedByEmailCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents Label18 As System.Windows.Forms.Label
+    Friend WithEvents smtpServerTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents emailFromTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents Label19 As System.Windows.Forms.Label
+    Friend WithEvents smtpPortNumericUpDown As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label20 As System.Windows.Forms.Label
+    Friend WithEvents Label21 As System.Windows.Forms.Label
+    Friend WithEvents emailPasswordTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
+    Friend WithEvents splitByStoresRadioButton As System.Windows.Forms.RadioButton
+    Friend WithEvents summAllStoreRadioButton As System.Windows.Forms.RadioButton
+    Friend WithEvents exportStatusButton As System.Windows.Forms.Button
+    Friend WithEvents Label15 As System.Windows.Forms.Label
+    Friend WithEvents exportStoreCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents tovarTreeComboBox As System.Windows.Forms.ComboBox
+    Friend WithEvents Label22 As System.Windows.Forms.Label
+    Friend WithEvents useEmailManagerFromContractRadioButton As System.Windows.Forms.RadioButton
+    Friend WithEvents emailManagerNewOrderTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents useEmailManagerRadioButton As System.Windows.Forms.RadioButton
+    Friend WithEvents notifyManagerNewOrderCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents emailManagerNewClientTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents notifyManagerNewClientCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents Label23 As System.Windows.Forms.Label
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents GroupBox2 As System.Windows.Forms.GroupBox
+    Friend WithEvents storeUserForGuestOrderLabel As System.Windows.Forms.Label
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents getOrderNewClientCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents Label24 As System.Windows.Forms.Label
+    Friend WithEvents Label25 As System.Windows.Forms.Label
+End Class

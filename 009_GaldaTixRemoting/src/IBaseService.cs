@@ -1,0 +1,7 @@
+namespace GaldaTix.Remoting
+{
+    public interface IBaseService
+    {
+        bool Exists();
+    }
+}

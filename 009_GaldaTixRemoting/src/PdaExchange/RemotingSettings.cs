@@ -1,0 +1,8 @@
+namespace GaldaTix.Remoting.PdaExchange
+{
+    public static class RemotingSettings
+    {
+        public const string PortName = @"GaldaTix.PdaExchange";
+        public const string ObjectName = @"PdaExchangeService";
+    }
+}

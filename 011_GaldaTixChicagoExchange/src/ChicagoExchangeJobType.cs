@@ -1,0 +1,5 @@
+namespace GaldaTix.ChicagoExchange {
+	internal enum ChicagoExchangeJobType {
+		Export, ExportRest, Import
+	}
+}

@@ -1,0 +1,10 @@
+namespace GaldaTix.PdaExchange
+{
+    using System;
+
+    public interface IWorker : IDisposable
+    {
+        void DoWork();
+    }
+
+}

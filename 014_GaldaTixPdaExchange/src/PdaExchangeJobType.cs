@@ -1,0 +1,9 @@
+namespace GaldaTix.PdaExchange
+{
+    internal enum PdaExchangeJobType
+    {
+        Export,
+        ExportRest,
+        Import,
+    }
+}

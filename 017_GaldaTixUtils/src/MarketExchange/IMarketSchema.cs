@@ -1,0 +1,11 @@
+namespace GaldaTix.Utils.MarketExchange
+{
+    public interface IMarketSchema
+    {
+        bool IsImportSchema { get; }
+
+        int Id { get; }
+
+        string Name { get; }
+    }
+}
