@@ -133,7 +133,7 @@ namespace FSTreeView
             foreach (DriveInfo driveInfo in DriveInfo.GetDrives())
             {
                 String fullName = driveInfo.RootDirectory.FullName;
-                FSTreeNode node = new FSTreeNode(driveInfo.Name.Substring(0, 2), fullName,
+                FSTreeNode node = new FSTreeNode(driveInfo.Name.Substring(0, Math.Min(2, driveInfo.Name.Length)), fullName,
                     FSTreeType.Directory, GetImageIndexFor(fullName));
                 node.Nodes.Add(new FSTreeNode());
                 rootNode.Nodes.Add(node);
@@ -172,6 +172,9 @@ namespace FSTreeView
 
         private int GetImageIndexFor(String path)
         {
+            // В Mono вне Windows нет shell32: папки остаются без значков.
+            if (Environment.OSVersion.Platform == PlatformID.Unix) { return 0; }
+
             SafeNativeMethods.SHFILEINFO info = new SafeNativeMethods.SHFILEINFO();
 
             UnsafeNativeMethods.SHGetFileInfo(path, 0, ref info, (uint)Marshal.SizeOf(info),

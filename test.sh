@@ -1,0 +1,6 @@
+#!/usr/bin/env bash
+# Собирает решение и прогоняет все тесты (net48 под Mono, формы под Xvfb).
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+xvfb-run -a dotnet test GaldaTix.sln "$@"
