@@ -33,8 +33,11 @@ namespace GaldaTix.Remoting
             properties[@"authorizedGroup"] = GetEveryoneGroupName();
             properties[@"exclusiveAddressUse"] = false;
             properties[@"typeFilterLevel"] = @"Low";
-            BinaryClientFormatterSinkProvider clientProvider = new BinaryClientFormatterSinkProvider(properties, null);
-            BinaryServerFormatterSinkProvider serverProvider = new BinaryServerFormatterSinkProvider(properties, null);
+            // Поставщикам форматтера - только их свойство: свойства канала Mono у них отвергает.
+            Hashtable providerProperties = new Hashtable();
+            providerProperties[@"typeFilterLevel"] = properties[@"typeFilterLevel"];
+            BinaryClientFormatterSinkProvider clientProvider = new BinaryClientFormatterSinkProvider(providerProperties, null);
+            BinaryServerFormatterSinkProvider serverProvider = new BinaryServerFormatterSinkProvider(providerProperties, null);
             ipcChannel = new IpcChannel(properties, clientProvider, serverProvider);
             ChannelServices.RegisterChannel(ipcChannel, false);
             RemotingServices.Marshal(obj, objectName);
