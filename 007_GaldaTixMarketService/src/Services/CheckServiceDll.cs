@@ -113,12 +113,15 @@ namespace GaldaTix.MarketService.Services
                             .DomainManagerServer
                             .UnmanagedHost
                             .FatalShutdown(ex.ToString() + " \n\nDLLPATH:" + dllPath);
+                        return null;
                     }
                 }
                 if (!instance.CheckInternal(dllPath))
                 {
                     try
                     {
+                        /* the dropped checker thread ends at the next check*/
+                        instance.dllPath = null;
                         instance.checker = null;
                         AppDomain.Unload(instance.domain);
                     }

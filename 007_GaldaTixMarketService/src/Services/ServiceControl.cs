@@ -215,6 +215,9 @@ namespace GaldaTix.MarketService.Services {
 
             lock (this.inMethodCallLock) {
                 if (this.service == null) {
+                    // the service gets its name with the utils (MemoryOptimizer needs it)
+                    string name;
+                    this.GetName(out name);
                     result_method_call = this.LoadService();
                     if (result_method_call != ServiceControlResult.Success) {
                         return result_method_call;

@@ -34,8 +34,7 @@ namespace GaldaTix.MarketService.Services
             if (restartServiceThread == null)
                 return;
 			stopRestartServiceThread.Set();
-            while (restartServiceThread.ThreadState == ThreadState.Running)
-                Thread.Sleep(1);
+            restartServiceThread.Join();
             serviceManager = null;
 			restartServiceThread = null;
 			stopRestartServiceThread.Close();

@@ -1,0 +1,46 @@
+using System;
+using GaldaTix.MarketService;
+
+namespace GaldaTix.TestService
+{
+    /// <summary>
+    /// Test-only service: its description is the name of the domain the host loaded it into.
+    /// </summary>
+    public class Service : MarshalByRefObject, IMarketService
+    {
+        private readonly IServiceUtils serviceUtils;
+        private bool running;
+
+        public Service(IServiceUtils serviceUtils)
+        {
+            this.serviceUtils = serviceUtils;
+        }
+
+        public string Name
+        {
+            get { return "TestService"; }
+        }
+
+        public string Description
+        {
+            get { return AppDomain.CurrentDomain.FriendlyName; }
+        }
+
+        public bool Running
+        {
+            get { return running; }
+        }
+
+        public bool Start()
+        {
+            using (serviceUtils.BeginUseMemory())
+                running = true;
+            return running;
+        }
+
+        public void Stop()
+        {
+            running = false;
+        }
+    }
+}
