@@ -78,7 +78,7 @@ namespace GaldaTix.Tests
                     .Single(e => (string)e.Element("ServiceTypeName") == "GaldaTix.TestService.Service");
                 Assert.Equal(action.ToString(), (string)saved.Element("FirstFailureAction"));
 
-                Process.Start("kill", "-TERM " + host.Id).WaitForExit();
+                Process.Start("sh", "-c \"kill -TERM " + host.Id + "\"").WaitForExit();
                 Assert.True(host.WaitForExit(30000));
                 Assert.Equal(0, host.ExitCode);
             }
