@@ -15,7 +15,7 @@ namespace GaldaTix.Tests
         [Fact]
         public void HostLoadsServiceDllAndManagerDrivesItOverIpc()
         {
-            // The host's folder: the exe, the contracts, a test service and a file that is no assembly.
+            // The host's folder: the exe, the contracts, a test service and, scanned before and after it, files that are no assembly.
             string folder = Path.Combine(Path.GetTempPath(), "MarketServiceHost_" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder);
             foreach (string file in new[] { "GaldaTix.MarketService.exe", "GaldaTix.Remoting.dll", "GaldaTix.Utils.dll", "GaldaTix.TestService.dll" })
@@ -24,7 +24,8 @@ namespace GaldaTix.Tests
                 if (File.Exists(source))
                     File.Copy(source, Path.Combine(folder, file));
             }
-            File.WriteAllText(Path.Combine(folder, "Bad.dll"), "no assembly");
+            foreach (string bad in new[] { "Bad.dll", "ZBad.dll" })
+                File.WriteAllText(Path.Combine(folder, bad), "no assembly");
 
             var start = new ProcessStartInfo("mono", "GaldaTix.MarketService.exe")
             {

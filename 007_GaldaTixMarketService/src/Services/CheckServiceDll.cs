@@ -36,6 +36,8 @@ namespace GaldaTix.MarketService.Services
             checkServiceDllNow.Reset();
             checkerThread = new Thread(CheckerThread);
             checkerThread.Name = "MarketService.CheckerThread";
+            /* a dropped checker's thread may wait on for a next check: it must not keep the process*/
+            checkerThread.IsBackground = true;
             checkerThread.Start();
 		}
         #endregion
