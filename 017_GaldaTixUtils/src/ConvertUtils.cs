@@ -17,7 +17,7 @@ namespace GaldaTix.Utils
     /// <param name="dateTimeValue">Значение, представлящее дату.</param>
     /// <returns>Если <see cref="dateTimeValue"/> имеет значение <code>null</code> или база данных, то возвращается <see cref="DateTime.MinValue"/>.
     /// Иначе возвращается значение приведения <see cref="dateTimeValue"/> к типу <see cref="DateTime"/>.</returns>
-    public static DateTime SafeCastDateTime(object dateTimeValue)
+    public static DateTime SafeCastDateTime(this object dateTimeValue)
     {
       if (dateTimeValue == null || Convert.IsDBNull(dateTimeValue))
       {
@@ -82,7 +82,7 @@ namespace GaldaTix.Utils
     /// </summary>
     /// <param name="data"></param>
     /// <returns>Возвращает результат приведения к типу <see cref="CryptData"/> или <see cref="CryptData.Empty"/>.</returns>
-    public static CryptData SafeCastBlobToCryptData(object data)
+    public static CryptData SafeCastBlobToCryptData(this object data)
     {
       if (data == null || Convert.IsDBNull(data))
       {

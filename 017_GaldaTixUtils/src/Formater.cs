@@ -63,6 +63,14 @@ namespace GaldaTix.Utils
     }
 
     /// <summary>
+    /// Возвращает дату <paramref name="value"/> в виде дд.мм.гггг.
+    /// </summary>
+    public static string ToString(DateTime value)
+    {
+      return ToString(value, DateTimeFormat.ddMMyyyy);
+    }
+
+    /// <summary>
     /// Возвращает строку, содержащую представление даты/времени для указанного <paramref name="value"/>.
     /// </summary>
     /// <param name="value">Дата и время, которые необходимо преобразовать в строку.</param>
@@ -76,8 +84,12 @@ namespace GaldaTix.Utils
         case DateTimeFormat.ddMMyy:
           return string.Format("{1:D2}{0}{2:D2}{0}{3:D2}", dateSeparator, value.Day, value.Month, value.Year % 100);
         case DateTimeFormat.ddMMyyyy:
+        case DateTimeFormat.ddmmyyyy:
+        case DateTimeFormat.German:
           return string.Format("{1:D2}{0}{2:D2}{0}{3:D2}", dateSeparator, value.Day, value.Month, value.Year);
         case DateTimeFormat.MMddyyyy:
+        case DateTimeFormat.mmddyyyy:
+        case DateTimeFormat.UsFmt:
           return string.Format("{1:D2}{0}{2:D2}{0}{3:D4}", dateSeparator, value.Month, value.Day, value.Year);
         case DateTimeFormat.yyyyMMdd:
           return string.Format("{1:D4}{0}{2:D2}{0}{3:D2}", dateSeparator, value.Year, value.Month, value.Day);
@@ -90,13 +102,22 @@ namespace GaldaTix.Utils
         case DateTimeFormat.ddMMyy_HHmmssfff:
           return string.Format("{1:D2}{0}{2:D2}{0}{3:D2} {4:D2}:{5:D2}:{6:D2}.{7:D3}", dateSeparator, value.Day, value.Month, value.Year % 100, value.Hour, value.Minute, value.Second, value.Millisecond);
         case DateTimeFormat.MMddyyyy_HHmmss:
+        case DateTimeFormat.English:
           return string.Format("{1:D2}{0}{2:D2}{0}{3:D4} {4:D2}:{5:D2}:{6:D2}", dateSeparator, value.Month, value.Day, value.Year, value.Hour, value.Minute, value.Second);
         case DateTimeFormat.MMddyyyy_HHmmssfff:
           return string.Format("{1:D2}{0}{2:D2}{0}{3:D4} {4:D2}:{5:D2}:{6:D2}.{7:D3}", dateSeparator, value.Month, value.Day, value.Year, value.Hour, value.Minute, value.Second, value.Millisecond);
         case DateTimeFormat.yyyyMMdd_HHmmss:
+        case DateTimeFormat.SqlDateTime:
           return string.Format("{1:D4}{0}{2:D2}{0}{3:D2} {4:D2}:{5:D2}:{6:D2}", dateSeparator, value.Year, value.Month, value.Day, value.Hour, value.Minute, value.Second);
         case DateTimeFormat.yyyyMMdd_HHmmssfff:
           return string.Format("{1:D4}{0}{2:D2}{0}{3:D2} {4:D2}:{5:D2}:{6:D2}.{7:D3}", dateSeparator, value.Year, value.Month, value.Day, value.Hour, value.Minute, value.Second, value.Millisecond);
+        case DateTimeFormat.ISO:
+          return string.Format("{0:D4}{1:D2}{2:D2}", value.Year, value.Month, value.Day);
+        case DateTimeFormat.DateTime:
+        case DateTimeFormat.LocalDateTime24:
+          return string.Format("{1:D2}{0}{2:D2}{0}{3:D4} {4:D2}:{5:D2}:{6:D2}", dateSeparator, value.Day, value.Month, value.Year, value.Hour, value.Minute, value.Second);
+        case DateTimeFormat.LocalDateTime1:
+          return string.Format("{1:D2}{0}{2:D2}{0}{3:D4} {4:D2}:{5:D2}", dateSeparator, value.Day, value.Month, value.Year, value.Hour, value.Minute);
       }
 
       return string.Empty;

@@ -433,19 +433,19 @@ namespace GaldaTix.Utils.ChicagoExchange
                                     period: new ScheduleTime((int) exchangeInfoReader["Период экспорта"]),
                                     begin: new ScheduleTime((int) exchangeInfoReader["Начало экспорта"]),
                                     end: new ScheduleTime((int) exchangeInfoReader["Конец экспорта"]),
-                                    days: (ScheduleDayOfWeek) exchangeInfoReader["Дни недели экспорта"],
+                                    dayOfWeek: (ScheduleDayOfWeek) exchangeInfoReader["Дни недели экспорта"],
                                     dayOfMonth: (int) exchangeInfoReader["День месяца экспорта"]),
                                 exportRestSchedule: new Schedule(
                                     period: new ScheduleTime((int) exchangeInfoReader["Период экспорта остатков"]),
                                     begin: new ScheduleTime((int) exchangeInfoReader["Начало экспорта остатков"]),
                                     end: new ScheduleTime((int) exchangeInfoReader["Конец экспорта остатков"]),
-                                    days: (ScheduleDayOfWeek) exchangeInfoReader["Дни недели экспорта остатков"],
+                                    dayOfWeek: (ScheduleDayOfWeek) exchangeInfoReader["Дни недели экспорта остатков"],
                                     dayOfMonth: (int) exchangeInfoReader["День месяца экспорта остатков"]),
                                 importSchedule: new Schedule(
                                     period: new ScheduleTime((int) exchangeInfoReader["Период импорта"]),
                                     begin: new ScheduleTime((int) exchangeInfoReader["Начало импорта"]),
                                     end: new ScheduleTime((int) exchangeInfoReader["Конец импорта"]),
-                                    days: (ScheduleDayOfWeek) exchangeInfoReader["Дни недели импорта"],
+                                    dayOfWeek: (ScheduleDayOfWeek) exchangeInfoReader["Дни недели импорта"],
                                     dayOfMonth: (int) exchangeInfoReader["День месяца импорта"]),
                                 idMarketUser: (int) exchangeInfoReader["Код пользователя"],
                                 userKey: ConvertUtils.SafeCastBlobToCryptData(exchangeInfoReader["Ключ пользователя"]),
@@ -496,19 +496,19 @@ namespace GaldaTix.Utils.ChicagoExchange
                         period: (int) exchangeInfoReader["Период импорта"],
                         begin: (int) exchangeInfoReader["Начало импорта"],
                         end: (int) exchangeInfoReader["Конец импорта"],
-                        days: (ScheduleDayOfWeek) (int) exchangeInfoReader["Дни недели импорта"]);
+                        dayOfWeek: (ScheduleDayOfWeek) (int) exchangeInfoReader["Дни недели импорта"]);
 
                     exportScheduleOld = new ScheduleOld(
                         period: (int) exchangeInfoReader["Период экспорта"],
                         begin: (int) exchangeInfoReader["Начало экспорта"],
                         end: (int) exchangeInfoReader["Конец экспорта"],
-                        days: (ScheduleDayOfWeek) (int) exchangeInfoReader["Дни недели экспорта"]);
+                        dayOfWeek: (ScheduleDayOfWeek) (int) exchangeInfoReader["Дни недели экспорта"]);
 
                     exportRestScheduleOld = new ScheduleOld(
                         period: (int) exchangeInfoReader["Период экспорта остатков"],
                         begin: (int) exchangeInfoReader["Начало экспорта остатков"],
                         end: (int) exchangeInfoReader["Конец экспорта остатков"],
-                        days: (ScheduleDayOfWeek) (int) exchangeInfoReader["Дни недели экспорта остатков"]);
+                        dayOfWeek: (ScheduleDayOfWeek) (int) exchangeInfoReader["Дни недели экспорта остатков"]);
                 }
                 exchangeInfoReader.Close();
             }

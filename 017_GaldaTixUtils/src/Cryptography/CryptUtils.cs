@@ -37,7 +37,7 @@ namespace GaldaTix.Utils.Cryptography
 		/// </summary>
 		/// <param name="value">Зашифрованные данные.</param>
 		/// <returns>Расшифрованная строка.</returns>
-		public static string DecryptString(CryptData value) {
+		public static string DecryptString(this CryptData value) {
 			lock (SyncUse) {
 				Initialize();
 				return encoding.GetString(Decrypt(value));

@@ -53,7 +53,7 @@ namespace GaldaTix.Utils.Db
             }
         }
 
-        public static int ExecuteNonQuery(this SqlConnection connection, string commandText, SqlParameter[] parameters)
+        public static int ExecuteNonQuery(this SqlConnection connection, string commandText, params SqlParameter[] parameters)
         {
             return ExecuteNonQuery(connection, CommandType.Text, commandText, new List<SqlParameter>(parameters));
         }
@@ -63,7 +63,7 @@ namespace GaldaTix.Utils.Db
             return ExecuteNonQuery(connection, CommandType.Text, commandText, parameters);
         }
 
-        public static int ExecuteNonQuery(this SqlConnection connection, CommandType commandType, string commandText, SqlParameter[] parameters)
+        public static int ExecuteNonQuery(this SqlConnection connection, CommandType commandType, string commandText, params SqlParameter[] parameters)
         {
             return ExecuteNonQuery(connection, commandType, commandText, new List<SqlParameter>(parameters));
         }
@@ -165,12 +165,12 @@ namespace GaldaTix.Utils.Db
             }
         }
 
-        public static object ExecuteScalar(this SqlConnection connection, string commandText, SqlParameter[] parameters)
+        public static object ExecuteScalar(this SqlConnection connection, string commandText, params SqlParameter[] parameters)
         {
             return ExecuteScalar(connection, CommandType.Text, commandText, parameters);
         }
 
-        public static object ExecuteScalar(this SqlConnection connection, CommandType commandType, string commandText, SqlParameter[] parameters)
+        public static object ExecuteScalar(this SqlConnection connection, CommandType commandType, string commandText, params SqlParameter[] parameters)
         {
             if (commandText == null)
             {
@@ -212,7 +212,7 @@ namespace GaldaTix.Utils.Db
             return connection.CreateMsSqlCommand(commandText).ExecuteReader();
         }
 
-        public static SqlDataReader ExecuteReader(this SqlConnection connection, string commandText, SqlParameter[] parameters)
+        public static SqlDataReader ExecuteReader(this SqlConnection connection, string commandText, params SqlParameter[] parameters)
         {
             if (string.IsNullOrEmpty(commandText))
             {
@@ -246,7 +246,7 @@ namespace GaldaTix.Utils.Db
             return connection.CreateMsSqlCommand(commandText).ExecuteReader(behavior);
         }
 
-        public static SqlDataReader ExecuteReader(this SqlConnection connection, CommandType commandType, string commandText, SqlParameter[] parameters)
+        public static SqlDataReader ExecuteReader(this SqlConnection connection, CommandType commandType, string commandText, params SqlParameter[] parameters)
         {
             if (string.IsNullOrEmpty(commandText))
             {
@@ -271,7 +271,7 @@ namespace GaldaTix.Utils.Db
             return cmd.ExecuteReader();
         }
 
-        public static SqlDataReader ExecuteReader(this SqlConnection connection, CommandBehavior behavior, string commandText, SqlParameter[] parameters)
+        public static SqlDataReader ExecuteReader(this SqlConnection connection, CommandBehavior behavior, string commandText, params SqlParameter[] parameters)
         {
             if (string.IsNullOrEmpty(commandText))
             {

@@ -1,5 +1,5 @@
 using System;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils.Logging;
 
 namespace GaldaTix.Utils.Db

@@ -348,8 +348,8 @@ namespace GaldaTix.Utils.Excel {
 		/// <param name="horisontalAlignment"></param>
 		/// <param name="verticalAlignment"></param>
 		public void SetMerge(
-			XlHorisontalAlignment horisontalAlignment = XlHorisontalAlignment.XlGeneral,
-			XlVerticalAlignment verticalAlignment = XlVerticalAlignment.XlGeneral) {
+			XlHorisontalAlignment horisontalAlignment = XlHorisontalAlignment.xlGeneral,
+			XlVerticalAlignment verticalAlignment = XlVerticalAlignment.xlGeneral) {
 			_range.GetType().InvokeMember(
 				"MergeCells",
 				BindingFlags.SetProperty,

@@ -99,7 +99,7 @@ namespace GaldaTix.Utils.Net
             CurrentUses = (int) shareInfo.shi502_current_uses;
             SecurityDescriptor = shareInfo.shi502_security_descriptor == IntPtr.Zero
                                      ? null
-                                     : SecUtils.CreateSecurityDescriptor(shareInfo.shi502_security_descriptor);
+                                     : CreateSecurityDescriptor(shareInfo.shi502_security_descriptor);
             ShareType = (NetShareType) (shareInfo.shi502_type & 3);
             Special = (shareInfo.shi502_type & 0x80000000) != 0;
             Temporary = (shareInfo.shi502_type & 0x40000000) != 0;

@@ -181,7 +181,7 @@ namespace GaldaTix.Utils.Net
                             for (var i = 0; i < count; i++)
                             {
                                 var data = (NativeMethods.SHARE_INFO_502)Marshal.PtrToStructure(
-                                    new IntPtr(buffer.ToInt32() + NativeMethods.SHARE_INFO_502.Size * i), typeof(NativeMethods.SHARE_INFO_502));
+                                    new IntPtr(buffer.ToInt64() + NativeMethods.SHARE_INFO_502.Size * i), typeof(NativeMethods.SHARE_INFO_502));
 
                                 list.Add(new NetShare(data));
                             }
