@@ -50,12 +50,12 @@ namespace GaldaTix.Utils.Db
             return sqlCnn.ExecuteScalarFmt(ИНТЕРВАЛ_ДАТ_В_ОТЧЕТЕ_CommandText_P1, кодОтчета).ToString();
         }
 
-        public static string GetUserNameById(SqlConnection sqlCnn, int marketUserId)
+        public static string GetUserNameById(this SqlConnection sqlCnn, int marketUserId)
         {
             return sqlCnn.ExecuteScalarFmt(ИМЯ_ПОЛЬЗОВАТЕЛЯ_ПО_КОДУ_CommandText_P1, marketUserId).ToString();
         }
 
-        public static int GetSpid(SqlConnection sqlCnn)
+        public static int GetSpid(this SqlConnection sqlCnn)
         {
             return (int)sqlCnn.ExecuteScalar(SELECT_SPID_CommandText);
         }
