@@ -17,7 +17,7 @@ namespace GaldaTix.Utils.Data
         /// Создает объект и заполняет его свойства, отмеченные <see cref="SqlColumnAttribute"/>,
         /// значениями одноименных колонок записи (DBNull - значение по умолчанию).
         /// </summary>
-        public static T CreateObjectFromDataRecord<T>(IDataRecord record) where T : new()
+        public static T CreateObjectFromDataRecord<T>(IDataRecord record)
         {
             if (record == null)
                 throw new ArgumentNullException("record");
@@ -29,7 +29,7 @@ namespace GaldaTix.Utils.Data
                     ordinals.Add(record.GetName(i), i);
             }
 
-            var result = new T();
+            var result = (T)Activator.CreateInstance(typeof(T), true);
             const BindingFlags flags = BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic;
             foreach (var property in typeof(T).GetProperties(flags))
             {

@@ -7,5 +7,9 @@ namespace GaldaTix.Utils.MarketExchange
         int Id { get; }
 
         string Name { get; }
+
+        string TemplateFilePath { get; }
+
+        int HeaderRowNumber { get; }
     }
 }
