@@ -3,4 +3,5 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-xvfb-run -a dotnet test GaldaTix.sln "$@"
+# Тесты категории SqlServer ждут заменителя SQL Server (stubs/SqlServer) и пока не запускаются.
+xvfb-run -a dotnet test GaldaTix.sln --filter "Category!=SqlServer" "$@"

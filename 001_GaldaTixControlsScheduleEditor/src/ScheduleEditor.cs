@@ -103,9 +103,9 @@ namespace GaldaTix.Controls.ScheduleEditor
             {
                 if (everyDayRadioButton.Checked)
                 {
-                    return ScheduleDayOfWeek.AllOfDay;
+                    return ScheduleDayOfWeek.EveryDay;
                 }
-                var dayOfWeek = ScheduleDayOfWeek.Empty;
+                var dayOfWeek = (ScheduleDayOfWeek)0;
                 for (var i = 0; i < dayCheckBoxes.Length; i++)
                 {
                     dayOfWeek |= dayCheckBoxes[i].Checked ? DaysOfWeekArray[i] : 0;
@@ -162,7 +162,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             var dayOfWeek = DayOfWeek;
             if (onceInDayRadioButton.Checked)
             {
-                dayOfWeek |= ScheduleDayOfWeek.IsOnceInDay;
+                dayOfWeek |= ScheduleDayOfWeek.OnceInDay;
             }
             var schedule = new Schedule(Period, Begin, End, dayOfWeek, dayOfMonth);
             Schedule = schedule;

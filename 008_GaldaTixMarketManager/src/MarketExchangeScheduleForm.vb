@@ -19,8 +19,8 @@ Public Class MarketExchangeScheduleForm
     ''' Defaults for new schedules; the import one passes 5 and the export one passes 6 * 60 = 360
     ''' as the single ScheduleTime argument.
     ''' </summary>
-    Private Shared ReadOnly DefaultImportSchedule As New Schedule(New ScheduleTime(5), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.All)
-    Private Shared ReadOnly DefaultExportSchedule As New Schedule(New ScheduleTime(6 * 60), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.All)
+    Private Shared ReadOnly DefaultImportSchedule As New Schedule(New ScheduleTime(5), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay)
+    Private Shared ReadOnly DefaultExportSchedule As New Schedule(New ScheduleTime(6 * 60), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay)
 
     Sub New(ByVal exchangeSchema As MarketExchangeSchema, ByVal isImport As Boolean)
         _inControlUpdate = True

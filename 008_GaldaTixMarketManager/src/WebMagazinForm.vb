@@ -59,8 +59,8 @@ Partial Public Class WebMagazinForm
     ''' day of the week and differ only in the first time value (5 against 6 * 60 = 360), so the two
     ''' jobs do not start together by default.
     ''' </summary>
-    Private ReadOnly Shared DefaultImportSchedule As Schedule = New Schedule(New ScheduleTime(5), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.All)
-    Private ReadOnly Shared DefaultExportSchedule As Schedule = New Schedule(New ScheduleTime(6 * 60), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.All)
+    Private ReadOnly Shared DefaultImportSchedule As Schedule = New Schedule(New ScheduleTime(5), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay)
+    Private ReadOnly Shared DefaultExportSchedule As Schedule = New Schedule(New ScheduleTime(6 * 60), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay)
 
     Private parentNode As TreeNode
 

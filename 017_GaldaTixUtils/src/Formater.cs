@@ -3,6 +3,7 @@ namespace GaldaTix.Utils
   using System;
   using System.Globalization;
 
+  [Microsoft.VisualBasic.CompilerServices.StandardModule]
   public static class Formater
   {
     private static readonly NumberFormatInfo Nfi = new NumberFormatInfo { NumberDecimalSeparator = ".", NumberGroupSeparator = "" };

@@ -248,6 +248,11 @@ namespace GaldaTix.Utils
 			ExportSchedule = newExchangeInfo.ExportSchedule;
 			ExportRestSchedule = newExchangeInfo.ExportRestSchedule;
 			UserKey = newExchangeInfo.UserKey;
+			IdMarketUser = newExchangeInfo.IdMarketUser;
+			CanExportTovarGroups = newExchangeInfo.CanExportTovarGroups;
+			CanExportReports = newExchangeInfo.CanExportReports;
+			DepthReports = newExchangeInfo.DepthReports;
+			DepthDeleteOldDocs = newExchangeInfo.DepthDeleteOldDocs;
 		}
 
 		public void UpdateLastExportTime(string connectionString, DateTime lastExportTime)

@@ -266,6 +266,11 @@ namespace GaldaTix.Utils.ChicagoExchange
             ExportRestSchedule = newExchangeInfo.ExportRestSchedule;
             UserKey = newExchangeInfo.UserKey;
             SyncFolderPath = newExchangeInfo.SyncFolderPath;
+            FormFilter = newExchangeInfo.FormFilter;
+            IdMarketUser = newExchangeInfo.IdMarketUser;
+            DepthDeleteOldDocs = newExchangeInfo.DepthDeleteOldDocs;
+            DepthOfFullExport = newExchangeInfo.DepthOfFullExport;
+            PriceList = newExchangeInfo.PriceList;
         }
 
         public void UpdateLastExportTime(string connectionString, DateTime lastExportTime)

@@ -27,7 +27,7 @@ namespace GaldaTix.Utils.Excel {
 		/// </summary>
 		/// <param name="initForScripting"></param>
 		public ExcelApplication(bool initForScripting = true) {
-			_application = Activator.CreateInstance(Type.GetTypeFromProgID(UID));
+			_application = Microsoft.VisualBasic.Interaction.CreateObject(UID);
 			
 			if (!initForScripting) {
 				return;

@@ -6,6 +6,7 @@ namespace GaldaTix.Utils.Forms
     /// <summary>
     /// Методы расширения для формы
     /// </summary>
+    [Microsoft.VisualBasic.CompilerServices.StandardModule]
     public static class FormExtension
     {
         #region Methods

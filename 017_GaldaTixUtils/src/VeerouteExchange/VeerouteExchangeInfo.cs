@@ -26,35 +26,35 @@ namespace GaldaTix.Utils.VeerouteExchange
             "SELECT TOP 1 * FROM [VeerouteНастройки]";
 
         private const string CmdCreateNew =
-            "INSERT INTO [vedkНастройки] ([Активный]) VALUES (0)";
+            "INSERT INTO [VeerouteНастройки] ([Активный]) VALUES (0)";
 
         private const string CmdTableExists =
             @"SELECT COUNT(*) AS [Количество таблиц]
                 FROM (SELECT TABLE_NAME
                     FROM INFORMATION_SCHEMA.TABLES WITH (NOLOCK)
-                    WHERE TABLE_NAME IN ('vedkНастройки')
+                    WHERE TABLE_NAME IN ('VeerouteНастройки')
                     ) T";
 
         private const string CmdUpdateUserKey =
-            "UPDATE [vedkНастройки] SET [Ключ пользователя]=@userKey WHERE [Код записи]=@id";
+            "UPDATE [VeerouteНастройки] SET [Ключ пользователя]=@userKey WHERE [Код записи]=@id";
 
         private const string CmdUpdateLastExportTime =
-            "UPDATE [vedkНастройки] SET [Время последнего экспорта]={0} WHERE [Код записи]={1}";
+            "UPDATE [VeerouteНастройки] SET [Время последнего экспорта]={0} WHERE [Код записи]={1}";
 
         private const string CmdUpdateLastExportRestTime =
-            "UPDATE [vedkНастройки] SET [Время последнего экспорта остатков]={0} WHERE [Код записи]={1}";
+            "UPDATE [VeerouteНастройки] SET [Время последнего экспорта остатков]={0} WHERE [Код записи]={1}";
 
         private const string CmdUpdateLastImportTime =
-            "UPDATE [vedkНастройки] SET [Время последнего импорта]={0} WHERE [Код записи]={1}";
+            "UPDATE [VeerouteНастройки] SET [Время последнего импорта]={0} WHERE [Код записи]={1}";
 
         private const string CmdUpdateSmtpPassword =
-            "UPDATE [vedkНастройки] SET [Smtp пароль]=@smtpPsw WHERE [Код записи]=@id";
+            "UPDATE [VeerouteНастройки] SET [Smtp пароль]=@smtpPsw WHERE [Код записи]=@id";
 
         private const string CmdUpdateImportPassword =
-            "UPDATE [vedkНастройки] SET [Импорт пароль]=@importPsw WHERE [Код записи]=@id";
+            "UPDATE [VeerouteНастройки] SET [Импорт пароль]=@importPsw WHERE [Код записи]=@id";
 
         private const string CmdUpdateProxyPassword =
-            "UPDATE [vedkНастройки] SET [Прокси пароль]=@proxyPsw WHERE [Код записи]=@id";
+            "UPDATE [VeerouteНастройки] SET [Прокси пароль]=@proxyPsw WHERE [Код записи]=@id";
 
         #endregion
 
@@ -290,7 +290,7 @@ namespace GaldaTix.Utils.VeerouteExchange
         {
             if (connection == null) throw new ArgumentNullException("connection");
             if (newExchangeInfo == null) throw new ArgumentNullException("newExchangeInfo");
-            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления не созданого LordaDorInfo");
+            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления не созданого VeerouteExchangeInfo");
 
             string updateSql = TheSqlGenerator.BuildUpdate(this, newExchangeInfo);
 
@@ -404,7 +404,7 @@ namespace GaldaTix.Utils.VeerouteExchange
         public void UpdateLastExportTime(SqlConnection connection, DateTime lastExportTime)
         {
             if (connection == null) throw new ArgumentNullException("connection");
-            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления 'Время последнего экспорта' не созданого LordaDorInfo");
+            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления 'Время последнего экспорта' не созданого VeerouteExchangeInfo");
 
             UpdateLastTimeCore(connection, _id, lastExportTime, CmdUpdateLastExportTime);
             LastExportTime = lastExportTime;
@@ -441,7 +441,7 @@ namespace GaldaTix.Utils.VeerouteExchange
         public void UpdateLastExportRestTime(SqlConnection connection, DateTime lastExportRestTime)
         {
             if (connection == null) throw new ArgumentNullException("connection");
-            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления 'Время последнего экспорта остатков' не созданого LordaDorInfo");
+            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления 'Время последнего экспорта остатков' не созданого VeerouteExchangeInfo");
 
             UpdateLastTimeCore(connection, _id, lastExportRestTime, CmdUpdateLastExportRestTime);
             LastExportRestTime = lastExportRestTime;
@@ -478,7 +478,7 @@ namespace GaldaTix.Utils.VeerouteExchange
         public void UpdateLastImportTime(SqlConnection connection, DateTime lastImportTime)
         {
             if (connection == null) throw new ArgumentNullException("connection");
-            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления 'Время последнего импорта' не созданого LordaDorInfo");
+            if (_id == 0) throw new VeerouteExchangeInfoException("Попытка обновления 'Время последнего импорта' не созданого VeerouteExchangeInfo");
 
             UpdateLastTimeCore(connection, _id, lastImportTime, CmdUpdateLastImportTime);
             LastImportTime = lastImportTime;
