@@ -264,7 +264,7 @@ namespace GaldaTix.Utils.Excel {
 				}
 			}
 			
-			Marshal.ReleaseComObject(_application);
+			if (Marshal.IsComObject(_application)) Marshal.ReleaseComObject(_application);
 			GC.GetTotalMemory(true);
 		}
 		

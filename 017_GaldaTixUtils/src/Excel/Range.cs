@@ -374,7 +374,7 @@ namespace GaldaTix.Utils.Excel {
 				null);
 			
 			// Определяем параметры линии границы
-			_range.GetType().InvokeMember(
+			borders.GetType().InvokeMember(
 				"LineStyle",
 				BindingFlags.SetProperty,
 				null,
@@ -396,7 +396,7 @@ namespace GaldaTix.Utils.Excel {
 				_range,
 				null);
 			
-			_range.GetType().InvokeMember(
+			borders.GetType().InvokeMember(
 				"Color",
 				BindingFlags.SetProperty,
 				null,
@@ -425,7 +425,7 @@ namespace GaldaTix.Utils.Excel {
 					_range,
 					null);
 				if(value.Name != "") {
-					_range.GetType().InvokeMember(
+					font.GetType().InvokeMember(
 					"Name",
 					BindingFlags.SetProperty,
 					null,
@@ -434,7 +434,7 @@ namespace GaldaTix.Utils.Excel {
 				}
 				
 				if(value.Size != 0) {
-					_range.GetType().InvokeMember(
+					font.GetType().InvokeMember(
 						"Size",
 						BindingFlags.SetProperty,
 						null,
@@ -513,7 +513,7 @@ namespace GaldaTix.Utils.Excel {
 
 		/// <inheritdoc/>
 		public void Dispose() {
-			Marshal.ReleaseComObject(_range);
+			if (Marshal.IsComObject(_range)) Marshal.ReleaseComObject(_range);
 			GC.GetTotalMemory(true);
 		}
 	}

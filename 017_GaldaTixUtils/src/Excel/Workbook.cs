@@ -173,7 +173,7 @@ namespace GaldaTix.Utils.Excel {
 					null,
 					_workbook,
 					null);
-			Marshal.ReleaseComObject(_workbook);
+			if (Marshal.IsComObject(_workbook)) Marshal.ReleaseComObject(_workbook);
 			GC.GetTotalMemory(true);
 		}
 		

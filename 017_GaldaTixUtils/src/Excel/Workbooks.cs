@@ -72,7 +72,7 @@ namespace GaldaTix.Utils.Excel {
 					null,
 					_workbooks,
 					null);
-			Marshal.ReleaseComObject(_workbooks);
+			if (Marshal.IsComObject(_workbooks)) Marshal.ReleaseComObject(_workbooks);
 			GC.GetTotalMemory(true);
 		}
 		
