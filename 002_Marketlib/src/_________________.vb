@@ -1027,6 +1027,62 @@ err_:
         Фильтр.Visible = False
     End Sub
 
+    ''' <summary>
+    ''' Writes the editor shown on the right into the working filter for spid: the analytics' old
+    ''' criteria are deleted and added again by the field kind, then the current filter subtree is
+    ''' rebuilt. The analytics code comes from the first tree row with this analytics. Nothing is
+    ''' written while Не_обновлять is set.
+    ''' </summary>
+    Sub Запись_Аналитики()
+        If Не_обновлять OrElse String.IsNullOrEmpty(Аналитика) Then Return
+        Dim i As Integer = Дерево.FindRow(Аналитика, 0, Дерево_Аналитика, True, True, False)
+        If i < 0 Then Return
+        Dim j As Integer = CInt(Дерево(i, Дерево_Код_аналитики))
+        Dim вид_поля As String = CStr(Дерево(i, Дерево_Вид_поля))
+        Dim код_знака As String = CStr(Знак.Columns.Item(0).Value)
+        ФильтрУдаление(spid, j)
+        Select Case вид_поля
+            Case "Бит"
+                ' The checked button's caption is the stored value: Да, Нет, Частично or Не важно.
+                If Да.Checked Then
+                    ФильтрДобавление(spid, j, Да.Text)
+                ElseIf Нет.Checked Then
+                    ФильтрДобавление(spid, j, Нет.Text)
+                ElseIf Не_важно.Checked Then
+                    ФильтрДобавление(spid, j, Не_важно.Text)
+                End If
+            Case "Контекст"
+                ' Empty text is written only after an empty or not-empty sign has been chosen.
+                If Знак.SelectedIndex >= 0 AndAlso (Значение.Text <> String.Empty OrElse isEmptyOrNoEmptyChoosed) Then
+                    ФильтрДобавление(spid, j, Значение.Text, код_знака)
+                End If
+            Case "Число"
+                If Знак.SelectedIndex >= 0 Then ФильтрДобавление(spid, j, код_знака, Значение1.Text, Значение2.Text)
+            Case "Дата"
+                If IsDate(НачальнаяДата.Text) AndAlso IsDate(КонечнаяДата.Text) Then
+                    ФильтрДобавление(spid, j, "[]", NormalizeDateTimeString(НачальнаяДата.Text), NormalizeDateTimeString(КонечнаяДата.Text))
+                End If
+            Case "Время"
+                If IsDate(Время1.Text) AndAlso IsDate(Время2.Text) Then
+                    ФильтрДобавление(spid, j, "[]", Время1.Text, Время2.Text)
+                End If
+            Case "Список", "Текст"
+                ' One criterion per marked row, keyed by column 0 of the list as Init_Список
+                ' looks them up: the code for Список, the name for Текст.
+                Dim r As Integer
+                For r = 1 To Список.Rows.Count - 1
+                    If Список.Rows.Item(r).Selected Then
+                        If вид_поля = "Список" Then
+                            ФильтрДобавление(spid, j, CInt(Список(r, 0)), код_знака)
+                        Else
+                            ФильтрДобавление(spid, j, CStr(Список(r, 0)), код_знака)
+                        End If
+                    End If
+                Next
+        End Select
+        Requery_Дерево()
+    End Sub
+
     Private isEmptyOrNoEmptyChoosed As Boolean
 
     ''' <summary>
