@@ -122,7 +122,7 @@ Public Class CheckerForm
     Private Sub CheckerForm_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         ' Closing while busy asks first. After Yes the close is cancelled and the form stays open
         ' until the worker stops, so a later click on Close closes it.
-        If checkerBackgroundWorker.IsBusy AndAlso AskBoxYesNo(Me, "Отменить проверку?") = System.Windows.Forms.DialogResult.Yes Then
+        If checkerBackgroundWorker.IsBusy AndAlso Me.AskBoxYesNo("Отменить проверку?") = System.Windows.Forms.DialogResult.Yes Then
             WriteLineLog("Отменяю проверку...")
             checkerBackgroundWorker.CancelAsync()
             e.Cancel = True

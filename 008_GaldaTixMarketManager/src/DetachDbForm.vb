@@ -145,16 +145,16 @@ Public Class DetachDbForm
             ' rows.
             If Not silent Then
                 If success Then
-                    InfoBox(Me, "Пользователь {0} отключен.", userName)
+                    Me.InfoBox("Пользователь {0} отключен.", userName)
                     FillDbConnections()
                 Else
-                    InfoBox(Me, "Пользователь {0} работает с таблицами", userName)
+                    Me.InfoBox("Пользователь {0} работает с таблицами", userName)
                 End If
             End If
 
         Catch ex As Exception
             If Not silent Then
-                ErrorBox(Me, "Ошибка отключения пользователя", ex)
+                Me.ErrorBox("Ошибка отключения пользователя", ex)
             End If
         End Try
     End Sub
@@ -173,7 +173,7 @@ Public Class DetachDbForm
     Private Sub detachDatabaseButton_Click(sender As Object, e As EventArgs) Handles detachDatabaseButton.Click
         ' This counts rows from the last refresh, not live connections.
         If connectionsDataGridView.Rows.Count <> 0 Then
-            WarningBox(Me, "Остались активные подключения к базе")
+            Me.WarningBox("Остались активные подключения к базе")
             Exit Sub
         End If
 
@@ -185,7 +185,7 @@ Public Class DetachDbForm
 
                 server.DetachDB(Conf.ActiveBaseName, True)
 
-                InfoBox(Me, "База успешно отключена")
+                Me.InfoBox("База успешно отключена")
 
                 ' Owner must be a menu form; its base list is rebuilt only after a successful
                 ' detach.
@@ -195,7 +195,7 @@ Public Class DetachDbForm
                 Close()
                 menu.BringToFront()
             Catch ex As Exception
-                ErrorBox(Me, "Не могу отключить базую.", ex)
+                Me.ErrorBox("Не могу отключить базую.", ex)
             Finally
                 ' This runs after both success and failure, so the server connection is always
                 ' released.

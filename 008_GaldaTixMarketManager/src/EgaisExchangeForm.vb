@@ -118,12 +118,12 @@ Public Class EgaisExchangeForm
             ' If the compatibility check throws, the error is shown and loading still continues.
             ' Only a definite False closes the form.
             If Not EgaisExchangeInfo.IsSupported(Conf.ServiceConnectionString) Then
-                ErrorBox(Me, "Для поддержки 'Обмен с ЕГАИС' требуется обновить Маркет!")
+                Me.ErrorBox("Для поддержки 'Обмен с ЕГАИС' требуется обновить Маркет!")
                 Me.Close()
                 Exit Sub
             End If
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка проверки на совместимость 'Обмен с ЕГАИС'.", ex)
+            Me.ErrorBox("Ошибка проверки на совместимость 'Обмен с ЕГАИС'.", ex)
         End Try
 
         _inControlUpdate = True
@@ -147,7 +147,7 @@ Public Class EgaisExchangeForm
         Try
             _egaisExchange = EgaisExchangeInfo.FromDb(Conf.ServiceConnectionString)
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка чтения настройки 'Обмен с ЕГАИС'.", ex)
+            Me.ErrorBox("Ошибка чтения настройки 'Обмен с ЕГАИС'.", ex)
             Return False
         End Try
         With _egaisExchange
@@ -203,12 +203,12 @@ Public Class EgaisExchangeForm
                 _marketUsers.Add(New MarketUser(CInt(row("Код пользователя")), CStr(row("Имя пользователя"))))
             Next
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка получения списка пользователей Маркета", ex)
+            Me.ErrorBox("Ошибка получения списка пользователей Маркета", ex)
             Return False
         End Try
         ' At least one user is required. Without one, no valid setting can be saved.
         If _marketUsers.Count = 0 Then
-            ErrorBox(Me, "Не существуют пользователи программы Маркет." & vbNewLine & _
+            Me.ErrorBox("Не существуют пользователи программы Маркет." & vbNewLine & _
                 "Создание или изменение настроек обмена с ЕГАИС невозможно!")
             Return False
         End If
@@ -243,7 +243,7 @@ Public Class EgaisExchangeForm
                     End Using
                 End Using
             Catch ex As Exception
-                ErrorBox(Me, "Ошибка загрузки списка УТМ", ex)
+                Me.ErrorBox("Ошибка загрузки списка УТМ", ex)
                 Return False
             Finally
                 DbUtils.SafeCloseConnection(conn)
@@ -251,7 +251,7 @@ Public Class EgaisExchangeForm
         End Using
         ' An empty warehouse list aborts the load, as an empty user list does.
         If _utms.Count = 0 Then
-            ErrorBox(Me, "Отсутсвуют склады - УТМ." & vbNewLine & _
+            Me.ErrorBox("Отсутсвуют склады - УТМ." & vbNewLine & _
                 "Создание или изменение настроек обмена с ЕГАИС невозможно!")
             Return False
         End If
@@ -268,7 +268,7 @@ Public Class EgaisExchangeForm
             ' title and button below are refreshed even if the comparison throws.
             HaveChanges = _egaisExchange.HaveChanges(EditEgaisExchange) OrElse HaveUserKeyChanges()
         Catch ex As Exception
-            ErrorBox(Me, "Error checking changes:" & ex.Message)
+            Me.ErrorBox("Error checking changes:" & ex.Message)
         End Try
         UpdateTitle()
         UpdateChangeButton()
@@ -298,12 +298,12 @@ Public Class EgaisExchangeForm
     Private Sub changeButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles changeButton.Click
         If Not CheckMarketUser() Then Exit Sub
         If Not CheckMarketUserPassword() Then Exit Sub
-        If AskBoxYesNo(Me, "Изменить настройки 'Обмен с ЕГАИС'?") = Windows.Forms.DialogResult.No Then Exit Sub
+        If Me.AskBoxYesNo("Изменить настройки 'Обмен с ЕГАИС'?") = Windows.Forms.DialogResult.No Then Exit Sub
 
         Try
             _egaisExchange.Update(Conf.ServiceConnectionString, EditEgaisExchange)
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка изменения настроек 'Обмен с ЕГАИС'.", ex)
+            Me.ErrorBox("Ошибка изменения настроек 'Обмен с ЕГАИС'.", ex)
             Exit Sub
         End Try
 
@@ -316,7 +316,7 @@ Public Class EgaisExchangeForm
     Private Function CheckMarketUser() As Boolean
         If marketUserComboBox.SelectedValue <> 0 Then Return True
 
-        ErrorBox(Me, "Не выбран 'Пользователь Маркет'" & vbNewLine & _
+        Me.ErrorBox("Не выбран 'Пользователь Маркет'" & vbNewLine & _
             "Изменение настроек 'Обмена с ЕГАИС' не возможно!")
         ShowComboBoxDropDownList(marketUserComboBox)
         Return False
@@ -332,7 +332,7 @@ Public Class EgaisExchangeForm
     Private Function CheckMarketUserPassword() As Boolean
         If _userKey IsNot Nothing Then Return True
 
-        ErrorBox(Me, "Не введен пароль для 'Пользователь Маркета'" & vbNewLine & _
+        Me.ErrorBox("Не введен пароль для 'Пользователь Маркета'" & vbNewLine & _
             "Изменение настроек 'Обмен с ЕГАИС' не возможно!")
         PressChangeUserPasswordButton()
         Return False
@@ -356,7 +356,7 @@ Public Class EgaisExchangeForm
             Try
                 _egaisExchangeService.SettingsChanged(Conf.ActiveBaseName)
             Catch ex As Exception
-                ErrorBox(Me, "Не удалось сообщить службе об изменениях." & vbNewLine & _
+                Me.ErrorBox("Не удалось сообщить службе об изменениях." & vbNewLine & _
                     "Попробуйте перезапустить службу.", ex)
             Finally
                 DoneRemoting()
@@ -370,7 +370,7 @@ Public Class EgaisExchangeForm
             Return True
         Catch ex As Exception
             If showException Then
-                ErrorBox(Me, "Не могу подключиться к службе 'Обмен с ЕГАИС'" & vbNewLine & _
+                Me.ErrorBox("Не могу подключиться к службе 'Обмен с ЕГАИС'" & vbNewLine & _
                     "Попробуйте перезапустить службу.", ex)
             End If
             Return False
@@ -430,10 +430,10 @@ Public Class EgaisExchangeForm
             Dim userDomain As String = SystemInformation.UserDomainName
             Try
                 SecUtils.AddAccountRights(userName, userDomain, formPwd.Password, New Privilege() {Privilege.ServiceLogonName})
-                InfoBox(Me, "Учетной записи {0}@{1} было предоставлено право входа в качестве службы.", userName, userDomain)
+                Me.InfoBox("Учетной записи {0}@{1} было предоставлено право входа в качестве службы.", userName, userDomain)
             Catch ex As Exception
                 Dim msg As String = String.Format("Не могу предоставить учетной записи {0}@{1} право входа в качестве службы.", userName, userDomain)
-                ErrorBox(Me, msg, ex)
+                Me.ErrorBox(msg, ex)
                 Return False
             End Try
             _userKey = CryptUtils.EncryptString(formPwd.Password)
@@ -459,7 +459,7 @@ Public Class EgaisExchangeForm
     Private Sub cancelEditButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cancelEditButton.Click
         If HaveChanges Then
             Dim msg As String = "Настройки 'Обмен с ЕГАИС' изменены." & vbNewLine & "Отменить изменения?"
-            If AskBoxYesNo(Me, msg) = Windows.Forms.DialogResult.No Then Exit Sub
+            If Me.AskBoxYesNo(msg) = Windows.Forms.DialogResult.No Then Exit Sub
         End If
         Me.Close()
     End Sub
@@ -476,18 +476,18 @@ Public Class EgaisExchangeForm
             Try
                 job = _egaisExchangeService.GetEgaisExchangeJob(Conf.ActiveBaseName)
                 If job Is Nothing Then
-                    ErrorBox(Me, "Не удалось подключиться к службе обмена.")
+                    Me.ErrorBox("Не удалось подключиться к службе обмена.")
                     Exit Sub
                 End If
                 Me.UseWaitCursor = True
                 ' Blocks the UI thread until the import returns.
                 job.ForceImport()
                 Me.UseWaitCursor = False
-                InfoBox(Me, "{0} выполнен.", Utils.Capitalize(ImportExportTtl))
+                Me.InfoBox("{0} выполнен.", Utils.Capitalize(ImportExportTtl))
             Catch ex As Exception
                 Dim msg As String = String.Format("Не удалось выполнить {0} сейчас." & vbNewLine & _
                     "Попробуйте перезапустить службу.", ImportExportTtl)
-                ErrorBox(Me, msg, ex)
+                Me.ErrorBox(msg, ex)
             Finally
                 job = Nothing
                 DoneRemoting()
@@ -501,7 +501,7 @@ Public Class EgaisExchangeForm
     ''' </summary>
     Private Function CanDoImportExportNow(ByVal action As String) As Boolean
         If HaveChanges OrElse Not exchangeActiveCheckBox.Checked Then
-            InfoBox(Me, "Для {0}а сейчас необходимо выполнить условия:" & vbNewLine & _
+            Me.InfoBox("Для {0}а сейчас необходимо выполнить условия:" & vbNewLine & _
                 "1. Изменения должны быть подтверждены" & vbNewLine & _
                 "2. Обмен должен быть включен", action)
             Return False

@@ -115,7 +115,7 @@ Public Class EmailSettingsForm
             Dim addr As New System.Net.Mail.MailAddress(email.Trim)
         Catch ex As Exception
             If Not silent Then
-                ErrorBox(Me, String.Format("Не правильный E-mail." & ControlChars.NewLine & "{0}", ex.Message))
+                Me.ErrorBox(String.Format("Не правильный E-mail." & ControlChars.NewLine & "{0}", ex.Message))
             End If
             Return False
         End Try

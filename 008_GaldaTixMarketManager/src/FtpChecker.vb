@@ -177,7 +177,7 @@ Public Class FtpChecker
     Private MustInherit Class FtpCheckStepBase
       Implements ICheckerStep
 
-      Public MustOverride Function DoWork(ByVal log As GaldaTix.Utils.Logging.ISimpleLog) As Boolean Implements ICheckerStep.Execute
+      Public MustOverride Function DoWork(ByVal log As GaldaTix.Utils.Logging.ISimpleLog) As Boolean Implements ICheckerStep.DoWork
 
 #Region "Property"
 

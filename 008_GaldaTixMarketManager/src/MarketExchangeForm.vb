@@ -603,7 +603,7 @@ Public Class MarketExchangeForm
             Try
                 Dim editSchema As MarketExchangeSchema = EditMarketExchangeSchema
                 _referenceMarketExchangeSchema.Update(Conf.ServiceConnectionString, editSchema)
-                menu.ChangeTreeNodeMarketExchange(_parentNode, _id, editSchema.Name, editSchema.Active)
+                MarketManager.menu.ChangeTreeNodeMarketExchange(_parentNode, _id, editSchema.Name, editSchema.Active)
             Catch ex As Exception
                 FormExtension.ErrorBox(Me, String.Format("Ошибка изменения параметров Схемы обмена {0}.", EditMarketExchangeSchema.Name), ex)
                 Return
@@ -1072,7 +1072,7 @@ Public Class MarketExchangeForm
 
     Private Sub ShowInExplorer(thePath As String)
         If Not String.IsNullOrEmpty(thePath) Then
-            Dim isDirectory As Boolean = (IO.File.GetAttributes(thePath) And IO.FileAttributes.Directory) = IO.FileAttributes.Directory
+            Dim isDirectory As Boolean = (System.IO.File.GetAttributes(thePath) And System.IO.FileAttributes.Directory) = System.IO.FileAttributes.Directory
             Try
                 If isDirectory Then
                     Process.Start("explorer.exe", """" & thePath & """")
@@ -1116,8 +1116,8 @@ Public Class MarketExchangeForm
             thePath = exportSchema.ExportPath
         End If
 
-        If Not IO.File.Exists(thePath) Then
-            thePath = IO.Path.GetDirectoryName(thePath)
+        If Not System.IO.File.Exists(thePath) Then
+            thePath = System.IO.Path.GetDirectoryName(thePath)
         End If
 
         ShowInExplorer(thePath)

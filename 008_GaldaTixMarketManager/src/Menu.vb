@@ -53,9 +53,10 @@ Public Class menu
 
         Dim smallArea As Rectangle = SystemInformation.WorkingArea
         ' Centres the menu together with a full-size right panel by halving the space left after
-        ' subtracting both sizes. For example, a 1920-wide area, a 550 panel and a 250 menu give x
+        ' subtracting both widths; the panel stands beside the menu, so only the menu's height
+        ' counts. For example, a 1920-wide area, a 550 panel and a 250 menu give x
         ' = (1920 - 550 - 250) / 2 = 560.
-        Dim menuLocation As Point = smallArea.Location + SizeExtension.DivideBy(smallArea.Size - RightFormMaxSize - Me.Size, 2)
+        Dim menuLocation As Point = smallArea.Location + SizeExtension.DivideBy(smallArea.Size - New Size(RightFormMaxSize.Width, 0) - Me.Size, 2)
         Me.Location = menuLocation
 
         ' The backup service is started whenever the tool loads and finds it stopped.
@@ -174,7 +175,7 @@ Public Class menu
                         ' Blocks the UI thread, polling every millisecond, until the service
                         ' reports Stopping.
                         While .Status <> SQLDMO.SQLDMO_SVCSTATUS_TYPE.SQLDMOSvc_Stopping
-                            Threading.Thread.Sleep(1)
+                            System.Threading.Thread.Sleep(1)
                         End While
                     End With
                 End Using
@@ -195,7 +196,7 @@ Public Class menu
             End If
         End If
         If e.ClickedItem.Name = NodeNameItemWebMagazin Then
-            If AskBoxYesNo(Me, "Удалить Веб магазин?") = DialogResult.No Then
+            If Me.AskBoxYesNo("Удалить Веб магазин?") = DialogResult.No Then
                 Return
             End If
 
@@ -219,7 +220,7 @@ Public Class menu
             End If
         End If
         If e.ClickedItem.Name = NodeNameMarketExchangeSchemaItem Then
-            If AskBoxYesNo(Me, "Удалить Схему обмена?") = DialogResult.No Then
+            If Me.AskBoxYesNo("Удалить Схему обмена?") = DialogResult.No Then
                 Return
             End If
 
@@ -754,7 +755,7 @@ Public Class menu
             Dim message As String = String.Format("Не удалось удалить Веб магазин из службы 'Синхронизация Веб магазинов'" & _
                                                   ControlChars.NewLine & _
                            "Попробуйте перезапустить службу.")
-            ErrorBox(Me, message, ex)
+            Me.ErrorBox(message, ex)
             Return False
         Finally
             If webMagazinSync IsNot Nothing Then
@@ -766,7 +767,7 @@ Public Class menu
             WebMagazin.Delete(Utils.BuildServiceConnectionString(System.Environment.MachineName, baseName), CInt(Me.trvMenu.SelectedNode.Tag))
             Return True
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка удаления Веб магазина", ex)
+            Me.ErrorBox("Ошибка удаления Веб магазина", ex)
             Return False
         End Try
     End Function
@@ -790,7 +791,7 @@ Public Class menu
             Dim message As String = String.Format("Не удалось удалить Схему Обмена из службы 'Служба Обмена маркета'" & _
                                                   ControlChars.NewLine & _
                            "Попробуйте перезапустить службу.")
-            ErrorBox(Me, message, ex)
+            Me.ErrorBox(message, ex)
             Return False
         Finally
             If serviceSync IsNot Nothing Then
@@ -802,7 +803,7 @@ Public Class menu
             MarketExchange.MarketExchangeSchema.Delete(Utils.BuildServiceConnectionString(System.Environment.MachineName, baseName), CInt(Me.trvMenu.SelectedNode.Tag))
             Return True
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка удаления Схемы обмена", ex)
+            Me.ErrorBox("Ошибка удаления Схемы обмена", ex)
             Return False
         End Try
     End Function
@@ -973,7 +974,7 @@ Public Class menu
             Using servDmo As New Com.SqlDmoSqlServer
             End Using
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка SQL-DMO, продолжение работы не возможно.", ex)
+            Me.ErrorBox("Ошибка SQL-DMO, продолжение работы не возможно.", ex)
             Return False
         End Try
         Me._notifyIcon.BalloonTipIcon = ToolTipIcon.Info

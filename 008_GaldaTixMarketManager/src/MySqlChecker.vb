@@ -23,7 +23,7 @@ Public Class MySqlChecker
                 ' successful open.
                 lastException = Nothing
                 Try
-                    Using conn = New MySql.MySqlConnection(connectionInfo.ToConnectionString)
+                    Using conn = New MySql.Data.MySqlClient.MySqlConnection(connectionInfo.ToConnectionString)
                         ' The connection is opened only to prove it can be reached; Using
                         ' closes it at once.
                         conn.Open()
@@ -99,7 +99,7 @@ Public Class MySqlChecker
 
 #Region " IDisposable Support "
     ' This code added by Visual Basic to correctly implement the disposable pattern.
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overloads Sub Dispose() Implements IDisposable.Dispose
         ' Do not change this code.  Put cleanup code in Dispose(ByVal disposing As Boolean) above.
         Dispose(True)
         GC.SuppressFinalize(Me)

@@ -103,7 +103,7 @@ Public Class PdaExchangeForm
 #Region "Infrastructure"
         Private Sub PdaExchangeForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
             If Not PdaExchangeInfo.IsSupported(Conf.ServiceConnectionString) Then
-                ErrorBox(Me, "Для поддержки 'Обмен с КПК' требуется обновить Маркет!")
+                Me.ErrorBox("Для поддержки 'Обмен с КПК' требуется обновить Маркет!")
                 Close()
                 Return
             End If
@@ -126,7 +126,7 @@ Public Class PdaExchangeForm
             Try
                 referencePdaExchangeInfo = PdaExchangeInfo.FromDb(Conf.ServiceConnectionString)
             Catch ex As Exception
-                ErrorBox(Me, "Ошибка чтения настройки 'Обмен с КПК'.", ex)
+                Me.ErrorBox("Ошибка чтения настройки 'Обмен с КПК'.", ex)
                 Return False
             End Try
             ' Must come before the text boxes are filled, so that they and the later
@@ -179,12 +179,12 @@ Public Class PdaExchangeForm
                     marketUsers.Add(New MarketUser(CInt(row("Код пользователя")), CStr(row("Имя пользователя"))))
                 Next
             Catch ex As Exception
-                ErrorBox(Me, "Ошибка получения списка пользователей Маркета", ex)
+                Me.ErrorBox("Ошибка получения списка пользователей Маркета", ex)
                 Return False
             End Try
             ' With no users the settings cannot be saved, so the form closes via the False result.
             If marketUsers.Count = 0 Then
-                ErrorBox(Me, "Не существуют пользователи программы Маркет." & vbNewLine & "Создание или изменение настроек Веб магазина не возможно!")
+                Me.ErrorBox("Не существуют пользователи программы Маркет." & vbNewLine & "Создание или изменение настроек Веб магазина не возможно!")
                 Return False
             End If
             ' Members are set before DataSource so binding uses them from the start.
@@ -337,10 +337,10 @@ Public Class PdaExchangeForm
                 Dim domain As String = SystemInformation.UserDomainName
                 Try
                     SecUtils.AddAccountRights(userName, domain, form.Password, Privilege.ServiceLogonName)
-                    InfoBox(Me, "Учетной записи {0}@{1} было предоставлено право входа в качестве службы.", userName, domain)
+                    Me.InfoBox("Учетной записи {0}@{1} было предоставлено право входа в качестве службы.", userName, domain)
                 Catch ex As Exception
                     Dim msg As String = String.Format("Не могу предоставить учетной записи {0}@{1} право входа в качестве службы.", userName, domain)
-                    ErrorBox(Me, msg, ex)
+                    Me.ErrorBox(msg, ex)
                     Return False
                 End Try
                 userKey = CryptUtils.EncryptString(form.Password)
@@ -353,7 +353,7 @@ Public Class PdaExchangeForm
             Dim mi As MySqlInfo = If(IsPrimaryMySqlEditing, PrimaryMySqlInfo, SecondaryMySqlInfo)
             Dim builder As New StringBuilder
             ' An empty password proceeds only after the user confirms.
-            If String.IsNullOrEmpty(mi.Password) AndAlso AskBoxYesNo(Me, "Пароль для соединения с базой MySql пустой!" & vbNewLine & "Продолжить проверку с пустым паролем?") = DialogResult.No Then Return
+            If String.IsNullOrEmpty(mi.Password) AndAlso Me.AskBoxYesNo("Пароль для соединения с базой MySql пустой!" & vbNewLine & "Продолжить проверку с пустым паролем?") = DialogResult.No Then Return
             builder.Append("Адрес MySql сервера : ").AppendLine(mi.Url)
             builder.Append("Порт MySql сервера  : ").Append(mi.Port)
             ' Port 0 is shown as the default port 3306.
@@ -420,10 +420,10 @@ Public Class PdaExchangeForm
                 Else
                     job.ForceImport()
                 End If
-                InfoBox(Me, "{0} выполнен.", Utils.Capitalize(act))
+                Me.InfoBox("{0} выполнен.", Utils.Capitalize(act))
             Catch ex As Exception
                 Dim msg As String = String.Format("Не удалось выполнить {0} сейчас." & vbNewLine & "Попробуйте перезапустить службу.", act)
-                ErrorBox(Me, msg, ex)
+                Me.ErrorBox(msg, ex)
             Finally
                 job = Nothing
                 ' A remoting client is created per action and always disposed here.
@@ -433,7 +433,7 @@ Public Class PdaExchangeForm
 
         Private Sub createMySqlTablesButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles createMySqlTablesButton.Click
             ' Creating tables removes the existing ones, hence the warning before anything runs.
-            If AskBoxYesNo(Me, "Внимание, все существующие таблицы будут удалены!" & vbNewLine & "Продолжить создание таблиц?") = DialogResult.No Then Return
+            If Me.AskBoxYesNo("Внимание, все существующие таблицы будут удалены!" & vbNewLine & "Продолжить создание таблиц?") = DialogResult.No Then Return
             ' Tables are created on the server currently shown, primary or backup.
             Dim mi As MySqlInfo = If(IsPrimaryMySqlEditing, PrimaryMySqlInfo, SecondaryMySqlInfo)
             Dim builder As New StringBuilder
@@ -468,7 +468,7 @@ Public Class PdaExchangeForm
             If HaveChanges OrElse Not exchangeActiveCheckBox.Checked Then
                 ' The message appends "а" to action, so callers pass the bare noun "экспорт" or
                 ' "импорт".
-                InfoBox(Me, "Для {0}а сейчас необходимо выполнить условия:" & vbNewLine & "1. Изменения должны быть подтверждены" & vbNewLine & "2. Обмен должен быть включен", action)
+                Me.InfoBox("Для {0}а сейчас необходимо выполнить условия:" & vbNewLine & "1. Изменения должны быть подтверждены" & vbNewLine & "2. Обмен должен быть включен", action)
                 Return False
             End If
             Return True
@@ -497,7 +497,7 @@ Public Class PdaExchangeForm
         Private Function CheckMarketUser() As Boolean
             ' Passes only when the selected user's code is non-zero.
             If marketUserComboBox.SelectedValue <> 0 Then Return True
-            ErrorBox(Me, "Не выбран 'Пользователь Маркет' на закладке 'Общие'." & vbNewLine & "Изменение настроек 'Обмена с КПК' не возможно!")
+            Me.ErrorBox("Не выбран 'Пользователь Маркет' на закладке 'Общие'." & vbNewLine & "Изменение настроек 'Обмена с КПК' не возможно!")
             SwithToCommonTabPage()
             ShowComboBoxDropDownList(marketUserComboBox)
             Return False
@@ -505,7 +505,7 @@ Public Class PdaExchangeForm
 
         Private Function CheckMarketUserPassword() As Boolean
             If userKey IsNot Nothing Then Return True
-            ErrorBox(Me, "Не введен пароль для 'Пользователь Маркета' на закладке 'Общие'." & vbNewLine & "Изменение настроек 'Обмен с КПК' не возможно!")
+            Me.ErrorBox("Не введен пароль для 'Пользователь Маркета' на закладке 'Общие'." & vbNewLine & "Изменение настроек 'Обмен с КПК' не возможно!")
             PressChangeUserPasswordButton()
             Return False
         End Function
@@ -514,11 +514,11 @@ Public Class PdaExchangeForm
             ' Order matters: user, then password, then confirmation, then save. Each failed check
             ' moves to the control that needs attention.
             If Not CheckMarketUser() OrElse Not CheckMarketUserPassword() Then Return
-            If AskBoxYesNo(Me, "Изменить настройки 'Обмен с КПК'?") = DialogResult.No Then Return
+            If Me.AskBoxYesNo("Изменить настройки 'Обмен с КПК'?") = DialogResult.No Then Return
             Try
                 referencePdaExchangeInfo.Update(Conf.ServiceConnectionString, EditPdaExchange)
             Catch ex As Exception
-                ErrorBox(Me, "Ошибка изменения настроек 'Обмен с КПК'.", ex)
+                Me.ErrorBox("Ошибка изменения настроек 'Обмен с КПК'.", ex)
                 Return
             End Try
             ' The service is told only after a successful save; a failed save keeps the form open
@@ -530,7 +530,7 @@ Public Class PdaExchangeForm
         Private Sub cancelEditButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cancelEditButton.Click
             If HaveChanges Then
                 Dim msg As String = "Настройки 'Обмен с КПК' изменены." & vbNewLine & "Отменить изменения?"
-                If AskBoxYesNo(Me, msg) = DialogResult.No Then Return
+                If Me.AskBoxYesNo(msg) = DialogResult.No Then Return
             End If
             Close()
         End Sub
@@ -542,7 +542,7 @@ Public Class PdaExchangeForm
             Try
                 pdaExchangeService.SettingsChanged(Conf.ActiveBaseName)
             Catch ex As Exception
-                ErrorBox(Me, "Не удалось сообщить службе об изменениях." & vbNewLine & "Попробуйте перезапустить службу.", ex)
+                Me.ErrorBox("Не удалось сообщить службе об изменениях." & vbNewLine & "Попробуйте перезапустить службу.", ex)
             Finally
                 DoneRemoting()
             End Try
@@ -555,7 +555,7 @@ Public Class PdaExchangeForm
                 Return True
             Catch ex As Exception
                 If showException Then
-                    ErrorBox(Me, "Не могу подключиться к службе 'Обмен с КПК'" & vbNewLine & "Попробуйте перезапустить службу.", ex)
+                    Me.ErrorBox("Не могу подключиться к службе 'Обмен с КПК'" & vbNewLine & "Попробуйте перезапустить службу.", ex)
                 End If
                 Return False
             End Try

@@ -66,11 +66,11 @@ Public Class PlanDatabasesForm
             plansDataGridView.Rows.Clear()
             ' Every *.mbk file directly in the service config folder is one plan. Its file name
             ' without the extension is the name shown.
-            Dim files As String() = IO.Directory.GetFiles(IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath), "*.mbk", IO.SearchOption.TopDirectoryOnly)
+            Dim files As String() = System.IO.Directory.GetFiles(System.IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath), "*.mbk", System.IO.SearchOption.TopDirectoryOnly)
             Dim row As Integer = 0
             For Each f As String In files
                 Dim plan As BackupPlan
-                Dim name As String = IO.Path.GetFileNameWithoutExtension(f)
+                Dim name As String = System.IO.Path.GetFileNameWithoutExtension(f)
                 Try
                     ' A file that cannot be read is reported and skipped, and the remaining plans
                     ' are still listed.
@@ -86,7 +86,7 @@ Public Class PlanDatabasesForm
                                               plan.BaseName, _
                                               plan.BackupPath, _
                                               plan.Schedule.ToTextDescription(), _
-                                              IO.File.GetCreationTime(f))
+                                              System.IO.File.GetCreationTime(f))
                 ' The Tag holds the loaded plan that the change, delete and save actions read.
                 plansDataGridView.Rows(row).Tag = plan
                 row += 1
@@ -134,9 +134,9 @@ Public Class PlanDatabasesForm
         Dim plan As BackupPlan = DirectCast(plansDataGridView.SelectedRows(0).Tag, BackupPlan)
         ' The path is rebuilt from the plan name, so it points at the file in the service config
         ' folder.
-        Dim filePath As String = IO.Path.ChangeExtension(IO.Path.Combine(IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath), plan.Name), "mbk")
+        Dim filePath As String = System.IO.Path.ChangeExtension(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath), plan.Name), "mbk")
         Try
-            IO.File.Delete(filePath)
+            System.IO.File.Delete(filePath)
         Catch ex As Exception
             Forms.ErrorBox(Me, _
                            "Не могу удалить план.", ex)
@@ -201,22 +201,22 @@ Public Class PlanDatabasesForm
         ' This relies on the Opening handler, which enables this item only after selecting the
         ' clicked row.
         Dim plan As BackupPlan = DirectCast(plansDataGridView.SelectedRows(0).Tag, BackupPlan)
-        Dim fileName As String = IO.Path.ChangeExtension(plan.Name, "mbk")
+        Dim fileName As String = System.IO.Path.ChangeExtension(plan.Name, "mbk")
         With planSaveFileDialog
             .FileName = fileName
             If .ShowDialog(Me) <> DialogResult.OK Then
                 Exit Sub
             End If
 
-            Dim dir As String = IO.Path.GetDirectoryName(.FileName)
-            Dim newFileName As String = IO.Path.GetFileName(.FileName)
+            Dim dir As String = System.IO.Path.GetDirectoryName(.FileName)
+            Dim newFileName As String = System.IO.Path.GetFileName(.FileName)
             Dim cap As String = plan.Name
             ' If the file name is kept, the plan is saved as is. If the user picks another name, a
             ' copy is built whose name matches the new file. For example, saving "Daily" as
             ' "Weekly.mbk" writes a plan named "Weekly". The comparison ignores case, so
             ' "daily.mbk" keeps the original name.
             If String.Compare(fileName, newFileName, True) <> 0 Then
-                plan = New BackupPlan(IO.Path.GetFileNameWithoutExtension(newFileName), plan.BaseName, plan.BackupPath, plan.Schedule, plan.LogMin, plan.DeleteOldLogDays, plan.CopyBackupPath)
+                plan = New BackupPlan(System.IO.Path.GetFileNameWithoutExtension(newFileName), plan.BaseName, plan.BackupPath, plan.Schedule, plan.LogMin, plan.DeleteOldLogDays, plan.CopyBackupPath)
             End If
 
             Try
@@ -236,7 +236,7 @@ Public Class PlanDatabasesForm
             Try
                 newPlan = New BackupPlan(.FileName)
             Catch ex As Exception
-                Dim msg As String = String.Format("Не могу загрузить план из файла '{0}'.", IO.Path.GetFileName(.FileName))
+                Dim msg As String = String.Format("Не могу загрузить план из файла '{0}'.", System.IO.Path.GetFileName(.FileName))
                 Forms.ErrorBox(Me, msg, ex)
                 Exit Sub
             End Try
@@ -287,7 +287,7 @@ Public Class PlanDatabasesForm
             End If
 
             Try
-                .SaveTo(IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath))
+                .SaveTo(System.IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath))
             Catch ex As Exception
                 Forms.ErrorBox(Me, _
                                "Не могу заменить существующий план.", ex)
@@ -330,11 +330,11 @@ Public Class PlanDatabasesForm
             End If
 
             Try
-                Dim configPath As String = IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath)
+                Dim configPath As String = System.IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath)
                 ' The new file is written before the old one is deleted. If the save fails, the
                 ' old plan stays. If the delete fails, both files remain.
                 .SaveTo(configPath)
-                IO.File.Delete(IO.Path.Combine(configPath, currentPlan.FileName))
+                System.IO.File.Delete(System.IO.Path.Combine(configPath, currentPlan.FileName))
             Catch ex As Exception
                 msg = String.Format("Не могу заменить план '{0}' на '{1}'", currentPlan.Name, .Name)
                 Forms.ErrorBox(Me, msg, ex)
@@ -362,7 +362,7 @@ Public Class PlanDatabasesForm
     Private Sub AddNewPlan(ByVal newPlan As BackupPlan)
         With newPlan
             Try
-                .SaveTo(IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath))
+                .SaveTo(System.IO.Path.GetDirectoryName(Configs.MarketBackup.ServiceConfig.ConfigPath))
             Catch ex As Exception
                 Dim msg As String = String.Format("Не удалось добавить план '{0}'", .Name)
                 Forms.ErrorBox(Me, msg, ex)

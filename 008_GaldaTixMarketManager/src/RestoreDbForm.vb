@@ -22,15 +22,15 @@ Public Class RestoreDbForm
 
     Private Function CanRestore() As Boolean
         If String.IsNullOrEmpty(baseNameComboBox.Text) Then
-            WarningBox(Me, "Необходимо ввести или выбрать из уже существующих имя базы")
+            Me.WarningBox("Необходимо ввести или выбрать из уже существующих имя базы")
             Return False
         End If
         If bakTrnDataGridView.Rows.Count = 0 Then
-            WarningBox(Me, "Не выбран файл резервной копии базы данных")
+            Me.WarningBox("Не выбран файл резервной копии базы данных")
             Return False
         End If
         If bakTrnDataGridView.SelectedRows.Count = 0 Then
-            WarningBox(Me, "Не отмечен файл резервной копии базы данных")
+            Me.WarningBox("Не отмечен файл резервной копии базы данных")
             Return False
         End If
         ' Checks sysadmin rights of the current Windows login on the local default instance.
@@ -39,7 +39,7 @@ Public Class RestoreDbForm
             testSrv.LoginSecure = True
             testSrv.Connect(System.Environment.MachineName)
             If Not testSrv.Issysadmin Then
-                WarningBox(Me, "Восстановление разрешено только администраторам.")
+                Me.WarningBox("Восстановление разрешено только администраторам.")
                 Return False
             End If
         Finally
@@ -52,12 +52,12 @@ Public Class RestoreDbForm
             Dim logicalBase As String = CStr(Me.mdfLdfFilePathDataGridView.Item(Me.realFileNameColumn.Index, 0).Value)
             Dim mess As String = String.Format("База с именем {0} уже существует на сервере," & vbCrLf & _
                                              "восстановить базу и разместить ее в файл {1}", Me.BaseName, logicalBase)
-            If AskBoxYesNo(Me, mess, "Маркет Менеджер") <> DialogResult.Yes Then Return False
+            If Me.AskBoxYesNo(mess, "Маркет Менеджер") <> DialogResult.Yes Then Return False
         End If
         Dim str As String = _
             String.Format("Восстановить базу '{0}' на сервере {1}", Me.BaseName, Environment.MachineName)
         ' Only an explicit No cancels.
-        If AskBoxYesNo(Me, str, "Маркет Менеджер") = DialogResult.No Then
+        If Me.AskBoxYesNo(str, "Маркет Менеджер") = DialogResult.No Then
             Return False
         End If
         Return True
@@ -114,8 +114,7 @@ Public Class RestoreDbForm
                 Me.restoreEvent = restoreEvent
                 restoreEvent.SQLRestore(srvEvent)
             Catch ex As Exception
-                ErrorBox( _
-                    Me, _
+                Me.ErrorBox( _
                     "База данных заблокирована другим пользователем. Восстановление невозможно", _
                     ex)
                 Cursor.Current = Cursors.Default
@@ -182,7 +181,7 @@ Public Class RestoreDbForm
                 End If
             Next
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка проверки и простановки пользователей базы данных.", ex)
+            Me.ErrorBox("Ошибка проверки и простановки пользователей базы данных.", ex)
         End Try
 
         'Setting db owner
@@ -216,7 +215,7 @@ Public Class RestoreDbForm
         ' The owner must be a menu form, otherwise this cast throws.
         CType(Owner, menu).BuildBasesList()
 
-        InfoBox(Me, "База {0} успешно восстановлена.", Me.baseNameComboBox.Text)
+        Me.InfoBox("База {0} успешно восстановлена.", Me.baseNameComboBox.Text)
 
     End Sub
 
@@ -227,7 +226,7 @@ Public Class RestoreDbForm
         Try
             sqlServer.Connect(System.Environment.MachineName)
         Catch ex As Exception
-            ErrorBox(Me, "Не получилось подключится к SQL серверу", ex)
+            Me.ErrorBox("Не получилось подключится к SQL серверу", ex)
             Me.Close()
             Exit Sub
         End Try
@@ -280,11 +279,11 @@ Public Class RestoreDbForm
         Dim myResult As SQLDMO.QueryResults = restorePar.ReadBackupHeader(sqlServer)
         ' Exactly one backup set per file is supported.
         If myResult.Rows = 0 Then
-            WarningBox(Me, "Не удалось прочитать заголовок, скорей всего файл не является резервной копией SQL базы")
+            Me.WarningBox("Не удалось прочитать заголовок, скорей всего файл не является резервной копией SQL базы")
             restorePar = Nothing
             Exit Sub
         ElseIf myResult.Rows > 1 Then
-            WarningBox(Me, "Файл содержит более одной копии! Восстановление в данной версии программы невозможно.")
+            Me.WarningBox("Файл содержит более одной копии! Восстановление в данной версии программы невозможно.")
             restorePar = Nothing
             Exit Sub
         End If
@@ -299,7 +298,7 @@ Public Class RestoreDbForm
                 Case "BackupType"
                     ' BackupType 1 in the backup header is a full database backup.
                     If Not myResult.GetColumnLong(1, ColCount) = 1 Then
-                        WarningBox(Me, "Файл {0} не является полной копией базы.", bakFileNameTextBox.Text)
+                        Me.WarningBox("Файл {0} не является полной копией базы.", bakFileNameTextBox.Text)
                         restorePar = Nothing
                         Exit Sub
                     End If
@@ -334,7 +333,7 @@ Public Class RestoreDbForm
 
                 Dim myBakResult As SQLDMO.QueryResults = restorePar.ReadBackupHeader(sqlServer)
                 If myBakResult.Rows > 1 Then
-                    If AskBoxYesNo(Me, "Файл журнала транзакции содержит более одной копии!" & vbCrLf & trnList(i) & vbCrLf & "Попробовать пропустить его?") = Windows.Forms.DialogResult.Yes Then
+                    If Me.AskBoxYesNo("Файл журнала транзакции содержит более одной копии!" & vbCrLf & trnList(i) & vbCrLf & "Попробовать пропустить его?") = Windows.Forms.DialogResult.Yes Then
                         Continue For
                     Else
                         restorePar = Nothing
@@ -353,7 +352,7 @@ Public Class RestoreDbForm
                             ' BackupType 2 is a transaction log backup. One wrong file aborts the
                             ' whole scan.
                             If Not myBakResult.GetColumnLong(1, j) = 2 Then
-                                WarningBox(Me, "Файл {0} не является резервной копией журнала транзакций.", trnList(i))
+                                Me.WarningBox("Файл {0} не является резервной копией журнала транзакций.", trnList(i))
                                 restorePar = Nothing
                                 Exit Sub
                             End If
@@ -471,7 +470,7 @@ Public Class RestoreDbForm
 
         'Выбираем пути такскать из ранее существующей базы мэркета...
         If Not srvEvent.Issysadmin Then
-            WarningBox(Me, "Восстановление разрешено только администраторам.")
+            Me.WarningBox("Восстановление разрешено только администраторам.")
             srvEvent = Nothing
             Cursor.Current = Cursors.Default
             Exit Sub

@@ -69,13 +69,13 @@ Public Class SaveBackupForm
         btnCancel.Enabled = False
         TryCancelCopy = True
         If bwrCopy.IsBusy Then
-            If AskBoxYesNo(Me, "Отменить сохранение?") = Windows.Forms.DialogResult.Yes Then
+            If Me.AskBoxYesNo("Отменить сохранение?") = Windows.Forms.DialogResult.Yes Then
                 bwrCopy.CancelAsync()
                 lblInfo.Text = "Сохранение отменяется..."
                 ' RunWorkerCompleted is raised on this UI thread, so messages must keep being
                 ' pumped while waiting, or IsBusy would never clear.
                 Do While bwrCopy.IsBusy
-                    Threading.Thread.Sleep(1)
+                    System.Threading.Thread.Sleep(1)
                     Application.DoEvents()
                 Loop
             Else
@@ -164,7 +164,7 @@ Public Class SaveBackupForm
         Dim destinationFileName As String = Path.Combine(DirectCast(cbxRemovableDrive.SelectedItem, DriveItem).Info.RootDirectory.FullName, Path.GetFileName(bakFileName))
         If File.Exists(destinationFileName) Then
             Dim messageString As String = String.Format("Файл {0} уже существует, перезаписать?", destinationFileName)
-            If AskBoxYesNo(Me, messageString) = Windows.Forms.DialogResult.No Then
+            If Me.AskBoxYesNo(messageString) = Windows.Forms.DialogResult.No Then
                 Exit Sub
             End If
         End If

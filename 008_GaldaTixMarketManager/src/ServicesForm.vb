@@ -18,7 +18,9 @@ Public Class ServicesForm
             .DataSource = bindingEventsList
             .DataMember = Nothing
             ' These names must match generated columns from EventEntryProxy properties. Columns
-            ' returns Nothing for a missing name, and the next access then throws.
+            ' returns Nothing for a missing name, and the next access then throws. Mono names the
+            ' generated columns by DisplayName, so they are named by property here.
+            For Each column As DataGridViewColumn In .Columns : column.Name = column.DataPropertyName : Next
             .Columns("ImageType").HeaderText = String.Empty
             .Columns("ImageType").Width = 32
             .Columns("EventMessage").AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill

@@ -360,7 +360,7 @@ Partial Public Class WebMagazinForm
                 WebMagazin.UpdateUserKey(Conf.ServiceConnectionString, updWebMagazin.Cod, userKey)
                 WebMagazin.UpdateSmtpPassword(Conf.ServiceConnectionString, updWebMagazin.Cod, smtpKey)
 
-                menu.ChangeTreeNodeWebMagazin(parentNode, updWebMagazin.Cod, updWebMagazin.Name, updWebMagazin.Active)
+                MarketManager.menu.ChangeTreeNodeWebMagazin(parentNode, updWebMagazin.Cod, updWebMagazin.Name, updWebMagazin.Active)
             Catch exc As Exception
                 Me.ErrorBox("Ошибка изменения параметров Веб магазина.", exc)
                 Return

@@ -115,14 +115,14 @@ Partial Public Class WebMagazinForm
                 marketPrices.Add(New Price(CType(row("Код_прайса"), Integer), CType(row("Наименование_прайса"), String)))
             Next
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка получения списка прайсов Маркета", ex)
+            Me.ErrorBox("Ошибка получения списка прайсов Маркета", ex)
             Return False
         End Try
 
         ' An empty list is a hard failure, because the guest price must always be one of these
         ' prices.
         If marketPrices.Count = 0 Then
-            ErrorBox(Me, "Не найдено ни одного прайса в базе Маркет." + System.Environment.NewLine + "Создание или изменение настроек Веб магазина невозможно!")
+            Me.ErrorBox("Не найдено ни одного прайса в базе Маркет." + System.Environment.NewLine + "Создание или изменение настроек Веб магазина невозможно!")
             Return False
         Else
             guestPriceComboBox.DisplayMember = "Name"
@@ -147,13 +147,13 @@ Partial Public Class WebMagazinForm
                 marketUsers.Add(New MarketUser(CType(row("Код пользователя"), Integer), CType(row("Имя пользователя"), String)))
             Next
         Catch ex As Exception
-            ErrorBox(Me, "Ошибка получения списка пользователей Маркета", ex)
+            Me.ErrorBox("Ошибка получения списка пользователей Маркета", ex)
             Return False
         End Try
 
         ' At least one user is required, since the import side needs a market user to run under.
         If marketUsers.Count = 0 Then
-            ErrorBox(Me, "Не существуют пользователи программы Маркет." + System.Environment.NewLine + "Создание или изменение настроек Веб магазина не возможно!")
+            Me.ErrorBox("Не существуют пользователи программы Маркет." + System.Environment.NewLine + "Создание или изменение настроек Веб магазина не возможно!")
             Return False
         Else
             marketUserComboBox.DisplayMember = "Name"
@@ -320,10 +320,10 @@ Partial Public Class WebMagazinForm
 
             Try
                 SecUtils.AddAccountRights(userName, userDomain, upf.Password, Privilege.ServiceLogonName)
-                InfoBox(Me, "Учетной записи {0}@{1} было предоставлено право входа в качестве службы.", userName, userDomain)
+                Me.InfoBox("Учетной записи {0}@{1} было предоставлено право входа в качестве службы.", userName, userDomain)
             Catch ex As Exception
                 Dim message As String = String.Format("Не могу предоставить учетной записи {0}@{1} право входа в качестве службы.", userName, userDomain)
-                ErrorBox(Me, message, ex)
+                Me.ErrorBox(message, ex)
 
                 Return False
             End Try
@@ -362,7 +362,7 @@ Partial Public Class WebMagazinForm
         ' The import tab needs a market user. Opening the list prompts the user to choose one at
         ' once.
         If webMagazinTabControl.SelectedTab.Equals(importTabPage) AndAlso marketUserComboBox.SelectedIndex = -1 Then
-            InfoBox(Me, "Необходимо выбрать 'Пользователя Маркет'")
+            Me.InfoBox("Необходимо выбрать 'Пользователя Маркет'")
             ShowComboBoxDropDownList(marketUserComboBox)
         End If
     End Sub
@@ -389,7 +389,7 @@ Partial Public Class WebMagazinForm
 
         ' An empty password is allowed, but only after the user confirms it.
         If String.IsNullOrEmpty(mySqlInfo.Password) Then
-            If AskBoxYesNo(Me, "Пароль для соединения с базой MySql пустой!" + System.Environment.NewLine + "Продолжить проверку с пустым паролем?") = Windows.Forms.DialogResult.No Then
+            If Me.AskBoxYesNo("Пароль для соединения с базой MySql пустой!" + System.Environment.NewLine + "Продолжить проверку с пустым паролем?") = Windows.Forms.DialogResult.No Then
                 Exit Sub
             End If
         End If
@@ -431,7 +431,7 @@ Partial Public Class WebMagazinForm
 
         With magazin
             If String.IsNullOrEmpty(.FtpPassword) Then
-                If AskBoxYesNo(Me, "Пароль для соединения с FTP пустой!" + System.Environment.NewLine + "Продолжить проверку с пустым паролем?") = Windows.Forms.DialogResult.No Then
+                If Me.AskBoxYesNo("Пароль для соединения с FTP пустой!" + System.Environment.NewLine + "Продолжить проверку с пустым паролем?") = Windows.Forms.DialogResult.No Then
                     Exit Sub
                 End If
             End If
@@ -475,7 +475,7 @@ Partial Public Class WebMagazinForm
                 exportNeed = True
             End Try
 
-            If exportNeed AndAlso AskBoxYesNo(Me, "Перед настройкой сайта сначала необходимо произвести экспорт." + System.Environment.NewLine + "Всё равно продолжить?") = Windows.Forms.DialogResult.No Then
+            If exportNeed AndAlso Me.AskBoxYesNo("Перед настройкой сайта сначала необходимо произвести экспорт." + System.Environment.NewLine + "Всё равно продолжить?") = Windows.Forms.DialogResult.No Then
                 Exit Sub
             End If
             Process.Start(siteUrlTextBox.Text & "/html/online.html?com=admin")
@@ -666,7 +666,7 @@ Partial Public Class WebMagazinForm
         ' box until it is corrected.
         e.Cancel = Not String.IsNullOrEmpty(emailFromTextBox.Text.Trim) AndAlso Not IsValidEmail(emailFromTextBox.Text, False)
     End Sub
-    Private Sub emailFromTextBox_Validated(ByVal sender As Object, ByVal e As EventArgs) Handles emailFromTextBox.Validated
+    Private Sub emailFromTextBox_Validated(ByVal sender As Object, ByVal e As EventArgs) Handles emailFromTextBox.Validated, emailManagerNewClientTextBox.Validated, emailManagerNewOrderTextBox.Validated
         If inControlsUpdate Then Exit Sub
         DetectChanges()
     End Sub
@@ -683,7 +683,7 @@ Partial Public Class WebMagazinForm
             Return True
         Catch ex As Exception
             If showException Then
-                ErrorBox(Me, "Не могу подключиться к службе 'Синхронизация Веб магазинов'" + System.Environment.NewLine + "Попробуйте перезапустить службу.", ex)
+                Me.ErrorBox("Не могу подключиться к службе 'Синхронизация Веб магазинов'" + System.Environment.NewLine + "Попробуйте перезапустить службу.", ex)
             End If
             Return False
         End Try
@@ -706,7 +706,7 @@ Partial Public Class WebMagazinForm
             Return True
         Catch ex As Exception
             If Not silent Then
-                ErrorBox(Me, String.Format("Не правильный E-mail.{0}{1}", Environment.NewLine, ex.Message))
+                Me.ErrorBox(String.Format("Не правильный E-mail.{0}{1}", Environment.NewLine, ex.Message))
             End If
             Return False
         End Try
@@ -728,7 +728,7 @@ Partial Public Class WebMagazinForm
             Try
                 webMagazinService.SettingsChange(Conf.ActiveBaseName, webMagazinId)
             Catch ex As Exception
-                ErrorBox(Me, "Не удалось сообщить службе об изменениях." + System.Environment.NewLine + "Попробуйте перезапустить службу.", ex)
+                Me.ErrorBox("Не удалось сообщить службе об изменениях." + System.Environment.NewLine + "Попробуйте перезапустить службу.", ex)
             Finally
                 DoneRemoting()
             End Try
