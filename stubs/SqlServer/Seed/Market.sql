@@ -1,0 +1,2 @@
+CREATE ROLE [Market_Client]
+GO
