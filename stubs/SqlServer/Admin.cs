@@ -57,6 +57,7 @@ namespace GaldaTix.Stubs.SqlServer
 		public static void InitFiles(DbInfo db, string dataName, string logName)
 		{
 			using (var c = Open(db.DataFile)) {
+				SetInfo(c, "db_name", db.Name);
 				SetInfo(c, "data_name", dataName);
 				SetInfo(c, "log_name", logName);
 				SetInfo(c, "guid", Guid.NewGuid().ToString());
@@ -497,7 +498,10 @@ namespace GaldaTix.Stubs.SqlServer
 			if (db.IsSystem) throw new SqlError(7940, 16, "System databases master, model, msdb, and tempdb cannot be detached.");
 			if (Users(db).Count > 0) throw new SqlError(3703, 16, string.Format("Cannot detach the database '{0}' because it is currently in use.", db.Name));
 			if (db.State == "ONLINE") {
-				using (var c = Open(db.DataFile)) SetInfo(c, "recovery", db.Recovery);
+				using (var c = Open(db.DataFile)) {
+					SetInfo(c, "recovery", db.Recovery);
+					SetInfo(c, "db_name", db.Name);
+				}
 			}
 			Server.Catalog.Remove(db);
 		}
@@ -557,6 +561,7 @@ namespace GaldaTix.Stubs.SqlServer
 			if (!Server.Catalog.IsServerRoleMember(s.Login, "sysadmin") && !string.Equals(db.Owner, s.Login, StringComparison.OrdinalIgnoreCase)) {
 				throw new SqlError(15247, 16, "User does not have permission to perform this action.");
 			}
+			if (db.IsSystem) throw new SqlError(15109, 16, "Cannot change the owner of the master, model, tempdb or distribution database.");
 			var l = Server.Catalog.FindLogin(login);
 			if (l == null) throw new SqlError(15007, 16, string.Format("'{0}' is not a valid login or you do not have permission.", login));
 			using (var c = Open(db.DataFile)) {
@@ -621,7 +626,7 @@ namespace GaldaTix.Stubs.SqlServer
 							if (mode == 2) {
 								rs.Columns.Add(new Column("property", SqlType.NVarChar(128)));
 								rs.Columns.Add(new Column("value", SqlType.NVarChar(260)));
-								rs.Rows.Add(new object[] { "Database name", info["data_name"] });
+								rs.Rows.Add(new object[] { "Database name", info.ContainsKey("db_name") ? info["db_name"] : info["data_name"] });
 								rs.Rows.Add(new object[] { "Database version", "706" });
 								rs.Rows.Add(new object[] { "Collation", "Cyrillic_General_CI_AS" });
 							}

@@ -726,10 +726,14 @@ namespace GaldaTix.Stubs.SqlServer
 		void RunNested(string sql, Scope inner, Scope outer)
 		{
 			var block = Parser.Parse(sql);
+			bool savedNoCount = noCount;
 			try {
 				foreach (var st in block.Body) Exec(st, inner);
 			}
 			catch (ReturnSignal) {
+			}
+			finally {
+				noCount = savedNoCount;
 			}
 		}
 
@@ -770,11 +774,15 @@ namespace GaldaTix.Stubs.SqlServer
 				inner.Vars[p.Name].Value = Values.Coerce(p.Type, Eval(p.Default, inner));
 			}
 			int rc = 0;
+			bool savedNoCount = noCount;
 			try {
 				foreach (var st in def.Body.Body) Exec(st, inner);
 			}
 			catch (ReturnSignal r) {
 				rc = r.Value;
+			}
+			finally {
+				noCount = savedNoCount;
 			}
 			foreach (var a in args) {
 				if (a.Output) a.Value = inner.Vars[a.Name].Value;

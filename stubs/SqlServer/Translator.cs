@@ -250,10 +250,13 @@ namespace GaldaTix.Stubs.SqlServer
 
 		static bool IsColumnRef(List<Token> item)
 		{
+			if (!item[0].IsName || !item[item.Count - 1].IsName) return false;
 			for (int i = 0; i < item.Count; i++) {
-				if (i % 2 == 0 ? !item[i].IsName || Keywords.Contains(item[i].Value) && item[i].Kind == Tk.Word : !item[i].IsOp(".")) return false;
+				var x = item[i];
+				if (x.IsOp(".")) continue;
+				if (!x.IsName || x.Kind == Tk.Word && Keywords.Contains(x.Value) || i > 0 && !item[i - 1].IsOp(".")) return false;
 			}
-			return item.Count % 2 == 1;
+			return true;
 		}
 
 		List<Token> WithAlias(List<Token> expr, string alias)
