@@ -13,6 +13,8 @@ namespace GaldaTix.Stubs.SqlServer
 		readonly Dictionary<string, string> names = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		readonly Dictionary<string, string> tables = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		readonly Dictionary<string, SqlType> columns = new Dictionary<string, SqlType>(StringComparer.OrdinalIgnoreCase);
+		// написания колонки по таблицам, если в разных таблицах они различаются регистром
+		readonly Dictionary<string, Dictionary<string, string>> byTable = new Dictionary<string, Dictionary<string, string>>(StringComparer.OrdinalIgnoreCase);
 
 		public static SchemaCache Load(SqliteConnection c)
 		{
@@ -26,10 +28,13 @@ namespace GaldaTix.Stubs.SqlServer
 			}
 			foreach (var t in list) {
 				if (!s.tables.ContainsKey(t.Value)) s.tables[t.Value] = t.Value;
+				var cols = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+				s.byTable[t.Value] = cols;
 				using (var cmd = new SqliteCommand("PRAGMA " + t.Key + ".table_info(" + Session.Quote(t.Value) + ")", c))
 				using (var r = cmd.ExecuteReader()) {
 					while (r.Read()) {
 						string col = r.GetString(1);
+						cols[col] = col;
 						if (!s.names.ContainsKey(col)) s.names[col] = col;
 						var type = SqlType.Parse(r.IsDBNull(2) ? null : r.GetString(2));
 						SqlType old;
@@ -45,6 +50,17 @@ namespace GaldaTix.Stubs.SqlServer
 		{
 			string c;
 			return names.TryGetValue(name, out c) ? c : null;
+		}
+
+		/// <summary>Написание имени с учётом таблиц оператора (колонки разных таблиц могут различаться регистром).</summary>
+		public string Canonical(string name, ICollection<string> statementTables)
+		{
+			foreach (var t in statementTables) {
+				Dictionary<string, string> cols;
+				string c;
+				if (byTable.TryGetValue(t, out cols) && cols.TryGetValue(name, out c)) return c;
+			}
+			return Canonical(name);
 		}
 
 		public bool Has(string name)
@@ -309,8 +325,8 @@ namespace GaldaTix.Stubs.SqlServer
 
 		static string Unwrap(string text)
 		{
-			text = text.Replace(" ", "");
-			while (text.StartsWith("(") && text.EndsWith(")")) text = text.Substring(1, text.Length - 2);
+			text = text.Trim();
+			while (text.StartsWith("(") && text.EndsWith(")")) text = text.Substring(1, text.Length - 2).Trim();
 			return text.Length == 0 ? "NULL" : text;
 		}
 

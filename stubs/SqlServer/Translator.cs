@@ -47,6 +47,7 @@ namespace GaldaTix.Stubs.SqlServer
 		readonly Scope scope;
 		readonly Translated result = new Translated();
 		readonly Dictionary<string, string> paramNames = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+		readonly List<string> tables = new List<string>();
 
 		public Translator(Session session, Scope scope)
 		{
@@ -57,6 +58,7 @@ namespace GaldaTix.Stubs.SqlServer
 		/// <summary>Переводит оператор (SELECT, INSERT, UPDATE, DELETE, WITH) целиком.</summary>
 		public Translated Statement(List<Token> tokens)
 		{
+			Tables(tokens);
 			var ts = SelectPass(tokens);
 			MarkConcat(ts);
 			result.Sql = Rw(ts, 0, ts.Count);
@@ -66,6 +68,7 @@ namespace GaldaTix.Stubs.SqlServer
 		/// <summary>Переводит выражение; with select-проходом для подзапросов.</summary>
 		public Translated Expression(List<Token> tokens)
 		{
+			Tables(tokens);
 			var ts = SelectPass(tokens, false);
 			MarkConcat(ts);
 			result.Sql = Rw(ts, 0, ts.Count);
@@ -74,6 +77,7 @@ namespace GaldaTix.Stubs.SqlServer
 
 		public string Fragment(List<Token> tokens)
 		{
+			Tables(tokens);
 			var ts = SelectPass(tokens, false);
 			MarkConcat(ts);
 			return Rw(ts, 0, ts.Count);
@@ -599,9 +603,19 @@ namespace GaldaTix.Stubs.SqlServer
 			return Quote(schema) + "." + Quote(s.CanonIn(schema, obj));
 		}
 
+		// таблицы, названные в операторе: по ним выбирается написание колонок
+		void Tables(List<Token> ts)
+		{
+			foreach (var x in ts) {
+				if (!x.IsName) continue;
+				string t = s.Schema.Table(x.Value);
+				if (t != null && !tables.Contains(t)) tables.Add(t);
+			}
+		}
+
 		string Canon(string name)
 		{
-			string c = s.Schema.Canonical(name);
+			string c = s.Schema.Canonical(name, tables);
 			if (c == null) return Quote(name);
 			return Quote(c);
 		}
