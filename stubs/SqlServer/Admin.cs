@@ -112,7 +112,7 @@ namespace GaldaTix.Stubs.SqlServer
 			if (Server.Catalog.IsServerRoleMember(login, "sysadmin") || string.Equals(db.Owner, login, StringComparison.OrdinalIgnoreCase)) return "dbo";
 			var p = Principals(c).FirstOrDefault(x => x.Type != "R" && string.Equals(x.Login, login, StringComparison.OrdinalIgnoreCase));
 			if (p != null) return p.Name;
-			if (db.Id <= 4) return "guest";
+			if (db.Id == 1) return "guest";
 			return null;
 		}
 
