@@ -263,6 +263,8 @@ namespace GaldaTix.Stubs.SqlServer
 				}
 			}
 			var sb = new System.Text.StringBuilder(Session.Quote(name) + " " + string.Join("", type));
+			var sqlType = SqlType.Parse(string.Join("", type));
+			if (sqlType != null && sqlType.IsText && !d.Any(x => x.Is("COLLATE") || x.Is("IDENTITY"))) sb.Append(" COLLATE CI");
 			while (i < d.Count) {
 				var x = d[i];
 				if (x.Is("CONSTRAINT")) { i += 2; continue; }

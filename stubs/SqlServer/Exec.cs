@@ -504,7 +504,7 @@ namespace GaldaTix.Stubs.SqlServer
 		public void CreateTable(string name, ResultSet rs, bool temp = false)
 		{
 			string table = (temp || name.StartsWith("#") ? "temp." : "") + Quote(name);
-			Sqlite("CREATE TABLE " + table + " (" + string.Join(", ", rs.Columns.Select(c => Quote(c.Name.Length == 0 ? "column" : c.Name) + " " + c.Type.Name.Replace("(max)", ""))) + ")");
+			Sqlite("CREATE TABLE " + table + " (" + string.Join(", ", rs.Columns.Select(c => Quote(c.Name.Length == 0 ? "column" : c.Name) + " " + c.Type.Name.Replace("(max)", "") + (c.Type.IsText ? " COLLATE CI" : ""))) + ")");
 			foreach (var row in rs.Rows) {
 				using (var cmd = new SqliteCommand("INSERT INTO " + table + " VALUES (" + string.Join(", ", row.Select((v, i) => "@v" + i)) + ")", conn)) {
 					for (int i = 0; i < row.Length; i++) cmd.Parameters.Add(new SqliteParameter("@v" + i, Values.ToSqlite(row[i])));

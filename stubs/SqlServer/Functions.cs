@@ -447,6 +447,16 @@ namespace GaldaTix.Stubs.SqlServer
 			}
 		}
 
+		/// <summary>Сравнение строк как в Cyrillic_General_CI_AS: без учёта регистра и хвостовых пробелов.</summary>
+		[SqliteFunction(Name = "CI", FuncType = FunctionType.Collation)]
+		sealed class CaseInsensitive : SqliteFunction
+		{
+			public override int Compare(string a, string b)
+			{
+				return string.Compare(a.TrimEnd(' '), b.TrimEnd(' '), CultureInfo.InvariantCulture, CompareOptions.IgnoreCase);
+			}
+		}
+
 		/// <summary>LIKE по правилам T-SQL: %, _, [набор], [^набор], без учёта регистра.</summary>
 		[SqliteFunction(Name = "like", Arguments = -1, FuncType = FunctionType.Scalar)]
 		sealed class Like : SqliteFunction

@@ -480,7 +480,8 @@ namespace GaldaTix.Stubs.SqlServer
 							i++;
 							continue;
 						}
-						if (x.Kind == Tk.Word && i + 1 < to && ts[i + 1].IsOp("(") && !Keywords.Contains(x.Value)) {
+						if (x.Kind == Tk.Word && i + 1 < to && ts[i + 1].IsOp("(") && (!Keywords.Contains(x.Value) || x.Is("LEFT") || x.Is("RIGHT"))
+							&& !x.Value.StartsWith("#") && !s.Schema.HasTable(x.Value)) {
 							int close = Close(ts, i + 1);
 							piece = Function(x, ts, i + 2, close);
 							if (piece != null) {
