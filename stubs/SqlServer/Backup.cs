@@ -241,6 +241,9 @@ namespace GaldaTix.Stubs.SqlServer
 					if (!string.Equals(set["DatabaseName"], db.Name, StringComparison.OrdinalIgnoreCase)) {
 						throw new SqlError(3154, 16, string.Format("The backup set holds a backup of a database other than the existing '{0}' database.", db.Name));
 					}
+					if (db.State == "ONLINE" && db.Recovery != "SIMPLE") {
+						throw new SqlError(3159, 16, string.Format("The tail of the log for the database \"{0}\" has not been backed up. Use BACKUP LOG WITH NORECOVERY to backup the log if it contains work you do not want to lose. Use the WITH REPLACE or WITH STOPAT clause of the RESTORE statement to just overwrite the contents of the log.", db.Name));
+					}
 				}
 				Func<string, string, string> target = (logical, orig) => {
 					var mv = moves.FirstOrDefault(m => string.Equals(m.Key, logical, StringComparison.OrdinalIgnoreCase));

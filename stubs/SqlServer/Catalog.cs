@@ -46,8 +46,7 @@ namespace GaldaTix.Stubs.SqlServer
 		{
 			DataDir = dataDir;
 			Directory.CreateDirectory(dataDir);
-			master = new SqliteConnection("Data Source=" + MasterFile);
-			master.Open();
+			master = Admin.Open(MasterFile);
 			Exec(@"CREATE TABLE IF NOT EXISTS __databases(name TEXT PRIMARY KEY, id INTEGER, data_file TEXT, log_file TEXT, owner TEXT,
 					recovery TEXT, state TEXT, create_date TEXT, lsn INTEGER, chain_lsn INTEGER);
 				CREATE TABLE IF NOT EXISTS __logins(name TEXT PRIMARY KEY, id INTEGER, type TEXT, hash TEXT, salt TEXT, default_db TEXT,

@@ -236,7 +236,7 @@ namespace GaldaTix.Stubs.SqlServer
 					if (x.Is("SET") && sourceSeen && !setSeen) { setSeen = true; return true; }
 					return false;
 				case "ALTER":
-					return x.Is("WITH") || x.Is("SET") || x.Is("DROP") || x.Is("ALTER");
+					return x.Is("WITH") || x.Is("SET") || x.Is("DROP") || x.Is("ALTER") || (x.Is("ROLLBACK") && prev.Is("WITH"));
 				case "CREATE":
 				case "BACKUP":
 				case "RESTORE":

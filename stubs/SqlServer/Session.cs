@@ -55,12 +55,16 @@ namespace GaldaTix.Stubs.SqlServer
 				conn = null;
 			}
 			Server.Unregister(this);
+			ended.Set();
 		}
 
-		/// <summary>Закрывает соединение сеанса (KILL).</summary>
+		readonly System.Threading.ManualResetEventSlim ended = new System.Threading.ManualResetEventSlim();
+
+		/// <summary>Закрывает соединение сеанса (KILL) и ждёт, пока сеанс откатит работу и завершится.</summary>
 		public void Kill()
 		{
 			try { client.Close(); } catch { }
+			ended.Wait(TimeSpan.FromSeconds(10));
 		}
 
 		public void Run()
