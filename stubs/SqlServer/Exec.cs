@@ -106,6 +106,20 @@ namespace GaldaTix.Stubs.SqlServer
 
 		void Exec(Stmt st, Scope sc)
 		{
+			try {
+				ExecCore(st, sc);
+			}
+			catch (SqliteException ex) {
+				throw MapError(ex);
+			}
+			catch (Exception ex) when (!(ex is SqlError || ex is ReturnSignal || ex is LoopSignal)) {
+				Console.Error.WriteLine("Сеанс {0}: {1}", Spid, ex);
+				throw new SqlError(50000, 16, ex.Message);
+			}
+		}
+
+		void ExecCore(Stmt st, Scope sc)
+		{
 			var block = st as BlockStmt;
 			if (block != null) {
 				foreach (var x in block.Body) Exec(x, sc);
@@ -162,10 +176,7 @@ namespace GaldaTix.Stubs.SqlServer
 			schemaChecked = false;
 			try {
 				Simple(simple, sc);
-				if (simple.Kind != "SET" && simple.Kind != "DECLARE" && simple.Kind != "IF") lastError = 0;
-			}
-			catch (SqliteException ex) {
-				throw MapError(ex);
+				if (simple.Kind != "SET" && simple.Kind != "DECLARE") lastError = 0;
 			}
 			finally {
 				DetachAll();
@@ -245,7 +256,7 @@ namespace GaldaTix.Stubs.SqlServer
 		static bool IsAssignSelect(List<Token> t, out int first)
 		{
 			first = 1;
-			if (first < t.Count && t[first].Is("TOP")) first += t[first + 1].IsOp("(") ? Translator.Close(t, first + 1) : 2;
+			if (first + 1 < t.Count && t[first].Is("TOP")) first = t[first + 1].IsOp("(") ? Translator.Close(t, first + 1) + 1 : first + 2;
 			return first + 1 < t.Count && t[first].Kind == Tk.Var && (t[first + 1].IsOp("=") || t[first + 1].Value.Length == 2 && t[first + 1].Value[1] == '=');
 		}
 
@@ -280,15 +291,12 @@ namespace GaldaTix.Stubs.SqlServer
 
 		void AssignSelect(List<Token> t, int first, Scope sc)
 		{
-			var end = t.FindIndex(first, x => x.Is("FROM") || x.Is("WHERE") || x.Is("GROUP") || x.Is("ORDER") || x.Is("HAVING") || x.Is("UNION"));
-			int listEnd = end < 0 ? t.Count : end;
-			// FROM/WHERE внутри скобок не считаются
-			int depth = 0;
+			// конец списка присваиваний: FROM/WHERE/... вне скобок
+			int listEnd = t.Count, depth = 0;
 			for (int i = first; i < t.Count; i++) {
 				if (t[i].IsOp("(")) depth++;
 				else if (t[i].IsOp(")")) depth--;
 				else if (depth == 0 && (t[i].Is("FROM") || t[i].Is("WHERE") || t[i].Is("GROUP") || t[i].Is("ORDER") || t[i].Is("HAVING") || t[i].Is("UNION"))) { listEnd = i; break; }
-				if (i == t.Count - 1) listEnd = t.Count;
 			}
 			var items = Translator.SplitArgs(t, first, listEnd);
 			var q = new List<Token>(t.GetRange(0, first));

@@ -93,6 +93,11 @@ namespace GaldaTix.Stubs.SqlServer
 						Message(e);
 						w.Done(TokenType.Done, 0x02, 0, 0);
 					}
+					catch (Exception e) when (!(e is IOException || e is SocketException)) {
+						Console.Error.WriteLine("Сеанс {0}: {1}", Spid, e);
+						Message(new SqlError(50000, 16, e.Message));
+						w.Done(TokenType.Done, 0x02, 0, 0);
+					}
 					Status = "sleeping";
 					Command = "AWAITING COMMAND";
 					Send();

@@ -83,8 +83,6 @@ namespace GaldaTix.Stubs.SqlServer
 			return Rw(ts, 0, ts.Count);
 		}
 
-		public Translated Result { get { return result; } }
-
 		#region Помощники по лексемам
 
 		public static int Close(List<Token> ts, int open)
