@@ -36,6 +36,8 @@ namespace GaldaTix.MarketService.Services
             checkServiceDllNow.Reset();
             checkerThread = new Thread(CheckerThread);
             checkerThread.Name = "MarketService.CheckerThread";
+            /* a dropped checker's thread may wait on for a next check: it must not keep the process*/
+            checkerThread.IsBackground = true;
             checkerThread.Start();
 		}
         #endregion
@@ -113,12 +115,15 @@ namespace GaldaTix.MarketService.Services
                             .DomainManagerServer
                             .UnmanagedHost
                             .FatalShutdown(ex.ToString() + " \n\nDLLPATH:" + dllPath);
+                        return null;
                     }
                 }
                 if (!instance.CheckInternal(dllPath))
                 {
                     try
                     {
+                        /* the dropped checker thread ends at the next check*/
+                        instance.dllPath = null;
                         instance.checker = null;
                         AppDomain.Unload(instance.domain);
                     }
