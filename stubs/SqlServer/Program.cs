@@ -78,11 +78,14 @@ namespace GaldaTix.Stubs.SqlServer
 			if (File.Exists(modelFile)) File.Delete(modelFile);
 			var model = cat.Add("model", modelFile, Path.Combine(cat.DataDir, "modellog.ldf"), "sa", "FULL", 3);
 			Admin.InitFiles(model, "modeldev", "modellog");
+			// затравка: Market.sql, затем дополнения заданий (Seed/*.sql) по имени
+			var asm = Assembly.GetExecutingAssembly();
+			var seeds = asm.GetManifestResourceNames().Where(n => n.EndsWith(".sql")).OrderBy(n => n == "Market.sql" ? "" : n, StringComparer.Ordinal);
 			using (var s = new Session(sa.Name, "model")) {
-				string seed;
-				using (var st = Assembly.GetExecutingAssembly().GetManifestResourceStream("Market.sql"))
-				using (var rd = new StreamReader(st)) seed = rd.ReadToEnd();
-				s.RunScript(seed);
+				foreach (var name in seeds) {
+					using (var st = asm.GetManifestResourceStream(name))
+					using (var rd = new StreamReader(st)) s.RunScript(rd.ReadToEnd());
+				}
 			}
 			using (var s = new Session(sa.Name, "master")) {
 				foreach (var db in initial.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)) {
