@@ -2,7 +2,7 @@
 # Устанавливает пакеты Debian, нужные для сборки, тестов и запуска программ GaldaTix.
 # Можно запускать повторно: ставится только то, чего нет.
 set -euo pipefail
-packages=(mono-complete xvfb xauth gss-ntlmssp)
+packages=(mono-complete xvfb xauth gss-ntlmssp mariadb-server vsftpd python3-aiosmtpd)
 missing=()
 for p in "${packages[@]}"; do
   dpkg -s "$p" >/dev/null 2>&1 || missing+=("$p")

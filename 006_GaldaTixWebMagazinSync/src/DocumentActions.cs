@@ -5,7 +5,7 @@ using System.Data.SqlClient;
 using System.Text;
 using System.Threading;
 using System.Transactions;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.Logging;
@@ -749,7 +749,7 @@ namespace GaldaTix.WebMagazinSync
                 try
                 {
                     string sql;
-                    if (documentSource == DocumentSource.OldClients)
+                    if (documentSource == DocumentSource.ActiveClient)
                         sql = @"
                 UPDATE  `документы`
                 SET     `Дата_отправки` =   NOW()
@@ -781,7 +781,7 @@ namespace GaldaTix.WebMagazinSync
 
             var marketDocuments = new List<Import.Document>();
             string sql2;
-            if (documentSource == DocumentSource.OldClients)
+            if (documentSource == DocumentSource.ActiveClient)
                 sql2 = @"
                 SELECT      `Код_документа`,
                             `Номер_документа`, 

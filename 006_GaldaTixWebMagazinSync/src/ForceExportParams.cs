@@ -1,6 +1,5 @@
 using GaldaTix.Utils;
 using GaldaTix.Utils.Data;
-using GaldaTix.Utils.Data.Entity;
 
 namespace GaldaTix.WebMagazinSync
 {

@@ -6,7 +6,7 @@ using System.IO;
 using System.Net;
 using System.Threading;
 using System.Transactions;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.IO;

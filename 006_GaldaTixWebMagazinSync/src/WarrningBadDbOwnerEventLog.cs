@@ -2,9 +2,6 @@ using System;
 using System.Collections.Generic;
 using Microsoft.Win32;
 using GaldaTix.Utils;
-using GaldaTix.Utils.Data.Entity;
-using GaldaTix.Utils.Dual;
-using GaldaTix.Utils.MarketService;
 using GaldaTix.Utils.Net;
 using GaldaTix.Utils.Security;
 

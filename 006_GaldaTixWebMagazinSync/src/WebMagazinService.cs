@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.Threading;
+using GaldaTix.Remoting;
 using GaldaTix.Remoting.WebMagazinSync;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;

@@ -1,6 +1,6 @@
 using System;
 using System.Data.SqlClient;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.Logging;

@@ -1,4 +1,4 @@
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Logging;
 using System.Data.SqlClient;

@@ -4,11 +4,10 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Text;
 using System.Transactions;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.Data;
-using GaldaTix.WebMagazinSync.Service;
 
 namespace GaldaTix.WebMagazinSync.Export
 {

@@ -4,7 +4,7 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Text;
 using System.Transactions;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.Logging;
@@ -34,7 +34,7 @@ namespace GaldaTix.PdaExchange.Import
             this.primaryMySql = primaryMySql;
             this.secondaryMySql = secondaryMySql;
             this.log = log;
-            debugLog = new DebugLog("ImportWorker", Service.ServiceUtils.IsAdvancedLogging ? Service.Log : Utils.Logging.Log.Null);
+            debugLog = new DebugLog("ImportWorker", Service.ServiceUtils.IsAdvancedLogging ? Service.Log : GaldaTix.Utils.Logging.Log.Null);
             this.depthDeleteOldDocs = depthDeleteOldDocs;
         }
 

@@ -1,5 +1,5 @@
 using System.Data.SqlClient;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using MySqlHelpers = GaldaTix.Utils.Db.MySqlExtension;
 using GaldaTix.PdaExchange.Properties;
