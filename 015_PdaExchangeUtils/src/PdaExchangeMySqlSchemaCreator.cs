@@ -2,8 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
+using System.Data.SqlTypes;
 using System.Text;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.Logging;
 using C = PdaExchangeUtils.ColumnMappingActionsCollection;
@@ -395,7 +396,7 @@ namespace PdaExchangeUtils
                 var useAdbn = useAllowDBNull && (bool)row["AllowDBNull"];
                 result.Add(new ClmInfo((string)row["ColumnName"], (Type)row["ProviderSpecificDataType"],
                                        (int)row["ColumnSize"], (short)row["NumericPrecision"],
-                                       (short)(row["NumericScale"] ?? 0), useAi, useAdbn));
+                                       (short)(row["NumericScale"] as short? ?? 0), useAi, useAdbn));
             }
             return result;
         }

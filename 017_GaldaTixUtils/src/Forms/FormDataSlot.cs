@@ -53,7 +53,7 @@ namespace GaldaTix.Utils.Forms
         {
             Assembly assembly = Assembly.GetEntryAssembly();
             var result = string.Empty;
-            var assembles = assembly.GetCustomAttributes(typeof(AssemblyProductAttribute), false);
+            var assembles = assembly == null ? new object[0] : assembly.GetCustomAttributes(typeof(AssemblyProductAttribute), false);
             for (int i = 0; i < assembles.Length; i++)
             {
                 result = ((AssemblyProductAttribute)assembles[i]).Product;
