@@ -36,6 +36,7 @@ export GALDATIX_MYSQL_USER="${GALDATIX_MYSQL_USER:-galdatix}" GALDATIX_MYSQL_DAT
 export GALDATIX_FTP_USER="${GALDATIX_FTP_USER:-galdatixftp}"
 export GALDATIX_FTP_DIR="$GALDATIX_HOSTS_DATA/ftp" GALDATIX_MAILDIR="$GALDATIX_HOSTS_DATA/Maildir"
 mkdir -p "$GALDATIX_HOSTS_DATA"
+chmod 755 "$GALDATIX_HOSTS_DATA"
 
 if [ "${1:-}" = "stop" ]; then
   _hosts_pids_stop

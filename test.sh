@@ -1,12 +1,14 @@
 #!/usr/bin/env bash
 # Собирает решение и прогоняет все тесты (net48 под Mono, формы под Xvfb).
-# Тесты категории SqlServer идут на замене SQL Server (stubs/SqlServer) с чистой папкой баз.
+# Тесты категории SqlServer идут на замене SQL Server (stubs/SqlServer) с чистой папкой баз,
+# категории Hosts — ещё и на MariaDB, FTP и SMTP (hosts.sh) с чистой папкой данных.
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build GaldaTix.sln -nologo -v q
-export SQLSERVER_DATA="$(mktemp -d)"
+export SQLSERVER_DATA="$(mktemp -d)" GALDATIX_HOSTS_DATA="$(mktemp -d)"
 unset NTLM_USER_FILE
+trap 'stubs/SqlServer/start.sh stop; ./hosts.sh stop; rm -rf "$SQLSERVER_DATA" "$GALDATIX_HOSTS_DATA"' EXIT
 . stubs/SqlServer/start.sh
-trap 'stubs/SqlServer/start.sh stop; rm -rf "$SQLSERVER_DATA"' EXIT
+. ./hosts.sh
 xvfb-run -a dotnet test GaldaTix.sln --no-build "$@"

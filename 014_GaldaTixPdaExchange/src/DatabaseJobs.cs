@@ -65,7 +65,7 @@ namespace GaldaTix.PdaExchange
             try
             {
                 var job = restExport ? ExportRestJob : ExportJob;
-                jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10));
+                return jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10)) == JobForceResult.Successful;
             }
             catch (Exception e)
             {
@@ -80,7 +80,7 @@ namespace GaldaTix.PdaExchange
             try
             {
                 var job = ImportJob;
-                jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10));
+                return jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10)) == JobForceResult.Successful;
             }
             catch (Exception e)
             {

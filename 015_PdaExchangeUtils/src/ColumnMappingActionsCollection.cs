@@ -53,7 +53,7 @@ namespace PdaExchangeUtils
                 typeof (SqlMoney), (sz, p, s) => "decimal(19,4)", () => "'0.0'"
             },
             {
-                typeof (SqlDateTime), (sz, p, s) => "datetime", () => "''"
+                typeof (SqlDateTime), (sz, p, s) => "datetime", () => "'0000-00-00 00:00:00'"
             },
             {
                 typeof (SqlString), (sz, p, s) => sz > 255 ? string.Format("text({0})", sz) : string.Format("varchar({0})", sz), () => "''"

@@ -399,12 +399,21 @@ namespace GaldaTix.Stubs.SqlServer
 				for (int i = 0; i < n; i++) row[i] = Raw(r, i);
 				rs.Rows.Add(row);
 			}
+			// колонки IDENTITY (в SQLite — INTEGER PRIMARY KEY AUTOINCREMENT) помечаются в метаданных результата
+			var identity = new bool[n];
+			try {
+				var st = r.GetSchemaTable();
+				for (int i = 0; i < n && i < st.Rows.Count; i++) identity[i] = st.Rows[i]["IsAutoIncrement"] as bool? == true;
+			}
+			catch {
+			}
 			for (int i = 0; i < n; i++) {
 				var t = types[i] ?? Infer(rs.Rows, i);
 				foreach (var row in rs.Rows) row[i] = Values.Coerce(t, row[i]);
+				if (t.IsText && !t.Max && rs.Rows.Any(x => x[i] != null && ((string)x[i]).Length > t.Length)) t = SqlType.NVarChar(4000);
 				if (t.IsText && !t.Max && rs.Rows.Any(x => x[i] != null && ((string)x[i]).Length > 4000)) t = SqlType.NVarCharMax;
 				if (t.Kind == SqlKind.Binary && !t.Max && rs.Rows.Any(x => x[i] != null && ((byte[])x[i]).Length > 8000)) t = SqlType.VarBinaryMax;
-				rs.Columns.Add(new Column(names[i], t));
+				rs.Columns.Add(new Column(names[i], t) { Identity = identity[i] });
 			}
 			return rs;
 		}

@@ -236,7 +236,7 @@ namespace GaldaTix.Stubs.SqlServer
 			UShort(columns.Count);
 			foreach (var c in columns) {
 				Int(0);
-				UShort(c.Type.Nullable ? 0x0009 : 0x0008);
+				UShort((c.Type.Nullable ? 0x0009 : 0x0008) | (c.Identity ? 0x0010 : 0));
 				TypeInfo(c.Type);
 				BVarchar(c.Name);
 			}
@@ -281,7 +281,7 @@ namespace GaldaTix.Stubs.SqlServer
 				case WireType.Guid:
 					Byte(0x24); Byte(16); break;
 				case WireType.NVarChar:
-					Byte(0xE7); UShort(t.Max ? 0xFFFF : 8000); Bytes(Collation.Default); break;
+					Byte(0xE7); UShort(t.Max ? 0xFFFF : Math.Min(8000, Math.Max(1, t.Length) * 2)); Bytes(Collation.Default); break;
 				case WireType.VarBinary:
 					Byte(0xA5); UShort(t.Max ? 0xFFFF : 8000); break;
 				default:
@@ -384,6 +384,7 @@ namespace GaldaTix.Stubs.SqlServer
 	{
 		public string Name;
 		public SqlType Type;
+		public bool Identity;
 
 		public Column(string name, SqlType type)
 		{

@@ -577,6 +577,8 @@ namespace GaldaTix.PdaExchange.Export
 					return Formater.ToString((double)value, false);
 				case "Single":
 					return Formater.ToString((float)value, false);
+				case "DateTime":
+					return string.Format("'{0}'", Formater.ToString((DateTime)value, DateTimeFormat.SqlDateTime, "-"));
 				case "DBNull":
 					return "NULL";
 			}

@@ -192,7 +192,7 @@ namespace GaldaTix.PdaExchange.Import
                 log.WriteException(e, "Ошибка создания документа в базе Маркета");
                 return CallResult<string>.CreateError(string.Format("Ошибка создания документа в базе Маркета, {0}", e));
             }
-            return CallResult<string>.CreateSuccess(resultMessage);
+            return string.IsNullOrEmpty(resultMessage) ? CallResult<string>.CreateSuccess(resultMessage) : CallResult<string>.CreateError(resultMessage);
         }
 
         private string CallMbCreateDocument(int docRecId)
