@@ -380,7 +380,7 @@ namespace GaldaTix.WebMagazinSync
                                             SET     `скачан`            =   1
                                             WHERE   `guid_в_таблице`    =   '{0}'   AND
                                                     `имя_на_фтп`        =   '{1}'   AND
-                                                    `тип_файла`         =   2",
+                                                    `тип_файла`         =   8",
                                             EscapeMySqlString(guidTovar), EscapeMySqlString(remoteFileName));
 
                                         scope.Complete();
@@ -427,7 +427,7 @@ namespace GaldaTix.WebMagazinSync
 			{
 				try
 				{
-					Uri ftpFileUrl = new Uri(ftpConnectionInfo.FtpUrl + ftpConnectionInfo.FtpDirectory + this.remoteFileName);
+					Uri ftpFileUrl = new Uri(ftpConnectionInfo.FtpUrl + ftpConnectionInfo.FtpDirectory + "att/" + this.remoteFileName);
 					NetworkCredential credentials = new NetworkCredential(ftpConnectionInfo.FtpUserName, ftpConnectionInfo.FtpUserPassword);
 					FtpManager.DeleteFile(ftpFileUrl, credentials);
 				}

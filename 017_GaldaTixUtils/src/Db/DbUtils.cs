@@ -139,6 +139,10 @@ namespace GaldaTix.Utils.Db
                 builder.ApplicationName = applicationName;
             if (multipleActiveResultSets)
                 builder.MultipleActiveResultSets = true;
+            // под Mono соединение не вступает в окружающую транзакцию (TransactionScope): делегированные
+            // транзакции System.Transactions там не работают, команды выполняются сами по себе
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT)
+                builder.Enlist = false;
             return builder.ConnectionString;
         }
 

@@ -218,7 +218,9 @@ namespace GaldaTix.Utils.Net
 
                         if (String.IsNullOrEmpty(password))
                         {
-                            smtpClient.UseDefaultCredentials = true;
+                            // учетные данные Windows; Mono их не поддерживает - там письмо уходит без проверки подлинности
+                            if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                                smtpClient.UseDefaultCredentials = true;
                         }
                         else
                         {
