@@ -3,7 +3,6 @@ using System.Diagnostics;
 using System.IO;
 
 using GaldaTix.MarketService;
-using GaldaTix.Utils.Application;
 using GaldaTix.Utils.Logging;
 
 namespace GaldaTix.MarketExchange

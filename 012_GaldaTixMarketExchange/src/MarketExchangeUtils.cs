@@ -138,16 +138,16 @@ namespace GaldaTix.MarketExchange
                 switch (exportSchema.ExportSchemaType.Value)
 			    {
 					case MarketExportSchemaType.Values.DocumentsToXml: // xml
-					case MarketExportSchemaType.Values.XmlFile:
+					case MarketExportSchemaType.Values.DocumentsToTms:
 						ExportDocumentsToXml(baseName, exportSchema, filePath, exchangeSchema); 
 						break;
 					case MarketExportSchemaType.Values.RoutesToTMS: // xml
 						ExportRoutesToTms(baseName, exportSchema, filePath, exchangeSchema);
 						break;
-					case MarketExportSchemaType.Values.DocumentsOrExcelFile: // txt/Excel
+					case MarketExportSchemaType.Values.DocumentsToExcel: // txt/Excel
 						ExportDocuments(baseName, exportSchema, filePath, extension, exchangeSchema.MarketUserId);
 						break;
-					case MarketExportSchemaType.Values.Reports: // excel
+					case MarketExportSchemaType.Values.ReportsToExcel: // excel
 						ExportReports(baseName, exportSchema, filePath, extension);
 						break;
 				}
