@@ -61,7 +61,7 @@ namespace GaldaTix.MarketExchange {
 			try {
 				Service.Log.WriteLine("Запуск MarketExchangeService");
 
-				AssemblyName currentAssemblyName = Assembly.GetCallingAssembly().GetName();
+				AssemblyName currentAssemblyName = Assembly.GetExecutingAssembly().GetName();
 				Service.Log.WriteLine("Версия службы {0}: {1}", currentAssemblyName.FullName, currentAssemblyName.Version.ToString());
 
 				StartWork();

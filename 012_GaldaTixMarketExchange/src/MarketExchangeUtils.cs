@@ -85,7 +85,7 @@ namespace GaldaTix.MarketExchange
 		        }
 		        catch (Exception ex)
 		        {
-		            _debugLog.Print("Execute, Export '{1}' - Exception [Пересчет прайса : {2}. Отчет={3] : {0}",
+		            _debugLog.Print("Execute, Export '{1}' - Exception [Пересчет прайса : {2}. Отчет={2} : {0}",
 		                ex, exportSchema.Name, exportSchema.ActionItemId);
 		            return;
 		        }
@@ -116,7 +116,7 @@ namespace GaldaTix.MarketExchange
 			    }
 
                 // полное имя файла
-				filePath = string.Format("{0}\\{1}", directory, fileName);
+				filePath = Path.Combine(directory, fileName);
 			}
 			catch(Exception ex)
 			{
@@ -454,7 +454,7 @@ namespace GaldaTix.MarketExchange
 				}
 
                 state = "06 - Выгрузка";
-				if (!ExportFile(sqlCnn, exportSchema, filePath, extension, marketFields, query, spid)) return;
+				if (!ExportFile(sqlCnn, exportSchema, filePath, extension, marketFields, query, spid, userName)) return;
 
                 state = "07 - Переименование и Перемещение";
 				if (!string.IsNullOrEmpty(newFilePath) || !string.IsNullOrEmpty(exportSchema.ExportPath))

@@ -246,7 +246,7 @@ namespace GaldaTix.MarketExchange
             var responseString = RequestUtils.ReadResponseAsString(response);
             debugLog.Print("VeerouteGetOrdersLogResponceReceived Импорт_XML_Статусы_документов_TMS");
 
-            if ((date - LastLogResponseSaveDate).Hours + 0.2 > DefaultOrderLogPeriodInHours)
+            if ((date - LastLogResponseSaveDate).TotalHours + 0.2 > DefaultOrderLogPeriodInHours)
             {
                 SaveResponse(responseString, $"GetOrdersLogResponce_{date.ToString("yyyyMMdd")}.xml", debugLog);
                 LastLogResponseSaveDate = date;
@@ -357,7 +357,7 @@ namespace GaldaTix.MarketExchange
             // До 13 часов дополнительно загружаем данные за предыдущий день
             if (date.Hour < 13)
             {
-                if ((date - PreviousDayLoadTime).Hours + 0.1 > 2)
+                if ((date - PreviousDayLoadTime).TotalHours + 0.1 > 2)
                 {
                     VeerouteGetOrdersWithZoneByAocs(sqlCnn, variables, aocs, date.AddDays(-1), debugLog, exchangeSchema);
                     PreviousDayLoadTime = date;
@@ -860,7 +860,7 @@ namespace GaldaTix.MarketExchange
             using (var streamReader = new StreamReader(filePath))
             {
                 // Updating session id in the request
-                dataTemplate.Template = streamReader.ReadToEnd()
+                dataTemplate.Template = streamReader.ReadToEnd().Replace("{", "{{").Replace("}", "}}")
                     .Replace("<sessionID />", "<sessionID>{0}</sessionID>");
                 dataTemplate.VariableNames = new[] { "sessionID" };
             }
@@ -1213,7 +1213,7 @@ namespace GaldaTix.MarketExchange
             using (var streamReader = new StreamReader(filePath))
             {
                 // Updating session id in the request
-                dataTemplate.Template = streamReader.ReadToEnd()
+                dataTemplate.Template = streamReader.ReadToEnd().Replace("{", "{{").Replace("}", "}}")
                     .Replace("<sessionID />", "<sessionID>{0}</sessionID>");
                 dataTemplate.VariableNames = new[] { "sessionID" };
             }

@@ -174,7 +174,7 @@ namespace GaldaTix.MarketExchange {
 				if( String.IsNullOrEmpty( user["userId"].ToString() ) ) continue;
 				queue.AddRequest( ABCPGetGarage( sqlCnn, spid, credentials, user["userId"].ToString(), debugLog ) );
 
-				string personsQuery = string.Format( "INSERT INTO [##exФизические_лица_{0}] ([Код физического лица],[Временный код],[Адрес электронной почты],[ФИО],[Имя],[Фамилия],[Отчество],[Номер паспорта],[Кем выдан паспорт],[Мобильный_телефон],[Примечание])", spid );
+				string personsQuery = string.Format( "INSERT INTO [##exФизические_лица_{0}] ([Код физического лица],[Временный код],[Код склада],[Адрес электронной почты],[ФИО],[Имя],[Фамилия],[Отчество],[Номер паспорта],[Кем выдан паспорт],[Мобильный_телефон],[Примечание])", spid );
 
 				personsQuery = personsQuery + string.Format( "SELECT '{0}',  '{1}' , IsNull((SELECT Склады.[Код склада] FROM Склады WHERE Склады.[Репликационный код склада] = '{2}'), 0) , '{3}', Trim('{4} {5} {6}'), '{5}', '{4}', '{6}', '{7}','Репликационный код склада', '{8}', '{9}'",
 				                                              SqlText( user["userId"] ),
@@ -280,7 +280,7 @@ namespace GaldaTix.MarketExchange {
 				ABCPReadResponseError( responseString, debugLog ); return;
 			}
 
-			var json = JObject.Parse( responseString );
+			var json = JObject.Parse( "{results:" + responseString + "}" );
 
 			var tempUsers = json["results"];
 
@@ -336,7 +336,7 @@ namespace GaldaTix.MarketExchange {
 				ABCPReadResponseError( responseString, debugLog ); return;
 			}
 
-			var json = JObject.Parse( responseString );
+			var json = JObject.Parse( "{results:" + responseString + "}" );
 
 			var tempTransports = json["results"];
 

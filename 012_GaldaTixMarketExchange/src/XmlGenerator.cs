@@ -368,7 +368,7 @@ namespace GaldaTix.MarketExchange
                         {
                             using (SqlCommand cm = new SqlCommand(strValue, cnn))
                             {
-                                SqlDataReader rdrFields = cm.ExecuteReader();
+                                using (SqlDataReader rdrFields = cm.ExecuteReader())
                                 while (rdrFields.Read())
                                     foreach (var child in elt.Children)
                                         WriteElement(cnn, xmlWriter, child, rdrFields);
