@@ -39,6 +39,8 @@ namespace GaldaTix.Tests
             public string AbcpLog { get { return Path.Combine(Folder, "abcp.log"); } }
             public readonly Dictionary<string, int> Schedules = new Dictionary<string, int>();
             public readonly Dictionary<string, int> ExportSchemas = new Dictionary<string, int>();
+            public bool WrongPasswordSchemaLoaded;
+            private int wrongPasswordSchema;
             private readonly string user = "gtmex" + Guid.NewGuid().ToString("N").Substring(0, 8);
             private readonly List<Process> processes = new List<Process>();
 
@@ -75,6 +77,7 @@ namespace GaldaTix.Tests
 
                 using (var service = Connect())
                 {
+                    WrongPasswordSchemaLoaded = service.GetExchangeSchema(Base, wrongPasswordSchema) != null;
                     var threads = Schedules.Where(s => s.Key != "xml").Select(s => new Thread(() =>
                     {
                         IMarketExchange exchange = service.GetExchangeSchema(Base, s.Value >> 16);
@@ -91,6 +94,9 @@ namespace GaldaTix.Tests
                         Schedules["xml"] & 0xFFFF) is DBNull && DateTime.Now < until; )
                         Thread.Sleep(1000);
                 }
+                // The host stops here, so that the scheduled export does not rewrite its file while the tests read it.
+                processes.Last().Kill();
+                processes.Last().WaitForExit();
             }
 
             private void Seed(string password, string veeroute, string abcp)
@@ -148,12 +154,13 @@ namespace GaldaTix.Tests
                 ExchangeSchema(userId, password, "Veeroute", veeroute, "acc.login", new[] { Tuple.Create("tms", tms, never), Tuple.Create("routes", routes, never),
                     Tuple.Create("import statuses", statuses, never), Tuple.Create("import parameters", parameters, never), Tuple.Create("import zones", zones, never) });
                 ExchangeSchema(userId, password, "ABCP", abcp, "abcp", new[] { Tuple.Create("import abcp", web, never) });
+                wrongPasswordSchema = ExchangeSchema(userId, password + "x", "Чужой пароль", "", "", new Tuple<string, int, Schedule>[0]);
                 ExportSchemas["tms"] = tms;
                 ExportSchemas["routes"] = routes;
                 ExportSchemas["csv"] = csv;
             }
 
-            private void ExchangeSchema(int userId, string password, string name, string url, string login, Tuple<string, int, Schedule>[] schedules)
+            private int ExchangeSchema(int userId, string password, string name, string url, string login, Tuple<string, int, Schedule>[] schedules)
             {
                 var schema = new MarketExchangeSchema(true, name, 0, 0, userId, CryptUtils.EncryptString(password), Sync, 30, 30, false,
                     "", "", "", 25, "", CryptData.Empty, false, login, CryptUtils.EncryptString(login == "abcp" ? "secret" : "vr-secret"), url, "", 0, "", CryptData.Empty);
@@ -162,6 +169,7 @@ namespace GaldaTix.Tests
                 schema.Insert(ConnectionString, schema);
                 foreach (var s in schema.Schedules)
                     Schedules[schedules.Single(x => x.Item2 == s.LinkedSchemaId && x.Item1.StartsWith("import") == s.IsImportSchema).Item1] = schema.Id << 16 | s.Id;
+                return schema.Id;
             }
 
             private int Export(string name, string type, string template, int structure, int encoding)
@@ -377,6 +385,12 @@ namespace GaldaTix.Tests
         public MarketExchangeTests(Exchange exchange)
         {
             this.exchange = exchange;
+        }
+
+        [Fact]
+        public void SchemaWhoseMarketUserFailsTheLogonIsNotLoaded()
+        {
+            Assert.False(exchange.WrongPasswordSchemaLoaded);
         }
 
         [Fact]
