@@ -5,7 +5,7 @@ using System.Data.Common;
 using System.Data.SqlClient;
 using System.Text;
 using System.Threading;
-using GaldaTix.MySql;
+using MySql.Data.MySqlClient;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Data;
 using GaldaTix.Utils.Db;
@@ -577,6 +577,8 @@ namespace GaldaTix.PdaExchange.Export
 					return Formater.ToString((double)value, false);
 				case "Single":
 					return Formater.ToString((float)value, false);
+				case "DateTime":
+					return string.Format("'{0}'", Formater.ToString((DateTime)value, DateTimeFormat.SqlDateTime, "-"));
 				case "DBNull":
 					return "NULL";
 			}
