@@ -30,21 +30,21 @@ Public Class ChicagoExchangeForm
     Private chicagoService As ChicagoExchangeService
 
     Private ReadOnly exchangeActiveCheckBox As New CheckBox With {.Text = "Обмен включен", .AutoSize = True}
-    Private ReadOnly syncFolderPathTextBox As New TextBox With {.Width = 260}
+    Private ReadOnly syncFolderPathTextBox As New TextBox With {.Width = 200}
     Private ReadOnly syncFolderPathBrowseButton As New Button With {.Text = "...", .Width = 30}
-    Private ReadOnly marketUserComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260}
-    Private ReadOnly changeMarketUserPasswordButton As New Button With {.Text = "Пароль...", .Width = 80}
-    Private ReadOnly filterComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260}
+    Private ReadOnly marketUserComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 200}
+    Private ReadOnly changeMarketUserPasswordButton As New Button With {.Text = "Пароль...", .Width = 70}
+    Private ReadOnly filterComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 200}
     Private ReadOnly priceListNumericUpDown As New NumericUpDown With {.Maximum = Integer.MaxValue}
     Private ReadOnly depthOfFullExportNumericUpDown As New NumericUpDown With {.Maximum = ChicagoExchangeInfo.MaxExportDepthInDays}
     Private ReadOnly depthDeleteOldDocsNumericUpDown As New NumericUpDown With {.Maximum = Integer.MaxValue}
-    Private ReadOnly exportScheduleControl As New ScheduleControl With {.Width = 300, .Height = 23, .EditorTitle = "Расписание экспорта"}
-    Private ReadOnly exportRestScheduleControl As New ScheduleControl With {.Width = 300, .Height = 23, .EditorTitle = "Расписание экспорта остатков"}
-    Private ReadOnly importScheduleControl As New ScheduleControl With {.Width = 300, .Height = 23, .EditorTitle = "Расписание импорта"}
+    Private ReadOnly exportScheduleControl As New ScheduleControl With {.Width = 240, .Height = 23, .EditorTitle = "Расписание экспорта"}
+    Private ReadOnly exportRestScheduleControl As New ScheduleControl With {.Width = 240, .Height = 23, .EditorTitle = "Расписание экспорта остатков"}
+    Private ReadOnly importScheduleControl As New ScheduleControl With {.Width = 240, .Height = 23, .EditorTitle = "Расписание импорта"}
     Private ReadOnly lastExportTimeLabel As New Label With {.AutoSize = True}
     Private ReadOnly lastExportRestTimeLabel As New Label With {.AutoSize = True}
     Private ReadOnly lastImportTimeLabel As New Label With {.AutoSize = True}
-    Private ReadOnly exportNowTypeComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 160}
+    Private ReadOnly exportNowTypeComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}
     Private ReadOnly exportNowButton As New Button With {.Text = "Экспортировать сейчас", .AutoSize = True}
     Private ReadOnly importNowButton As New Button With {.Text = "Импортировать сейчас", .AutoSize = True}
     Private ReadOnly changeButton As New Button With {.Text = "Изменить", .AutoSize = True}
@@ -70,7 +70,8 @@ Public Class ChicagoExchangeForm
         AddRow(layout, "Последний экспорт:", lastExportTimeLabel)
         AddRow(layout, "Последний экспорт остатков:", lastExportRestTimeLabel)
         AddRow(layout, "Последний импорт:", lastImportTimeLabel)
-        AddRow(layout, Nothing, Pair(exportNowTypeComboBox, exportNowButton, importNowButton))
+        AddRow(layout, Nothing, Pair(exportNowTypeComboBox, exportNowButton))
+        AddRow(layout, Nothing, importNowButton)
         AddRow(layout, Nothing, Pair(changeButton, cancelEditButton))
         Controls.Add(layout)
         AddHandler exchangeActiveCheckBox.CheckedChanged, AddressOf ValueChanged

@@ -6,13 +6,10 @@ Partial Public Class WebMagazinForm
 
 #Region "Lists"
     ''' <summary>
-    ''' Прайс Маркета в списке гостевого прайса (ValueMember "Cod", DisplayMember "Name").
+    ''' Запись списка по коду (ValueMember "Cod", DisplayMember "Name").
     ''' </summary>
-    Private Class Price
-        ' Код 2 - прайс, который получает новый Веб магазин (FillWebMagazin).
-        Public Shared ReadOnly DefaultPrice As New Price(2, "по умолчанию")
-
-        Public Sub New(ByVal cod As Integer, ByVal name As String)
+    Private MustInherit Class CodName
+        Protected Sub New(ByVal cod As Integer, ByVal name As String)
             Me.Cod = cod
             Me.Name = If(name, String.Empty)
         End Sub
@@ -21,17 +18,28 @@ Partial Public Class WebMagazinForm
     End Class
 
     ''' <summary>
-    ''' Сохраненный фильтр формы (ValueMember "Cod", DisplayMember "Name"); код 0 - по умолчанию.
+    ''' Прайс Маркета в списке гостевого прайса.
+    ''' </summary>
+    Private Class Price
+        Inherits CodName
+        ' Код 2 - прайс, который получает новый Веб магазин (FillWebMagazin).
+        Public Shared ReadOnly DefaultPrice As New Price(2, "по умолчанию")
+
+        Public Sub New(ByVal cod As Integer, ByVal name As String)
+            MyBase.New(cod, name)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Сохраненный фильтр формы; код 0 - по умолчанию.
     ''' </summary>
     Private Class Filter
+        Inherits CodName
         Public Shared ReadOnly DefaultFilter As New Filter(0, "по умолчанию")
 
         Public Sub New(ByVal cod As Integer, ByVal name As String)
-            Me.Cod = cod
-            Me.Name = If(name, String.Empty)
+            MyBase.New(cod, name)
         End Sub
-        Public ReadOnly Property Cod As Integer
-        Public ReadOnly Property Name As String
     End Class
 
     ''' <summary>

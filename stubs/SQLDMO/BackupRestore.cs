@@ -46,8 +46,8 @@ namespace SQLDMO
 
         public void SQLBackup(SQLServer ServerObject)
         {
-            var parameters = new List<SqlParameter> { new SqlParameter("@database", Database) };
-            var text = (Action == SQLDMO_BACKUP_TYPE.SQLDMOBackup_Log ? "BACKUP LOG" : "BACKUP DATABASE") + " @database TO "
+            var parameters = new List<SqlParameter>();
+            var text = (Action == SQLDMO_BACKUP_TYPE.SQLDMOBackup_Log ? "BACKUP LOG " : "BACKUP DATABASE ") + DatabaseClass.Quote(Database) + " TO "
                 + Multistring.DiskList(Files, parameters)
                 + (Action == SQLDMO_BACKUP_TYPE.SQLDMOBackup_Incremental ? " WITH DIFFERENTIAL, STATS = 10" : " WITH STATS = 10");
             ((SQLServerClass)ServerObject).Run(null, text, parameters.ToArray(), command => command.ExecuteNonQuery(),
@@ -117,8 +117,8 @@ namespace SQLDMO
 
         public void SQLRestore(SQLServer ServerObject)
         {
-            var parameters = new List<SqlParameter> { new SqlParameter("@database", Database) };
-            var text = (Action == SQLDMO_RESTORE_TYPE.SQLDMORestore_Log ? "RESTORE LOG" : "RESTORE DATABASE") + " @database FROM "
+            var parameters = new List<SqlParameter>();
+            var text = (Action == SQLDMO_RESTORE_TYPE.SQLDMORestore_Log ? "RESTORE LOG " : "RESTORE DATABASE ") + DatabaseClass.Quote(Database) + " FROM "
                 + Multistring.DiskList(Files, parameters) + " WITH ";
             if (Action != SQLDMO_RESTORE_TYPE.SQLDMORestore_Log && !string.IsNullOrEmpty(RelocateFiles))
             {

@@ -158,6 +158,20 @@ namespace SQLDMO
 
         protected abstract string NameOf(T item);
 
+        /// <summary>
+        /// Удаляет объект с сервера и перечитывает коллекцию.
+        /// </summary>
+        internal void Remove(string name)
+        {
+            Drop(name);
+            Refresh();
+        }
+
+        protected virtual void Drop(string name)
+        {
+            throw new NotSupportedException("[SQL-DMO]Объект " + name + " так не удаляется.");
+        }
+
         public int Count
         {
             get { return Items.Count; }
@@ -194,6 +208,23 @@ namespace SQLDMO
         private List<T> Items
         {
             get { return items ?? (items = new List<T>(Load())); }
+        }
+    }
+
+    /// <summary>
+    /// Элемент коллекции: новый (New) или прочитанный с сервера; удаляется через свою коллекцию.
+    /// </summary>
+    public abstract class CollectionMember
+    {
+        public string Name { get; set; }
+
+        internal Action<string> Remover { get; set; }
+
+        public void Remove()
+        {
+            if (Remover == null)
+                throw new InvalidOperationException("[SQL-DMO]Объект " + Name + " не добавлен на сервер.");
+            Remover(Name);
         }
     }
 
@@ -388,7 +419,7 @@ namespace SQLDMO
             var users = database.Server.Query(database.Name,
                 "SELECT name, ISNULL(SUSER_SNAME(sid), '') FROM sysusers WHERE issqlrole = 0 AND isapprole = 0 ORDER BY uid");
             for (var row = 1; row <= users.Rows; row++)
-                yield return new UserClass(this, users.GetColumnString(row, 1), users.GetColumnString(row, 2));
+                yield return new UserClass { Remover = Remove, Name = users.GetColumnString(row, 1), Login = users.GetColumnString(row, 2) };
         }
 
         protected override string NameOf(_User item)
@@ -403,44 +434,21 @@ namespace SQLDMO
             User.Name = name;
             var added = User as UserClass;
             if (added != null)
-                added.Owner = this;
+                added.Remover = Remove;
             Refresh();
         }
 
-        internal void Remove(string name)
+        protected override void Drop(string name)
         {
             database.Server.Execute(database.Name, "DROP USER " + DatabaseClass.Quote(name));
-            Refresh();
         }
     }
 
     /// <summary>
     /// Реализация <see cref="User"/>: новый (New SQLDMO.User) или прочитанный из базы.
     /// </summary>
-    public class UserClass : User
+    public class UserClass : CollectionMember, User
     {
-        public UserClass()
-        {
-        }
-
-        internal UserClass(UsersCollection owner, string name, string login)
-        {
-            Owner = owner;
-            Name = name;
-            Login = login;
-        }
-
-        public string Name { get; set; }
-
         public string Login { get; set; }
-
-        internal UsersCollection Owner { get; set; }
-
-        public void Remove()
-        {
-            if (Owner == null)
-                throw new InvalidOperationException("[SQL-DMO]Пользователь " + Name + " не добавлен в базу.");
-            Owner.Remove(Name);
-        }
     }
 }

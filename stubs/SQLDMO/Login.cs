@@ -60,7 +60,7 @@ namespace SQLDMO
             {
                 var type = logins.GetColumnLong(row, 2) == 1 ? SQLDMO_LOGIN_TYPE.SQLDMOLogin_NTUser
                     : logins.GetColumnLong(row, 3) == 1 ? SQLDMO_LOGIN_TYPE.SQLDMOLogin_NTGroup : SQLDMO_LOGIN_TYPE.SQLDMOLogin_Standard;
-                yield return new LoginClass(this, logins.GetColumnString(row, 1), type);
+                yield return new LoginClass { Remover = Remove, Name = logins.GetColumnString(row, 1), Type = type };
             }
         }
 
@@ -76,43 +76,20 @@ namespace SQLDMO
             server.Execute(null, "CREATE LOGIN " + DatabaseClass.Quote(Login.Name) + " FROM WINDOWS");
             var added = Login as LoginClass;
             if (added != null)
-                added.Owner = this;
+                added.Remover = Remove;
         }
 
-        internal void Remove(string name)
+        protected override void Drop(string name)
         {
             server.Execute(null, "DROP LOGIN " + DatabaseClass.Quote(name));
-            Refresh();
         }
     }
 
     /// <summary>
     /// Реализация <see cref="Login"/>: новый (New SQLDMO.LoginClass) или прочитанный с сервера.
     /// </summary>
-    public class LoginClass : Login
+    public class LoginClass : CollectionMember, Login
     {
-        public LoginClass()
-        {
-        }
-
-        internal LoginClass(LoginsCollection owner, string name, SQLDMO_LOGIN_TYPE type)
-        {
-            Owner = owner;
-            Name = name;
-            Type = type;
-        }
-
-        public string Name { get; set; }
-
         public SQLDMO_LOGIN_TYPE Type { get; set; }
-
-        internal LoginsCollection Owner { get; set; }
-
-        public void Remove()
-        {
-            if (Owner == null)
-                throw new InvalidOperationException("[SQL-DMO]Вход " + Name + " не добавлен на сервер.");
-            Owner.Remove(Name);
-        }
     }
 }

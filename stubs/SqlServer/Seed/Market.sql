@@ -36,6 +36,15 @@ CREATE TABLE [dbo].[Фильтр] (
 )
 GO
 
+-- Сохранённые фильтры форм: списки фильтров экранов обмена (008) и формы фильтра (002)
+IF OBJECT_ID(N'[dbo].[Фильтр_в_формах]') IS NULL
+CREATE TABLE [dbo].[Фильтр_в_формах] (
+	[Код фильтра в форме] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+	[Наименование формы] nvarchar(255) NOT NULL,
+	[Наименование фильтра] nvarchar(255) NOT NULL
+)
+GO
+
 CREATE TABLE [dbo].[Фильтры настраиваемых отчетов] (
 	[Код записи] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Код отчета] int NOT NULL,
