@@ -176,7 +176,7 @@ namespace GaldaTix.ChicagoExchangeUtils
             try
             {
                 // Выгружаем остатки только если 10 минут назад они не выгружались. Иначе пропускаем.
-                string f = string.Format("{0}/registers.xml", exchangeInfo.SyncFolderPath);
+                string f = string.Format("{0}/rests.xml", exchangeInfo.SyncFolderPath);
 
                 if (File.Exists(f))
                 {
@@ -460,11 +460,6 @@ namespace GaldaTix.ChicagoExchangeUtils
             {
                 using (SqlDataReader rs = cnn.ExecuteReader(CommandType.StoredProcedure, procedure, sqlParameters))
                 {
-                    if ((itemType == ExportItemType.Reference) && (sqlParameters[4].Value != null))
-                    {
-                        _debugLog.Print("Execute, Export - Экспорт справочника '{0}' Сообщение: {1}", tableInfo.Tag, sqlParameters[4].Value);
-                    }
-
                     if (rs.HasRows)
                     {
                         int count = 0;
@@ -498,6 +493,11 @@ namespace GaldaTix.ChicagoExchangeUtils
                         _debugLog.Print("   выгружено записей {0}", count);
                     }
                     rs.Close();
+                }
+                // выходной параметр заполняется после закрытия читателя
+                if ((itemType == ExportItemType.Reference) && !string.IsNullOrEmpty(sqlParameters[4].Value as string))
+                {
+                    _debugLog.Print("Execute, Export - Экспорт справочника '{0}' Сообщение: {1}", tableInfo.Tag, sqlParameters[4].Value);
                 }
             }
             catch (Exception e)
@@ -923,7 +923,7 @@ namespace GaldaTix.ChicagoExchangeUtils
             int count = 0;
             foreach (ImportDocument doc in docs.Preorders)
             {
-                if (doc.outercode != string.Empty)
+                if (!string.IsNullOrEmpty(doc.outercode))
                     count++;
             }
 
@@ -960,7 +960,7 @@ namespace GaldaTix.ChicagoExchangeUtils
                 sw.WriteLine("    <confirmations>");
                 foreach (ImportDocument doc in docs.Preorders)
                 {
-                    if (doc.outercode == string.Empty)
+                    if (string.IsNullOrEmpty(doc.outercode))
                         continue;
 
                     sw.WriteLine("        <doc>");

@@ -7,7 +7,6 @@ using GaldaTix.Remoting;
 using GaldaTix.Remoting.ChicagoExchange;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
-using GaldaTix.Utils.Extensions;
 using GaldaTix.Utils.ChicagoExchange;
 using GaldaTix.Utils.Logging;
 using GaldaTix.Utils.Market;
@@ -70,7 +69,8 @@ namespace GaldaTix.ChicagoExchange {
 
 			// Очищаем все занятые ресурсы
 			lock (syncActiveJobs) {
-				remotingServer.Dispose();
+				if (remotingServer != null)
+					remotingServer.Dispose();
 				scheduler.Dispose();
 			}
 		}

@@ -61,7 +61,7 @@ namespace GaldaTix.ChicagoExchange {
 			Service.Log.WriteLine("Удаленный вызов ForceExport(), база '{0}'", BaseName);
 			try {
 				var job = restExport ? ExportRestJob : ExportJob;
-				jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10));
+				return jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10)) == JobForceResult.Successful;
 			}
 			catch (Exception e) {
 				Service.Log.WriteException(e, "Ошибка вызова ForceExport");
@@ -73,7 +73,7 @@ namespace GaldaTix.ChicagoExchange {
 			Service.Log.WriteLine("Удаленный вызов ForceImport(), база '{0}'", BaseName);
 			try {
 				var job = ImportJob;
-				jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10));
+				return jobScheduler.ForceExecute(job, null, TimeSpan.FromMinutes(10)) == JobForceResult.Successful;
 			}
 			catch (Exception e) {
 				Service.Log.WriteException(e, "Ошибка вызова ForceImport");

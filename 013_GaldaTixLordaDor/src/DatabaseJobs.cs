@@ -46,7 +46,7 @@ namespace GaldaTix.LordaDor {
             Service.Log.WriteLine("Удаленный вызов ForceExport(), база '{0}'", BaseName);
             try {
                 var chicagoExchangeJob = restExport ? ExportRestJob : ExportJob;
-                _jobScheduler.ForceExecute(chicagoExchangeJob, null, TimeSpan.FromMinutes(10));
+                return _jobScheduler.ForceExecute(chicagoExchangeJob, null, TimeSpan.FromMinutes(10)) == JobForceResult.Successful;
             } catch (Exception exception) {
                 Service.Log.WriteException(exception, "Ошибка вызова ForceExport");
             }
@@ -57,7 +57,7 @@ namespace GaldaTix.LordaDor {
             Service.Log.WriteLine("Удаленный вызов ForceImport(), база '{0}'", BaseName);
             try {
                 var chicagoExchangeJob = ImportJob;
-                _jobScheduler.ForceExecute(chicagoExchangeJob, null, TimeSpan.FromMinutes(10));
+                return _jobScheduler.ForceExecute(chicagoExchangeJob, null, TimeSpan.FromMinutes(10)) == JobForceResult.Successful;
             } catch (Exception exception) {
                 Service.Log.WriteException(exception, "Ошибка вызова ForceImport");
             }

@@ -1,0 +1,283 @@
+-- Замена MS SQL Server (stubs/SqlServer): процедуры обмена с ST-Chicago (003 ChicagoExchangeUtils), которые
+-- считают выгрузки из торговых данных (Documents.sql) и записывают загруженные заказы.
+-- Имена колонок результата — теги XML-файлов обмена; колонка id — код строки для вложенных таблиц.
+-- Код фильтра: фильтры форм в затравке не заведены, выгружается вся база.
+
+-- Документы для выгрузки: проведённые приходы, расходы, перемещения и возвраты за @Период_дней дней до @Дата;
+-- их коды кладутся в глобальную временную таблицу сеанса, имя которой возвращается в @ТаблицаДокументы.
+CREATE PROCEDURE [dbo].[Chicago_Документы_Для_Выгрузки]
+	@spid int,
+	@Код_фильтра int,
+	@Дата datetime,
+	@Период_дней int,
+	@ТаблицаДокументы varchar(50) OUTPUT,
+	@Сообщение varchar(300) = NULL OUTPUT
+AS
+BEGIN
+	SET NOCOUNT ON
+	DECLARE @sql nvarchar(max), @от datetime
+	SET @Сообщение = ''
+	EXEC [Глобальная_временная_таблица] @spid, @ТаблицаДокументы OUTPUT
+	SET @от = DATEADD(day, -@Период_дней, @Дата)
+	SET @sql = N'SELECT [Код документа] INTO ' + @ТаблицаДокументы + N' FROM [Документы] WHERE [Проведен] = 1 AND [Код типа операции] IN (1, 2, 3, 4) AND [Дата документа] >= @от AND [Дата документа] <= @до'
+	EXEC sp_executesql @sql, N'@от datetime, @до datetime', @от, @Дата
+	RETURN 0
+END
+GO
+
+-- Справочник по тегу (@Справочник); вложенные (routebuypoints, prices) — по коду строки-предка
+CREATE PROCEDURE [dbo].[RS_Chicago_Выгрузка_Справочника]
+	@Справочник varchar(50),
+	@Код_фильтра int = 0,
+	@Таблица_документы varchar(50) = '',
+	@Код_предка bigint = NULL,
+	@Сообщение varchar(300) = NULL OUTPUT
+AS
+BEGIN
+	SET NOCOUNT ON
+	SET @Сообщение = ''
+	IF @Справочник = 'firms'
+		SELECT [Код фирмы] AS code, [Наименование фирмы] AS name FROM [Фирмы] ORDER BY [Код фирмы]
+	ELSE IF @Справочник = 'ownjuridicalpersons'
+		SELECT [Код фирмы] AS code, [Код фирмы] AS firmcode, [Наименование фирмы] AS name, [ИНН фирмы] AS INN, [Адрес] AS address FROM [Фирмы] ORDER BY [Код фирмы]
+	ELSE IF @Справочник = 'buyers'
+		SELECT [Код партнера] AS code, [Наименование партнера] AS name, [ИНН] AS INN FROM [Партнеры]
+		WHERE [Код плательщика] IS NULL ORDER BY [Код партнера]
+	ELSE IF @Справочник = 'counteragents'
+		SELECT [Код партнера] AS code, [Наименование партнера] AS name, [ИНН] AS INN, [Адрес] AS address FROM [Партнеры]
+		WHERE [Код плательщика] IS NULL ORDER BY [Код партнера]
+	ELSE IF @Справочник = 'buypoints'
+		SELECT [Код партнера] AS code, [Наименование партнера] AS name, [Адрес] AS address,
+			ISNULL([Код плательщика], [Код партнера]) AS buyercode,
+			'<counteragent><code>' + CAST(ISNULL([Код плательщика], [Код партнера]) AS varchar(10)) + '</code></counteragent>' AS counteragents
+		FROM [Партнеры] ORDER BY [Код партнера]
+	ELSE IF @Справочник = 'units'
+		SELECT [Код единицы] AS code, [Наименование единицы] AS name FROM [Единицы измерения] ORDER BY [Код единицы]
+	ELSE IF @Справочник = 'currencies'
+		SELECT [Код валюты] AS code, [Наименование валюты] AS name, [Код ISO] AS ISO FROM [Валюты] ORDER BY [Код валюты]
+	ELSE IF @Справочник = 'VATRates'
+		SELECT DISTINCT CAST([Ставка НДС] AS int) AS code, [Ставка НДС] AS rate FROM [Товары] ORDER BY 1
+	ELSE IF @Справочник = 'pricetypes'
+		SELECT [Код прайса] AS code, [Наименование прайса] AS name, [Код валюты] AS currencycode FROM [Прайсы] ORDER BY [Код прайса]
+	ELSE IF @Справочник = 'stores'
+		SELECT [Код склада] AS code, [Наименование склада] AS name FROM [Склады] ORDER BY [Код склада]
+	ELSE IF @Справочник = 'employees'
+		SELECT [Строковый код] AS code, [Фамилия] AS lastname, [Имя] AS firstname, [Отчество] AS middlename FROM [Сотрудники]
+		WHERE [Строковый код] <> '' ORDER BY [Код сотрудника]
+	ELSE IF @Справочник = 'SKUgroups'
+		SELECT [Код группы] AS code, [Наименование группы] AS name FROM [Группы товаров] ORDER BY [Код группы]
+	ELSE IF @Справочник = 'routes'
+		SELECT m.[Код маршрута] AS id, m.[Код маршрута] AS code, m.[Наименование маршрута] AS name, s.[Строковый код] AS employeecode
+		FROM [Маршруты] m LEFT JOIN [Сотрудники] s ON s.[Код сотрудника] = m.[Код сотрудника] ORDER BY m.[Код маршрута]
+	ELSE IF @Справочник = 'routebuypoints'
+		SELECT [Код партнера] AS buypointcode FROM [Точки маршрутов] WHERE [Код маршрута] = @Код_предка ORDER BY [Код партнера]
+	ELSE IF @Справочник = 'SKUs'
+		SELECT [Код товара] AS id, [Код товара] AS code, [Наименование товара] AS name, [Артикул] AS article, [Штрихкод] AS barcode,
+			[Код группы] AS groupcode, [Ставка НДС] AS VATRate,
+			'<unit><code>' + CAST([Код единицы] AS varchar(10)) + '</code><ratio>1</ratio></unit>' AS units
+		FROM [Товары] ORDER BY [Код товара]
+	ELSE IF @Справочник = 'prices'
+		SELECT [Код прайса] AS pricetypecode, [Цена] AS price FROM [Цены] WHERE [Код товара] = @Код_предка ORDER BY [Код прайса]
+	ELSE
+	BEGIN
+		SET @Сообщение = 'Неизвестный справочник ' + @Справочник
+		RETURN -1
+	END
+	RETURN 0
+END
+GO
+
+-- Документы вида @Тип_операции из таблицы, подготовленной Chicago_Документы_Для_Выгрузки
+CREATE PROCEDURE [dbo].[RS_Chicago_Выгрузка_Документов]
+	@Тип_операции varchar(50),
+	@Таблица_документы varchar(50)
+AS
+BEGIN
+	SET NOCOUNT ON
+	DECLARE @sql nvarchar(max), @Код_типа int
+	SET @Код_типа = CASE @Тип_операции WHEN 'skusreceipts' THEN 1 WHEN 'invoices' THEN 2 WHEN 'movements' THEN 3 WHEN 'skusreturns' THEN 4 ELSE 0 END
+	SET @sql = N'SELECT d.[Код документа] AS id, d.[GUID] AS code, d.[Номер документа] AS docno, d.[Дата документа] AS date,
+			d.[Код фирмы] AS firmcode, d.[Код партнера] AS buypointcode, ISNULL(p.[Код плательщика], d.[Код партнера]) AS buyercode,
+			d.[Код склада] AS storecode, d.[Код склада получателя] AS storetocode, d.[Код валюты] AS currencycode,
+			d.[НДС включен] AS includevat, d.[Примечание к документу] AS comment,
+			CAST(ISNULL((SELECT SUM(t.[Количество] * t.[Цена шт]) FROM [Товарооборот] t WHERE t.[Код документа] = d.[Код документа]), 0) AS decimal(19,2)) AS [sum]
+		FROM [Документы] d JOIN ' + @Таблица_документы + N' x ON x.[Код документа] = d.[Код документа]
+			LEFT JOIN [Партнеры] p ON p.[Код партнера] = d.[Код партнера]
+		WHERE d.[Код типа операции] = @тип
+		ORDER BY d.[Дата документа], d.[Код документа]'
+	EXEC sp_executesql @sql, N'@тип int', @Код_типа
+	RETURN 0
+END
+GO
+
+-- Строки документа; цена строки без цены (перемещение) — из прайса обмена
+CREATE PROCEDURE [dbo].[RS_Chicago_Выгрузка_Товарооборота]
+	@Код_документа int,
+	@Код_фильтра int = 0,
+	@Код_прайса int = 0
+AS
+BEGIN
+	SET NOCOUNT ON
+	SELECT t.[Код товара] AS SKUcode, t.[Количество] AS quantity,
+		CAST(CASE WHEN t.[Цена шт] <> 0 THEN t.[Цена шт] ELSE ISNULL(c.[Цена], 0) END AS decimal(19,4)) AS price,
+		t.[Ставка НДС] AS VATRate, ISNULL(t.[Код прайса], @Код_прайса) AS pricetypecode
+	FROM [Товарооборот] t LEFT JOIN [Цены] c ON c.[Код прайса] = @Код_прайса AND c.[Код товара] = t.[Код товара]
+	WHERE t.[Код документа] = @Код_документа
+	ORDER BY t.[Код записи]
+	RETURN 0
+END
+GO
+
+-- Долги покупателей на @Дата по проведённым расходам: сумма документа минус оплаты по нему
+CREATE PROCEDURE [dbo].[RS_Chicago_Выгрузка_Задолженностей]
+	@Код_фильтра int = 0,
+	@Дата datetime,
+	@Для_печатного_отчета bit = 0
+AS
+BEGIN
+	SET NOCOUNT ON
+	IF OBJECT_ID('tempdb..#Долги') IS NOT NULL DROP TABLE #Долги
+	SELECT d.[Код документа], d.[GUID], d.[Номер документа], d.[Дата документа], d.[Код фирмы], d.[Код партнера], d.[Код валюты],
+		ISNULL(p.[Код плательщика], d.[Код партнера]) AS [Код плательщика],
+		CAST(ISNULL((SELECT SUM(t.[Количество] * t.[Цена шт]) FROM [Товарооборот] t WHERE t.[Код документа] = d.[Код документа]), 0)
+			- ISNULL((SELECT SUM(o.[Сумма]) FROM [Платежи] o WHERE o.[Код документа] = d.[Код документа] AND o.[Дата платежа] <= @Дата), 0) AS decimal(19,2)) AS [Долг]
+	INTO #Долги
+	FROM [Документы] d LEFT JOIN [Партнеры] p ON p.[Код партнера] = d.[Код партнера]
+	WHERE d.[Код типа операции] = 2 AND d.[Проведен] = 1 AND d.[Дата документа] <= @Дата
+	DELETE FROM #Долги WHERE [Долг] <= 0
+	IF @Для_печатного_отчета = 1
+		SELECT pp.[Наименование партнера] AS [Плательщик], tp.[Наименование партнера] AS [Партнер], f.[Наименование фирмы] AS [Фирма],
+			x.[Долг] AS [Долг], ISNULL(v.[Наименование валюты], '') AS [Валюта], x.[Номер документа] AS [Номер документа], x.[GUID] AS [GUID]
+		FROM #Долги x
+			JOIN [Партнеры] pp ON pp.[Код партнера] = x.[Код плательщика]
+			JOIN [Партнеры] tp ON tp.[Код партнера] = x.[Код партнера]
+			JOIN [Фирмы] f ON f.[Код фирмы] = x.[Код фирмы]
+			LEFT JOIN [Валюты] v ON v.[Код валюты] = x.[Код валюты]
+		ORDER BY pp.[Наименование партнера], x.[Дата документа]
+	ELSE
+		SELECT x.[Код плательщика] AS buyercode, x.[Код партнера] AS buypointcode, x.[Код фирмы] AS firmcode, x.[GUID] AS doccode,
+			x.[Номер документа] AS docno, x.[Дата документа] AS date, x.[Долг] AS debt
+		FROM #Долги x ORDER BY x.[Код плательщика], x.[Дата документа]
+	DROP TABLE #Долги
+	RETURN 0
+END
+GO
+
+-- Остатки по складам на @Дата по проведённым документам: приход и перемещение на склад — в плюс,
+-- расход, возврат и перемещение со склада — в минус. В файл идут ненулевые остатки и нулевые,
+-- если товар двигался за @Период_дней дней; в печатный отчёт — ненулевые.
+CREATE PROCEDURE [dbo].[RS_Chicago_Выгрузка_Остатков]
+	@Код_фильтра int = 0,
+	@Дата datetime,
+	@Период_дней int = 1,
+	@Для_печатного_отчета bit = 0
+AS
+BEGIN
+	SET NOCOUNT ON
+	IF OBJECT_ID('tempdb..#Остатки') IS NOT NULL DROP TABLE #Остатки
+	CREATE TABLE #Остатки ([Код склада] int, [Код товара] int, [Количество] decimal(18,6), [Последнее движение] datetime)
+	EXEC [Остатки_на_дату] @Дата
+	IF @Для_печатного_отчета = 1
+		SELECT o.[Код склада] AS [Код склада], s.[Наименование склада] AS [Наименование склада],
+			g.[Наименование товара] AS [Наименование товара], o.[Количество] AS [Количество]
+		FROM #Остатки o JOIN [Склады] s ON s.[Код склада] = o.[Код склада] JOIN [Товары] g ON g.[Код товара] = o.[Код товара]
+		WHERE o.[Количество] <> 0
+		ORDER BY s.[Наименование склада], g.[Наименование товара]
+	ELSE
+		SELECT o.[Код склада] AS storecode, o.[Код товара] AS SKUcode, o.[Количество] AS quantity
+		FROM #Остатки o
+		WHERE o.[Количество] <> 0 OR o.[Последнее движение] >= DATEADD(day, -@Период_дней, @Дата)
+		ORDER BY o.[Код склада], o.[Код товара]
+	DROP TABLE #Остатки
+	RETURN 0
+END
+GO
+
+-- Загрузка заказа покупателя: расход в статусе «Новый», не проведён; строки — из таблицы @ТаблицаТоварооборот,
+-- созданной вызывающим. Возврат: код документа; -1 — ошибка записи, -2 — заказ уже загружен, -3 — заказ неверен.
+CREATE PROCEDURE [dbo].[Chicago_Импорт_документа]
+	@spid int,
+	@Код_импортного_документа varchar(32),
+	@Сообщение varchar(300) OUTPUT,
+	@Номер_документа varchar(50),
+	@Дата datetime,
+	@Код_фирмы int,
+	@Код_партнера int,
+	@Код_склада int,
+	@Строковый_Код_торгового_агента varchar(32),
+	@Примечание_к_документу varchar(512),
+	@Код_партнера_по_оплате int,
+	@Дата_доставки datetime,
+	@Код_валюты int,
+	@НДС_включен bit,
+	@Дата_и_время_создания datetime,
+	@latitude decimal(9,6),
+	@longitude decimal(9,6),
+	@ТаблицаТоварооборот varchar(300),
+	@Фамилия_торгового_агента varchar(32),
+	@Имя_торгового_агента varchar(32),
+	@Отчество_торгового_агента varchar(32)
+AS
+BEGIN
+	SET NOCOUNT ON
+	DECLARE @Код_документа int, @Код_агента int, @sql nvarchar(max)
+	SET @Сообщение = ''
+	IF EXISTS (SELECT * FROM [Документы] WHERE [Код импортного документа] = @Код_импортного_документа)
+	BEGIN
+		SET @Сообщение = 'Заказ ' + @Код_импортного_документа + ' уже загружен'
+		RETURN -2
+	END
+	IF NOT EXISTS (SELECT * FROM [Фирмы] WHERE [Код фирмы] = @Код_фирмы)
+	BEGIN
+		SET @Сообщение = 'Нет фирмы с кодом ' + CAST(@Код_фирмы AS varchar(10))
+		RETURN -3
+	END
+	IF NOT EXISTS (SELECT * FROM [Партнеры] WHERE [Код партнера] = @Код_партнера)
+	BEGIN
+		SET @Сообщение = 'Нет торговой точки с кодом ' + CAST(@Код_партнера AS varchar(10))
+		RETURN -3
+	END
+	IF NOT EXISTS (SELECT * FROM [Склады] WHERE [Код склада] = @Код_склада)
+	BEGIN
+		SET @Сообщение = 'Нет склада с кодом ' + CAST(@Код_склада AS varchar(10))
+		RETURN -3
+	END
+	IF OBJECT_ID('tempdb..#Строки') IS NOT NULL DROP TABLE #Строки
+	CREATE TABLE #Строки ([Код товара] int, [Цена шт] decimal(19,9), [Количество] decimal(18,6), [Код прайса] int, [НДС] decimal(19,9))
+	SET @sql = N'INSERT INTO #Строки SELECT [Код товара], [Цена шт], [Количество], [Код прайса], [НДС] FROM ' + @ТаблицаТоварооборот
+	EXEC (@sql)
+	IF NOT EXISTS (SELECT * FROM #Строки)
+		SET @Сообщение = 'В заказе нет товаров'
+	ELSE IF EXISTS (SELECT * FROM #Строки x WHERE NOT EXISTS (SELECT * FROM [Товары] g WHERE g.[Код товара] = x.[Код товара]))
+		SET @Сообщение = 'В заказе неизвестный товар'
+	IF @Сообщение <> ''
+	BEGIN
+		DROP TABLE #Строки
+		RETURN -3
+	END
+	BEGIN TRY
+		BEGIN TRANSACTION
+		EXEC @Код_агента = [Торговый_агент] @Строковый_Код_торгового_агента, @Фамилия_торгового_агента, @Имя_торгового_агента, @Отчество_торгового_агента
+		INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата документа], [Код фирмы], [Код партнера],
+			[Код партнера по оплате], [Код склада], [Код валюты], [НДС включен], [Проведен], [Код статуса], [Примечание к документу],
+			[Дата доставки], [Код торгового агента], [Код импортного документа], [Дата создания], [Широта], [Долгота])
+		SELECT NEWID(), 2, @Номер_документа, @Дата, @Код_фирмы, @Код_партнера,
+			CASE WHEN @Код_партнера_по_оплате > 0 THEN @Код_партнера_по_оплате END, @Код_склада,
+			CASE WHEN @Код_валюты > 0 THEN @Код_валюты END, @НДС_включен, 0,
+			(SELECT MIN([Код статуса]) FROM [Статусы документов] WHERE [Код типа операции] = 2 AND [Наименование] = N'Новый'),
+			@Примечание_к_документу, @Дата_доставки, CASE WHEN @Код_агента > 0 THEN @Код_агента END, @Код_импортного_документа,
+			@Дата_и_время_создания, @latitude, @longitude
+		SET @Код_документа = SCOPE_IDENTITY()
+		INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена шт], [Код прайса], [Ставка НДС])
+		SELECT @Код_документа, [Код товара], [Количество], [Цена шт], [Код прайса], [НДС] FROM #Строки
+		COMMIT TRANSACTION
+	END TRY
+	BEGIN CATCH
+		IF @@TRANCOUNT > 0 ROLLBACK TRANSACTION
+		SET @Сообщение = ERROR_MESSAGE()
+		SET @Код_документа = -1
+	END CATCH
+	DROP TABLE #Строки
+	RETURN @Код_документа
+END
+GO
