@@ -294,7 +294,7 @@ namespace GaldaTix.NorsaLio
                 paymentFile.WriteLine("    <StartDate>{0}</StartDate>", ExportUtils.ExtractString(DateTime.Today.AddDays(-period)));
                 paymentFile.WriteLine("    <EndDate>{0}</EndDate>", ExportUtils.ExtractString(DateTime.Today));
                 paymentFile.WriteLine("  </header>");
-                LoadFromSQLToFile(ExportTableType.Платежи, cnn, exchangeInfo, paymentFile, "  ", "", 30);
+                LoadFromSQLToFile(ExportTableType.Платежи, cnn, exchangeInfo, paymentFile, "  ", "", period);
                 paymentFile.WriteLine("</dataroot>");
             }
             return paymentPath;
@@ -359,17 +359,6 @@ namespace GaldaTix.NorsaLio
 
                 using (var rd = MsSqlExtension.ExecuteReader(cnn, CommandType.StoredProcedure, cmdText, parameters))
                 {
-                    if (tableTypeInfo.ItemType == ExportItemType.Справочник && !string.IsNullOrEmpty((string)tableTypeInfo.ProcedureMessageParameter.Value))
-                    {
-                        _debugLog.Print("Execute, Export - Экспорт справочника '{0}' Сообщение: {1}", tableTypeInfo.ItemTag, tableTypeInfo.ProcedureMessageParameter.Value);
-                    }
-                    else if ((int)(tableTypeInfo.ProcedureReturnParameter.Value ?? 0) < 0 
-                        && !string.IsNullOrEmpty((string)tableTypeInfo.ProcedureMessageParameter.Value))
-                    {
-                        _debugLog.Print("Execute, Export - Экспорт элемента '{0}' Сообщение: {1}", tableTypeInfo.ItemType, tableTypeInfo.ProcedureMessageParameter.Value);
-                    }
-                    
-
                     if (rd.HasRows)
                     {
                         var counter = 0;
@@ -419,6 +408,16 @@ namespace GaldaTix.NorsaLio
                         _debugLog.Print("   выгружено записей {0}", counter);
                     }
                     rd.Close();
+                }
+                // выходные параметры заполняются после закрытия читателя
+                if (tableTypeInfo.ItemType == ExportItemType.Справочник && !string.IsNullOrEmpty(tableTypeInfo.ProcedureMessageParameter.Value as string))
+                {
+                    _debugLog.Print("Execute, Export - Экспорт справочника '{0}' Сообщение: {1}", tableTypeInfo.ItemTag, tableTypeInfo.ProcedureMessageParameter.Value);
+                }
+                else if ((int)(tableTypeInfo.ProcedureReturnParameter.Value ?? 0) < 0 
+                    && !string.IsNullOrEmpty(tableTypeInfo.ProcedureMessageParameter.Value as string))
+                {
+                    _debugLog.Print("Execute, Export - Экспорт элемента '{0}' Сообщение: {1}", tableTypeInfo.ItemType, tableTypeInfo.ProcedureMessageParameter.Value);
                 }
             }
             catch (Exception e)
@@ -823,12 +822,12 @@ namespace GaldaTix.NorsaLio
                     cmd.Parameters.Add("@Номер_документа", SqlDbType.VarChar, 50).Value = doc.DocCode;
                     cmd.Parameters.Add("@Дата", SqlDbType.DateTime).Value = doc.CreateDate;
                     cmd.Parameters.Add("@Код_партнера", SqlDbType.Int).Value = doc.SalePointId;
-                    cmd.Parameters.Add("@Примечание_к_документу", SqlDbType.VarChar, 512).Value = doc.Comment;
-                    cmd.Parameters.Add("@Дата_доставки", SqlDbType.DateTime).Value = doc.ShipmentDate;
+                    cmd.Parameters.Add("@Примечание_к_документу", SqlDbType.VarChar, 512).Value = (object)doc.Comment ?? DBNull.Value;
+                    cmd.Parameters.Add("@Дата_доставки", SqlDbType.DateTime).Value = (object)doc.ShipmentDate ?? DBNull.Value;
                     cmd.Parameters.Add("@ТаблицаТоварооборот", SqlDbType.VarChar, 300).Value = tempTableName;
-                    cmd.Parameters.Add("@Фамилия_торгового_агента", SqlDbType.VarChar, 32).Value = doc.EmployeeLastName;
-                    cmd.Parameters.Add("@Имя_торгового_агента", SqlDbType.VarChar, 32).Value = doc.EmployeeFirstName;
-                    cmd.Parameters.Add("@Отчество_торгового_агента", SqlDbType.VarChar, 32).Value = doc.EmployeeMiddleName;
+                    cmd.Parameters.Add("@Фамилия_торгового_агента", SqlDbType.VarChar, 32).Value = (object)doc.EmployeeLastName ?? DBNull.Value;
+                    cmd.Parameters.Add("@Имя_торгового_агента", SqlDbType.VarChar, 32).Value = (object)doc.EmployeeFirstName ?? DBNull.Value;
+                    cmd.Parameters.Add("@Отчество_торгового_агента", SqlDbType.VarChar, 32).Value = (object)doc.EmployeeMiddleName ?? DBNull.Value;
                     cmd.Parameters.Add("@Код_договора_ELNOVIK", SqlDbType.Int).Value = exchangeInfo.Contract;
 
                     cmd.Parameters.Add("return", SqlDbType.Int).Direction = ParameterDirection.ReturnValue; // return value код документа
@@ -928,14 +927,17 @@ namespace GaldaTix.NorsaLio
 
             if (exchangeInfo.SmtpLogin.Length < 1)
             {
-                smtpClient.UseDefaultCredentials = true;
+                // учетные данные Windows; Mono их не поддерживает - там письмо уходит без проверки подлинности
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                    smtpClient.UseDefaultCredentials = true;
             }
             else
             {
                 var password = SafeDecryptString(exchangeInfo.SmtpPassword);
                 if (string.IsNullOrEmpty(password))
                 {
-                    smtpClient.UseDefaultCredentials = true;
+                    if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                        smtpClient.UseDefaultCredentials = true;
                 }
                 else
                 {

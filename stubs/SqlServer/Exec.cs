@@ -904,7 +904,7 @@ namespace GaldaTix.Stubs.SqlServer
 		/// <summary>Вызов RPC: процедура с параметрами, RETURNSTATUS, выходные параметры, DONEPROC.</summary>
 		void CallRpc(string proc, List<RpcArg> rpcArgs)
 		{
-			var args = rpcArgs.Select(a => new ProcArg { Name = a.Name.Length == 0 ? null : a.Name, Value = a.Value, Type = a.Type, Output = a.Output }).ToList();
+			var args = rpcArgs.Select(a => new ProcArg { Name = a.Name.Length == 0 ? null : a.Name, Value = a.Value, Type = a.Type, Output = a.Output, Default = a.Default }).ToList();
 			var sc = new Scope();
 			int rc;
 			try {

@@ -297,6 +297,8 @@ namespace GaldaTix.Stubs.SqlServer
 					var a = new RpcArg { Name = r.BVarchar() };
 					byte status = r.Byte();
 					a.Output = (status & 1) != 0;
+					// значение null у клиента уходит как «по умолчанию»: параметр не передан
+					a.Default = (status & 2) != 0;
 					SqlType type;
 					a.Value = TdsParams.ReadTyped(r, out type);
 					a.Type = type;
@@ -407,6 +409,7 @@ namespace GaldaTix.Stubs.SqlServer
 	{
 		public string Name;
 		public bool Output;
+		public bool Default;
 		public SqlType Type;
 		public object Value;
 	}

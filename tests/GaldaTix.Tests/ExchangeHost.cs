@@ -150,7 +150,7 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
             }
         }
 
-        public void Dispose()
+        public virtual void Dispose()
         {
             if (process != null && !process.HasExited)
             {

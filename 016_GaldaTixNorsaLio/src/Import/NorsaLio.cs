@@ -415,9 +415,6 @@ namespace GaldaTix.NorsaLio.Export
 
 			using (SqlDataReader reader = cnn.ExecuteReader(CommandType.StoredProcedure, procName, procParams))
 			{
-				if ((int)(_info.ProcedureReturnParameter.Value ?? 0) < 0 && !string.IsNullOrEmpty((string)_info.ProcedureMessageParameter.Value))
-					throw new InvalidOperationException((string)_info.ProcedureMessageParameter.Value);
-
 				while (reader.Read())
 				{
 					var item = new ExportItem();
@@ -432,6 +429,9 @@ namespace GaldaTix.NorsaLio.Export
 				}
 				reader.Close();
 			}
+			// выходные параметры заполняются после закрытия читателя
+			if ((int)(_info.ProcedureReturnParameter.Value ?? 0) < 0 && !string.IsNullOrEmpty(_info.ProcedureMessageParameter.Value as string))
+				throw new InvalidOperationException((string)_info.ProcedureMessageParameter.Value);
 
 			if (SubTableType != ExportTableType.None)
 				for (int i = 0; i < Items.Count; i++)
