@@ -783,6 +783,7 @@ namespace GaldaTix.Stubs.SqlServer
 			}
 			int rc = 0;
 			bool savedNoCount = noCount;
+			var temps = TempTables();
 			try {
 				foreach (var st in def.Body.Body) Exec(st, inner);
 			}
@@ -791,6 +792,8 @@ namespace GaldaTix.Stubs.SqlServer
 			}
 			finally {
 				noCount = savedNoCount;
+				// локальные временные таблицы (#), созданные процедурой, удаляются по её завершении
+				foreach (var t in TempTables().Where(x => x.StartsWith("#") && !x.StartsWith("##") && !temps.Contains(x))) Sqlite("DROP TABLE temp." + Quote(t));
 			}
 			foreach (var a in args) {
 				if (a.Output) a.Value = inner.Vars[a.Name].Value;

@@ -5,7 +5,6 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
-using GaldaTix.Remoting.ChicagoExchange;
 using GaldaTix.Remoting.ChicagoExchange.Client;
 using NPOI.HSSF.UserModel;
 using Xunit;
@@ -36,20 +35,12 @@ namespace GaldaTix.Tests
                 Start();
             }
 
-            public string SyncFolder(string baseName)
-            {
-                return Path.Combine(Folder, baseName);
-            }
-
             private string NewChicagoBase(string prefix, int[] exportSchedule)
             {
                 string name = NewBase(prefix);
-                Directory.CreateDirectory(SyncFolder(name));
                 var parameters = new List<SqlParameter> { new SqlParameter("@path", SyncFolder(name)) };
                 Execute(name, "INSERT INTO [chicagoНастройки] ([Активный], [Путь к папке синхронизации], [Код пользователя], [Код прайса]) VALUES (1, @path, 1, 1); " +
-                    "UPDATE [chicagoНастройки] SET " + ScheduleSet("экспорта", exportSchedule, parameters) + ", " +
-                    ScheduleSet("экспорта остатков", ExchangeHost.NotToday, parameters) + ", " + ScheduleSet("импорта", ExchangeHost.NotToday, parameters),
-                    parameters.ToArray());
+                    "UPDATE [chicagoНастройки] SET " + Schedules(exportSchedule, parameters), parameters.ToArray());
                 return name;
             }
         }
@@ -86,13 +77,6 @@ namespace GaldaTix.Tests
         private static decimal Number(XElement value)
         {
             return decimal.Parse(((string)value).Replace(',', '.'), CultureInfo.InvariantCulture);
-        }
-
-        private IChicagoExchangeJob Job(ChicagoExchangeService service, string baseName)
-        {
-            IChicagoExchangeJob job = service.GetDatabaseJob(baseName);
-            Assert.NotNull(job);
-            return job;
         }
 
         [Fact]
@@ -138,7 +122,7 @@ namespace GaldaTix.Tests
         {
             using (var service = bases.Connect(() => new ChicagoExchangeService()))
             {
-                Assert.True(Job(service, bases.Rests).ForceExport(true));
+                Assert.True(service.GetDatabaseJob(bases.Rests).ForceExport(true));
             }
             string folder = bases.SyncFolder(bases.Rests);
             var rests = XElement.Load(Path.Combine(folder, "rests.xml")).Element("rests").Elements("SKU")
@@ -153,7 +137,7 @@ namespace GaldaTix.Tests
         {
             using (var service = bases.Connect(() => new ChicagoExchangeService()))
             {
-                Assert.True(Job(service, bases.Import).ForceImport());
+                Assert.True(service.GetDatabaseJob(bases.Import).ForceImport());
             }
             string folder = bases.SyncFolder(bases.Import);
 

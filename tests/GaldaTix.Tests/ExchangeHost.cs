@@ -21,30 +21,32 @@ INSERT INTO [Пользователи] ([Имя пользователя]) VALUE
 INSERT INTO [Фирмы] ([Наименование фирмы], [ИНН фирмы], [Адрес]) VALUES (N'Ромашка', '7701000001', N'Москва')
 INSERT INTO [Партнеры] ([Наименование партнера], [ИНН], [Адрес]) VALUES (N'ООО Лютик', '7702000002', N'Тверь')
 INSERT INTO [Партнеры] ([Наименование партнера], [Адрес], [Код плательщика]) VALUES (N'Магазин у дома & Ко', N'Тверь, 1', 1)
+INSERT INTO [Договора] ([Код партнера], [Код фирмы]) VALUES (1, 1)
+INSERT INTO [Договора] ([Код партнера], [Код фирмы]) VALUES (2, 1)
 INSERT INTO [Склады] ([Наименование склада]) VALUES (N'Основной')
 INSERT INTO [Склады] ([Наименование склада]) VALUES (N'Дальний')
 INSERT INTO [Валюты] ([Наименование валюты], [Код ISO]) VALUES (N'Рубль', 'RUB')
 INSERT INTO [Единицы измерения] ([Наименование единицы]) VALUES (N'шт')
-INSERT INTO [Группы товаров] ([Наименование группы]) VALUES (N'Напитки')
+INSERT INTO [Товарные группы] ([Наименование группы]) VALUES (N'Напитки')
 INSERT INTO [Товары] ([Наименование товара], [Артикул], [Штрихкод], [Код группы], [Код единицы], [Ставка НДС]) VALUES (N'Чай', 'A-7', '4600000000017', 1, 1, 20)
 INSERT INTO [Товары] ([Наименование товара], [Артикул], [Штрихкод], [Код группы], [Код единицы], [Ставка НДС]) VALUES (N'Кофе', 'B-8', '4600000000024', 1, 1, 10)
 INSERT INTO [Прайсы] ([Наименование прайса], [Код валюты]) VALUES (N'Опт', 1)
 INSERT INTO [Цены] ([Код прайса], [Код товара], [Цена]) VALUES (1, 1, 12.5)
 INSERT INTO [Цены] ([Код прайса], [Код товара], [Цена]) VALUES (1, 2, 30)
-INSERT INTO [Сотрудники] ([Строковый код], [Фамилия], [Имя], [Отчество]) VALUES ('AG1', N'Иванов', N'Иван', N'Иванович')
-INSERT INTO [Маршруты] ([Наименование маршрута], [Код сотрудника]) VALUES (N'Север', 1)
+INSERT INTO [Торговые агенты] ([ФИО агента], [Строковый код]) VALUES (N'Иванов Иван Иванович', 'AG1')
+INSERT INTO [Маршруты] ([Наименование маршрута], [Код торгового агента]) VALUES (N'Север', 1)
 INSERT INTO [Точки маршрутов] ([Код маршрута], [Код партнера]) VALUES (1, 2)
-INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата документа], [Код фирмы], [Код партнера], [Код склада], [Код валюты], [Проведен])
-VALUES (NEWID(), 1, N'П-1', DATEADD(day, -2, GETDATE()), 1, 1, 1, 1, 1)
-INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена шт], [Ставка НДС]) VALUES (1, 1, 100, 10, 20)
-INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена шт], [Ставка НДС]) VALUES (1, 2, 50, 25, 10)
-INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата документа], [Код фирмы], [Код партнера], [Код склада], [Код валюты], [Проведен])
-VALUES (NEWID(), 2, N'Р-1', GETDATE(), 1, 2, 1, 1, 1)
-INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена шт], [Код прайса], [Ставка НДС]) VALUES (2, 1, 10, 12.5, 1, 20)
-INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата документа], [Код фирмы], [Код склада], [Код склада получателя], [Проведен])
-VALUES (NEWID(), 3, N'М-1', GETDATE(), 1, 1, 2, 1)
+INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата], [Код договора], [Код партнера], [Код склада], [Код валюты], [Сумма], [Проведен])
+VALUES (NEWID(), 1, N'П-1', DATEADD(day, -2, GETDATE()), 1, 1, 1, 1, 2250, 1)
+INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена], [Ставка НДС]) VALUES (1, 1, 100, 10, 20)
+INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена], [Ставка НДС]) VALUES (1, 2, 50, 25, 10)
+INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата], [Код договора], [Код партнера], [Код склада], [Код валюты], [Сумма], [Проведен])
+VALUES (NEWID(), 2, N'Р-1', GETDATE(), 2, 2, 1, 1, 125, 1)
+INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество], [Цена], [Код прайса], [Ставка НДС]) VALUES (2, 1, 10, 12.5, 1, 20)
+INSERT INTO [Документы] ([GUID], [Код типа операции], [Номер документа], [Дата], [Код склада], [Код склада получателя], [Проведен])
+VALUES (NEWID(), 3, N'М-1', GETDATE(), 1, 2, 1)
 INSERT INTO [Товарооборот] ([Код документа], [Код товара], [Количество]) VALUES (3, 2, 5)
-INSERT INTO [Платежи] ([Номер платежа], [Дата платежа], [Код фирмы], [Код партнера], [Код документа], [Сумма]) VALUES (N'ПП-1', GETDATE(), 1, 1, 2, 25)";
+INSERT INTO [Платежи] ([Номер платежа], [Дата платежа], [Код партнера], [Код документа], [Сумма]) VALUES (N'ПП-1', GETDATE(), 1, 2, 25)";
 
         // Schedule columns: period, begin, end (minutes), days of week, day of month.
         public static readonly int[] EveryMinute = { 1, 0, 0, 127, 0 };
@@ -63,6 +65,12 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
         /// <summary>Temp folder of the host copy and of the bases' sync folders.</summary>
         public string Folder { get; private set; }
 
+        /// <summary>The base's sync folder (made with the base).</summary>
+        public string SyncFolder(string baseName)
+        {
+            return Path.Combine(Folder, baseName);
+        }
+
         /// <summary>A new Market database (a copy of the stand-in's seed) with the trade data and market user 1.</summary>
         public string NewBase(string prefix)
         {
@@ -74,6 +82,7 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
             }
             bases.Add(name);
             Execute(name, TradeData);
+            Directory.CreateDirectory(SyncFolder(name));
             return name;
         }
 
@@ -95,16 +104,22 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
             }
         }
 
-        /// <summary>Schedule columns of a settings table ("экспорта", "экспорта остатков", "импорта") as SET text and parameters.</summary>
-        public static string ScheduleSet(string job, int[] schedule, List<SqlParameter> parameters)
+        /// <summary>
+        /// The schedule columns of a settings table as SET text with its parameters: the full export's as given,
+        /// the rests export's and the import's <see cref="NotToday"/>.
+        /// </summary>
+        public static string Schedules(int[] exportSchedule, List<SqlParameter> parameters)
         {
             string[] columns = { "Период", "Начало", "Конец", "Дни недели", "День месяца" };
             var set = new List<string>();
-            for (int i = 0; i < columns.Length; i++)
+            foreach (var job in new[] { Tuple.Create("экспорта", exportSchedule), Tuple.Create("экспорта остатков", NotToday), Tuple.Create("импорта", NotToday) })
             {
-                string parameter = "@s" + parameters.Count;
-                set.Add(string.Format("[{0} {1}] = {2}", columns[i], job, parameter));
-                parameters.Add(new SqlParameter(parameter, schedule[i]));
+                for (int i = 0; i < columns.Length; i++)
+                {
+                    string parameter = "@s" + parameters.Count;
+                    set.Add(string.Format("[{0} {1}] = {2}", columns[i], job.Item1, parameter));
+                    parameters.Add(new SqlParameter(parameter, job.Item2[i]));
+                }
             }
             return string.Join(", ", set);
         }

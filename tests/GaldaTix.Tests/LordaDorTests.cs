@@ -10,7 +10,6 @@ using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using System.Threading;
 using System.Xml.Linq;
-using GaldaTix.Remoting.LordaDor;
 using GaldaTix.Remoting.LordaDor.Client;
 using GaldaTix.Utils.Cryptography;
 using Xunit;
@@ -54,11 +53,6 @@ namespace GaldaTix.Tests
                 Start();
             }
 
-            public string SyncFolder(string baseName)
-            {
-                return Path.Combine(Folder, baseName);
-            }
-
             public static string Address(string baseName)
             {
                 return baseName.ToLowerInvariant() + "@galdatix.test";
@@ -67,20 +61,19 @@ namespace GaldaTix.Tests
             private string NewLordaDorBase(string prefix, int[] exportSchedule, string url)
             {
                 string name = NewBase(prefix);
-                Directory.CreateDirectory(SyncFolder(name));
                 var parameters = new List<SqlParameter>
                 {
                     new SqlParameter("@path", SyncFolder(name)), new SqlParameter("@to", Address(name)),
                     new SqlParameter("@port", int.Parse(Environment.GetEnvironmentVariable("SMTP_PORT") ?? "2525")),
                     new SqlParameter("@password", CryptUtils.EncryptString("пароль").ToByteArray()), new SqlParameter("@url", url)
                 };
-                Execute(name, "INSERT INTO [Договоры] ([Номер договора], [Код фирмы], [Партнерский код нашей фирмы]) VALUES (N'Д-1', 1, 'S-1'); " +
+                // The exchange's contract: our firm's with LordaDor, who knows the firm as S-1.
+                Execute(name, "INSERT INTO [Партнеры] ([Наименование партнера], [ИНН]) VALUES (N'ЛордаДор', '7703000003'); " +
+                    "INSERT INTO [Договора] ([Код партнера], [Код фирмы], [Партнерский код нашей фирмы]) VALUES (3, 1, 'S-1'); " +
                     "INSERT INTO [vedkНастройки] ([Активный], [Путь к папке синхронизации], [Код пользователя], [Код договора], " +
                     "[Email адрес для отправки отчетов], [Email адрес отправителя], [Smtp сервер], [Smtp порт], [Импорт логин], [Импорт пароль], [Адрес сервиса]) " +
-                    "VALUES (1, @path, 1, 1, @to, 'market@galdatix.test', '127.0.0.1', @port, 'eedc', @password, @url); " +
-                    "UPDATE [vedkНастройки] SET " + ScheduleSet("экспорта", exportSchedule, parameters) + ", " +
-                    ScheduleSet("экспорта остатков", ExchangeHost.NotToday, parameters) + ", " + ScheduleSet("импорта", ExchangeHost.NotToday, parameters),
-                    parameters.ToArray());
+                    "VALUES (1, @path, 1, 3, @to, 'market@galdatix.test', '127.0.0.1', @port, 'eedc', @password, @url); " +
+                    "UPDATE [vedkНастройки] SET " + Schedules(exportSchedule, parameters), parameters.ToArray());
                 return name;
             }
 
@@ -88,25 +81,24 @@ namespace GaldaTix.Tests
             private static DataSet Orders()
             {
                 var data = new DataSet("Eedc");
-                DataTable orders = data.Tables.Add("Orders");
-                foreach (var column in new[] { "SMS_CODE:l", "DOCUMENT_TYPE_NAME:s", "DOCUMENT_STATUS:l", "CODE_SALE_POINT:s", "DOCUMENT_CODE:s", "DATE_CREATE:d",
-                    "SHIPMENT_DATE:d", "GPS_POSITION:s", "EMPLOYEE_ID:l", "EMPL_SURNAME:s", "EMPL_NAME:s", "EMPL_MIDDLE_NAME:s", "ORDER_DESCRIPTION:s" })
-                {
-                    string[] c = column.Split(':');
-                    orders.Columns.Add(c[0], c[1] == "l" ? typeof(long) : c[1] == "d" ? typeof(DateTime) : typeof(string));
-                }
+                DataTable orders = Table(data, "Orders", "SMS_CODE:l DOCUMENT_TYPE_NAME DOCUMENT_STATUS:l CODE_SALE_POINT DOCUMENT_CODE DATE_CREATE:d " +
+                    "SHIPMENT_DATE:d GPS_POSITION EMPLOYEE_ID:l EMPL_SURNAME EMPL_NAME EMPL_MIDDLE_NAME ORDER_DESCRIPTION");
                 orders.Rows.Add(101L, "Заказ", 0L, "2", "З-101", new DateTime(2024, 3, 1), new DateTime(2024, 3, 4), null, 1L, "Иванов", "Иван", "Иванович", "утром");
                 orders.Rows.Add(102L, "Заказ", 0L, "2", "З-102", new DateTime(2024, 3, 2), null, null, 1L, "Иванов", "Иван", "Иванович", null);
-                DataTable items = data.Tables.Add("Items");
-                items.Columns.Add("SMS_CODE", typeof(long));
-                items.Columns.Add("ARTICLE", typeof(string));
-                items.Columns.Add("IU_NAME", typeof(string));
-                items.Columns.Add("PRICE", typeof(decimal));
-                items.Columns.Add("QUANTITY", typeof(int));
-                items.Columns.Add("PRICE_LIST_CODE", typeof(string));
+                DataTable items = Table(data, "Items", "SMS_CODE:l ARTICLE IU_NAME PRICE:m QUANTITY:i PRICE_LIST_CODE");
                 items.Rows.Add(101L, "A-7", "Чай", 12.5m, 3, "1");
                 items.Rows.Add(102L, "ZZ-1", "?", 1m, 1, "1");
                 return data;
+            }
+
+            // Columns "name:type" (l long, i int, m decimal, d DateTime, none string).
+            private static DataTable Table(DataSet data, string name, string columns)
+            {
+                var types = new Dictionary<string, Type> { { "l", typeof(long) }, { "i", typeof(int) }, { "m", typeof(decimal) }, { "d", typeof(DateTime) } };
+                DataTable table = data.Tables.Add(name);
+                foreach (string[] column in columns.Split(' ').Select(c => (c + ":").Split(':')))
+                    table.Columns.Add(column[0], column[1].Length > 0 ? types[column[1]] : typeof(string));
+                return table;
             }
 
             public override void Dispose()
@@ -136,13 +128,6 @@ namespace GaldaTix.Tests
             }
         }
 
-        private ILordaDorJob Job(LordaDorService service, string baseName)
-        {
-            ILordaDorJob job = service.GetDatabaseJob(baseName);
-            Assert.NotNull(job);
-            return job;
-        }
-
         [Fact]
         public void ScheduledFullExportWritesReferencesPricesDocumentsDebtsStockPaymentsAndMailsThem()
         {
@@ -153,8 +138,8 @@ namespace GaldaTix.Tests
             XElement payers = XElement.Load(Path.Combine(folder, "referenceПлательщики.xml"));
             Assert.Equal("7701000001", (string)payers.Descendants("INN").Single());
             Assert.Equal("S-1", (string)payers.Descendants("SenderID").Single());
-            Assert.Equal("ООО Лютик", (string)payers.Descendants("JurPerson").Single().Element("JurPersonName"));
-            Assert.Equal(2, XElement.Load(Path.Combine(folder, "referenceТорговыеТочки.xml")).Descendants("SalesPoint").Count());
+            Assert.Equal(new[] { "ООО Лютик", "ЛордаДор" }, payers.Descendants("JurPerson").Select(p => (string)p.Element("JurPersonName")));
+            Assert.Equal(3, XElement.Load(Path.Combine(folder, "referenceТорговыеТочки.xml")).Descendants("SalesPoint").Count());
             Assert.Equal(2, XElement.Load(Path.Combine(folder, "referenceСклады.xml")).Descendants("Stock").Count());
             XElement price = XElement.Load(Path.Combine(folder, "price_Опт.xml"));
             Assert.Equal("Опт", (string)price.Descendants("PriceList").Single().Element("PriceListName"));
@@ -179,7 +164,7 @@ namespace GaldaTix.Tests
         {
             using (var service = bases.Connect(() => new LordaDorService()))
             {
-                Assert.True(Job(service, bases.Rests).ForceExport(true));
+                Assert.True(service.GetDatabaseJob(bases.Rests).ForceExport(true));
             }
             string folder = bases.SyncFolder(bases.Rests);
             var stock = XElement.Load(Path.Combine(folder, "stock.xml")).Descendants("tmStockIn")
@@ -199,14 +184,14 @@ namespace GaldaTix.Tests
         {
             using (var service = bases.Connect(() => new LordaDorService()))
             {
-                Assert.True(Job(service, bases.Import).ForceImport());
+                Assert.True(service.GetDatabaseJob(bases.Import).ForceImport());
             }
 
             Assert.Equal(3m, ExchangeHost.Scalar(bases.Import, "SELECT t.[Количество] FROM [Товарооборот] t JOIN [Документы] d ON d.[Код документа] = t.[Код документа] " +
                 "WHERE d.[Код импортного документа] = '101' AND d.[Проведен] = 0 AND d.[Примечание к документу] = N'утром'"));
             Assert.Null(ExchangeHost.Scalar(bases.Import, "SELECT [Код документа] FROM [Документы] WHERE [Код импортного документа] = '102'"));
             // Loaded: status 1; rejected by the base: status 3 with the reason.
-            Assert.Equal(new[] { "101\t1\t", "102\t3\tНеизвестный артикул ZZ-1" }, File.ReadAllLines(bases.OrdersFile + ".statuses"));
+            Assert.Equal(new[] { "101\t1\t", "102\t3\tНеизвестный товар ZZ-1" }, File.ReadAllLines(bases.OrdersFile + ".statuses"));
 
             XElement confirmation = XElement.Load(Assert.Single(Directory.GetFiles(bases.SyncFolder(bases.Import), "orders_*.xml")));
             Assert.Equal(new[] { "1", "3" }, confirmation.Descendants("OrderHeaderStatus").Select(s => (string)s));
