@@ -1,7 +1,9 @@
 -- Замена MS SQL Server (stubs/SqlServer): затравка базы Маркет, продолжение Market.sql — товары, партнёры,
 -- договоры, торговые агенты, документы с товарооборотом и файлы, которые читают и создают задания обмена
--- (014 обмен с КПК, 006 веб магазины).
+-- (014 обмен с КПК, 006 веб магазины). Партнеры, документы и физические лица общие с MarketExchange.sql:
+-- таблица создается, если ее нет.
 
+IF OBJECT_ID(N'[dbo].[Физические_лица]') IS NULL
 CREATE TABLE [dbo].[Физические_лица] (
 	[Код физического лица] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[ФИО] nvarchar(100) NOT NULL DEFAULT (''),
@@ -25,11 +27,12 @@ CREATE TABLE [dbo].[Фирмы] (
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Партнеры]') IS NULL
 CREATE TABLE [dbo].[Партнеры] (
 	[Код партнера] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-	[Наименование партнера] nvarchar(100) NOT NULL,
+	[Наименование партнера] nvarchar(255) NOT NULL,
 	[Пункт разгрузки] nvarchar(100) NULL,
-	[Адрес] nvarchar(150) NULL,
+	[Адрес] nvarchar(255) NULL,
 	[Город] nvarchar(40) NULL,
 	[ИНН] nvarchar(50) NULL,
 	[ОКПО] nvarchar(20) NULL,
@@ -82,18 +85,19 @@ CREATE TABLE [dbo].[Товары] (
 GO
 
 -- Документы (расход — код типа операции 2) и их строки
+IF OBJECT_ID(N'[dbo].[Документы]') IS NULL
 CREATE TABLE [dbo].[Документы] (
 	[Код документа] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Номер документа] nvarchar(50) NULL,
-	[Дата] datetime NOT NULL DEFAULT (GETDATE()),
+	[Дата] datetime NULL DEFAULT (GETDATE()),
 	[Код типа операции] int NOT NULL DEFAULT (2),
 	[Код договора] int NOT NULL DEFAULT (0),
-	[Код партнера] int NOT NULL DEFAULT (0),
+	[Код партнера] int NULL DEFAULT (0),
 	[Код физического лица] int NOT NULL DEFAULT (0),
-	[Код статуса] int NOT NULL DEFAULT (0),
+	[Код статуса] int NULL DEFAULT (0),
 	[Код формы оплаты] int NOT NULL DEFAULT (0),
 	[Сумма] decimal(18,2) NOT NULL DEFAULT (0),
-	[Примечание к документу] nvarchar(255) NULL,
+	[Примечание к документу] nvarchar(512) NULL,
 	[Удален] bit NOT NULL DEFAULT (0),
 	[GUID] nvarchar(36) NULL
 )

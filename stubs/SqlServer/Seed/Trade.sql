@@ -4,40 +4,85 @@
 -- Код типа операции: 1 — приход, 2 — расход (и заказ покупателя), 3 — перемещение, 4 — возврат поставщику.
 -- Остатки и долги не хранятся: их считают по проведённым документам; загруженный заказ не проведён.
 
-ALTER TABLE [dbo].[Фирмы] ADD [ИНН фирмы] nvarchar(12) NOT NULL DEFAULT (''), [Адрес] nvarchar(255) NOT NULL DEFAULT ('')
+-- Колонки и таблицы, общие с другими заданиями, добавляются, если их нет.
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Фирмы' AND COLUMN_NAME = N'ИНН фирмы')
+	ALTER TABLE [dbo].[Фирмы] ADD [ИНН фирмы] nvarchar(12) NOT NULL DEFAULT ('')
 GO
-
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Фирмы' AND COLUMN_NAME = N'Адрес')
+	ALTER TABLE [dbo].[Фирмы] ADD [Адрес] nvarchar(255) NOT NULL DEFAULT ('')
+GO
 -- Торговая точка платит через плательщика ([Код плательщика]; NULL — сама)
-ALTER TABLE [dbo].[Партнеры] ADD [Код плательщика] int NULL
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Партнеры' AND COLUMN_NAME = N'Код плательщика')
+	ALTER TABLE [dbo].[Партнеры] ADD [Код плательщика] int NULL
 GO
-
 -- Код, под которым контрагент по договору знает нашу фирму (договор с LordaDor)
-ALTER TABLE [dbo].[Договора] ADD [Партнерский код нашей фирмы] nvarchar(50) NOT NULL DEFAULT ('')
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Договора' AND COLUMN_NAME = N'Партнерский код нашей фирмы')
+	ALTER TABLE [dbo].[Договора] ADD [Партнерский код нашей фирмы] nvarchar(50) NOT NULL DEFAULT ('')
 GO
-
 -- Код агента во внешних системах
-ALTER TABLE [dbo].[Торговые агенты] ADD [Строковый код] nvarchar(32) NOT NULL DEFAULT ('')
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Торговые агенты' AND COLUMN_NAME = N'Строковый код')
+	ALTER TABLE [dbo].[Торговые агенты] ADD [Строковый код] nvarchar(32) NOT NULL DEFAULT ('')
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Товары' AND COLUMN_NAME = N'Артикул')
+	ALTER TABLE [dbo].[Товары] ADD [Артикул] nvarchar(32) NOT NULL DEFAULT ('')
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Товары' AND COLUMN_NAME = N'Штрихкод')
+	ALTER TABLE [dbo].[Товары] ADD [Штрихкод] nvarchar(32) NOT NULL DEFAULT ('')
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Товары' AND COLUMN_NAME = N'Код единицы')
+	ALTER TABLE [dbo].[Товары] ADD [Код единицы] int NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Товары' AND COLUMN_NAME = N'Ставка НДС')
+	ALTER TABLE [dbo].[Товары] ADD [Ставка НДС] decimal(5,2) NOT NULL DEFAULT (20)
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Код склада')
+	ALTER TABLE [dbo].[Документы] ADD [Код склада] int NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Код склада получателя')
+	ALTER TABLE [dbo].[Документы] ADD [Код склада получателя] int NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Код валюты')
+	ALTER TABLE [dbo].[Документы] ADD [Код валюты] int NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'НДС включен')
+	ALTER TABLE [dbo].[Документы] ADD [НДС включен] bit NOT NULL DEFAULT (1)
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Проведен')
+	ALTER TABLE [dbo].[Документы] ADD [Проведен] bit NOT NULL DEFAULT (0)
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Дата доставки')
+	ALTER TABLE [dbo].[Документы] ADD [Дата доставки] datetime NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Код торгового агента')
+	ALTER TABLE [dbo].[Документы] ADD [Код торгового агента] int NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Код импортного документа')
+	ALTER TABLE [dbo].[Документы] ADD [Код импортного документа] nvarchar(32) NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Дата создания')
+	ALTER TABLE [dbo].[Документы] ADD [Дата создания] datetime NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Широта')
+	ALTER TABLE [dbo].[Документы] ADD [Широта] decimal(9,6) NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Документы' AND COLUMN_NAME = N'Долгота')
+	ALTER TABLE [dbo].[Документы] ADD [Долгота] decimal(9,6) NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Товарооборот' AND COLUMN_NAME = N'Код прайса')
+	ALTER TABLE [dbo].[Товарооборот] ADD [Код прайса] int NULL
+GO
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Товарооборот' AND COLUMN_NAME = N'Ставка НДС')
+	ALTER TABLE [dbo].[Товарооборот] ADD [Ставка НДС] decimal(5,2) NOT NULL DEFAULT (0)
 GO
 
-ALTER TABLE [dbo].[Товары] ADD [Артикул] nvarchar(32) NOT NULL DEFAULT (''), [Штрихкод] nvarchar(32) NOT NULL DEFAULT (''),
-	[Код единицы] int NULL, [Ставка НДС] decimal(5,2) NOT NULL DEFAULT (20)
-GO
-
-ALTER TABLE [dbo].[Документы] ADD [Код склада] int NOT NULL DEFAULT (0), [Код склада получателя] int NULL, [Код валюты] int NULL,
-	[НДС включен] bit NOT NULL DEFAULT (1), [Проведен] bit NOT NULL DEFAULT (0), [Дата доставки] datetime NULL,
-	[Код торгового агента] int NULL, [Код импортного документа] nvarchar(32) NULL, [Дата создания] datetime NULL,
-	[Широта] decimal(9,6) NULL, [Долгота] decimal(9,6) NULL
-GO
-
-ALTER TABLE [dbo].[Товарооборот] ADD [Код прайса] int NULL, [Ставка НДС] decimal(5,2) NOT NULL DEFAULT (0)
-GO
-
+IF OBJECT_ID(N'[dbo].[Склады]') IS NULL
 CREATE TABLE [dbo].[Склады] (
 	[Код склада] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Наименование склада] nvarchar(255) NOT NULL
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Валюты]') IS NULL
 CREATE TABLE [dbo].[Валюты] (
 	[Код валюты] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Наименование валюты] nvarchar(50) NOT NULL,
@@ -45,12 +90,14 @@ CREATE TABLE [dbo].[Валюты] (
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Единицы измерения]') IS NULL
 CREATE TABLE [dbo].[Единицы измерения] (
 	[Код единицы] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Наименование единицы] nvarchar(50) NOT NULL
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Прайсы]') IS NULL
 CREATE TABLE [dbo].[Прайсы] (
 	[Код прайса] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Наименование прайса] nvarchar(255) NOT NULL,
@@ -58,6 +105,7 @@ CREATE TABLE [dbo].[Прайсы] (
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Цены]') IS NULL
 CREATE TABLE [dbo].[Цены] (
 	[Код прайса] int NOT NULL,
 	[Код товара] int NOT NULL,
@@ -66,6 +114,7 @@ CREATE TABLE [dbo].[Цены] (
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Маршруты]') IS NULL
 CREATE TABLE [dbo].[Маршруты] (
 	[Код маршрута] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Наименование маршрута] nvarchar(255) NOT NULL,
@@ -73,6 +122,7 @@ CREATE TABLE [dbo].[Маршруты] (
 )
 GO
 
+IF OBJECT_ID(N'[dbo].[Точки маршрутов]') IS NULL
 CREATE TABLE [dbo].[Точки маршрутов] (
 	[Код маршрута] int NOT NULL,
 	[Код партнера] int NOT NULL
@@ -80,6 +130,7 @@ CREATE TABLE [dbo].[Точки маршрутов] (
 GO
 
 -- Оплаты покупателей; [Код документа] — оплаченный расход (NULL — аванс)
+IF OBJECT_ID(N'[dbo].[Платежи]') IS NULL
 CREATE TABLE [dbo].[Платежи] (
 	[Код платежа] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Номер платежа] nvarchar(50) NOT NULL DEFAULT (''),
