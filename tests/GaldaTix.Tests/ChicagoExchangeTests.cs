@@ -32,7 +32,7 @@ namespace GaldaTix.Tests
                 string orders = Path.Combine(SyncFolder(Import), "chicago");
                 Directory.CreateDirectory(orders);
                 File.WriteAllText(Path.Combine(orders, "documents_1.xml"), Orders);
-                Start();
+                Start("GaldaTix.ChicagoExchange.dll");
             }
 
             private string NewChicagoBase(string prefix, int[] exportSchedule)

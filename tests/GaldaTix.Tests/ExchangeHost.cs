@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
-using System.Diagnostics;
 using System.IO;
 using System.Threading;
 using GaldaTix.Utils.Db;
@@ -9,9 +8,9 @@ using GaldaTix.Utils.Db;
 namespace GaldaTix.Tests
 {
     /// <summary>
-    /// The service host as built (bin/MarketService), run as a child process in a copy of its folder, with Market
-    /// databases on the SQL Server stand-in that hold one small trade data set; the exchange services' tests set up
-    /// their bases and settings rows first, then start the host, which loads the services and their jobs.
+    /// Market databases on the SQL Server stand-in that hold one small trade data set, and the service host run by
+    /// <see cref="HostProcess"/>; the exchange services' tests set up their bases and settings rows first, then start
+    /// the host, which loads the service and its jobs.
     /// </summary>
     public class ExchangeHost : IDisposable
     {
@@ -54,7 +53,7 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
         public static readonly int[] NotToday = { (int)DateTime.Now.AddHours(12).TimeOfDay.TotalMinutes, 0, 0, 255, 0 };
 
         private readonly List<string> bases = new List<string>();
-        private Process process;
+        private HostProcess host;
 
         public ExchangeHost()
         {
@@ -124,34 +123,16 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
             return string.Join(", ", set);
         }
 
-        /// <summary>Starts the host from a copy of bin/MarketService, the folder the build puts it in.</summary>
-        public void Start()
+        /// <summary>Starts the host (HostProcess) with the service DLL under test.</summary>
+        public void Start(string serviceDll)
         {
-            string repo = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(repo, "GaldaTix.sln")))
-                repo = Path.GetDirectoryName(repo.TrimEnd(Path.DirectorySeparatorChar));
-            string hostFolder = Path.Combine(Folder, "MarketService");
-            Directory.CreateDirectory(hostFolder);
-            foreach (string file in Directory.GetFiles(Path.Combine(repo, "bin", "MarketService")))
-                File.Copy(file, Path.Combine(hostFolder, Path.GetFileName(file)));
-            var start = new ProcessStartInfo("mono", "GaldaTix.MarketService.exe") { WorkingDirectory = hostFolder, UseShellExecute = false };
-            start.EnvironmentVariables["MONO_IOMAP"] = "all";
-            process = Process.Start(start);
+            host = new HostProcess(serviceDll);
         }
 
-        /// <summary>A client of a service's IPC endpoint, once the host has started the service.</summary>
-        public T Connect<T>(Func<T> create)
+        /// <summary>A client of the service's IPC endpoint, once the host has started the service.</summary>
+        public T Connect<T>(Func<T> create) where T : class
         {
-            for (DateTime until = DateTime.Now.AddSeconds(60); ; Thread.Sleep(500))
-            {
-                try
-                {
-                    return create();
-                }
-                catch (Exception) when (DateTime.Now < until && !process.HasExited)
-                {
-                }
-            }
+            return host.Connect(create);
         }
 
         /// <summary>Waits until the query gives a value other than NULL (a job has written its result).</summary>
@@ -167,11 +148,8 @@ INSERT INTO [Платежи] ([Номер платежа], [Дата плате�
 
         public virtual void Dispose()
         {
-            if (process != null && !process.HasExited)
-            {
-                process.Kill();
-                process.WaitForExit(10000);
-            }
+            if (host != null)
+                host.Dispose();
             SqlConnection.ClearAllPools();
             using (var master = DbUtils.CreateServiceConnection("master"))
             {

@@ -13,7 +13,7 @@ namespace GaldaTix.Tests
     /// </summary>
     internal sealed class HostProcess : IDisposable
     {
-        private static readonly string[] ServiceDlls = { "GaldaTix.MarketBackup.dll", "GaldaTix.PdaExchange.dll", "GaldaTix.WebMagazinSync.dll" };
+        private static readonly string[] ServiceDlls = { "GaldaTix.ChicagoExchange.dll", "GaldaTix.LordaDor.dll", "GaldaTix.MarketBackup.dll", "GaldaTix.PdaExchange.dll", "GaldaTix.WebMagazinSync.dll" };
         private readonly string folder = Path.Combine(Path.GetTempPath(), "ServiceHost_" + Guid.NewGuid().ToString("N"));
         private readonly Process process;
 

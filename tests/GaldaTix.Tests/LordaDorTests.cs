@@ -50,7 +50,7 @@ namespace GaldaTix.Tests
                 Export = NewLordaDorBase("LordaDorExport", ExchangeHost.EveryMinute, url);
                 Rests = NewLordaDorBase("LordaDorRests", ExchangeHost.NotToday, url);
                 Import = NewLordaDorBase("LordaDorImport", ExchangeHost.NotToday, url);
-                Start();
+                Start("GaldaTix.LordaDor.dll");
             }
 
             public static string Address(string baseName)
@@ -64,7 +64,7 @@ namespace GaldaTix.Tests
                 var parameters = new List<SqlParameter>
                 {
                     new SqlParameter("@path", SyncFolder(name)), new SqlParameter("@to", Address(name)),
-                    new SqlParameter("@port", int.Parse(Environment.GetEnvironmentVariable("SMTP_PORT") ?? "2525")),
+                    new SqlParameter("@port", int.Parse(HostProcess.Env("SMTP_PORT", "25"))),
                     new SqlParameter("@password", CryptUtils.EncryptString("пароль").ToByteArray()), new SqlParameter("@url", url)
                 };
                 // The exchange's contract: our firm's with LordaDor, who knows the firm as S-1.
@@ -119,7 +119,7 @@ namespace GaldaTix.Tests
         // The message the SMTP server delivered to the base's address (a file in the Maildir), once it is there.
         private static string Mail(string baseName)
         {
-            string maildir = Path.Combine(Environment.GetEnvironmentVariable("GALDATIX_MAILDIR") ?? "", "new");
+            string maildir = Path.Combine(HostProcess.Env("GALDATIX_MAILDIR", ""), "new");
             for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(500))
             {
                 string mail = Directory.GetFiles(maildir).Select(File.ReadAllText).FirstOrDefault(m => m.Contains(Bases.Address(baseName)));
