@@ -792,6 +792,7 @@ namespace GaldaTix.Stubs.SqlServer
 			}
 			int rc = 0;
 			bool savedNoCount = noCount;
+			var temps = TempTables();
 			try {
 				foreach (var st in def.Body.Body) Exec(st, inner);
 			}
@@ -800,6 +801,8 @@ namespace GaldaTix.Stubs.SqlServer
 			}
 			finally {
 				noCount = savedNoCount;
+				// локальные временные таблицы (#), созданные процедурой, удаляются по её завершении
+				foreach (var t in TempTables().Where(x => x.StartsWith("#") && !x.StartsWith("##") && !temps.Contains(x))) Sqlite("DROP TABLE temp." + Quote(t));
 			}
 			foreach (var a in args) {
 				if (a.Output) a.Value = inner.Vars[a.Name].Value;
@@ -913,7 +916,7 @@ namespace GaldaTix.Stubs.SqlServer
 		/// <summary>Вызов RPC: процедура с параметрами, RETURNSTATUS, выходные параметры, DONEPROC.</summary>
 		void CallRpc(string proc, List<RpcArg> rpcArgs)
 		{
-			var args = rpcArgs.Select(a => new ProcArg { Name = a.Name.Length == 0 ? null : a.Name, Value = a.Value, Type = a.Type, Output = a.Output }).ToList();
+			var args = rpcArgs.Select(a => new ProcArg { Name = a.Name.Length == 0 ? null : a.Name, Value = a.Value, Type = a.Type, Output = a.Output, Default = a.Default }).ToList();
 			var sc = new Scope();
 			int rc;
 			try {
