@@ -37,6 +37,7 @@ Public Class MarketManagerTests
             System.Data.SqlClient.SqlConnection.ClearAllPools()
             Using connection = DbUtils.CreateServiceConnection("master")
                 connection.Open()
+                connection.ExecuteNonQuery("ALTER DATABASE [" & added & "] SET SINGLE_USER WITH ROLLBACK IMMEDIATE")
                 connection.ExecuteNonQuery("DROP DATABASE [" & added & "]")
             End Using
         End Try
