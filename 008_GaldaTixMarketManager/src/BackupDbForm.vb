@@ -146,7 +146,7 @@ Public Class BackupDbForm
         End If
     End Sub
 
-    Private Sub BackupEvent_PercentComplete(ByVal Message As String, ByVal Percent As Integer)
+    Private Sub BackupEvent_PercentComplete(ByVal Message As String, ByVal Percent As Integer) Handles BackupEvent.PercentComplete
         prbBak.Value = Percent
     End Sub
 

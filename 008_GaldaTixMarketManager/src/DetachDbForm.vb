@@ -76,8 +76,8 @@ Public Class DetachDbForm
     Private Sub disconnectUserToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles disconnectUserToolStripMenuItem.Click
         ' This relies on full-row, single-row selection, with the row under the cursor selected on
         ' menu opening.
-        Dim compName As String = CStr(connectionsDataGridView.SelectedCells(0).Value)
-        Dim userName As String = CStr(connectionsDataGridView.SelectedCells(1).Value)
+        Dim compName As String = CStr(connectionsDataGridView.SelectedRows(0).Cells(0).Value)
+        Dim userName As String = CStr(connectionsDataGridView.SelectedRows(0).Cells(1).Value)
         DisconnectDbUser(compName, userName, False)
     End Sub
 

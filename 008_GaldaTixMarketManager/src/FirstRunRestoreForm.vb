@@ -528,7 +528,14 @@ Public Class FirstRunRestoreForm
     Private Shared Function GetDiskSize(ByVal path As String) As ULong
         Dim freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes As ULong
 
-        GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
+        Try
+            GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
+        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            ' Вне Windows (Mono) функции kernel32 нет: размеры диска, на котором лежит путь, дает DriveInfo.
+            Dim drive As New DriveInfo(System.IO.Path.GetPathRoot(System.IO.Path.GetFullPath(path)))
+            totalNumberOfBytes = CULng(drive.TotalSize)
+            totalNumberOfFreeBytes = CULng(drive.TotalFreeSpace)
+        End Try
 
         ' Used space is total minus free.
         Return totalNumberOfBytes - totalNumberOfFreeBytes

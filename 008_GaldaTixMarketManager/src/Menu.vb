@@ -237,9 +237,9 @@ Public Class menu
         If (Me.trvMenu.SelectedNode.Name.IndexOf("BaseM") <> -1) Then
             Select Case e.ClickedItem.Text
                 Case "Сохранить"
-                    Me.OpenRightForm("Backup")
+                    Me.OpenRightForm("Backup", Me.trvMenu.SelectedNode, Nothing)
                 Case "Отключить"
-                    Me.OpenRightForm("Detach")
+                    Me.OpenRightForm("Detach", Me.trvMenu.SelectedNode, Nothing)
                 Case "Свойства"
                     Me.OpenRightForm("BaseInfo")
                 Case Else

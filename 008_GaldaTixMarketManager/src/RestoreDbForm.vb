@@ -44,7 +44,7 @@ Public Class RestoreDbForm
             End If
         Finally
             ' Runs even after the early Return, so the COM object is always released.
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(testSrv)
+            If System.Runtime.InteropServices.Marshal.IsComObject(testSrv) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(testSrv)
         End Try
 
         If Me.baseNameComboBox.Items.Contains(Me.baseNameComboBox.Text) Then

@@ -2,6 +2,7 @@
 // RESTORE DATABASE/LOG ... FROM DISK (WITH MOVE, REPLACE, RECOVERY/NORECOVERY), RESTORE HEADERONLY и
 // FILELISTONLY; ход выполнения (STATS) приходит событием PercentComplete.
 using System.Collections.Generic;
+using System.Data;
 using System.Data.SqlClient;
 using System.Runtime.InteropServices;
 
@@ -139,7 +140,13 @@ namespace SQLDMO
 
         public QueryResults ReadBackupHeader(SQLServer ServerObject)
         {
-            return Read(ServerObject, "RESTORE HEADERONLY FROM ");
+            // Колонки LSN SQL-DMO называет как SQL Server 2000 (FirstLsn, LastLsn, CheckpointLsn,
+            // DatabaseBackupLsn), а сервер с 2005 года - FirstLSN...: имена приводятся к SQL-DMO.
+            var results = (QueryResultsClass)Read(ServerObject, "RESTORE HEADERONLY FROM ");
+            foreach (DataColumn column in results.Table.Columns)
+                if (column.ColumnName.EndsWith("LSN"))
+                    column.ColumnName = column.ColumnName.Substring(0, column.ColumnName.Length - 2) + "sn";
+            return results;
         }
 
         public QueryResults ReadFileList(SQLServer ServerObject)

@@ -35,6 +35,11 @@ namespace SQLDMO
             this.table = table;
         }
 
+        internal DataTable Table
+        {
+            get { return table; }
+        }
+
         public int Rows
         {
             get { return table.Rows.Count; }

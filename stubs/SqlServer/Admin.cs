@@ -79,7 +79,7 @@ namespace GaldaTix.Stubs.SqlServer
 			File.Move(tmp, target);
 		}
 
-		static string PathArg(object v)
+		internal static string PathArg(object v)
 		{
 			string p = (Values.ToText(v) ?? "").Replace('\\', '/');
 			return Path.GetFullPath(Path.IsPathRooted(p) ? p : Path.Combine(Server.Catalog.DataDir, "Backup", p));
@@ -795,7 +795,7 @@ namespace GaldaTix.Stubs.SqlServer
 						return 0;
 					}
 				default:
-					return null;
+					return Trace.Proc(proc.ToLowerInvariant(), args, (pos, name) => A(args, pos, name), PathArg);
 			}
 		}
 

@@ -156,6 +156,7 @@ namespace GaldaTix.Stubs.SqlServer
 			set["BackupType"] = log ? "2" : "1";
 			set["DatabaseName"] = db.Name;
 			set["UserName"] = s.Login;
+			set["Owner"] = db.Owner;
 			set["ServerName"] = Server.Name;
 			set["MachineName"] = Server.Name;
 			set["FirstLSN"] = first.ToString(CultureInfo.InvariantCulture);
@@ -261,13 +262,15 @@ namespace GaldaTix.Stubs.SqlServer
 				WriteImage(dataFile, set.Data);
 				File.WriteAllBytes(logFile, new byte[0]);
 				if (db == null) {
-					db = Server.Catalog.Add(name, dataFile, logFile, s.Login, set["RecoveryModel"] ?? "FULL");
+					// владелец (пользователь dbo внутри базы) приходит из копии
+					db = Server.Catalog.Add(name, dataFile, logFile, set["Owner"] ?? s.Login, set["RecoveryModel"] ?? "FULL");
 				}
 				else {
 					if (db.DataFile != dataFile && File.Exists(db.DataFile)) File.Delete(db.DataFile);
 					db.DataFile = dataFile;
 					db.LogFile = logFile;
 					db.Recovery = set["RecoveryModel"] ?? db.Recovery;
+					db.Owner = set["Owner"] ?? db.Owner;
 				}
 				db.Lsn = set.Long("LastLSN");
 				db.ChainLsn = db.Lsn;

@@ -16,7 +16,7 @@ namespace GaldaTix.Stubs.SqlServer
 		public string Name, DataFile, LogFile, Owner, Recovery = "FULL", State = "ONLINE";
 		public int Id;
 		public DateTime Created;
-		public long Lsn = 1000;        // текущая точка журнала (растёт с каждой резервной копией)
+		public long Lsn = 10000000000001000;  // текущая точка журнала (растёт с каждой копией; номера одной длины, как у SQL Server)
 		public long? ChainLsn;         // начало следующей копии журнала; null — полной копии ещё нет
 		public bool IsSystem { get { return Id <= 4; } }
 	}

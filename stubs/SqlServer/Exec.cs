@@ -240,6 +240,11 @@ namespace GaldaTix.Stubs.SqlServer
 					Use(t[1].Value, false);
 					break;
 				case "WAITFOR":
+					// WAITFOR DELAY 'чч:мм:сс[.мс]' — пауза; сеанс, снятый KILL, прерывается
+					if (t.Count > 2 && t[1].Is("DELAY")) {
+						var delay = TimeSpan.Parse(Values.ToText(Eval(t.GetRange(2, t.Count - 2), sc)), CultureInfo.InvariantCulture);
+						if (killed.Wait(delay)) throw new SqlError(6106, 16, "The session was killed.");
+					}
 					break;
 				case "GOTO":
 					throw new SqlError(102, 15, "Incorrect syntax near 'GOTO'.");

@@ -28,6 +28,7 @@ namespace GaldaTix.Stubs.SqlServer
 		int tranCount;
 		long tranId;
 		bool internalOnly;
+		string traceText, traceObject;
 
 		/// <summary>Сеанс без сети: для затравки и служебных сценариев.</summary>
 		public Session(string login, string database)
@@ -58,11 +59,12 @@ namespace GaldaTix.Stubs.SqlServer
 			ended.Set();
 		}
 
-		readonly System.Threading.ManualResetEventSlim ended = new System.Threading.ManualResetEventSlim();
+		readonly System.Threading.ManualResetEventSlim ended = new System.Threading.ManualResetEventSlim(), killed = new System.Threading.ManualResetEventSlim();
 
 		/// <summary>Закрывает соединение сеанса (KILL) и ждёт, пока сеанс откатит работу и завершится.</summary>
 		public void Kill()
 		{
+			killed.Set();
 			try { client.Close(); } catch { }
 			ended.Wait(TimeSpan.FromSeconds(10));
 		}
@@ -80,6 +82,7 @@ namespace GaldaTix.Stubs.SqlServer
 					if (reset) ResetConnection();
 					LastBatch = DateTime.Now;
 					Status = "runnable";
+					long cpu = Trace.ThreadCpu();
 					try {
 						switch (type) {
 							case PacketType.SqlBatch: Batch(msg); break;
@@ -98,6 +101,7 @@ namespace GaldaTix.Stubs.SqlServer
 						Message(new SqlError(50000, 16, e.Message));
 						w.Done(TokenType.Done, 0x02, 0, 0);
 					}
+					if (type == PacketType.SqlBatch || type == PacketType.Rpc) Trace.Completed(this, type == PacketType.Rpc, traceText, traceObject, LastBatch, Trace.ThreadCpu() - cpu);
 					Status = "sleeping";
 					Command = "AWAITING COMMAND";
 					Send();
@@ -273,6 +277,8 @@ namespace GaldaTix.Stubs.SqlServer
 			var r = new TdsReader(msg);
 			r.SkipAllHeaders();
 			string sql = Encoding.Unicode.GetString(msg, r.Pos, msg.Length - r.Pos);
+			traceText = sql;
+			traceObject = null;
 			RunBatch(sql, new Scope(), false);
 			w.Done(TokenType.Done, 0, 0, 0);
 		}
@@ -292,6 +298,8 @@ namespace GaldaTix.Stubs.SqlServer
 					proc = r.Ucs2(nameLen);
 				}
 				r.UShort();
+				traceText = "exec " + proc;
+				traceObject = proc;
 				var args = new List<RpcArg>();
 				while (!r.Eof && r.Data[r.Pos] != 0x80 && r.Data[r.Pos] != 0xFF) {
 					var a = new RpcArg { Name = r.BVarchar() };
@@ -303,6 +311,10 @@ namespace GaldaTix.Stubs.SqlServer
 					a.Value = TdsParams.ReadTyped(r, out type);
 					a.Type = type;
 					args.Add(a);
+				}
+				if (proc == "sp_executesql" && args.Count > 0) {
+					traceText = Convert.ToString(args[0].Value);
+					traceObject = null;
 				}
 				CallRpc(proc, args);
 				if (!r.Eof) r.Pos++;

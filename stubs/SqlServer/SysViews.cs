@@ -56,6 +56,14 @@ namespace GaldaTix.Stubs.SqlServer
 			return table;
 		}
 
+		/// <summary>fn_trace_gettable: события файла трассировки во временной таблице сеанса.</summary>
+		public string TraceTable(string file)
+		{
+			s.Sqlite("DROP TABLE IF EXISTS temp.\"sys$fn_trace_gettable\"");
+			s.CreateTable("sys$fn_trace_gettable", Trace.Table(file), true);
+			return "sys$fn_trace_gettable";
+		}
+
 		static ResultSet Make(params object[] cols)
 		{
 			var rs = new ResultSet();

@@ -750,6 +750,20 @@ namespace GaldaTix.Stubs.SqlServer
 					return Literal(scope.Caught == null ? (object)null : scope.CaughtLine);
 				case "ERROR_PROCEDURE":
 					return Literal(scope.Caught == null ? null : scope.Proc);
+				case "FILEPROPERTY": {
+						// занятое место в файлах текущей базы, страницы по 8 Кб: данные — страницы SQLite без свободных, журнал пуст
+						var info = Admin.Info(s.Connection);
+						long used;
+						using (var cmd = new Mono.Data.Sqlite.SqliteCommand("SELECT (SELECT page_count FROM pragma_page_count) - (SELECT freelist_count FROM pragma_freelist_count), (SELECT page_size FROM pragma_page_size)", s.Connection))
+						using (var r = cmd.ExecuteReader()) {
+							r.Read();
+							used = (r.GetInt64(0) * r.GetInt64(1) + 8191) / 8192;
+						}
+						return "(CASE WHEN upper(" + A(1) + ") = 'SPACEUSED' THEN (CASE " + A(0) + " WHEN " + Literal(info.ContainsKey("data_name") ? info["data_name"] : s.Database) +
+							" THEN " + used + " WHEN " + Literal(info.ContainsKey("log_name") ? info["log_name"] : s.Database + "_log") + " THEN 0 END) END)";
+					}
+				case "FN_TRACE_GETTABLE":
+					return Quote(s.Views.TraceTable(Admin.PathArg(s.Eval(raw[0], scope))));
 				case "COUNT_BIG":
 					return "count(" + A(0) + ")";
 				default:

@@ -1,0 +1,288 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports GaldaTix.MarketManager
+Imports GaldaTix.Utils.Db
+Imports Xunit
+
+' Формы Менеджера живут в потоке теста: тесты сборки идут по одному.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Задания Менеджера над базами на замене SQL Server (stubs/SqlServer): каждое запускается из окна Менеджера, как
+''' его запускает пользователь, на своей базе; результат проверяется на сервере и в файлах.
+''' </summary>
+<Trait("Category", "SqlServer")>
+Public Class ManagerDatabaseJobsTests
+    Implements IDisposable
+
+    Private Const NP As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ManagerJobs_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly bases As New List(Of String)
+    Private ReadOnly answers As New UserAnswers
+    Private manager As GaldaTix.MarketManager.menu
+
+    Public Sub New()
+        Directory.CreateDirectory(folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If manager IsNot Nothing Then
+            manager.Dispose()
+            GV.Done()
+        End If
+        answers.Dispose()
+        SqlConnection.ClearAllPools()
+        For Each base As String In bases
+            Run("master", "IF DB_ID(@base) IS NOT NULL BEGIN EXEC (N'ALTER DATABASE [' + @base + N'] SET SINGLE_USER WITH ROLLBACK IMMEDIATE') EXEC (N'DROP DATABASE [' + @base + N']') END", New SqlParameter("@base", base))
+        Next
+        Directory.Delete(folder, True)
+    End Sub
+
+#Region "Помощники"
+
+    ''' <summary>Новая база из затравки Маркет (удаляется после теста).</summary>
+    Private Function NewBase(ByVal prefix As String) As String
+        Dim base As String = prefix & "_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        bases.Add(base)
+        Run("master", "CREATE DATABASE [" & base & "]")
+        Return base
+    End Function
+
+    Private Shared Function Run(ByVal base As String, ByVal sql As String, ByVal ParamArray parameters() As SqlParameter) As Object
+        Using connection = DbUtils.CreateServiceConnection(base)
+            connection.Open()
+            Return connection.ExecuteScalar(sql, parameters)
+        End Using
+    End Function
+
+    ''' <summary>Главное окно, как его загружает App.Main и показывает второй запуск программы.</summary>
+    Private Function OpenManager() As GaldaTix.MarketManager.menu
+        Assert.True(GV.IsInitialized)
+        manager = New GaldaTix.MarketManager.menu
+        manager.Show()
+        manager.StartupNextInstanceHandler(Nothing, Nothing)
+        Return manager
+    End Function
+
+    Private Function Tree() As TreeView
+        Return Control(Of TreeView)(manager, "trvMenu")
+    End Function
+
+    Private Function BaseNode(ByVal base As String) As TreeNode
+        Return Tree().Nodes("Server").Nodes("Bases").Nodes.Cast(Of TreeNode)().Single(Function(n) CStr(n.Tag) = base)
+    End Function
+
+    Private Shared Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
+        GetType(Control).GetMethod(method, NP).Invoke(target, New Object() {e})
+    End Sub
+
+    ''' <summary>Щелчок мышью по узлу дерева; открытая справа панель.</summary>
+    Private Function ClickNode(ByVal node As TreeNode) As Form
+        node.EnsureVisible()
+        Dim center As New Drawing.Point(node.Bounds.Left + 5, node.Bounds.Top + node.Bounds.Height \ 2)
+        Raise(Tree(), "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, center.X, center.Y, 0))
+        Return manager.OwnedForms.LastOrDefault()
+    End Function
+
+    ''' <summary>Пункт контекстного меню узла (правая кнопка мыши на узле); открытая справа панель.</summary>
+    Private Function ContextItem(ByVal node As TreeNode, ByVal text As String) As Form
+        node.EnsureVisible()
+        Raise(Tree(), "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, node.Bounds.Left + 5, node.Bounds.Top + 2, 0))
+        Tree().ContextMenuStrip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = text).PerformClick()
+        Return manager.OwnedForms.LastOrDefault()
+    End Function
+
+    Private Shared Function Control(Of T As Control)(ByVal form As Control, ByVal name As String) As T
+        Return CType(form.Controls.Find(name, True).Single(), T)
+    End Function
+
+    ''' <summary>Член формы, который не элемент управления (компонент, закрытый метод).</summary>
+    Private Shared Function Member(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
+        Dim m As MemberInfo = target.GetType().GetMember(name, NP).First()
+        If TypeOf m Is PropertyInfo Then Return CType(m, PropertyInfo).GetValue(target)
+        If TypeOf m Is FieldInfo Then Return CType(m, FieldInfo).GetValue(target)
+        Return CType(m, MethodInfo).Invoke(target, args)
+    End Function
+
+    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 60)
+        Dim until As Date = Date.Now.AddSeconds(seconds)
+        Do Until condition()
+            If Date.Now > until Then Throw New TimeoutException()
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+    End Sub
+
+#End Region
+
+    <Fact>
+    Public Sub PropertiesShowTheDatabaseWithItsFreeSpace()
+        Dim base As String = NewBase("Свойства")
+        OpenManager()
+        Dim node As TreeNode = BaseNode(base)
+        Assert.Equal({"Сохранить", "Отключить", "Выполнить скрипт", "Обмен с КПК", "Обмен с ""ST-Чикаго""", "Обмен с ""ВЕДК""", "Веб магазины", "Схемы обмена"},
+                     node.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
+
+        Dim info As String = Control(Of RichTextBox)(ClickNode(node), "infoRichTextBox").Text
+        Assert.Contains("База данных -- " & base, info)
+        Assert.Matches("Доступно Мб -- \d", info)
+    End Sub
+
+    <Fact>
+    Public Sub BackupFromContextMenuWritesRestorableFileAndCopiesIt()
+        Dim base As String = NewBase("Сохранение")
+        Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'до копии')")
+        OpenManager()
+        Dim bakFile As String = Path.Combine(folder, base & ".BAK")
+        Dim copyFolder As String = Directory.CreateDirectory(Path.Combine(folder, "съемный")).FullName
+        ' Съемного диска здесь нет: форма копирования запускает копирование своим же обработчиком в папку.
+        answers.OnForm = Sub(f)
+                             If TypeOf f Is SaveBackupForm Then CType(Member(f, "bwrCopy"), System.ComponentModel.BackgroundWorker).RunWorkerAsync(Path.Combine(copyFolder, Path.GetFileName(bakFile)))
+                         End Sub
+
+        Dim form As Form = ContextItem(BaseNode(base), "Сохранить")
+        Assert.IsType(Of BackupDbForm)(form)
+        Control(Of TextBox)(form, "txtBakFileName").Text = bakFile
+        Control(Of CheckBox)(form, "cbxSaveToRemovable").Checked = True
+        Control(Of Button)(form, "btnDone").PerformClick()
+
+        Assert.Equal(100, Control(Of ProgressBar)(form, "prbBak").Value)
+        Assert.Contains("Файл сохранен.", answers.Messages)
+        Assert.Equal(File.ReadAllBytes(bakFile), File.ReadAllBytes(Path.Combine(copyFolder, Path.GetFileName(bakFile))))
+        Dim restored As String = base & "_копия"
+        bases.Add(restored)
+        Run("master", "RESTORE DATABASE [" & restored & "] FROM DISK = @file WITH MOVE @data TO @dataFile, MOVE @log TO @logFile",
+            New SqlParameter("@file", bakFile), New SqlParameter("@data", base), New SqlParameter("@dataFile", Path.Combine(folder, "копия.mdf")),
+            New SqlParameter("@log", base & "_log"), New SqlParameter("@logFile", Path.Combine(folder, "копия_log.ldf")))
+        Assert.Equal("до копии", Run(restored, "SELECT [Имя пользователя] FROM [Пользователи]"))
+    End Sub
+
+    <Fact>
+    Public Sub DetachListsConnectionsDisconnectsThemAndDetaches()
+        Dim base As String = NewBase("Отключение")
+        OpenManager()
+        Dim connections As New List(Of SqlConnection)
+        For Each computer As String In {"PC1", "PC2", "PC3"}
+            Dim builder As New SqlConnectionStringBuilder(DbUtils.CreateServiceConnectionString(base)) With {.WorkstationID = computer, .Pooling = False}
+            connections.Add(New SqlConnection(builder.ConnectionString))
+            connections.Last().Open()
+        Next
+        ' PC3 работает с таблицами (открыта транзакция): его не отключают.
+        connections(2).ExecuteNonQuery("BEGIN TRANSACTION UPDATE [Пользователи] SET [Администратор] = 0")
+        Dim hosts As Func(Of Object) = Function() Run("master", "SELECT COUNT(*) FROM master.dbo.sysprocesses WHERE dbid = DB_ID(@base)", New SqlParameter("@base", base))
+
+        Dim form As Form = ContextItem(BaseNode(base), "Отключить")
+        Assert.IsType(Of DetachDbForm)(form)
+        Dim grid As DataGridView = Control(Of DataGridView)(form, "connectionsDataGridView")
+        Assert.Equal({"PC1", "PC2", "PC3"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).OrderBy(Function(x) x).ToArray())
+
+        grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "PC2").Selected = True
+        CType(Member(form, "disconnectUserToolStripMenuItem"), ToolStripItem).PerformClick()
+        Assert.Equal(2, hosts())
+        Assert.DoesNotContain("PC2", grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)))
+
+        Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
+        Assert.Equal({"PC3"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).ToArray())
+        Control(Of Button)(form, "detachDatabaseButton").PerformClick()
+        Assert.Contains("Остались активные подключения к базе", answers.Messages)
+
+        connections(2).ExecuteNonQuery("ROLLBACK TRANSACTION")
+        Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
+        Control(Of Button)(form, "detachDatabaseButton").PerformClick()
+        Assert.Contains("База успешно отключена", answers.Messages)
+        Assert.Equal(0, Run("master", "SELECT COUNT(*) FROM master.dbo.sysdatabases WHERE name = @base", New SqlParameter("@base", base)))
+        Assert.DoesNotContain(base, Tree().Nodes("Server").Nodes("Bases").Nodes.Cast(Of TreeNode)().Select(Function(n) CStr(n.Tag)))
+        connections.ForEach(Sub(c) c.Dispose())
+    End Sub
+
+    <Fact>
+    Public Sub ScriptRunsOnTheDatabaseAndIsLoadedAndSavedAsFile()
+        Dim base As String = NewBase("Скрипт")
+        OpenManager()
+        Dim scriptFile As String = Path.Combine(folder, "скрипт.sql")
+        File.WriteAllText(scriptFile, "CREATE TABLE [Проба] ([Имя] nvarchar(20))" & vbCrLf & "INSERT INTO [Проба] VALUES (N'Кириллица')" & vbCrLf & "SELECT [Имя] FROM [Проба]",
+                          Text.Encoding.GetEncoding(1251))
+
+        Dim form As Form = ClickNode(BaseNode(base).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Выполнить скрипт"))
+        Dim openDialog As OpenFileDialog = CType(Member(form, "OpenFileDialog1"), OpenFileDialog)
+        openDialog.FileName = scriptFile
+        GetType(FileDialog).GetMethod("OnFileOk", NP).Invoke(openDialog, New Object() {New System.ComponentModel.CancelEventArgs()})
+        Control(Of Button)(form, "execute").PerformClick()
+
+        Assert.Contains("Скрипт успешно выполнен", answers.Messages)
+        Assert.Equal({"Имя" & vbTab, "Кириллица" & vbTab}, Control(Of ListBox)(form, "queryResults").Items.Cast(Of String)().ToArray())
+        Assert.Equal(1, Run(base, "SELECT COUNT(*) FROM [Проба]"))
+        Dim saveDialog As SaveFileDialog = CType(Member(form, "SaveFileDialog1"), SaveFileDialog)
+        saveDialog.FileName = Path.Combine(folder, "сохранен.sql")
+        GetType(FileDialog).GetMethod("OnFileOk", NP).Invoke(saveDialog, New Object() {New System.ComponentModel.CancelEventArgs()})
+        Assert.Equal(File.ReadAllBytes(scriptFile), File.ReadAllBytes(saveDialog.FileName))
+    End Sub
+
+End Class
+
+''' <summary>
+''' Отвечает за пользователя на модальные окна сообщений Mono (и записывает их текст): "Нет" на вопросы с текстом из
+''' <see cref="No"/>, иначе "Да" или "ОК"; в файловых диалогах выбирает файлы из <see cref="Files"/>; о прочих новых
+''' формах сообщает <see cref="OnForm"/> (в потоке формы).
+''' </summary>
+Friend NotInheritable Class UserAnswers
+    Implements IDisposable
+
+    Private Const NP As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+    Public ReadOnly Messages As New List(Of String)
+    Public ReadOnly No As New List(Of String)
+    Public ReadOnly Files As New Queue(Of String)
+    Public OnForm As Action(Of Form)
+    Private ReadOnly seen As New HashSet(Of Form)
+    Private ReadOnly timer As Threading.Timer
+
+    Public Sub New()
+        timer = New Threading.Timer(AddressOf Look, Nothing, 200, 200)
+    End Sub
+
+    Private Sub Look(ByVal state As Object)
+        Dim forms As Form()
+        Try
+            forms = Application.OpenForms.Cast(Of Form)().ToArray()
+        Catch ex As InvalidOperationException
+            Return
+        End Try
+        For Each f As Form In forms
+            If Not f.IsHandleCreated OrElse Not f.Visible Then Continue For
+            SyncLock seen
+                If Not seen.Add(f) Then Continue For
+            End SyncLock
+            Dim kind As String = f.GetType().FullName
+            If kind.EndsWith("MessageBoxForm") Then
+                f.BeginInvoke(Sub() Answer(f))
+            ElseIf kind.EndsWith("CommonDialog+DialogForm") Then
+                f.BeginInvoke(Sub() ChooseFile(f))
+            ElseIf OnForm IsNot Nothing Then
+                f.BeginInvoke(Sub() OnForm(f))
+            End If
+        Next
+    End Sub
+
+    Private Sub Answer(ByVal box As Form)
+        Dim text As String = CStr(box.GetType().GetField("msgbox_text", NP).GetValue(box))
+        SyncLock Messages
+            Messages.Add(text)
+        End SyncLock
+        Dim buttons = CType(box.GetType().GetField("buttons", NP).GetValue(box), Button()).Where(Function(b) b IsNot Nothing).ToList()
+        Dim wanted As DialogResult = If(No.Any(Function(n) text.Contains(n)), DialogResult.No, DialogResult.Yes)
+        Dim button As Button = If(buttons.FirstOrDefault(Function(b) b.DialogResult = wanted), buttons.First(Function(b) b.DialogResult = DialogResult.OK))
+        button.PerformClick()
+    End Sub
+
+    Private Sub ChooseFile(ByVal dialogForm As Form)
+        Dim dialog As Object = dialogForm.GetType().GetField("owner", NP).GetValue(dialogForm)
+        CType(GetType(FileDialog).GetField("fileNameComboBox", NP).GetValue(dialog), ComboBox).Text = Files.Dequeue()
+        CType(GetType(FileDialog).GetField("openSaveButton", NP).GetValue(dialog), Button).PerformClick()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Dispose()
+    End Sub
+End Class
