@@ -32,6 +32,12 @@ Public Class EventEntryPropertiesForm
     End Property
 
     Private Sub EventEntryPropertiesForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
+        ' A close by the user (Alt+F4, or the window manager's close box where no WM_NCLBUTTONDOWN
+        ' comes, as under X11) also only hides the form, so the owner can show it again.
+        If e.CloseReason = CloseReason.UserClosing Then
+            e.Cancel = True
+            Me.Hide()
+        End If
     End Sub
 
     Private Sub upButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles upButton.Click

@@ -94,11 +94,17 @@ Public NotInheritable Class MarketBackupServiceController
 
   Public Overrides Function StartService(ByVal throwException As Boolean) As Boolean
     Try
-      ' Passing True to InitRemoting makes a failure to reach the freshly started host throw
-      ' instead of leaving the proxies empty.
+      ' A host that cannot be started throws here. It publishes its ServiceManager and loads the
+      ' backup service a moment after it reports Running, so the proxies are tried for up to 10
+      ' seconds. The last try passes True to InitRemoting, which makes a failure to reach the
+      ' host throw instead of leaving the proxies empty.
       If Not marketService.RunState Then
-        marketService.StartService()
-        InitRemoting(True)
+        marketService.StartService(True)
+        For attempt As Integer = 1 To 20
+          InitRemoting(attempt = 20)
+          If Not backupService Is Nothing Then Exit For
+          System.Threading.Thread.Sleep(500)
+        Next
       End If
       If Not RunState Then
         Dim result As Boolean

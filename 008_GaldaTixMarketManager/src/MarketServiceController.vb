@@ -1,5 +1,6 @@
 Imports System.ServiceProcess
 Imports GaldaTix.Configs
+Imports GaldaTix.MarketService.Remoting
 
 ''' <summary>
 ''' Wraps the Windows service control for the back-office service and supplies the running,
@@ -33,6 +34,17 @@ Public NotInheritable Class MarketServiceController : Inherits ServiceController
             service.Refresh()
 
             Return service.Status = ServiceControllerStatus.Running
+
+        Catch ex As NotImplementedException
+            ' Mono outside Windows has no service control manager: the host counts as running
+            ' when its ServiceManager answers over IPC (the probe the services panel makes).
+            Try
+                Dim manager = DirectCast(Activator.GetObject(GetType(IServiceManager), "ipc://GaldaTix.MarketServices/ServiceManager"), IServiceManager)
+                Dim [try] = manager.MaxFailureCount
+                Return True
+            Catch
+                Return False
+            End Try
 
         Catch
             If throwException Then

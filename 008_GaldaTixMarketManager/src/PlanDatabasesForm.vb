@@ -148,7 +148,7 @@ Public Class PlanDatabasesForm
             Catch ex As Exception
                 Forms.ErrorBox(Me, _
                                "Не удалось сообщить службе об изменениях." + vbCrLf + _
-                               "Попробуйте перезапустить службу 'Резервного копирования базы Маркета'.", ex.Message)
+                               "Попробуйте перезапустить службу 'Резервного копирования базы Маркета'.", ex)
 
             Finally
                 DoneRemoting()

@@ -175,7 +175,8 @@ Public Class PlanForm
         With referencePlan
 
             namePlanTextBox.Text = .Name
-            databaseNameComboBox.Text = .BaseName
+            ' A new plan has no database yet and keeps the "market" chosen by LoadDatabasesName.
+            If Not createNew Then databaseNameComboBox.Text = .BaseName
             directoryForBakTextBox.Text = .BackupPath
 
             planScheduleControl.Schedule = .Schedule

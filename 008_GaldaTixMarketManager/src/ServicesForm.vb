@@ -2,7 +2,7 @@ Imports GaldaTix.MarketService.Remoting
 Imports System.ComponentModel
 
 Public Class ServicesForm
-    Private ReadOnly GaldaTixServiceNameList As String() = New String() {"WebMagazinSync", "MarketBackup", "PdaExchange", "ChicagoExchange"}
+    Private ReadOnly GaldaTixServiceNameList As String() = New String() {"WebMagazinSync", "MarketBackup", "PdaExchange", "ChicagoExchange", "LordaDor", "MarketExchange"}
     Private serviceManager As IServiceManager
     Dim eventList As List(Of EventEntryProxy)
     Dim bindingEventsList As BindingList(Of EventEntryProxy)
@@ -17,13 +17,26 @@ Public Class ServicesForm
         With eventsDataGridView
             .DataSource = bindingEventsList
             .DataMember = Nothing
-            ' These names must match generated columns from EventEntryProxy properties. Columns
-            ' returns Nothing for a missing name, and the next access then throws. Mono names the
-            ' generated columns by DisplayName, so they are named by property here.
-            For Each column As DataGridViewColumn In .Columns : column.Name = column.DataPropertyName : Next
-            .Columns("ImageType").HeaderText = String.Empty
-            .Columns("ImageType").Width = 32
-            .Columns("EventMessage").AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
+        End With
+    End Sub
+
+    ''' <summary>
+    ''' Mono generates the columns again when the events tab shows the grid, with the settings
+    ''' lost, so they are set after each binding.
+    ''' </summary>
+    Private Sub eventsDataGridView_DataBindingComplete(ByVal sender As Object, ByVal e As DataGridViewBindingCompleteEventArgs) Handles eventsDataGridView.DataBindingComplete
+        With eventsDataGridView
+            ' The generated columns are found by their EventEntryProxy property: Mono names them
+            ' by DisplayName.
+            For Each column As DataGridViewColumn In .Columns
+                Select Case column.DataPropertyName
+                    Case "ImageType"
+                        column.HeaderText = String.Empty
+                        column.Width = 32
+                    Case "EventMessage"
+                        column.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
+                End Select
+            Next
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells
         End With
     End Sub
