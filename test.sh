@@ -11,4 +11,5 @@ unset NTLM_USER_FILE
 trap 'stubs/SqlServer/start.sh stop; ./hosts.sh stop; rm -rf "$SQLSERVER_DATA" "$GALDATIX_HOSTS_DATA"' EXIT
 . stubs/SqlServer/start.sh
 . ./hosts.sh
-xvfb-run -a dotnet test GaldaTix.sln --no-build "$@"
+# -m:1: проекты тестов по очереди (хосты служб в них занимают одни и те же порты IPC)
+xvfb-run -a dotnet test GaldaTix.sln --no-build -m:1 "$@"

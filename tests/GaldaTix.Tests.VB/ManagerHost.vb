@@ -1,0 +1,135 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports GaldaTix.MarketService.Remoting
+Imports Xunit
+
+' Формы и IPC менеджера общие на процесс (GV, один хост на порт): тесты сборки идут по одному.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Хост служб (bin/MarketService) дочерним процессом во временной копии своей папки с DLL служб MarketBackup и
+''' LordaDor; журнал событий Mono у хоста и теста общий, файлами во временной папке (MONO_EVENTLOG_TYPE).
+''' </summary>
+Public NotInheritable Class ManagerHost
+    Implements IDisposable
+
+    Private Shared ReadOnly OtherServices As String() = {"GaldaTix.ChicagoExchange.dll", "GaldaTix.MarketExchange.dll", "GaldaTix.PdaExchange.dll", "GaldaTix.WebMagazinSync.dll"}
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ManagerHost_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly process As Process
+
+    Public Sub New()
+        Dim source As String = Path.GetDirectoryName(GetType(ManagerHost).Assembly.Location)
+        Do Until File.Exists(Path.Combine(source, "bin", "MarketService", "GaldaTix.MarketService.exe"))
+            source = Path.GetDirectoryName(source.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Directory.CreateDirectory(folder)
+        For Each file As String In Directory.GetFiles(Path.Combine(source, "bin", "MarketService"))
+            If Not OtherServices.Contains(Path.GetFileName(file)) Then IO.File.Copy(file, Path.Combine(folder, Path.GetFileName(file)))
+        Next
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(folder, "eventlog"))
+        Dim start As New ProcessStartInfo("mono", "GaldaTix.MarketService.exe") With {.WorkingDirectory = folder, .UseShellExecute = False}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        process = Diagnostics.Process.Start(start)
+        For Each name As String In {"MarketBackup", "LordaDor"}
+            Assert.True(Wait(Function() Running(Service(name)), 60), "Хост не запустил службу " & name)
+        Next
+    End Sub
+
+    ''' <summary>Служба хоста по имени, через его ServiceManager; Nothing, пока хост не отвечает.</summary>
+    Public Function Service(ByVal name As String) As IService
+        Try
+            Dim manager = DirectCast(Activator.GetObject(GetType(IServiceManager), "ipc://GaldaTix.MarketServices/ServiceManager"), IServiceManager)
+            For Each s As IService In manager.GetServices(False)
+                Dim serviceName As String = Nothing
+                s.GetName(serviceName)
+                If serviceName = name Then Return s
+            Next
+        Catch ex As Exception When Not process.HasExited
+        End Try
+        Return Nothing
+    End Function
+
+    Public Shared Function Running(ByVal service As IService) As Boolean
+        Dim result As Boolean
+        Return service IsNot Nothing AndAlso service.GetRunning(result).IsSuccess AndAlso result
+    End Function
+
+    ''' <summary>Крутит очередь сообщений форм, пока условие не выполнится (не дольше seconds).</summary>
+    Public Shared Function Wait(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim until As DateTime = DateTime.Now.AddSeconds(seconds)
+        Do Until condition()
+            If DateTime.Now > until Then Return False
+            Application.DoEvents()
+            Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not process.HasExited Then process.Kill()
+        process.WaitForExit(10000)
+        Directory.Delete(folder, True)
+    End Sub
+
+End Class
+
+''' <summary>
+''' Отвечает на модальные окна, которые открывает проверяемый код: каждое новое модальное окно получает
+''' следующее действие по порядку (таймер форм идет и в модальном цикле); окно сверх ожидаемых закрывается.
+''' </summary>
+Public NotInheritable Class ModalAnswers
+    Implements IDisposable
+
+    Private ReadOnly answers As Queue(Of Action(Of Form))
+    Private ReadOnly handled As New List(Of Form), seen As New Dictionary(Of Form, DateTime)
+    Private WithEvents timer As New System.Windows.Forms.Timer With {.Interval = 100}
+    ''' <summary>Тексты показанных окон (сообщений), по порядку.</summary>
+    Public ReadOnly Shown As New List(Of String)
+
+    Public Sub New(ByVal ParamArray actions As Action(Of Form)())
+        answers = New Queue(Of Action(Of Form))(actions)
+        timer.Start()
+    End Sub
+
+    Public Shared ReadOnly Yes As Action(Of Form) = Sub(f) f.DialogResult = DialogResult.Yes
+
+    ''' <summary>Диалог файла: имя файла и кнопка "Открыть"/"Сохранить".</summary>
+    Public Shared Function FileName(ByVal path As String) As Action(Of Form)
+        Return Sub(f)
+                   f.Controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+                   CType(f.AcceptButton, Button).PerformClick()
+               End Sub
+    End Function
+
+    ''' <summary>Все ожидаемые окна были и лишних не было.</summary>
+    Public Sub AssertAllAnswered()
+        Assert.True(answers.Count = 0 AndAlso Not Shown.Contains(Nothing), String.Join(" | ", Shown))
+    End Sub
+
+    Private Sub timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timer.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+            ' Окну отвечают через полсекунды: Mono показывает его, прокачивая сообщения, еще до модального цикла.
+            If f.Modal AndAlso f.Visible AndAlso Not handled.Contains(f) AndAlso seen.ContainsKey(f) AndAlso DateTime.Now > seen(f).AddMilliseconds(500) Then
+                handled.Add(f)
+                Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                Shown.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
+                If answers.Count = 0 Then
+                    Shown.Add(Nothing)
+                    f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
+                Else
+                    Dim answer = answers.Dequeue()
+                    f.BeginInvoke(New MethodInvoker(Sub() answer(f)))
+                End If
+            ElseIf f.Modal AndAlso f.Visible AndAlso Not seen.ContainsKey(f) Then
+                seen.Add(f, DateTime.Now)
+            End If
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Dispose()
+    End Sub
+
+End Class
