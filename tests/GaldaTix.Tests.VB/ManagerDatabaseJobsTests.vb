@@ -7,7 +7,6 @@ Imports GaldaTix.Utils.Db
 Imports Xunit
 
 ' Формы Менеджера живут в потоке теста: тесты сборки идут по одному.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Задания Менеджера над базами на замене SQL Server (stubs/SqlServer): каждое запускается из окна Менеджера, как
