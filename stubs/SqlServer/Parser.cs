@@ -208,6 +208,7 @@ namespace GaldaTix.Stubs.SqlServer
 					if (x.IsOp(";")) break;
 					if (x.Kind == Tk.Word && Starters.Contains(x.Value) && !Continues(kind, x, ref sourceSeen, ref setSeen, ref toSeen)) break;
 					if (x.Is("TO") || x.Is("FROM")) toSeen = true;
+					if (x.Is("VALUES")) sourceSeen = true;   // INSERT ... VALUES (...): SELECT после него — новый оператор
 				}
 				if (x.IsOp("(")) depth++;
 				else if (x.IsOp(")")) depth--;

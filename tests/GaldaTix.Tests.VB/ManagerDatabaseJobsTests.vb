@@ -6,8 +6,6 @@ Imports GaldaTix.MarketManager
 Imports GaldaTix.Utils.Db
 Imports Xunit
 
-' Формы Менеджера живут в потоке теста: тесты сборки идут по одному.
-
 ''' <summary>
 ''' Задания Менеджера над базами на замене SQL Server (stubs/SqlServer): каждое запускается из окна Менеджера, как
 ''' его запускает пользователь, на своей базе; результат проверяется на сервере и в файлах.
@@ -19,7 +17,6 @@ Public Class ManagerDatabaseJobsTests
     Private Const NP As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ManagerJobs_" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Private ReadOnly bases As New List(Of String)
-    Private ReadOnly answers As New UserAnswers
     Private manager As GaldaTix.MarketManager.menu
 
     Public Sub New()
@@ -27,11 +24,7 @@ Public Class ManagerDatabaseJobsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If manager IsNot Nothing Then
-            manager.Dispose()
-            GV.Done()
-        End If
-        answers.Dispose()
+        If manager IsNot Nothing Then manager.Dispose()
         SqlConnection.ClearAllPools()
         For Each base As String In bases
             Run("master", "IF DB_ID(@base) IS NOT NULL BEGIN EXEC (N'ALTER DATABASE [' + @base + N'] SET SINGLE_USER WITH ROLLBACK IMMEDIATE') EXEC (N'DROP DATABASE [' + @base + N']') END", New SqlParameter("@base", base))
@@ -88,8 +81,12 @@ Public Class ManagerDatabaseJobsTests
     ''' <summary>Пункт контекстного меню узла (правая кнопка мыши на узле); открытая справа панель.</summary>
     Private Function ContextItem(ByVal node As TreeNode, ByVal text As String) As Form
         node.EnsureVisible()
-        Raise(Tree(), "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, node.Bounds.Left + 5, node.Bounds.Top + 2, 0))
-        Tree().ContextMenuStrip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = text).PerformClick()
+        Dim point As New Drawing.Point(node.Bounds.Left + 5, node.Bounds.Top + 2)
+        Raise(Tree(), "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, point.X, point.Y, 0))
+        Dim strip As ContextMenuStrip = Tree().ContextMenuStrip
+        strip.Show(Tree(), point)
+        Dim item As ToolStripItem = strip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = text)
+        GetType(ToolStrip).GetMethod("OnItemClicked", NP).Invoke(strip, New Object() {New ToolStripItemClickedEventArgs(item)})
         Return manager.OwnedForms.LastOrDefault()
     End Function
 
@@ -135,21 +132,23 @@ Public Class ManagerDatabaseJobsTests
         Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'до копии')")
         OpenManager()
         Dim bakFile As String = Path.Combine(folder, base & ".BAK")
-        Dim copyFolder As String = Directory.CreateDirectory(Path.Combine(folder, "съемный")).FullName
-        ' Съемного диска здесь нет: форма копирования запускает копирование своим же обработчиком в папку.
-        answers.OnForm = Sub(f)
-                             If TypeOf f Is SaveBackupForm Then CType(Member(f, "bwrCopy"), System.ComponentModel.BackgroundWorker).RunWorkerAsync(Path.Combine(copyFolder, Path.GetFileName(bakFile)))
-                         End Sub
+        Dim copyFile As String = Path.Combine(Directory.CreateDirectory(Path.Combine(folder, "съемный")).FullName, base & ".BAK")
 
         Dim form As Form = ContextItem(BaseNode(base), "Сохранить")
         Assert.IsType(Of BackupDbForm)(form)
+        Dim progress As ProgressBar = Control(Of ProgressBar)(form, "prbBak")
         Control(Of TextBox)(form, "txtBakFileName").Text = bakFile
         Control(Of CheckBox)(form, "cbxSaveToRemovable").Checked = True
-        Control(Of Button)(form, "btnDone").PerformClick()
+        ' Съемного диска здесь нет: форма копирования копирует своим же обработчиком в папку.
+        Using answers As New ModalAnswers(Sub(f) CType(Member(f, "bwrCopy"), System.ComponentModel.BackgroundWorker).RunWorkerAsync(copyFile),
+                                          ModalAnswers.Yes)
+            Control(Of Button)(form, "btnDone").PerformClick()
+            answers.AssertAllAnswered()
+            Assert.Equal({"Сохранение базы на съемный носитель", "Файл сохранен."}, answers.Shown)
+        End Using
 
-        Assert.Equal(100, Control(Of ProgressBar)(form, "prbBak").Value)
-        Assert.Contains("Файл сохранен.", answers.Messages)
-        Assert.Equal(File.ReadAllBytes(bakFile), File.ReadAllBytes(Path.Combine(copyFolder, Path.GetFileName(bakFile))))
+        Assert.Equal(100, progress.Value)
+        Assert.Equal(File.ReadAllBytes(bakFile), File.ReadAllBytes(copyFile))
         Dim restored As String = base & "_копия"
         bases.Add(restored)
         Run("master", "RESTORE DATABASE [" & restored & "] FROM DISK = @file WITH MOVE @data TO @dataFile, MOVE @log TO @logFile",
@@ -170,27 +169,29 @@ Public Class ManagerDatabaseJobsTests
         Next
         ' PC3 работает с таблицами (открыта транзакция): его не отключают.
         connections(2).ExecuteNonQuery("BEGIN TRANSACTION UPDATE [Пользователи] SET [Администратор] = 0")
-        Dim hosts As Func(Of Object) = Function() Run("master", "SELECT COUNT(*) FROM master.dbo.sysprocesses WHERE dbid = DB_ID(@base)", New SqlParameter("@base", base))
+        Dim computers As Func(Of DataGridView, String()) = Function(g) g.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).OrderBy(Function(x) x).ToArray()
 
         Dim form As Form = ContextItem(BaseNode(base), "Отключить")
         Assert.IsType(Of DetachDbForm)(form)
         Dim grid As DataGridView = Control(Of DataGridView)(form, "connectionsDataGridView")
-        Assert.Equal({"PC1", "PC2", "PC3"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).OrderBy(Function(x) x).ToArray())
+        ' Кроме них, в списке и соединения самого Менеджера (его компьютер) из пула.
+        Assert.Equal({"PC1", "PC2", "PC3"}, computers(grid).Intersect({"PC1", "PC2", "PC3"}))
+        Using answers As New ModalAnswers(ModalAnswers.Yes, ModalAnswers.Yes, ModalAnswers.Yes)
+            grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "PC2").Selected = True
+            CType(Member(form, "disconnectUserToolStripMenuItem"), ToolStripItem).PerformClick()
+            Assert.Equal({"PC1", "PC3"}, computers(grid).Intersect({"PC1", "PC2", "PC3"}))
 
-        grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "PC2").Selected = True
-        CType(Member(form, "disconnectUserToolStripMenuItem"), ToolStripItem).PerformClick()
-        Assert.Equal(2, hosts())
-        Assert.DoesNotContain("PC2", grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)))
+            Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
+            Assert.Equal({"PC3"}, computers(grid))
+            Control(Of Button)(form, "detachDatabaseButton").PerformClick()
 
-        Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
-        Assert.Equal({"PC3"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).ToArray())
-        Control(Of Button)(form, "detachDatabaseButton").PerformClick()
-        Assert.Contains("Остались активные подключения к базе", answers.Messages)
-
-        connections(2).ExecuteNonQuery("ROLLBACK TRANSACTION")
-        Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
-        Control(Of Button)(form, "detachDatabaseButton").PerformClick()
-        Assert.Contains("База успешно отключена", answers.Messages)
+            connections(2).ExecuteNonQuery("ROLLBACK TRANSACTION")
+            Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
+            Control(Of Button)(form, "detachDatabaseButton").PerformClick()
+            answers.AssertAllAnswered()
+            Assert.Matches("^Пользователь .+ отключен\.$", answers.Shown(0))
+            Assert.Equal({"Остались активные подключения к базе", "База успешно отключена"}, answers.Shown.Skip(1))
+        End Using
         Assert.Equal(0, Run("master", "SELECT COUNT(*) FROM master.dbo.sysdatabases WHERE name = @base", New SqlParameter("@base", base)))
         Assert.DoesNotContain(base, Tree().Nodes("Server").Nodes("Bases").Nodes.Cast(Of TreeNode)().Select(Function(n) CStr(n.Tag)))
         connections.ForEach(Sub(c) c.Dispose())
@@ -200,88 +201,22 @@ Public Class ManagerDatabaseJobsTests
     Public Sub ScriptRunsOnTheDatabaseAndIsLoadedAndSavedAsFile()
         Dim base As String = NewBase("Скрипт")
         OpenManager()
-        Dim scriptFile As String = Path.Combine(folder, "скрипт.sql")
+        Dim scriptFile As String = Path.Combine(folder, "скрипт.sql"), savedFile As String = Path.Combine(folder, "сохранен.sql")
         File.WriteAllText(scriptFile, "CREATE TABLE [Проба] ([Имя] nvarchar(20))" & vbCrLf & "INSERT INTO [Проба] VALUES (N'Кириллица')" & vbCrLf & "SELECT [Имя] FROM [Проба]",
                           Text.Encoding.GetEncoding(1251))
 
         Dim form As Form = ClickNode(BaseNode(base).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Выполнить скрипт"))
-        Dim openDialog As OpenFileDialog = CType(Member(form, "OpenFileDialog1"), OpenFileDialog)
-        openDialog.FileName = scriptFile
-        GetType(FileDialog).GetMethod("OnFileOk", NP).Invoke(openDialog, New Object() {New System.ComponentModel.CancelEventArgs()})
-        Control(Of Button)(form, "execute").PerformClick()
+        Using answers As New ModalAnswers(ModalAnswers.FileName(scriptFile), ModalAnswers.Yes, ModalAnswers.FileName(savedFile))
+            Control(Of Button)(form, "Loads").PerformClick()
+            Control(Of Button)(form, "execute").PerformClick()
+            Control(Of Button)(form, "Save").PerformClick()
+            answers.AssertAllAnswered()
+            Assert.True("Скрипт успешно выполнен" = answers.Shown(1), answers.Shown(1))
+        End Using
 
-        Assert.Contains("Скрипт успешно выполнен", answers.Messages)
         Assert.Equal({"Имя" & vbTab, "Кириллица" & vbTab}, Control(Of ListBox)(form, "queryResults").Items.Cast(Of String)().ToArray())
         Assert.Equal(1, Run(base, "SELECT COUNT(*) FROM [Проба]"))
-        Dim saveDialog As SaveFileDialog = CType(Member(form, "SaveFileDialog1"), SaveFileDialog)
-        saveDialog.FileName = Path.Combine(folder, "сохранен.sql")
-        GetType(FileDialog).GetMethod("OnFileOk", NP).Invoke(saveDialog, New Object() {New System.ComponentModel.CancelEventArgs()})
-        Assert.Equal(File.ReadAllBytes(scriptFile), File.ReadAllBytes(saveDialog.FileName))
+        Assert.Equal(File.ReadAllBytes(scriptFile), File.ReadAllBytes(savedFile))
     End Sub
 
-End Class
-
-''' <summary>
-''' Отвечает за пользователя на модальные окна сообщений Mono (и записывает их текст): "Нет" на вопросы с текстом из
-''' <see cref="No"/>, иначе "Да" или "ОК"; в файловых диалогах выбирает файлы из <see cref="Files"/>; о прочих новых
-''' формах сообщает <see cref="OnForm"/> (в потоке формы).
-''' </summary>
-Friend NotInheritable Class UserAnswers
-    Implements IDisposable
-
-    Private Const NP As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-    Public ReadOnly Messages As New List(Of String)
-    Public ReadOnly No As New List(Of String)
-    Public ReadOnly Files As New Queue(Of String)
-    Public OnForm As Action(Of Form)
-    Private ReadOnly seen As New HashSet(Of Form)
-    Private ReadOnly timer As Threading.Timer
-
-    Public Sub New()
-        timer = New Threading.Timer(AddressOf Look, Nothing, 200, 200)
-    End Sub
-
-    Private Sub Look(ByVal state As Object)
-        Dim forms As Form()
-        Try
-            forms = Application.OpenForms.Cast(Of Form)().ToArray()
-        Catch ex As InvalidOperationException
-            Return
-        End Try
-        For Each f As Form In forms
-            If Not f.IsHandleCreated OrElse Not f.Visible Then Continue For
-            SyncLock seen
-                If Not seen.Add(f) Then Continue For
-            End SyncLock
-            Dim kind As String = f.GetType().FullName
-            If kind.EndsWith("MessageBoxForm") Then
-                f.BeginInvoke(Sub() Answer(f))
-            ElseIf kind.EndsWith("CommonDialog+DialogForm") Then
-                f.BeginInvoke(Sub() ChooseFile(f))
-            ElseIf OnForm IsNot Nothing Then
-                f.BeginInvoke(Sub() OnForm(f))
-            End If
-        Next
-    End Sub
-
-    Private Sub Answer(ByVal box As Form)
-        Dim text As String = CStr(box.GetType().GetField("msgbox_text", NP).GetValue(box))
-        SyncLock Messages
-            Messages.Add(text)
-        End SyncLock
-        Dim buttons = CType(box.GetType().GetField("buttons", NP).GetValue(box), Button()).Where(Function(b) b IsNot Nothing).ToList()
-        Dim wanted As DialogResult = If(No.Any(Function(n) text.Contains(n)), DialogResult.No, DialogResult.Yes)
-        Dim button As Button = If(buttons.FirstOrDefault(Function(b) b.DialogResult = wanted), buttons.First(Function(b) b.DialogResult = DialogResult.OK))
-        button.PerformClick()
-    End Sub
-
-    Private Sub ChooseFile(ByVal dialogForm As Form)
-        Dim dialog As Object = dialogForm.GetType().GetField("owner", NP).GetValue(dialogForm)
-        CType(GetType(FileDialog).GetField("fileNameComboBox", NP).GetValue(dialog), ComboBox).Text = Files.Dequeue()
-        CType(GetType(FileDialog).GetField("openSaveButton", NP).GetValue(dialog), Button).PerformClick()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        timer.Dispose()
-    End Sub
 End Class
