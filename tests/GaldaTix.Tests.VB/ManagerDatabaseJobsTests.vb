@@ -219,4 +219,26 @@ Public Class ManagerDatabaseJobsTests
         Assert.Equal(File.ReadAllBytes(scriptFile), File.ReadAllBytes(savedFile))
     End Sub
 
+    <Fact>
+    Public Sub AttachFindsTheLogAndNameFromTheDataFile()
+        Dim base As String = NewBase("Подключение")
+        Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'в файле')")
+        Dim dataFile As String = CStr(Run(base, "SELECT filename FROM sysfiles WHERE fileid = 1"))
+        SqlConnection.ClearAllPools()
+        Run("master", "EXEC sp_detach_db @base", New SqlParameter("@base", base))
+        OpenManager()
+
+        Dim form As Form = ClickNode(Tree().Nodes("Server").Nodes("Attach"))
+        Using answers As New ModalAnswers(ModalAnswers.FileName(dataFile), ModalAnswers.Yes)
+            Control(Of Button)(form, "btnOpenMdfFile").PerformClick()
+            Assert.Equal(base, Control(Of TextBox)(form, "txtBaseName").Text)
+            Control(Of Button)(form, "btnDone").PerformClick()
+            answers.AssertAllAnswered()
+            Assert.Equal("База " & base & " успешно подключена.", answers.Shown(1))
+        End Using
+        Assert.Equal("в файле", Run(base, "SELECT [Имя пользователя] FROM [Пользователи]"))
+        Assert.Equal("FULL", Run("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
+        Assert.NotNull(BaseNode(base))
+    End Sub
+
 End Class
