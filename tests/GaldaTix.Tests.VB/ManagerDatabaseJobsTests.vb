@@ -16,7 +16,7 @@ Public Class ManagerDatabaseJobsTests
 
     Private Const NP As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ManagerJobs_" & Guid.NewGuid().ToString("N").Substring(0, 8))
-    Private ReadOnly bases As New List(Of String)
+    Private ReadOnly bases As New List(Of String), logins As New List(Of String)
     Private manager As GaldaTix.MarketManager.menu
 
     Public Sub New()
@@ -28,6 +28,9 @@ Public Class ManagerDatabaseJobsTests
         SqlConnection.ClearAllPools()
         For Each base As String In bases
             Run("master", "IF DB_ID(@base) IS NOT NULL BEGIN EXEC (N'ALTER DATABASE [' + @base + N'] SET SINGLE_USER WITH ROLLBACK IMMEDIATE') EXEC (N'DROP DATABASE [' + @base + N']') END", New SqlParameter("@base", base))
+        Next
+        For Each login As String In logins
+            Run("master", "IF SUSER_SID(@login) IS NOT NULL EXEC (N'DROP LOGIN [' + @login + N']')", New SqlParameter("@login", login))
         Next
         Directory.Delete(folder, True)
     End Sub
@@ -59,7 +62,7 @@ Public Class ManagerDatabaseJobsTests
     End Function
 
     Private Function Tree() As TreeView
-        Return Control(Of TreeView)(manager, "trvMenu")
+        Return manager.trvMenu
     End Function
 
     Private Function BaseNode(ByVal base As String) As TreeNode
@@ -71,15 +74,15 @@ Public Class ManagerDatabaseJobsTests
     End Sub
 
     ''' <summary>Щелчок мышью по узлу дерева; открытая справа панель.</summary>
-    Private Function ClickNode(ByVal node As TreeNode) As Form
+    Private Function ClickNode(Of T As Form)(ByVal node As TreeNode) As T
         node.EnsureVisible()
         Dim center As New Drawing.Point(node.Bounds.Left + 5, node.Bounds.Top + node.Bounds.Height \ 2)
         Raise(Tree(), "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, center.X, center.Y, 0))
-        Return manager.OwnedForms.LastOrDefault()
+        Return Assert.IsType(Of T)(manager.OwnedForms.LastOrDefault())
     End Function
 
     ''' <summary>Пункт контекстного меню узла (правая кнопка мыши на узле); открытая справа панель.</summary>
-    Private Function ContextItem(ByVal node As TreeNode, ByVal text As String) As Form
+    Private Function ContextItem(Of T As Form)(ByVal node As TreeNode, ByVal text As String) As T
         node.EnsureVisible()
         Dim point As New Drawing.Point(node.Bounds.Left + 5, node.Bounds.Top + 2)
         Raise(Tree(), "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, point.X, point.Y, 0))
@@ -87,29 +90,8 @@ Public Class ManagerDatabaseJobsTests
         strip.Show(Tree(), point)
         Dim item As ToolStripItem = strip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = text)
         GetType(ToolStrip).GetMethod("OnItemClicked", NP).Invoke(strip, New Object() {New ToolStripItemClickedEventArgs(item)})
-        Return manager.OwnedForms.LastOrDefault()
+        Return Assert.IsType(Of T)(manager.OwnedForms.LastOrDefault())
     End Function
-
-    Private Shared Function Control(Of T As Control)(ByVal form As Control, ByVal name As String) As T
-        Return CType(form.Controls.Find(name, True).Single(), T)
-    End Function
-
-    ''' <summary>Член формы, который не элемент управления (компонент, закрытый метод).</summary>
-    Private Shared Function Member(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
-        Dim m As MemberInfo = target.GetType().GetMember(name, NP).First()
-        If TypeOf m Is PropertyInfo Then Return CType(m, PropertyInfo).GetValue(target)
-        If TypeOf m Is FieldInfo Then Return CType(m, FieldInfo).GetValue(target)
-        Return CType(m, MethodInfo).Invoke(target, args)
-    End Function
-
-    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 60)
-        Dim until As Date = Date.Now.AddSeconds(seconds)
-        Do Until condition()
-            If Date.Now > until Then Throw New TimeoutException()
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop
-    End Sub
 
 #End Region
 
@@ -121,7 +103,7 @@ Public Class ManagerDatabaseJobsTests
         Assert.Equal({"Сохранить", "Отключить", "Выполнить скрипт", "Обмен с КПК", "Обмен с ""ST-Чикаго""", "Обмен с ""ВЕДК""", "Веб магазины", "Схемы обмена"},
                      node.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
 
-        Dim info As String = Control(Of RichTextBox)(ClickNode(node), "infoRichTextBox").Text
+        Dim info As String = ClickNode(Of BaseInfo)(node).infoRichTextBox.Text
         Assert.Contains("База данных -- " & base, info)
         Assert.Matches("Доступно Мб -- \d", info)
     End Sub
@@ -134,20 +116,17 @@ Public Class ManagerDatabaseJobsTests
         Dim bakFile As String = Path.Combine(folder, base & ".BAK")
         Dim copyFile As String = Path.Combine(Directory.CreateDirectory(Path.Combine(folder, "съемный")).FullName, base & ".BAK")
 
-        Dim form As Form = ContextItem(BaseNode(base), "Сохранить")
-        Assert.IsType(Of BackupDbForm)(form)
-        Dim progress As ProgressBar = Control(Of ProgressBar)(form, "prbBak")
-        Control(Of TextBox)(form, "txtBakFileName").Text = bakFile
-        Control(Of CheckBox)(form, "cbxSaveToRemovable").Checked = True
+        Dim form As BackupDbForm = ContextItem(Of BackupDbForm)(BaseNode(base), "Сохранить")
+        form.txtBakFileName.Text = bakFile
+        form.cbxSaveToRemovable.Checked = True
         ' Съемного диска здесь нет: форма копирования копирует своим же обработчиком в папку.
-        Using answers As New ModalAnswers(Sub(f) CType(Member(f, "bwrCopy"), System.ComponentModel.BackgroundWorker).RunWorkerAsync(copyFile),
-                                          ModalAnswers.Yes)
-            Control(Of Button)(form, "btnDone").PerformClick()
+        Using answers As New ModalAnswers(Sub(f) DirectCast(f, SaveBackupForm).bwrCopy.RunWorkerAsync(copyFile), ModalAnswers.Yes)
+            form.btnDone.PerformClick()
             answers.AssertAllAnswered()
             Assert.Equal({"Сохранение базы на съемный носитель", "Файл сохранен."}, answers.Shown)
         End Using
 
-        Assert.Equal(100, progress.Value)
+        Assert.Equal(100, form.prbBak.Value)
         Assert.Equal(File.ReadAllBytes(bakFile), File.ReadAllBytes(copyFile))
         Dim restored As String = base & "_копия"
         bases.Add(restored)
@@ -171,23 +150,22 @@ Public Class ManagerDatabaseJobsTests
         connections(2).ExecuteNonQuery("BEGIN TRANSACTION UPDATE [Пользователи] SET [Администратор] = 0")
         Dim computers As Func(Of DataGridView, String()) = Function(g) g.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).OrderBy(Function(x) x).ToArray()
 
-        Dim form As Form = ContextItem(BaseNode(base), "Отключить")
-        Assert.IsType(Of DetachDbForm)(form)
-        Dim grid As DataGridView = Control(Of DataGridView)(form, "connectionsDataGridView")
+        Dim form As DetachDbForm = ContextItem(Of DetachDbForm)(BaseNode(base), "Отключить")
+        Dim grid As DataGridView = form.connectionsDataGridView
         ' Кроме них, в списке и соединения самого Менеджера (его компьютер) из пула.
         Assert.Equal({"PC1", "PC2", "PC3"}, computers(grid).Intersect({"PC1", "PC2", "PC3"}))
         Using answers As New ModalAnswers(ModalAnswers.Yes, ModalAnswers.Yes, ModalAnswers.Yes)
             grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "PC2").Selected = True
-            CType(Member(form, "disconnectUserToolStripMenuItem"), ToolStripItem).PerformClick()
+            form.disconnectUserToolStripMenuItem.PerformClick()
             Assert.Equal({"PC1", "PC3"}, computers(grid).Intersect({"PC1", "PC2", "PC3"}))
 
-            Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
+            form.resetAllConnectionsButton.PerformClick()
             Assert.Equal({"PC3"}, computers(grid))
-            Control(Of Button)(form, "detachDatabaseButton").PerformClick()
+            form.detachDatabaseButton.PerformClick()
 
             connections(2).ExecuteNonQuery("ROLLBACK TRANSACTION")
-            Control(Of Button)(form, "resetAllConnectionsButton").PerformClick()
-            Control(Of Button)(form, "detachDatabaseButton").PerformClick()
+            form.resetAllConnectionsButton.PerformClick()
+            form.detachDatabaseButton.PerformClick()
             answers.AssertAllAnswered()
             Assert.Matches("^Пользователь .+ отключен\.$", answers.Shown(0))
             Assert.Equal({"Остались активные подключения к базе", "База успешно отключена"}, answers.Shown.Skip(1))
@@ -205,22 +183,22 @@ Public Class ManagerDatabaseJobsTests
         File.WriteAllText(scriptFile, "CREATE TABLE [Проба] ([Имя] nvarchar(20))" & vbCrLf & "INSERT INTO [Проба] VALUES (N'Кириллица')" & vbCrLf & "SELECT [Имя] FROM [Проба]",
                           Text.Encoding.GetEncoding(1251))
 
-        Dim form As Form = ClickNode(BaseNode(base).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Выполнить скрипт"))
+        Dim form As script = ClickNode(Of script)(BaseNode(base).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Выполнить скрипт"))
         Using answers As New ModalAnswers(ModalAnswers.FileName(scriptFile), ModalAnswers.Yes, ModalAnswers.FileName(savedFile))
-            Control(Of Button)(form, "Loads").PerformClick()
-            Control(Of Button)(form, "execute").PerformClick()
-            Control(Of Button)(form, "Save").PerformClick()
+            form.Loads.PerformClick()
+            form.execute.PerformClick()
+            form.Save.PerformClick()
             answers.AssertAllAnswered()
-            Assert.True("Скрипт успешно выполнен" = answers.Shown(1), answers.Shown(1))
+            Assert.Equal("Скрипт успешно выполнен", answers.Shown(1))
         End Using
 
-        Assert.Equal({"Имя" & vbTab, "Кириллица" & vbTab}, Control(Of ListBox)(form, "queryResults").Items.Cast(Of String)().ToArray())
+        Assert.Equal({"Имя" & vbTab, "Кириллица" & vbTab}, form.queryResults.Items.Cast(Of String)().ToArray())
         Assert.Equal(1, Run(base, "SELECT COUNT(*) FROM [Проба]"))
         Assert.Equal(File.ReadAllBytes(scriptFile), File.ReadAllBytes(savedFile))
     End Sub
 
     <Fact>
-    Public Sub AttachFindsTheLogAndNameFromTheDataFile()
+    Public Sub AttachReadsTheNameFromTheDataFileAndListsTheDatabase()
         Dim base As String = NewBase("Подключение")
         Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'в файле')")
         Dim dataFile As String = CStr(Run(base, "SELECT filename FROM sysfiles WHERE fileid = 1"))
@@ -228,17 +206,64 @@ Public Class ManagerDatabaseJobsTests
         Run("master", "EXEC sp_detach_db @base", New SqlParameter("@base", base))
         OpenManager()
 
-        Dim form As Form = ClickNode(Tree().Nodes("Server").Nodes("Attach"))
+        Dim form As AttachDbForm = ClickNode(Of AttachDbForm)(Tree().Nodes("Server").Nodes("Attach"))
         Using answers As New ModalAnswers(ModalAnswers.FileName(dataFile), ModalAnswers.Yes)
-            Control(Of Button)(form, "btnOpenMdfFile").PerformClick()
-            Assert.Equal(base, Control(Of TextBox)(form, "txtBaseName").Text)
-            Control(Of Button)(form, "btnDone").PerformClick()
+            form.btnOpenMdfFile.PerformClick()
+            Assert.Equal(base, form.txtBaseName.Text)
+            form.btnDone.PerformClick()
             answers.AssertAllAnswered()
             Assert.Equal("База " & base & " успешно подключена.", answers.Shown(1))
         End Using
         Assert.Equal("в файле", Run(base, "SELECT [Имя пользователя] FROM [Пользователи]"))
         Assert.Equal("FULL", Run("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
         Assert.NotNull(BaseNode(base))
+    End Sub
+
+    <Fact>
+    Public Sub RestoreAppliesTheLogChainAndFixesUpUsers()
+        Dim base As String = NewBase("Восстановление")
+        Dim cashier As String = Environment.MachineName & "\кассир_" & base.Substring(base.Length - 8)
+        logins.Add(cashier)
+        Run("master", "EXEC (N'CREATE LOGIN [' + @login + N'] FROM WINDOWS')", New SqlParameter("@login", cashier))
+        ' Пользователь кассира пока не в роли Market_Client: в нее его ставит восстановление.
+        Run(base, "EXEC (N'CREATE USER [' + @user + N'] FOR LOGIN [' + @login + N']')",
+            New SqlParameter("@login", cashier), New SqlParameter("@user", cashier.Substring(cashier.IndexOf("\") + 1)))
+        ' Владелец базы - вход службы, как после подключения или восстановления Менеджером (Utils.SetOwnerDBToService).
+        logins.Add("service")
+        Run("master", "EXEC sp_addlogin N'service', @password", New SqlParameter("@password", Guid.NewGuid().ToString()))
+        Run(base, "EXEC sp_changedbowner N'service'")
+        Dim login As String = CStr(Run("master", "SELECT SUSER_SNAME()"))
+        Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (@name)", New SqlParameter("@name", login.Substring(login.IndexOf("\") + 1)))
+        Dim bakFile As String = Path.Combine(folder, base & ".bak")
+        Run("master", "BACKUP DATABASE [" & base & "] TO DISK = @file", New SqlParameter("@file", bakFile))
+        For Each log As String In {"1", "2"}
+            Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (@name)", New SqlParameter("@name", "журнал " & log))
+            Run("master", "BACKUP LOG [" & base & "] TO DISK = @file", New SqlParameter("@file", Path.Combine(folder, base & "_" & log & ".trn")))
+        Next
+        Run(base, "DELETE FROM [Пользователи]")
+        OpenManager()
+
+        Dim form As RestoreDbForm = ClickNode(Of RestoreDbForm)(Tree().Nodes("Server").Nodes("Restore"))
+        form.baseNameComboBox.Text = base
+        Dim chain As DataGridView = form.bakTrnDataGridView
+        Using answers As New ModalAnswers(ModalAnswers.FileName(bakFile), ModalAnswers.Yes, ModalAnswers.Yes, ModalAnswers.Yes)
+            form.bakFileBrowseButton.PerformClick()
+            Assert.Equal({bakFile, Path.Combine(folder, base & "_1.trn"), Path.Combine(folder, base & "_2.trn")}, chain.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(3).Value)))
+            chain.CurrentCell = chain.Rows(2).Cells(2)
+            ' Соединения с базой из пулов (теста и дерева Менеджера) держат ее: RESTORE ... REPLACE требует ее одну.
+            SqlConnection.ClearAllPools()
+            form.restoreDbButton.PerformClick()
+            answers.AssertAllAnswered()
+            Assert.Equal("База " & base & " успешно восстановлена.", answers.Shown.Last())
+        End Using
+
+        ' Данные всей цепочки; пользователи с входами Windows снова в базе и в роли Market_Client, восстанавливавший - администратор.
+        Assert.Equal(2, Run(base, "SELECT COUNT(*) FROM [Пользователи] WHERE [Имя пользователя] LIKE N'журнал _'"))
+        For Each user As String In {cashier, login}
+            Assert.Equal(1, Run(base, "SELECT COUNT(*) FROM sysusers u JOIN sysmembers m ON m.memberuid = u.uid JOIN sysusers r ON r.uid = m.groupuid AND r.name = N'Market_Client' WHERE SUSER_SNAME(u.sid) = @login", New SqlParameter("@login", user)))
+        Next
+        Assert.Equal(True, Run(base, "SELECT [Администратор] FROM [Пользователи] WHERE [Имя пользователя] = @name", New SqlParameter("@name", login.Substring(login.IndexOf("\") + 1))))
+        Assert.Equal("FULL", Run("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
     End Sub
 
 End Class
