@@ -15,13 +15,15 @@ Namespace Global.GaldaTix.Utils
 #Region "SQL Server"
         ''' <summary>
         ''' Строка соединения с базой <paramref name="base"/> на сервере <paramref name="server"/>, как у
-        ''' служб (DbUtils.CreateServiceConnectionString): проверка подлинности Windows.
+        ''' служб (DbUtils.CreateServiceConnectionString): проверка подлинности Windows. Без пула: закрытые
+        ''' соединения дерева баз не держат базы, которые Менеджер восстанавливает и отключает.
         ''' </summary>
         Public Function BuildServiceConnectionString(ByVal server As String, ByVal base As String) As String
             Dim builder As New SqlConnectionStringBuilder()
             builder.DataSource = server
             builder.InitialCatalog = base
             builder.IntegratedSecurity = True
+            builder.Pooling = False
             Return builder.ConnectionString
         End Function
 

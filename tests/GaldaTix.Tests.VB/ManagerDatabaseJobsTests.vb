@@ -46,7 +46,7 @@ Public Class ManagerDatabaseJobsTests
     End Function
 
     Private Shared Function Run(ByVal base As String, ByVal sql As String, ByVal ParamArray parameters() As SqlParameter) As Object
-        Using connection = DbUtils.CreateServiceConnection(base)
+        Using connection As New SqlConnection(Utils.BuildServiceConnectionString(Environment.MachineName, base))
             connection.Open()
             Return connection.ExecuteScalar(sql, parameters)
         End Using
@@ -152,12 +152,11 @@ Public Class ManagerDatabaseJobsTests
 
         Dim form As DetachDbForm = ContextItem(Of DetachDbForm)(BaseNode(base), "Отключить")
         Dim grid As DataGridView = form.connectionsDataGridView
-        ' Кроме них, в списке и соединения самого Менеджера (его компьютер) из пула.
-        Assert.Equal({"PC1", "PC2", "PC3"}, computers(grid).Intersect({"PC1", "PC2", "PC3"}))
+        Assert.Equal({"PC1", "PC2", "PC3"}, computers(grid))
         Using answers As New ModalAnswers(ModalAnswers.Yes, ModalAnswers.Yes, ModalAnswers.Yes)
             grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "PC2").Selected = True
             form.disconnectUserToolStripMenuItem.PerformClick()
-            Assert.Equal({"PC1", "PC3"}, computers(grid).Intersect({"PC1", "PC2", "PC3"}))
+            Assert.Equal({"PC1", "PC3"}, computers(grid))
 
             form.resetAllConnectionsButton.PerformClick()
             Assert.Equal({"PC3"}, computers(grid))
@@ -202,7 +201,6 @@ Public Class ManagerDatabaseJobsTests
         Dim base As String = NewBase("Подключение")
         Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'в файле')")
         Dim dataFile As String = CStr(Run(base, "SELECT filename FROM sysfiles WHERE fileid = 1"))
-        SqlConnection.ClearAllPools()
         Run("master", "EXEC sp_detach_db @base", New SqlParameter("@base", base))
         OpenManager()
 
@@ -250,8 +248,6 @@ Public Class ManagerDatabaseJobsTests
             form.bakFileBrowseButton.PerformClick()
             Assert.Equal({bakFile, Path.Combine(folder, base & "_1.trn"), Path.Combine(folder, base & "_2.trn")}, chain.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(3).Value)))
             chain.CurrentCell = chain.Rows(2).Cells(2)
-            ' Соединения с базой из пулов (теста и дерева Менеджера) держат ее: RESTORE ... REPLACE требует ее одну.
-            SqlConnection.ClearAllPools()
             form.restoreDbButton.PerformClick()
             answers.AssertAllAnswered()
             Assert.Equal("База " & base & " успешно восстановлена.", answers.Shown.Last())
