@@ -71,8 +71,9 @@ fi
 
 # FTP: локальная учётная запись, корень FTP — её папка
 if ! _hosts_up "$FTP_PORT"; then
-  id -u "$GALDATIX_FTP_USER" > /dev/null 2>&1 || useradd --system --no-create-home --home-dir "$GALDATIX_FTP_DIR" \
-    --shell /bin/sh "$GALDATIX_FTP_USER"
+  # учётная запись прошлого запуска получает папку этого
+  if id -u "$GALDATIX_FTP_USER" > /dev/null 2>&1; then usermod --home "$GALDATIX_FTP_DIR" "$GALDATIX_FTP_USER"
+  else useradd --system --no-create-home --home-dir "$GALDATIX_FTP_DIR" --shell /bin/sh "$GALDATIX_FTP_USER"; fi
   echo "$GALDATIX_FTP_USER:$GALDATIX_FTP_PASSWORD" | chpasswd
   mkdir -p "$GALDATIX_FTP_DIR" "$GALDATIX_HOSTS_DATA/vsftpd-empty"
   chown "$GALDATIX_FTP_USER" "$GALDATIX_FTP_DIR"
