@@ -73,6 +73,21 @@ Public NotInheritable Class ManagerHost
         Directory.Delete(folder, True)
     End Sub
 
+    ''' <summary>Запрос к базе на замене SQL Server (вход службы): первое значение результата.</summary>
+    Public Shared Function Sql(ByVal base As String, ByVal text As String, ByVal ParamArray parameters() As System.Data.SqlClient.SqlParameter) As Object
+        Using connection = GaldaTix.Utils.Db.DbUtils.CreateServiceConnection(base)
+            connection.Open()
+            Return GaldaTix.Utils.Db.MsSqlExtension.ExecuteScalar(connection, text, parameters)
+        End Using
+    End Function
+
+    ''' <summary>Удаляет базу, если она есть, отключив ее пользователей (пул соединений очищается).</summary>
+    Public Shared Sub DropBase(ByVal base As String)
+        System.Data.SqlClient.SqlConnection.ClearAllPools()
+        Sql("master", "IF DB_ID(@base) IS NOT NULL BEGIN EXEC (N'ALTER DATABASE [' + @base + N'] SET SINGLE_USER WITH ROLLBACK IMMEDIATE') EXEC (N'DROP DATABASE [' + @base + N']') END",
+            New System.Data.SqlClient.SqlParameter("@base", base))
+    End Sub
+
 End Class
 
 ''' <summary>
