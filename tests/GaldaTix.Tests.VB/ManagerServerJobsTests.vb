@@ -1,3 +1,4 @@
+Imports System.Data
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Reflection
@@ -80,5 +81,42 @@ Public Class ManagerServerJobsTests
         Assert.Equal(0, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.syslogins WHERE name = @login", New SqlParameter("@login", login)))
         Assert.Equal(0, ManagerHost.Sql(base, "SELECT COUNT(*) FROM sysusers WHERE name = @user", New SqlParameter("@user", user)))
     End Sub
+
+    <Fact>
+    Public Sub AnalysisMeasuresLoadRanksItAndSavesAndLoadsTheMeasurement()
+        Dim analysisFile As String = Path.Combine(folder, "анализ.azd")
+        Dim load As String = "DECLARE @Шаг int SET @Шаг = 0 WHILE @Шаг < 20000 SET @Шаг = @Шаг + 1"
+        Dim protocol As Func(Of Object) = Function() ManagerHost.Sql("Market", "SELECT COUNT(*) FROM [Протокол загрузки сервера] WHERE [Текст] = @load", New SqlParameter("@load", load))
+        Using answers As New ModalAnswers(ModalAnswers.FileName(analysisFile), ModalAnswers.Yes, ModalAnswers.FileName(analysisFile))
+            Dim form As Form = OpenServerPanel("Analysis")
+            Assert.IsType(Of SqlServerAnalysis.AnalysisForm)(form)
+            Control(Of Button)(form, "clearButton").PerformClick()
+            Control(Of Button)(form, "startButton").PerformClick()
+            ' Когда протоколирование на сервере идет, нагрузка от другой программы: пакет, занявший процессор сервера
+            ' дольше критериев (30 мс).
+            Assert.True(ManagerHost.Wait(Function() CInt(ManagerHost.Sql("Market", "SELECT COUNT(*) FROM [Протоколирование] WHERE [Вид] = N'ЦП'")) = 1, 10))
+            ManagerHost.Sql("Market", load)
+            Assert.True(ManagerHost.Wait(Function() CInt(protocol()) = 1, 30), "Пакет не попал в протокол загрузки")
+            Control(Of Button)(form, "stopButton").PerformClick()
+            Dim grid = Control(Of C1.Win.C1FlexGrid.C1FlexGrid)(form, "analysisGrid")
+            Dim ranking As DataTable = CType(grid.DataSource, DataTable)
+            Dim row As DataRow = ranking.Rows.Cast(Of DataRow)().Single(Function(r) CStr(r("Операция")) = load)
+            Assert.Equal(1, row("Количество"))
+            Assert.True(CInt(row("Суммарное процессорное время")) >= 30)
+
+            Item(form, "saveDataToolStripMenuItem").PerformClick()
+            Control(Of Button)(form, "clearButton").PerformClick()
+            Assert.Equal(0, protocol())
+            Item(form, "loadDataToolStripMenuItem").PerformClick()
+            Assert.Equal(1, protocol())
+            Dim loaded As DataTable = CType(grid.DataSource, DataTable)
+            Assert.Equal(ranking.Rows.Cast(Of DataRow)().Select(Function(r) r.ItemArray), loaded.Rows.Cast(Of DataRow)().Select(Function(r) r.ItemArray))
+            answers.AssertAllAnswered()
+        End Using
+    End Sub
+
+    Private Shared Function Item(ByVal form As Form, ByVal name As String) As ToolStripItem
+        Return CType(form.GetType().GetField(name, NP).GetValue(form), ToolStripItem)
+    End Function
 
 End Class
