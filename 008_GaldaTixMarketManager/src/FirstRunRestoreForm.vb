@@ -597,7 +597,8 @@ GoOut:
 
         End Try
         Try
-            For Each file In Directory.GetFiles(path, "*.bak")
+            ' Маска без учета регистра, как в Windows: копии программы называются *.BAK (вне Windows маска его учитывает).
+            For Each file In Directory.GetFiles(path).Where(Function(f) f.EndsWith(".bak", StringComparison.OrdinalIgnoreCase))
                 fileList.Add(file)
                 _searchProgressSize += CULng(New System.IO.FileInfo(file).Length)
                 ' For example, 10 GB found of 40 GB used gives 33 * 10 / 40 = 8.

@@ -183,7 +183,14 @@ namespace SQLDMO
             {
                 if (Index is string)
                 {
-                    var item = Items.Find(x => string.Equals(NameOf(x), (string)Index, StringComparison.OrdinalIgnoreCase));
+                    Predicate<T> named = x => string.Equals(NameOf(x), (string)Index, StringComparison.OrdinalIgnoreCase);
+                    var item = Items.Find(named);
+                    // объект, созданный на сервере после чтения коллекции (восстановленная база), находится после перечитывания
+                    if (item == null)
+                    {
+                        Refresh();
+                        item = Items.Find(named);
+                    }
                     if (item == null)
                         throw new ArgumentException("[SQL-DMO]Объект '" + Index + "' не найден в коллекции.");
                     return item;

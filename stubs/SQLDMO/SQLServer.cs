@@ -296,9 +296,7 @@ namespace SQLDMO
         private SqlConnectionStringBuilder CreateConnectionStringBuilder(string serverName, object login, object password)
         {
             var builder = new SqlConnectionStringBuilder();
-            builder.DataSource = serverName;
-            if (string.IsNullOrEmpty(builder.DataSource) || builder.DataSource == "(local)" || builder.DataSource == ".")
-                builder.DataSource = Environment.MachineName;
+            builder.DataSource = string.IsNullOrEmpty(serverName) || serverName == "(local)" || serverName == "." ? Environment.MachineName : serverName;
             if (LoginSecure || login == null || login is Missing || string.IsNullOrEmpty(Convert.ToString(login)))
             {
                 builder.IntegratedSecurity = true;

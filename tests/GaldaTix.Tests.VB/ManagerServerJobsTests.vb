@@ -115,6 +115,83 @@ Public Class ManagerServerJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FirstRunRestoreFindsBackupsInCheckedFoldersAndRestoresThemWithTheirLogs()
+        Dim base As String = NewBase("Первый_запуск")
+        Dim archive As String = Directory.CreateDirectory(Path.Combine(folder, "archive", base)).FullName
+        ' Копии с другого сервера: владелец базы — не тот, кто ее восстанавливает.
+        ManagerHost.Sql("master", "ALTER DATABASE [" & base & "] SET RECOVERY FULL")
+        ManagerHost.Sql(base, "EXEC sp_changedbowner N'sa'")
+        ManagerHost.Sql(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'из копии')")
+        ManagerHost.Sql("master", "BACKUP DATABASE [" & base & "] TO DISK = @file", New SqlParameter("@file", Path.Combine(archive, base & "_db.BAK")))
+        ManagerHost.Sql(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'из журнала')")
+        ManagerHost.Sql("master", "BACKUP LOG [" & base & "] TO DISK = @file", New SqlParameter("@file", Path.Combine(archive, base & "_tlog.trn")))
+        ManagerHost.DropBase(base)
+
+        ' App.Main в своем домене: свои GV и реестр Mono (машинный раздел в папке теста).
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"))
+        Dim domain As AppDomain = AppDomain.CreateDomain("App.Main", Nothing, New AppDomainSetup With {.ApplicationBase = Path.GetDirectoryName(GetType(App).Assembly.Location)})
+        Try
+            domain.SetData("folder", Path.Combine(folder, "archive"))
+            domain.DoCallBack(AddressOf StartWithRunRestore)
+            Assert.True(domain.GetData("error") Is Nothing, CStr(domain.GetData("error")))
+            Assert.Equal({"Маркет менеджер - Поиск и восстановление баз", "Запустить процесс восстановления при следующем запуске?", "Ошибка запуска" & vbCrLf & "Доступ к GV после вызова Done"}, CType(domain.GetData("shown"), String()))
+            Assert.Equal(0, domain.GetData("RunRestore"))
+        Finally
+            AppDomain.Unload(domain)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Nothing)
+        End Try
+        Assert.Equal(2, ManagerHost.Sql(base, "SELECT COUNT(*) FROM [Пользователи] WHERE [Имя пользователя] IN (N'из копии', N'из журнала')"))
+        ' Пользователи обновлены: текущий вход (тот же, что у теста) — пользователь базы в роли Market_Client.
+        Assert.Equal(1, ManagerHost.Sql(base, "SELECT COUNT(*) FROM sysusers u JOIN sysmembers m ON m.memberuid = u.uid JOIN sysusers r ON r.uid = m.groupuid AND r.name = N'Market_Client' WHERE SUSER_SNAME(u.sid) = SUSER_SNAME()"))
+    End Sub
+
+    ''' <summary>
+    ''' Установщик просит восстановить базы при первом запуске (RunRestore), App.Main открывает окно восстановления:
+    ''' в нем отмечается папка, находятся копии, отмечается журнал (с ним и его копия базы), базы восстанавливаются.
+    ''' Окно программы в задание не входит: GV уже закрыт, и App.Main после восстановления заканчивается ошибкой запуска.
+    ''' </summary>
+    Private Shared Sub StartWithRunRestore()
+        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("software\galdatix")
+            key.SetValue("RunRestore", 1)
+        End Using
+        GV.Done()
+        Dim restore As Action(Of Form) =
+            Sub(f)
+                Try
+                    Dim tree As TreeView = Control(Of TreeView)(f, "trvFoldersChoose")
+                    Dim node As TreeNode = tree.Nodes(0)
+                    Dim target As String = CStr(AppDomain.CurrentDomain.GetData("folder"))
+                    ' Папки открываются от корня (диски здесь — точки монтирования) до отмечаемой, как это делает пользователь.
+                    Dim fullName As Func(Of TreeNode, String) = Function(n) CStr(n.GetType().GetProperty("FullName").GetValue(n)).TrimEnd("/"c) & "/"
+                    Do
+                        node.Expand()
+                        node = node.Nodes.Cast(Of TreeNode)().Where(Function(n) (target & "/").StartsWith(fullName(n))).OrderBy(Function(n) fullName(n).Length).Last()
+                    Loop Until fullName(node) = target & "/"
+                    tree.SelectedNode = node
+                    GetType(Control).GetMethod("OnKeyUp", NP).Invoke(tree, New Object() {New KeyEventArgs(Keys.Space)})
+                    Control(Of Button)(f, "btnSearch").PerformClick()
+                    Assert.True(ManagerHost.Wait(Function() Control(Of Button)(f, "btnRestore").Enabled, 60))
+                    Dim grid As DataGridView = Control(Of DataGridView)(f, "grvFoundBases")
+                    Assert.Equal(2, grid.Rows.Count)
+                    grid(1, 1).Value = True
+                    Control(Of Button)(f, "btnRestore").PerformClick()
+                    Assert.True(ManagerHost.Wait(Function() Not CType(f.GetType().GetProperty("bwRestoreBakFiles", NP).GetValue(f), System.ComponentModel.BackgroundWorker).IsBusy, 60))
+                Catch ex As Exception
+                    ' Ошибка проверки в окне передается тесту, окно закрывается.
+                    AppDomain.CurrentDomain.SetData("error", ex.ToString())
+                End Try
+                Control(Of Button)(f, "btnExit").PerformClick()
+            End Sub
+        Using answers As New ModalAnswers(restore, Sub(f) f.DialogResult = DialogResult.No, Sub(f) f.DialogResult = DialogResult.OK)
+            App.Main()
+            AppDomain.CurrentDomain.SetData("shown", answers.Shown.ToArray())
+        End Using
+        Using key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("software\galdatix")
+            AppDomain.CurrentDomain.SetData("RunRestore", key.GetValue("RunRestore"))
+        End Using
+    End Sub
+
     Private Shared Function Item(ByVal form As Form, ByVal name As String) As ToolStripItem
         Return CType(form.GetType().GetField(name, NP).GetValue(form), ToolStripItem)
     End Function
