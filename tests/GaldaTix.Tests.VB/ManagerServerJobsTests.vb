@@ -96,7 +96,10 @@ Public Class ManagerServerJobsTests
             ' дольше критериев (30 мс).
             Assert.True(ManagerHost.Wait(Function() CInt(ManagerHost.Sql("Market", "SELECT COUNT(*) FROM [Протоколирование] WHERE [Вид] = N'ЦП'")) = 1, 10))
             ManagerHost.Sql("Market", load)
+            Dim loaded As Date = Date.Now
             Assert.True(ManagerHost.Wait(Function() CInt(protocol()) = 1, 30), "Пакет не попал в протокол загрузки")
+            ' Измерение идет и после пакета (время последнего отсчета на форме — секундами).
+            Assert.True(ManagerHost.Wait(Function() Date.ParseExact(Control(Of TextBox)(form, "stopTimeTextBox").Text, "MM.dd.yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) > loaded.AddSeconds(1), 10))
             Control(Of Button)(form, "stopButton").PerformClick()
             Dim grid = Control(Of C1.Win.C1FlexGrid.C1FlexGrid)(form, "analysisGrid")
             Dim ranking As DataTable = CType(grid.DataSource, DataTable)
@@ -109,8 +112,12 @@ Public Class ManagerServerJobsTests
             Assert.Equal(0, protocol())
             Item(form, "loadDataToolStripMenuItem").PerformClick()
             Assert.Equal(1, protocol())
-            Dim loaded As DataTable = CType(grid.DataSource, DataTable)
-            Assert.Equal(ranking.Rows.Cast(Of DataRow)().Select(Function(r) r.ItemArray), loaded.Rows.Cast(Of DataRow)().Select(Function(r) r.ItemArray))
+            Assert.Equal(ranking.Rows.Cast(Of DataRow)().Select(Function(r) r.ItemArray), CType(grid.DataSource, DataTable).Rows.Cast(Of DataRow)().Select(Function(r) r.ItemArray))
+
+            ' Рейтинг блокировок за то же измерение (по времени: блокировок не было).
+            Control(Of CheckBox)(form, "locksCheckBox").Checked = True
+            Assert.Equal({"Время", "Операция", "Пользователь", "Компьютер", "Блокирующий процесс", "Ожидание, ms"},
+                         CType(grid.DataSource, DataTable).Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName))
             answers.AssertAllAnswered()
         End Using
     End Sub
