@@ -25,12 +25,9 @@ Public Class ManagerDatabaseJobsTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If manager IsNot Nothing Then manager.Dispose()
-        SqlConnection.ClearAllPools()
-        For Each base As String In bases
-            Run("master", "IF DB_ID(@base) IS NOT NULL BEGIN EXEC (N'ALTER DATABASE [' + @base + N'] SET SINGLE_USER WITH ROLLBACK IMMEDIATE') EXEC (N'DROP DATABASE [' + @base + N']') END", New SqlParameter("@base", base))
-        Next
+        bases.ForEach(AddressOf ManagerHost.DropBase)
         For Each login As String In logins
-            Run("master", "IF SUSER_SID(@login) IS NOT NULL EXEC (N'DROP LOGIN [' + @login + N']')", New SqlParameter("@login", login))
+            ManagerHost.Sql("master", "IF SUSER_SID(@login) IS NOT NULL EXEC (N'DROP LOGIN [' + @login + N']')", New SqlParameter("@login", login))
         Next
         Directory.Delete(folder, True)
     End Sub
@@ -41,15 +38,8 @@ Public Class ManagerDatabaseJobsTests
     Private Function NewBase(ByVal prefix As String) As String
         Dim base As String = prefix & "_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         bases.Add(base)
-        Run("master", "CREATE DATABASE [" & base & "]")
+        ManagerHost.Sql("master", "CREATE DATABASE [" & base & "]")
         Return base
-    End Function
-
-    Private Shared Function Run(ByVal base As String, ByVal sql As String, ByVal ParamArray parameters() As SqlParameter) As Object
-        Using connection As New SqlConnection(Utils.BuildServiceConnectionString(Environment.MachineName, base))
-            connection.Open()
-            Return connection.ExecuteScalar(sql, parameters)
-        End Using
     End Function
 
     ''' <summary>Главное окно, как его загружает App.Main и показывает второй запуск программы.</summary>
@@ -111,7 +101,7 @@ Public Class ManagerDatabaseJobsTests
     <Fact>
     Public Sub BackupFromContextMenuWritesRestorableFileAndCopiesIt()
         Dim base As String = NewBase("Сохранение")
-        Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'до копии')")
+        ManagerHost.Sql(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'до копии')")
         OpenManager()
         Dim bakFile As String = Path.Combine(folder, base & ".BAK")
         Dim copyFile As String = Path.Combine(Directory.CreateDirectory(Path.Combine(folder, "съемный")).FullName, base & ".BAK")
@@ -130,10 +120,10 @@ Public Class ManagerDatabaseJobsTests
         Assert.Equal(File.ReadAllBytes(bakFile), File.ReadAllBytes(copyFile))
         Dim restored As String = base & "_копия"
         bases.Add(restored)
-        Run("master", "RESTORE DATABASE [" & restored & "] FROM DISK = @file WITH MOVE @data TO @dataFile, MOVE @log TO @logFile",
+        ManagerHost.Sql("master", "RESTORE DATABASE [" & restored & "] FROM DISK = @file WITH MOVE @data TO @dataFile, MOVE @log TO @logFile",
             New SqlParameter("@file", bakFile), New SqlParameter("@data", base), New SqlParameter("@dataFile", Path.Combine(folder, "копия.mdf")),
             New SqlParameter("@log", base & "_log"), New SqlParameter("@logFile", Path.Combine(folder, "копия_log.ldf")))
-        Assert.Equal("до копии", Run(restored, "SELECT [Имя пользователя] FROM [Пользователи]"))
+        Assert.Equal("до копии", ManagerHost.Sql(restored, "SELECT [Имя пользователя] FROM [Пользователи]"))
     End Sub
 
     <Fact>
@@ -169,7 +159,7 @@ Public Class ManagerDatabaseJobsTests
             Assert.Matches("^Пользователь .+ отключен\.$", answers.Shown(0))
             Assert.Equal({"Остались активные подключения к базе", "База успешно отключена"}, answers.Shown.Skip(1))
         End Using
-        Assert.Equal(0, Run("master", "SELECT COUNT(*) FROM master.dbo.sysdatabases WHERE name = @base", New SqlParameter("@base", base)))
+        Assert.Equal(0, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.sysdatabases WHERE name = @base", New SqlParameter("@base", base)))
         Assert.DoesNotContain(base, Tree().Nodes("Server").Nodes("Bases").Nodes.Cast(Of TreeNode)().Select(Function(n) CStr(n.Tag)))
         connections.ForEach(Sub(c) c.Dispose())
     End Sub
@@ -192,16 +182,16 @@ Public Class ManagerDatabaseJobsTests
         End Using
 
         Assert.Equal({"Имя" & vbTab, "Кириллица" & vbTab}, form.queryResults.Items.Cast(Of String)().ToArray())
-        Assert.Equal(1, Run(base, "SELECT COUNT(*) FROM [Проба]"))
+        Assert.Equal(1, ManagerHost.Sql(base, "SELECT COUNT(*) FROM [Проба]"))
         Assert.Equal(File.ReadAllBytes(scriptFile), File.ReadAllBytes(savedFile))
     End Sub
 
     <Fact>
     Public Sub AttachReadsTheNameFromTheDataFileAndListsTheDatabase()
         Dim base As String = NewBase("Подключение")
-        Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'в файле')")
-        Dim dataFile As String = CStr(Run(base, "SELECT filename FROM sysfiles WHERE fileid = 1"))
-        Run("master", "EXEC sp_detach_db @base", New SqlParameter("@base", base))
+        ManagerHost.Sql(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'в файле')")
+        Dim dataFile As String = CStr(ManagerHost.Sql(base, "SELECT filename FROM sysfiles WHERE fileid = 1"))
+        ManagerHost.Sql("master", "EXEC sp_detach_db @base", New SqlParameter("@base", base))
         OpenManager()
 
         Dim form As AttachDbForm = ClickNode(Of AttachDbForm)(Tree().Nodes("Server").Nodes("Attach"))
@@ -212,8 +202,8 @@ Public Class ManagerDatabaseJobsTests
             answers.AssertAllAnswered()
             Assert.Equal("База " & base & " успешно подключена.", answers.Shown(1))
         End Using
-        Assert.Equal("в файле", Run(base, "SELECT [Имя пользователя] FROM [Пользователи]"))
-        Assert.Equal("FULL", Run("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
+        Assert.Equal("в файле", ManagerHost.Sql(base, "SELECT [Имя пользователя] FROM [Пользователи]"))
+        Assert.Equal("FULL", ManagerHost.Sql("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
         Assert.NotNull(BaseNode(base))
     End Sub
 
@@ -222,23 +212,23 @@ Public Class ManagerDatabaseJobsTests
         Dim base As String = NewBase("Восстановление")
         Dim cashier As String = Environment.MachineName & "\кассир_" & base.Substring(base.Length - 8)
         logins.Add(cashier)
-        Run("master", "EXEC (N'CREATE LOGIN [' + @login + N'] FROM WINDOWS')", New SqlParameter("@login", cashier))
+        ManagerHost.Sql("master", "EXEC (N'CREATE LOGIN [' + @login + N'] FROM WINDOWS')", New SqlParameter("@login", cashier))
         ' Пользователь кассира пока не в роли Market_Client: в нее его ставит восстановление.
-        Run(base, "EXEC (N'CREATE USER [' + @user + N'] FOR LOGIN [' + @login + N']')",
+        ManagerHost.Sql(base, "EXEC (N'CREATE USER [' + @user + N'] FOR LOGIN [' + @login + N']')",
             New SqlParameter("@login", cashier), New SqlParameter("@user", cashier.Substring(cashier.IndexOf("\") + 1)))
         ' Владелец базы - вход службы, как после подключения или восстановления Менеджером (Utils.SetOwnerDBToService).
         logins.Add("service")
-        Run("master", "EXEC sp_addlogin N'service', @password", New SqlParameter("@password", Guid.NewGuid().ToString()))
-        Run(base, "EXEC sp_changedbowner N'service'")
-        Dim login As String = CStr(Run("master", "SELECT SUSER_SNAME()"))
-        Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (@name)", New SqlParameter("@name", login.Substring(login.IndexOf("\") + 1)))
+        ManagerHost.Sql("master", "EXEC sp_addlogin N'service', @password", New SqlParameter("@password", Guid.NewGuid().ToString()))
+        ManagerHost.Sql(base, "EXEC sp_changedbowner N'service'")
+        Dim login As String = CStr(ManagerHost.Sql("master", "SELECT SUSER_SNAME()"))
+        ManagerHost.Sql(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (@name)", New SqlParameter("@name", login.Substring(login.IndexOf("\") + 1)))
         Dim bakFile As String = Path.Combine(folder, base & ".bak")
-        Run("master", "BACKUP DATABASE [" & base & "] TO DISK = @file", New SqlParameter("@file", bakFile))
+        ManagerHost.Sql("master", "BACKUP DATABASE [" & base & "] TO DISK = @file", New SqlParameter("@file", bakFile))
         For Each log As String In {"1", "2"}
-            Run(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (@name)", New SqlParameter("@name", "журнал " & log))
-            Run("master", "BACKUP LOG [" & base & "] TO DISK = @file", New SqlParameter("@file", Path.Combine(folder, base & "_" & log & ".trn")))
+            ManagerHost.Sql(base, "INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (@name)", New SqlParameter("@name", "журнал " & log))
+            ManagerHost.Sql("master", "BACKUP LOG [" & base & "] TO DISK = @file", New SqlParameter("@file", Path.Combine(folder, base & "_" & log & ".trn")))
         Next
-        Run(base, "DELETE FROM [Пользователи]")
+        ManagerHost.Sql(base, "DELETE FROM [Пользователи]")
         OpenManager()
 
         Dim form As RestoreDbForm = ClickNode(Of RestoreDbForm)(Tree().Nodes("Server").Nodes("Restore"))
@@ -254,12 +244,12 @@ Public Class ManagerDatabaseJobsTests
         End Using
 
         ' Данные всей цепочки; пользователи с входами Windows снова в базе и в роли Market_Client, восстанавливавший - администратор.
-        Assert.Equal(2, Run(base, "SELECT COUNT(*) FROM [Пользователи] WHERE [Имя пользователя] LIKE N'журнал _'"))
+        Assert.Equal(2, ManagerHost.Sql(base, "SELECT COUNT(*) FROM [Пользователи] WHERE [Имя пользователя] LIKE N'журнал _'"))
         For Each user As String In {cashier, login}
-            Assert.Equal(1, Run(base, "SELECT COUNT(*) FROM sysusers u JOIN sysmembers m ON m.memberuid = u.uid JOIN sysusers r ON r.uid = m.groupuid AND r.name = N'Market_Client' WHERE SUSER_SNAME(u.sid) = @login", New SqlParameter("@login", user)))
+            Assert.Equal(1, ManagerHost.Sql(base, "SELECT COUNT(*) FROM sysusers u JOIN sysmembers m ON m.memberuid = u.uid JOIN sysusers r ON r.uid = m.groupuid AND r.name = N'Market_Client' WHERE SUSER_SNAME(u.sid) = @login", New SqlParameter("@login", user)))
         Next
-        Assert.Equal(True, Run(base, "SELECT [Администратор] FROM [Пользователи] WHERE [Имя пользователя] = @name", New SqlParameter("@name", login.Substring(login.IndexOf("\") + 1))))
-        Assert.Equal("FULL", Run("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
+        Assert.Equal(True, ManagerHost.Sql(base, "SELECT [Администратор] FROM [Пользователи] WHERE [Имя пользователя] = @name", New SqlParameter("@name", login.Substring(login.IndexOf("\") + 1))))
+        Assert.Equal("FULL", ManagerHost.Sql("master", "SELECT recovery_model_desc FROM sys.databases WHERE name = @base", New SqlParameter("@base", base)))
     End Sub
 
 End Class

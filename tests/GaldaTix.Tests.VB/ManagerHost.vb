@@ -73,9 +73,9 @@ Public NotInheritable Class ManagerHost
         Directory.Delete(folder, True)
     End Sub
 
-    ''' <summary>Запрос к базе на замене SQL Server (вход службы): первое значение результата.</summary>
+    ''' <summary>Запрос к базе на замене SQL Server соединением менеджера (без пула): первое значение результата.</summary>
     Public Shared Function Sql(ByVal base As String, ByVal text As String, ByVal ParamArray parameters() As System.Data.SqlClient.SqlParameter) As Object
-        Using connection = GaldaTix.Utils.Db.DbUtils.CreateServiceConnection(base)
+        Using connection As New System.Data.SqlClient.SqlConnection(GaldaTix.Utils.BuildServiceConnectionString(Environment.MachineName, base))
             connection.Open()
             Return GaldaTix.Utils.Db.MsSqlExtension.ExecuteScalar(connection, text, parameters)
         End Using
