@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
-# Собирает решение и прогоняет все тесты (net48 под Mono, формы под Xvfb).
+# Собирает решение и прогоняет все тесты (net48 под Mono, формы под Xvfb); проекты тестов идут по очереди (-m:1):
+# хосты служб в их тестах публикуют одни и те же адреса IPC.
 # Тесты категории SqlServer идут на замене SQL Server (stubs/SqlServer) с чистой папкой баз,
 # категории Hosts — ещё и на MariaDB, FTP и SMTP (hosts.sh) с чистой папкой данных.
 set -euo pipefail
@@ -11,4 +12,4 @@ unset NTLM_USER_FILE
 trap 'stubs/SqlServer/start.sh stop; ./hosts.sh stop; rm -rf "$SQLSERVER_DATA" "$GALDATIX_HOSTS_DATA"' EXIT
 . stubs/SqlServer/start.sh
 . ./hosts.sh
-xvfb-run -a dotnet test GaldaTix.sln --no-build "$@"
+xvfb-run -a dotnet test GaldaTix.sln --no-build -m:1 "$@"

@@ -11,7 +11,7 @@ namespace GaldaTix.Tests
     /// The service host (bin/MarketService) as a child process in a temp copy of its folder holding only the named
     /// service DLLs; and the servers hosts.sh starts (MariaDB, FTP, SMTP), found through its environment variables.
     /// </summary>
-    internal sealed class HostProcess : IDisposable
+    public sealed class HostProcess : IDisposable
     {
         private static readonly string[] ServiceDlls = { "GaldaTix.ChicagoExchange.dll", "GaldaTix.LordaDor.dll", "GaldaTix.MarketBackup.dll", "GaldaTix.PdaExchange.dll", "GaldaTix.WebMagazinSync.dll" };
         private readonly string folder = Path.Combine(Path.GetTempPath(), "ServiceHost_" + Guid.NewGuid().ToString("N"));
