@@ -149,7 +149,7 @@ Public Class LordaDorForm
     End Sub
 
     Private Sub xxxxCheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _
-        exchangeActiveCheckBox.CheckedChanged, deleteOldDocsCheckBox.CheckedChanged
+        exchangeActiveCheckBox.CheckedChanged, deleteOldDocsCheckBox.CheckedChanged, emailSslEnabledCheckBox.CheckedChanged
         If Me.inControlUpdate Then
             Exit Sub
         End If
@@ -419,10 +419,11 @@ Public Class LordaDorForm
         End Try
     End Sub
 
-    Private Sub filterComboBox_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles filterComboBox.SelectedIndexChanged
+    Private Sub filterComboBox_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles filterComboBox.SelectionChangeCommitted
         If Me.inControlUpdate Then
             Exit Sub
         End If
+        Me.filterId = CInt(Me.filterComboBox.SelectedValue)
         DetectChanges()
     End Sub
 

@@ -79,7 +79,20 @@ Friend NotInheritable Class Dialogs
         End While
     End Sub
 
+    ''' <summary>Выбор пользователя в списке: строка index и событие SelectionChangeCommitted, как от мыши.</summary>
+    Public Shared Sub Pick(ByVal combo As ComboBox, ByVal index As Integer)
+        combo.SelectedIndex = index
+        GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(combo, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Управление формы, которое держит ее поле (у управлений без имени).</summary>
+    Public Shared Function Field(Of T As Control)(ByVal form As Control, ByVal name As String) As T
+        Return DirectCast(form.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), T)
+    End Function
+
     ''' <summary>Управление формы по имени.</summary>
+
+
     Public Shared Function Find(Of T As Control)(ByVal form As Control, ByVal name As String) As T
         Return DirectCast(form.Controls.Find(name, True).Single(), T)
     End Function

@@ -1,0 +1,48 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports GaldaTix.MarketManager
+Imports GaldaTix.Remoting.ChicagoExchange.Client
+Imports GaldaTix.Tests
+Imports Xunit
+
+''' <summary>
+''' «Обмен с "ST-Чикаго"» (ChicagoExchangeForm) на базе ChicagoExchangeTests (настройки, папка, файл заказов), со службой
+''' ChicagoExchange в хосте: настройки сохраняются из формы, экспорт остатков и импорт заказов запускаются ее кнопками.
+''' </summary>
+<Collection("IPC")>
+<Trait("Category", "SqlServer")>
+Public Class ChicagoExchangeFormTests
+
+    <Fact>
+    Public Sub SettingsSavedAndExchangeRunFromTheForm()
+        Using bases As New ChicagoExchangeTests.Bases(), dialogs As New Dialogs()
+            Dim base As String = bases.Import
+            ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ST-Чикаго', N'Только чай')")
+            bases.Connect(Function() New ChicagoExchangeService()).Dispose()
+            Conf.ActiveBaseName = base
+            Using form As New ChicagoExchangeForm()
+                form.Show()
+                Dialogs.Pick(Dialogs.Field(Of ComboBox)(form, "filterComboBox"), 1)
+                Dialogs.Field(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
+                Dialogs.Field(Of Button)(form, "changeButton").PerformClick()
+                Assert.True(form.IsDisposed)
+            End Using
+            Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [chicagoНастройки] c JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = c.[Фильтр] " &
+                "WHERE f.[Наименование фильтра] = N'Только чай' AND c.[Глубина полного экспорта в днях] = 10"))
+
+            Using form As New ChicagoExchangeForm()
+                form.Show()
+                Dialogs.Field(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
+                Dialogs.Field(Of Button)(form, "exportNowButton").PerformClick()
+                Dialogs.Field(Of Button)(form, "importNowButton").PerformClick()
+                Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Messages.Skip(dialogs.Messages.Count - 2))
+                Dim lastImport As Label = Dialogs.Field(Of Label)(form, "lastImportTimeLabel")
+                Dialogs.WaitUntil(Function() lastImport.Text <> "", 15)
+            End Using
+            Assert.True(File.Exists(Path.Combine(bases.SyncFolder(base), "rests.xml")))
+            Assert.Equal(3D, CDec(ExchangeHost.Scalar(base, "SELECT t.[Количество] FROM [Товарооборот] t JOIN [Документы] d ON d.[Код документа] = t.[Код документа] " &
+                "WHERE d.[Код импортного документа] = 'CH-1'")))
+        End Using
+    End Sub
+
+End Class

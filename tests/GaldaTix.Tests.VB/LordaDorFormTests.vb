@@ -1,0 +1,55 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports GaldaTix.MarketManager
+Imports GaldaTix.Remoting.LordaDor.Client
+Imports GaldaTix.Tests
+Imports Xunit
+
+''' <summary>
+''' «Обмен с "ВЕДК"» (LordaDorForm) на базе LordaDorTests (настройки, папка, почта, заглушка EEDC), со службой LordaDor
+''' в хосте: настройки сохраняются из формы, экспорт остатков и импорт заказов запускаются ее кнопками.
+''' </summary>
+<Collection("IPC")>
+<Trait("Category", "SqlServer")>
+<Trait("Category", "Hosts")>
+Public Class LordaDorFormTests
+
+    <Fact>
+    Public Sub SettingsSavedWithTheChosenFilterAndExchangeRunFromTheForm()
+        Using bases As New LordaDorTests.Bases(), dialogs As New Dialogs()
+            Dim base As String = bases.Rests
+            ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ВЕДК', N'Только чай')")
+            bases.Connect(Function() New LordaDorService()).Dispose()
+
+            Conf.ActiveBaseName = base
+            Using form As New LordaDorForm()
+                form.Show()
+                Assert.Equal("Sender ID : S-1", Dialogs.Find(Of Label)(form, "SenderIdLabel").Text)
+
+                Dialogs.Pick(Dialogs.Find(Of ComboBox)(form, "filterComboBox"), 1)
+                Dialogs.Find(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
+                Dialogs.Find(Of Button)(form, "changeButton").PerformClick()
+                Assert.True(form.IsDisposed)
+            End Using
+            Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [vedkНастройки] v JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = v.[Фильтр] " &
+                "WHERE f.[Наименование фильтра] = N'Только чай' AND v.[Глубина полного экспорта в днях] = 10 AND v.[Код договора] = 3"))
+
+            Using form As New LordaDorForm()
+                form.Show()
+                Dim tabs As TabControl = Dialogs.Find(Of TabControl)(form, "lordaDorTabControl")
+                tabs.SelectedIndex = 1
+                Dialogs.Find(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
+                Dialogs.Find(Of Button)(form, "exportNowButton").PerformClick()
+                tabs.SelectedIndex = 2
+                Dialogs.Find(Of Button)(form, "importNowButton").PerformClick()
+                Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Messages.Skip(dialogs.Messages.Count - 2))
+                Dim lastImport As Label = Dialogs.Find(Of Label)(form, "lastImportTimeLabel")
+                Dialogs.WaitUntil(Function() lastImport.Text <> "", 15)
+            End Using
+            Assert.True(File.Exists(Path.Combine(bases.SyncFolder(base), "stock.xml")))
+            Assert.Equal(3D, CDec(ExchangeHost.Scalar(base, "SELECT t.[Количество] FROM [Товарооборот] t JOIN [Документы] d ON d.[Код документа] = t.[Код документа] " &
+                "WHERE d.[Код импортного документа] = '101'")))
+        End Using
+    End Sub
+
+End Class
