@@ -344,6 +344,9 @@ Partial Public Class WebMagazinForm
                 WebMagazin.UpdateSmtpPassword(Conf.ServiceConnectionString, newWebMagazin.Cod, smtpKey)
 
                 codMagazin = newWebMagazin.Cod
+                ' The saved shop is now the form's reference, so its name no longer counts as taken
+                ' when the closing form validates the name box.
+                refernceMagazin = newWebMagazin
                 menuForm.AddTreeNodeWebMagazin(parentNode, newWebMagazin.Cod, newWebMagazin.Name, newWebMagazin.Active)
             Catch exc As Exception
                 Me.ErrorBox("Ошибка создания нового Веб магазина.", exc)
@@ -479,7 +482,7 @@ Partial Public Class WebMagazinForm
     End Function
 
     Private Function CheckMarketUserPassword() As Boolean
-        If userKey Is Nothing Then
+        If userKey Is Nothing OrElse userKey.IsEmpty Then
             Dim msg As String = String.Format("Не введен пароль для 'Пользователь Маркет' на закладке 'Обмен данными'." & ControlChars.CrLf & "{0} настроек для Веб магазина не возможно!", If(createNew, "Создание", "Изменение"))
             Me.ErrorBox(msg)
             PressChangeUserPasswordButton()

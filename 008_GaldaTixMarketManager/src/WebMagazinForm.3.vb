@@ -231,8 +231,8 @@ Partial Public Class WebMagazinForm
     Private Sub SetMarketUserDefaultStore()
         Const noStore As String = "Склад по умолчанию не назначен!"
         Dim storeName As String = noStore
-        ' 0 and -1 both mean no user is selected, and then the query is skipped.
-        If currentMarketUser <> 0 AndAlso currentMarketUser <> -1 Then
+        ' -1 means no user is selected, and then the query is skipped.
+        If currentMarketUser <> -1 Then
             Try
 
                 Using con As New SqlClient.SqlConnection(Conf.ServiceConnectionString)
@@ -564,7 +564,7 @@ Partial Public Class WebMagazinForm
         If inControlsUpdate Then Exit Sub
         If marketUserComboBox.SelectedIndex <> -1 Then
             Dim newMarketUser As MarketUser = marketUsers(marketUserComboBox.SelectedIndex)
-            If currentMarketUser <> newMarketUser.Cod Then
+            If currentMarketUser <> marketUserComboBox.SelectedIndex Then
                 If Not EnterUserPassword(newMarketUser.Name) Then
                     inControlsUpdate = True
                     ' Puts the previous selection back when the password dialog is cancelled or

@@ -374,3 +374,20 @@ BEGIN
 	ORDER BY [Код фирмы]
 END
 GO
+
+-- Склад по умолчанию пользователя Маркета: склад заказов гостей веб магазина (форма веб магазина менеджера)
+IF NOT EXISTS (SELECT * FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = N'Пользователи' AND COLUMN_NAME = N'Склад по умолчанию')
+	ALTER TABLE [dbo].[Пользователи] ADD [Склад по умолчанию] int NULL
+GO
+
+-- Прайсы, из которых форма веб магазина выбирает гостевой прайс (@Kod_mag — код веб магазина, 0 — новый)
+CREATE PROCEDURE [dbo].[wm_Прайсы]
+	@Kod_mag int
+AS
+BEGIN
+	SET NOCOUNT ON
+	SELECT [Код прайса] AS [Код_прайса], [Наименование прайса] AS [Наименование_прайса]
+	FROM [Прайсы] (NOLOCK)
+	ORDER BY [Код прайса]
+END
+GO

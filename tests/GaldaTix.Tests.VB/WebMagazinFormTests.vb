@@ -1,0 +1,169 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports GaldaTix.MarketManager
+Imports GaldaTix.Remoting.WebMagazinSync
+Imports GaldaTix.Tests
+Imports GaldaTix.Utils.Cryptography
+Imports MySql.Data.MySqlClient
+Imports Xunit
+
+''' <summary>
+''' «Веб магазины» главного окна (menu) на своей базе, со службой WebMagazinSync в хосте, MariaDB и FTP из hosts.sh:
+''' магазин создается, открывается и удаляется из дерева, как мышью, его форма проверяет MySQL и FTP и запускает обмен.
+''' </summary>
+<Collection("IPC")>
+<Trait("Category", "SqlServer")>
+<Trait("Category", "Hosts")>
+Public Class WebMagazinFormTests
+    Implements IClassFixture(Of WebMagazinFormTests.Shops)
+
+    ''' <summary>База Маркета, база MySQL магазина (схема 006), хост со службой и главное окно на них.</summary>
+    Public NotInheritable Class Shops
+        Implements IDisposable
+
+        Public ReadOnly Bases As New ExchangeHost()
+        Public ReadOnly Base As String = Bases.NewBase("WebForm")
+        Public ReadOnly MySql As New MySqlConnectionStringBuilder(HostProcess.CreateMySqlDatabase("galdatix_" & Base.ToLower()))
+        Public ReadOnly FtpUser As String = HostProcess.Env("GALDATIX_FTP_USER", "galdatixftp"), FtpPassword As String = HostProcess.Env("GALDATIX_FTP_PASSWORD", "")
+        Public ReadOnly Service As IService = DirectCast(Activator.GetObject(GetType(IService), "ipc://" & RemotingSettings.PortName & "/" & RemotingSettings.ObjectName), IService)
+        Public ReadOnly Manager As New GaldaTix.MarketManager.menu()
+
+        Public Sub New()
+            ' Пользователь Маркета — учетная запись FTP (вход службы проверяется PAM), его склад по умолчанию — «Основной».
+            ExchangeHost.Execute(Base,
+                "UPDATE [Пользователи] SET [Имя пользователя] = @user, [Склад по умолчанию] = 1; " &
+                "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Веб магазин.По товару', N'Чай и кофе'); " &
+                "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Веб магазин.По партнеру', N'Тверь'); " &
+                "INSERT INTO [wm_Таблицы_экспорта_Веб_магазина] ([Наименование таблицы в MySql], [Хранимая процедура]) VALUES ('товары', 'wm_Товары')",
+                New SqlParameter("@user", FtpUser))
+            Using cnn As New MySqlConnection(MySql.ConnectionString)
+                cnn.Open()
+                Dim repository As String = Path.GetDirectoryName(GetType(Shops).Assembly.Location)
+                Do Until File.Exists(Path.Combine(repository, "GaldaTix.sln"))
+                    repository = Path.GetDirectoryName(repository)
+                Loop
+                Call New MySqlCommand(File.ReadAllText(Path.Combine(repository, "006_GaldaTixWebMagazinSync", "src", "MySql", "WebMagazin.sql")), cnn).ExecuteNonQuery()
+            End Using
+            Bases.Start("GaldaTix.WebMagazinSync.dll")
+            Bases.Connect(Function() If(Service.GetWebMagazin(Base, 0), New Object()))
+            ' Окно загружается скрытым (значок в трее) и показывается снова, как второй запуск.
+            Manager.Show()
+            Manager.Show()
+        End Sub
+
+        ''' <summary>Узел «Веб магазины» базы.</summary>
+        Public Function Container() As TreeNode
+            Dim baseNode = Manager.trvMenu.Nodes("Server").Nodes("Bases").Nodes.Cast(Of TreeNode)().Single(Function(n) CStr(n.Tag) = Base)
+            Return baseNode.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Name.StartsWith("WebMagazins"))
+        End Function
+
+        ''' <summary>Узел магазина по коду.</summary>
+        Public Function ShopNode(ByVal cod As Integer) As TreeNode
+            Return Container().Nodes.Cast(Of TreeNode)().SingleOrDefault(Function(n) TypeOf n.Tag Is Integer AndAlso CInt(n.Tag) = cod)
+        End Function
+
+        ''' <summary>Щелчок мышью по узлу дерева: левой кнопкой открывает панель, правой строит контекстное меню.</summary>
+        Public Sub Click(ByVal node As TreeNode, ByVal button As MouseButtons)
+            node.EnsureVisible()
+            Dim center = New Drawing.Point(node.Bounds.Left + 2, node.Bounds.Top + node.Bounds.Height \ 2)
+            Dim args As New MouseEventArgs(button, 1, center.X, center.Y, 0)
+            For Each handler As String In If(button = MouseButtons.Right, {"OnMouseDown"}, {"OnMouseDown", "OnMouseUp", "OnMouseClick"})
+                GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Manager.trvMenu, {args})
+            Next
+        End Sub
+
+        ''' <summary>Пункт контекстного меню узла.</summary>
+        Public Sub ContextMenu(ByVal node As TreeNode, ByVal item As String)
+            Click(node, MouseButtons.Right)
+            ' Щелчок по пункту (PerformClick в Mono не поднимает ItemClicked меню).
+            GetType(ToolStrip).GetMethod("OnItemClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Manager.ContextMenuStrip1,
+                {New ToolStripItemClickedEventArgs(Manager.ContextMenuStrip1.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = item))})
+        End Sub
+
+        ''' <summary>Открытая панель магазина.</summary>
+        Public Function Panel() As WebMagazinForm
+            Return Manager.OwnedForms.OfType(Of WebMagazinForm)().SingleOrDefault(Function(f) Not f.IsDisposed)
+        End Function
+
+        ''' <summary>Новый магазин из меню «Добавить Веб магазин...» с MySQL и FTP этой машины; его код.</summary>
+        Public Function Create(ByVal name As String) As Integer
+            ContextMenu(Container(), "Добавить Веб магазин...")
+            Dim form = Panel()
+            Assert.True(form IsNot Nothing, String.Format("DEBUG run={0} sel={1} items={2}", GetType(GaldaTix.MarketManager.menu).GetField("isServerStateRun", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Manager), Manager.trvMenu.SelectedNode?.Name, String.Join(",", Manager.ContextMenuStrip1.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Name & "/" & i.Text))))
+            Fill(form, name)
+            ' Mono проверяет при закрытии формы все поля: пароль почты (пустой) подтверждается.
+            Using answers As New ModalAnswers(ModalAnswers.Yes, ConfirmPassword(""))
+                ' Кнопка получает фокус, как от мыши: поле, которое его теряет, проверяется до сохранения.
+                form.ActiveControl = form.createOrChangeButton
+                form.createOrChangeButton.PerformClick()
+                answers.AssertAllAnswered()
+            End Using
+            Assert.True(form.IsDisposed)
+            Return CInt(ExchangeHost.Scalar(Base, "SELECT [Код веб магазина] FROM [Веб магазины] WHERE [Наименование веб магазина] = @name", New SqlParameter("@name", name)))
+        End Function
+
+        Public Shared Function ConfirmPassword(ByVal password As String) As Action(Of Form)
+            Return Sub(f)
+                       DirectCast(f, ConfirmPasswordForm).txtPassword.Text = password
+                       DirectCast(f, ConfirmPasswordForm).btnOk.PerformClick()
+                   End Sub
+        End Function
+
+        Public Sub Fill(ByVal form As WebMagazinForm, ByVal name As String)
+            form.showPasswordCheckBox.Checked = True
+            form.webMagazinNameTextBox.Text = name
+            form.mySqlUrlTextBox.Text = "localhost"
+            form.mySqlPortNumericUpDown.Value = MySql.Port
+            form.mySqlDbNameTextBox.Text = MySql.Database
+            form.mySqlLoginTextBox.Text = MySql.UserID
+            form.mySqlPasswordTextBox.Text = MySql.Password
+            form.ftpUrlTextBox.Text = "ftp://localhost"
+            form.ftpPortNumericUpDown.Value = CInt(HostProcess.Env("FTP_PORT", "21"))
+            form.ftpLoginTextBox.Text = FtpUser
+            form.ftpPasswordTextBox.Text = FtpPassword
+            form.ftpDirectoryTextBox.Text = "/"
+            form.smtpServerTextBox.Text = "localhost"
+            form.emailFromTextBox.Text = "shop@" & Base.ToLower() & ".test"
+        End Sub
+
+        ''' <summary>
+        ''' Магазин включен с пользователем Маркета и его ключом, записанными в базу (право входа службы дает только
+        ''' Windows, см. README), и служба о нем знает.
+        ''' </summary>
+        Public Sub Activate(ByVal cod As Integer)
+            ExchangeHost.Execute(Base, "UPDATE [Веб магазины] SET [Активный] = 1, [Код пользователя] = 1, [Ключ пользователя] = @key WHERE [Код веб магазина] = @cod",
+                New SqlParameter("@key", CryptUtils.EncryptString(FtpPassword).ToByteArray()), New SqlParameter("@cod", cod))
+        End Sub
+
+        Public Function MySqlScalar(ByVal sql As String) As Object
+            Using cnn As New MySqlConnection(MySql.ConnectionString)
+                cnn.Open()
+                Return New MySqlCommand(sql, cnn).ExecuteScalar()
+            End Using
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Manager.Dispose()
+            Bases.Dispose()
+            HostProcess.DropMySqlDatabase(MySql.ConnectionString)
+        End Sub
+    End Class
+
+    Private ReadOnly host As Shops
+
+    Public Sub New(ByVal host As Shops)
+        Me.host = host
+    End Sub
+
+    <Fact>
+    Public Sub ShopCreatedFromTheMenuIsSavedAndAddedToTheTree()
+        Dim cod As Integer = host.Create("Создан")
+        Assert.Equal(1, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] WHERE [Код веб магазина] = @cod AND [Активный] = 0 AND " &
+            "[MySqlUrl] = 'localhost' AND [MySqlDbName] = @db AND [FtpUrl] = 'ftp://localhost' AND [FtpLogin] = @ftp AND [Smtp сервер] = 'localhost'",
+            New SqlParameter("@cod", cod), New SqlParameter("@db", host.MySql.Database), New SqlParameter("@ftp", host.FtpUser)))
+        Assert.Equal("Создан", host.ShopNode(cod).Text)
+    End Sub
+
+End Class
