@@ -15,16 +15,16 @@ Public Class ChicagoExchangeFormTests
 
     <Fact>
     Public Sub SettingsSavedAndExchangeRunFromTheForm()
-        Using bases As New ChicagoExchangeTests.Bases(), dialogs As New Dialogs()
+        Using bases As New ChicagoExchangeTests.Bases(), dialogs As New ModalAnswers() With {.YesToMessages = True}
             Dim base As String = bases.Import
             ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ST-Чикаго', N'Только чай')")
             bases.Connect(Function() New ChicagoExchangeService()).Dispose()
             Conf.ActiveBaseName = base
             Using form As New ChicagoExchangeForm()
                 form.Show()
-                Dialogs.Pick(Dialogs.Field(Of ComboBox)(form, "filterComboBox"), 1)
-                Dialogs.Field(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
-                Dialogs.Field(Of Button)(form, "changeButton").PerformClick()
+                ModalAnswers.Pick(ModalAnswers.Field(Of ComboBox)(form, "filterComboBox"), 1)
+                ModalAnswers.Field(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
+                ModalAnswers.Field(Of Button)(form, "changeButton").PerformClick()
                 Assert.True(form.IsDisposed)
             End Using
             Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [chicagoНастройки] c JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = c.[Фильтр] " &
@@ -32,12 +32,12 @@ Public Class ChicagoExchangeFormTests
 
             Using form As New ChicagoExchangeForm()
                 form.Show()
-                Dialogs.Field(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
-                Dialogs.Field(Of Button)(form, "exportNowButton").PerformClick()
-                Dialogs.Field(Of Button)(form, "importNowButton").PerformClick()
-                Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Messages.Skip(dialogs.Messages.Count - 2))
-                Dim lastImport As Label = Dialogs.Field(Of Label)(form, "lastImportTimeLabel")
-                Dialogs.WaitUntil(Function() lastImport.Text <> "", 15)
+                ModalAnswers.Field(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
+                ModalAnswers.Field(Of Button)(form, "exportNowButton").PerformClick()
+                ModalAnswers.Field(Of Button)(form, "importNowButton").PerformClick()
+                Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Shown.Skip(dialogs.Shown.Count - 2))
+                Dim lastImport As Label = ModalAnswers.Field(Of Label)(form, "lastImportTimeLabel")
+                Assert.True(ManagerHost.Wait(Function() lastImport.Text <> "", 15))
             End Using
             Assert.True(File.Exists(Path.Combine(bases.SyncFolder(base), "rests.xml")))
             Assert.Equal(3D, CDec(ExchangeHost.Scalar(base, "SELECT t.[Количество] FROM [Товарооборот] t JOIN [Документы] d ON d.[Код документа] = t.[Код документа] " &

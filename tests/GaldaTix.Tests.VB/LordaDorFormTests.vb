@@ -16,7 +16,7 @@ Public Class LordaDorFormTests
 
     <Fact>
     Public Sub SettingsSavedWithTheChosenFilterAndExchangeRunFromTheForm()
-        Using bases As New LordaDorTests.Bases(), dialogs As New Dialogs()
+        Using bases As New LordaDorTests.Bases(), dialogs As New ModalAnswers() With {.YesToMessages = True}
             Dim base As String = bases.Rests
             ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ВЕДК', N'Только чай')")
             bases.Connect(Function() New LordaDorService()).Dispose()
@@ -24,11 +24,11 @@ Public Class LordaDorFormTests
             Conf.ActiveBaseName = base
             Using form As New LordaDorForm()
                 form.Show()
-                Assert.Equal("Sender ID : S-1", Dialogs.Find(Of Label)(form, "SenderIdLabel").Text)
+                Assert.Equal("Sender ID : S-1", ModalAnswers.Find(Of Label)(form, "SenderIdLabel").Text)
 
-                Dialogs.Pick(Dialogs.Find(Of ComboBox)(form, "filterComboBox"), 1)
-                Dialogs.Find(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
-                Dialogs.Find(Of Button)(form, "changeButton").PerformClick()
+                ModalAnswers.Pick(ModalAnswers.Find(Of ComboBox)(form, "filterComboBox"), 1)
+                ModalAnswers.Find(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
+                ModalAnswers.Find(Of Button)(form, "changeButton").PerformClick()
                 Assert.True(form.IsDisposed)
             End Using
             Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [vedkНастройки] v JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = v.[Фильтр] " &
@@ -36,15 +36,15 @@ Public Class LordaDorFormTests
 
             Using form As New LordaDorForm()
                 form.Show()
-                Dim tabs As TabControl = Dialogs.Find(Of TabControl)(form, "lordaDorTabControl")
+                Dim tabs As TabControl = ModalAnswers.Find(Of TabControl)(form, "lordaDorTabControl")
                 tabs.SelectedIndex = 1
-                Dialogs.Find(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
-                Dialogs.Find(Of Button)(form, "exportNowButton").PerformClick()
+                ModalAnswers.Find(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
+                ModalAnswers.Find(Of Button)(form, "exportNowButton").PerformClick()
                 tabs.SelectedIndex = 2
-                Dialogs.Find(Of Button)(form, "importNowButton").PerformClick()
-                Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Messages.Skip(dialogs.Messages.Count - 2))
-                Dim lastImport As Label = Dialogs.Find(Of Label)(form, "lastImportTimeLabel")
-                Dialogs.WaitUntil(Function() lastImport.Text <> "", 15)
+                ModalAnswers.Find(Of Button)(form, "importNowButton").PerformClick()
+                Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Shown.Skip(dialogs.Shown.Count - 2))
+                Dim lastImport As Label = ModalAnswers.Find(Of Label)(form, "lastImportTimeLabel")
+                Assert.True(ManagerHost.Wait(Function() lastImport.Text <> "", 15))
             End Using
             Assert.True(File.Exists(Path.Combine(bases.SyncFolder(base), "stock.xml")))
             Assert.Equal(3D, CDec(ExchangeHost.Scalar(base, "SELECT t.[Количество] FROM [Товарооборот] t JOIN [Документы] d ON d.[Код документа] = t.[Код документа] " &

@@ -77,7 +77,9 @@ End Class
 
 ''' <summary>
 ''' Отвечает на модальные окна, которые открывает проверяемый код: каждое новое модальное окно получает
-''' следующее действие по порядку (таймер форм идет и в модальном цикле); окно сверх ожидаемых закрывается.
+''' следующее действие по порядку (таймер форм идет и в модальном цикле). Окно сверх ожидаемых получает обработчик
+''' своего типа (On; окна пароля получают Password, окно проверки CheckerForm закрывается, когда проверка закончилась,
+''' оставив журнал в Logs), сообщение при YesToMessages — кнопку «Да» (или «ОК»); иначе оно закрывается.
 ''' </summary>
 Public NotInheritable Class ModalAnswers
     Implements IDisposable
@@ -88,9 +90,43 @@ Public NotInheritable Class ModalAnswers
     ''' <summary>Тексты показанных окон (сообщений), по порядку.</summary>
     Public ReadOnly Shown As New List(Of String)
 
+    ''' <summary>Журналы закрытых окон проверки по порядку.</summary>
+    Public ReadOnly Logs As New List(Of String)
+    ''' <summary>Пароль для окон пароля и его подтверждения.</summary>
+    Public Password As String
+    ''' <summary>Окна сообщений сверх ожидаемых получают «Да» (или «ОК»), а не закрываются.</summary>
+    Public YesToMessages As Boolean
+    Private ReadOnly handlers As New Dictionary(Of Type, Action(Of Form))
+
     Public Sub New(ByVal ParamArray actions As Action(Of Form)())
         answers = New Queue(Of Action(Of Form))(actions)
+        [On](Of GaldaTix.MarketManager.ConfirmPasswordForm)(
+            Sub(f)
+                Find(Of TextBox)(f, "txtPassword").Text = Password
+                Find(Of Button)(f, "btnOk").PerformClick()
+            End Sub)
+        [On](Of GaldaTix.MarketManager.UserPasswordForm)(
+            Sub(f)
+                Find(Of TextBox)(f, "passwordTextBox").Text = Password
+                Find(Of TextBox)(f, "confirmPasswordTextBox").Text = Password
+                Find(Of Button)(f, "okButton").PerformClick()
+            End Sub)
+        [On](Of GaldaTix.MarketManager.CheckerForm)(
+            Sub(f)
+                Dim close As Button = Find(Of Button)(f, "cancelOrCloseButton")
+                Dim done As Action =
+                    Sub()
+                        Logs.Add(Find(Of TextBox)(f, "logTextBox").Text)
+                        close.PerformClick()
+                    End Sub
+                If close.Text = "Закрыть" Then done() Else AddHandler close.TextChanged, Sub() done()
+            End Sub)
         timer.Start()
+    End Sub
+
+    ''' <summary>Обработчик окна типа T сверх ожидаемых по порядку: вызывается один раз, когда окно показано.</summary>
+    Public Sub [On](Of T As Form)(ByVal handler As Action(Of T))
+        handlers(GetType(T)) = Sub(f) handler(DirectCast(f, T))
     End Sub
 
     Public Shared ReadOnly Yes As Action(Of Form) = Sub(f) f.DialogResult = DialogResult.Yes
@@ -115,11 +151,20 @@ Public NotInheritable Class ModalAnswers
                 handled.Add(f)
                 Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Shown.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
-                If answers.Count = 0 Then
+                Dim answer As Action(Of Form) = Nothing
+                If answers.Count > 0 Then
+                    answer = answers.Dequeue()
+                ElseIf handlers.ContainsKey(f.GetType()) Then
+                    answer = handlers(f.GetType())
+                ElseIf YesToMessages AndAlso text IsNot Nothing Then
+                    Dim buttons = CType(f.GetType().GetField("msgbox_buttons", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), MessageBoxButtons)
+                    Dim result = If(buttons = MessageBoxButtons.YesNo OrElse buttons = MessageBoxButtons.YesNoCancel, DialogResult.Yes, DialogResult.OK)
+                    answer = Sub(m) m.DialogResult = result
+                End If
+                If answer Is Nothing Then
                     Shown.Add(Nothing)
                     f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
                 Else
-                    Dim answer = answers.Dequeue()
                     f.BeginInvoke(New MethodInvoker(Sub() answer(f)))
                 End If
             ElseIf f.Modal AndAlso f.Visible AndAlso Not seen.ContainsKey(f) Then
@@ -127,6 +172,22 @@ Public NotInheritable Class ModalAnswers
             End If
         Next
     End Sub
+
+    ''' <summary>Выбор пользователя в списке: строка index и событие SelectionChangeCommitted, как от мыши.</summary>
+    Public Shared Sub Pick(ByVal combo As ComboBox, ByVal index As Integer)
+        combo.SelectedIndex = index
+        GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(combo, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Управление формы, которое держит ее поле (у управлений без имени).</summary>
+    Public Shared Function Field(Of T As Control)(ByVal form As Control, ByVal name As String) As T
+        Return DirectCast(form.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), T)
+    End Function
+
+    ''' <summary>Управление формы по имени.</summary>
+    Public Shared Function Find(Of T As Control)(ByVal form As Control, ByVal name As String) As T
+        Return DirectCast(form.Controls.Find(name, True).Single(), T)
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         timer.Dispose()

@@ -18,7 +18,7 @@ Public Class PdaExchangeFormTests
 
     <Fact>
     Public Sub SettingsSavedMySqlCheckedTablesCreatedAndExchangeRunFromTheForm()
-        Using bases As New ExchangeHost(), dialogs As New Dialogs()
+        Using bases As New ExchangeHost(), dialogs As New ModalAnswers() With {.YesToMessages = True}
             Dim base As String = bases.NewBase("PdaForm")
             Dim mySql As String = HostProcess.CreateMySqlDatabase("galdatix_" & base.ToLower())
             Try
@@ -37,20 +37,20 @@ Public Class PdaExchangeFormTests
                 Conf.ActiveBaseName = base
                 Using form As New PdaExchangeForm()
                     form.Show()
-                    Dialogs.Find(Of TextBox)(form, "mySqlUrlTextBox").Text = "localhost"
-                    Dialogs.Find(Of NumericUpDown)(form, "mySqlPortNumericUpDown").Value = my.Port
-                    Dialogs.Find(Of TextBox)(form, "mySqlBaseNameTextBox").Text = my.Database
-                    Dialogs.Find(Of TextBox)(form, "mySqlUserNameTextBox").Text = my.UserID
-                    Dialogs.Find(Of TextBox)(form, "mySqlUserPasswordTextBox").Text = my.Password
+                    ModalAnswers.Find(Of TextBox)(form, "mySqlUrlTextBox").Text = "localhost"
+                    ModalAnswers.Find(Of NumericUpDown)(form, "mySqlPortNumericUpDown").Value = my.Port
+                    ModalAnswers.Find(Of TextBox)(form, "mySqlBaseNameTextBox").Text = my.Database
+                    ModalAnswers.Find(Of TextBox)(form, "mySqlUserNameTextBox").Text = my.UserID
+                    ModalAnswers.Find(Of TextBox)(form, "mySqlUserPasswordTextBox").Text = my.Password
                     dialogs.Password = my.Password
-                    Dialogs.Find(Of CheckBox)(form, "exchangeActiveCheckBox").Checked = True
+                    ModalAnswers.Find(Of CheckBox)(form, "exchangeActiveCheckBox").Checked = True
                     form.ValidateChildren()
 
-                    Dialogs.Find(Of Button)(form, "checkMySqlConnectionButton").PerformClick()
+                    ModalAnswers.Find(Of Button)(form, "checkMySqlConnectionButton").PerformClick()
                     Assert.Contains("Соединение с MySql успешно установлено.", dialogs.Logs.Single())
-                    Dialogs.Find(Of Button)(form, "createMySqlTablesButton").PerformClick()
+                    ModalAnswers.Find(Of Button)(form, "createMySqlTablesButton").PerformClick()
                     Assert.Contains("Все таблицы успешно созданы на сервере MySql.", dialogs.Logs.Last())
-                    Dialogs.Find(Of Button)(form, "changeButton").PerformClick()
+                    ModalAnswers.Find(Of Button)(form, "changeButton").PerformClick()
                     Assert.True(form.IsDisposed)
                 End Using
                 Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [mb_Обмен_с_КПК] WHERE [Активный] = 1 AND [Адрес MySql основной] = 'localhost' AND [Имя базы MySql основной] = @db",
@@ -60,16 +60,16 @@ Public Class PdaExchangeFormTests
 
                 Using form As New PdaExchangeForm()
                     form.Show()
-                    Dim tabs As TabControl = Dialogs.Find(Of TabControl)(form, "pdaExchangeTabControl")
+                    Dim tabs As TabControl = ModalAnswers.Find(Of TabControl)(form, "pdaExchangeTabControl")
                     tabs.SelectedIndex = 1
-                    Dialogs.Find(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
-                    Dialogs.Find(Of Button)(form, "exportNowButton").PerformClick()
+                    ModalAnswers.Find(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
+                    ModalAnswers.Find(Of Button)(form, "exportNowButton").PerformClick()
                     tabs.SelectedIndex = 2
-                    Dialogs.Find(Of Button)(form, "importNowButton").PerformClick()
-                    Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Messages.Skip(dialogs.Messages.Count - 2))
-                    Dim lastRest As Label = Dialogs.Find(Of Label)(form, "lastRestExportTimeLabel")
-                    Dialogs.WaitUntil(Function() lastRest.Text <> "", 15)
-                    Assert.NotEqual("", Dialogs.Find(Of Label)(form, "lastImportTimeLabel").Text)
+                    ModalAnswers.Find(Of Button)(form, "importNowButton").PerformClick()
+                    Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Shown.Skip(dialogs.Shown.Count - 2))
+                    Dim lastRest As Label = ModalAnswers.Find(Of Label)(form, "lastRestExportTimeLabel")
+                    Assert.True(ManagerHost.Wait(Function() lastRest.Text <> "", 15))
+                    Assert.NotEqual("", ModalAnswers.Find(Of Label)(form, "lastImportTimeLabel").Text)
                 End Using
                 Using cnn As New MySqlConnection(mySql)
                     cnn.Open()

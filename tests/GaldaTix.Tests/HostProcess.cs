@@ -19,7 +19,7 @@ namespace GaldaTix.Tests
 
         public HostProcess(string serviceDll)
         {
-            string source = AppDomain.CurrentDomain.BaseDirectory;
+            string source = Path.GetDirectoryName(typeof(HostProcess).Assembly.Location);
             while (!File.Exists(Path.Combine(source, "bin", "MarketService", "GaldaTix.MarketService.exe")))
                 source = Path.GetDirectoryName(source.TrimEnd(Path.DirectorySeparatorChar));
             source = Path.Combine(source, "bin", "MarketService");
