@@ -57,6 +57,8 @@ Public Class WebMagazinStatusForm
 
     Private Sub okButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         statusGrid.EndEdit()
+        ' Строка, которую правили последней, остается в правке, пока ее не закончит список.
+        BindingContext(webStatuses).EndCurrentEdit()
         Try
             Using connection As New MySqlConnection(mySqlConnectionString)
                 connection.Open()

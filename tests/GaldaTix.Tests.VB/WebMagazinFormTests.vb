@@ -36,7 +36,8 @@ Public Class WebMagazinFormTests
                 "UPDATE [Пользователи] SET [Имя пользователя] = @user, [Склад по умолчанию] = 1; " &
                 "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Веб магазин.По товару', N'Чай и кофе'); " &
                 "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Веб магазин.По партнеру', N'Тверь'); " &
-                "INSERT INTO [wm_Таблицы_экспорта_Веб_магазина] ([Наименование таблицы в MySql], [Хранимая процедура]) VALUES ('товары', 'wm_Товары')",
+                "INSERT INTO [wm_Таблицы_экспорта_Веб_магазина] ([Наименование таблицы в MySql], [Хранимая процедура]) VALUES ('товары', 'wm_Товары'); " &
+                "INSERT INTO [Статусы документов] ([Код типа операции], [Наименование]) VALUES (2, N'Отгружен')",
                 New SqlParameter("@user", FtpUser))
             Using cnn As New MySqlConnection(MySql.ConnectionString)
                 cnn.Open()
@@ -87,29 +88,32 @@ Public Class WebMagazinFormTests
             Return Manager.OwnedForms.OfType(Of WebMagazinForm)().SingleOrDefault(Function(f) Not f.IsDisposed)
         End Function
 
+        ''' <summary>Панель магазина, открытая щелчком по его узлу.</summary>
+        Public Function Open(ByVal cod As Integer) As WebMagazinForm
+            Click(ShopNode(cod), MouseButtons.Left)
+            Return Panel()
+        End Function
+
         ''' <summary>Новый магазин из меню «Добавить Веб магазин...» с MySQL и FTP этой машины; его код.</summary>
         Public Function Create(ByVal name As String) As Integer
             ContextMenu(Container(), "Добавить Веб магазин...")
             Dim form = Panel()
-            Assert.True(form IsNot Nothing, String.Format("DEBUG run={0} sel={1} items={2}", GetType(GaldaTix.MarketManager.menu).GetField("isServerStateRun", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Manager), Manager.trvMenu.SelectedNode?.Name, String.Join(",", Manager.ContextMenuStrip1.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Name & "/" & i.Text))))
             Fill(form, name)
+            Save(form)
+            Return CInt(ExchangeHost.Scalar(Base, "SELECT [Код веб магазина] FROM [Веб магазины] WHERE [Наименование веб магазина] = @name", New SqlParameter("@name", name)))
+        End Function
+
+        ''' <summary>«Создать» или «Изменить» с ответом «Да»; форма закрывается.</summary>
+        Public Shared Sub Save(ByVal form As WebMagazinForm)
             ' Mono проверяет при закрытии формы все поля: пароль почты (пустой) подтверждается.
-            Using answers As New ModalAnswers(ModalAnswers.Yes, ConfirmPassword(""))
+            Using answers As New ModalAnswers(ModalAnswers.Yes) With {.Password = ""}
                 ' Кнопка получает фокус, как от мыши: поле, которое его теряет, проверяется до сохранения.
                 form.ActiveControl = form.createOrChangeButton
                 form.createOrChangeButton.PerformClick()
                 answers.AssertAllAnswered()
             End Using
             Assert.True(form.IsDisposed)
-            Return CInt(ExchangeHost.Scalar(Base, "SELECT [Код веб магазина] FROM [Веб магазины] WHERE [Наименование веб магазина] = @name", New SqlParameter("@name", name)))
-        End Function
-
-        Public Shared Function ConfirmPassword(ByVal password As String) As Action(Of Form)
-            Return Sub(f)
-                       DirectCast(f, ConfirmPasswordForm).txtPassword.Text = password
-                       DirectCast(f, ConfirmPasswordForm).btnOk.PerformClick()
-                   End Sub
-        End Function
+        End Sub
 
         Public Sub Fill(ByVal form As WebMagazinForm, ByVal name As String)
             form.showPasswordCheckBox.Checked = True
@@ -129,12 +133,13 @@ Public Class WebMagazinFormTests
         End Sub
 
         ''' <summary>
-        ''' Магазин включен с пользователем Маркета и его ключом, записанными в базу (право входа службы дает только
-        ''' Windows, см. README), и служба о нем знает.
+        ''' Пользователь Маркета и его ключ записаны в базу (право входа службы дает только Windows, см. README); active —
+        ''' магазин включен и служба о нем знает.
         ''' </summary>
-        Public Sub Activate(ByVal cod As Integer)
-            ExchangeHost.Execute(Base, "UPDATE [Веб магазины] SET [Активный] = 1, [Код пользователя] = 1, [Ключ пользователя] = @key WHERE [Код веб магазина] = @cod",
-                New SqlParameter("@key", CryptUtils.EncryptString(FtpPassword).ToByteArray()), New SqlParameter("@cod", cod))
+        Public Sub GiveUser(ByVal cod As Integer, ByVal active As Boolean)
+            ExchangeHost.Execute(Base, "UPDATE [Веб магазины] SET [Активный] = @active, [Код пользователя] = 1, [Ключ пользователя] = @key WHERE [Код веб магазина] = @cod",
+                New SqlParameter("@key", CryptUtils.EncryptString(FtpPassword).ToByteArray()), New SqlParameter("@cod", cod), New SqlParameter("@active", active))
+            If active Then Service.SettingsChange(Base, cod)
         End Sub
 
         Public Function MySqlScalar(ByVal sql As String) As Object
@@ -164,6 +169,86 @@ Public Class WebMagazinFormTests
             "[MySqlUrl] = 'localhost' AND [MySqlDbName] = @db AND [FtpUrl] = 'ftp://localhost' AND [FtpLogin] = @ftp AND [Smtp сервер] = 'localhost'",
             New SqlParameter("@cod", cod), New SqlParameter("@db", host.MySql.Database), New SqlParameter("@ftp", host.FtpUser)))
         Assert.Equal("Создан", host.ShopNode(cod).Text)
+    End Sub
+
+    <Fact>
+    Public Sub ShopEditedFromTheTreeIsSwitchedOnWithItsFiltersAndTakenByTheService()
+        Dim cod As Integer = host.Create("Изменяемый")
+        host.GiveUser(cod, False)
+        Dim form = host.Open(cod)
+        ' Первый пользователь списка (индекс 0) показывает свой склад по умолчанию.
+        Assert.Equal(0, form.marketUserComboBox.SelectedIndex)
+        Assert.Equal("Основной", form.storeUserForGuestOrderLabel.Text)
+        form.webMagazinNameTextBox.Text = "Изменен"
+        form.exchangeOnCheckBox.Checked = True
+        ModalAnswers.Pick(form.filterTovarComboBox, 1)
+        ModalAnswers.Pick(form.filterClientComboBox, 1)
+        Shops.Save(form)
+        Assert.Equal(1, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] w " &
+            "JOIN [Фильтр_в_формах] t ON t.[Код фильтра в форме] = w.[Код фильтра по товару] AND t.[Наименование фильтра] = N'Чай и кофе' " &
+            "JOIN [Фильтр_в_формах] p ON p.[Код фильтра в форме] = w.[Код фильтра по партнерам] AND p.[Наименование фильтра] = N'Тверь' " &
+            "WHERE w.[Код веб магазина] = @cod AND w.[Активный] = 1 AND w.[Наименование веб магазина] = N'Изменен'", New SqlParameter("@cod", cod)))
+        Assert.Equal("Изменен", host.ShopNode(cod).Text)
+        Assert.NotNull(host.Service.GetWebMagazin(host.Base, cod))
+    End Sub
+
+    <Fact>
+    Public Sub ShopDeletedFromTheTreeLeavesTheDatabaseAndTheService()
+        Dim cod As Integer = host.Create("Удаляемый")
+        host.GiveUser(cod, True)
+        Assert.NotNull(host.Service.GetWebMagazin(host.Base, cod))
+        Using answers As New ModalAnswers(ModalAnswers.Yes)
+            host.ContextMenu(host.ShopNode(cod), "Удалить")
+            answers.AssertAllAnswered()
+        End Using
+        Assert.Equal(0, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] WHERE [Код веб магазина] = @cod", New SqlParameter("@cod", cod)))
+        Assert.Null(host.ShopNode(cod))
+        Assert.Null(host.Service.GetWebMagazin(host.Base, cod))
+    End Sub
+
+    <Fact>
+    Public Sub MySqlAndFtpOfANewShopAreCheckedOnTheServers()
+        File.WriteAllText(Path.Combine(HostProcess.Env("GALDATIX_FTP_DIR", ""), "check.txt"), "FTP")
+        host.ContextMenu(host.Container(), "Добавить Веб магазин...")
+        Dim form = host.Panel()
+        host.Fill(form, "Проверяемый")
+        Using answers As New ModalAnswers() With {.Password = "", .YesToMessages = True}
+            form.ValidateChildren()
+            form.checkMySqlButton.PerformClick()
+            Assert.Contains("Соединение с MySql успешно установлено.", answers.Logs.Single())
+            form.checkFtpButton.PerformClick()
+            Assert.True(answers.Logs.Last().Contains("check.txt"), answers.Logs.Last())
+            Assert.Contains("Соединение успешно установлено.", answers.Logs.Last())
+            form.cancelCreateOrChangeButton.PerformClick()
+        End Using
+        Assert.True(form.IsDisposed)
+        Assert.Equal(0, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] WHERE [Наименование веб магазина] = N'Проверяемый'"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportAndImportRunFromTheFormAndOrderStatusesAreMapped()
+        Dim cod As Integer = host.Create("Обмен")
+        host.GiveUser(cod, True)
+        Dim form = host.Open(cod)
+        Using answers As New ModalAnswers() With {.Password = "", .YesToMessages = True}
+            ' Статус заказа сайта «Получен» соответствует статусу документа Маркета «Отгружен».
+            answers.On(Of WebMagazinStatusForm)(
+                Sub(f)
+                    Dim grid = ModalAnswers.Field(Of DataGridView)(f, "statusGrid")
+                    grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "Получен").Cells(1).Value = 1
+                    ModalAnswers.Field(Of Button)(f, "okButton").PerformClick()
+                End Sub)
+            form.webMagazinTabControl.SelectedTab = form.exportTabPage
+            form.exportNowButton.PerformClick()
+            form.webMagazinTabControl.SelectedTab = form.importTabPage
+            form.importNowButton.PerformClick()
+            Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, answers.Shown)
+            form.webMagazinTabControl.SelectedTab = form.exportTabPage
+            form.exportStatusButton.PerformClick()
+            form.Close()
+        End Using
+        Assert.Equal("Чай;Кофе", host.MySqlScalar("SELECT GROUP_CONCAT(`Наименование` ORDER BY `Код_товара` SEPARATOR ';') FROM `товары`"))
+        Assert.Equal(1, host.MySqlScalar("SELECT `Код_статуса_маркета` FROM `статусы` WHERE `Наименование_статуса` = 'Получен'"))
     End Sub
 
 End Class
