@@ -193,6 +193,20 @@ Public Class WebMagazinFormTests
     End Sub
 
     <Fact>
+    Public Sub ShopWithoutTheUsersPasswordIsNotSwitchedOn()
+        Dim cod As Integer = host.Create("Без пароля")
+        ExchangeHost.Execute(host.Base, "UPDATE [Веб магазины] SET [Код пользователя] = 1 WHERE [Код веб магазина] = @cod", New SqlParameter("@cod", cod))
+        Dim form = host.Open(cod)
+        form.exchangeOnCheckBox.Checked = True
+        Using answers As New ModalAnswers() With {.Password = "", .YesToMessages = True}
+            form.createOrChangeButton.PerformClick()
+            Assert.StartsWith("Не введен пароль для 'Пользователь Маркет'", answers.Shown.First())
+            form.Close()
+        End Using
+        Assert.Equal(0, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] WHERE [Код веб магазина] = @cod AND [Активный] = 1", New SqlParameter("@cod", cod)))
+    End Sub
+
+    <Fact>
     Public Sub ShopDeletedFromTheTreeLeavesTheDatabaseAndTheService()
         Dim cod As Integer = host.Create("Удаляемый")
         host.GiveUser(cod, True)
