@@ -789,7 +789,7 @@ Public Class MarketExchangeExportSchemaForm
     ''' <summary> выход из поля шаблона </summary>
     Private Sub TemplateFilePathTextBox_Leave(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles TemplateFilePathTextBox.Leave, ExportPathTextBox.Leave
-        UpdateTemplateFilePath()
+        If sender Is ExportPathTextBox Then UpdateExportPath() Else UpdateTemplateFilePath()
     End Sub
     ''' <summary> Выбьор поля вид схемы </summary>
     Private Sub SchemaTypeComboBox_SelectionChangeCommitted(ByVal sender As Object, ByVal e As System.EventArgs) _

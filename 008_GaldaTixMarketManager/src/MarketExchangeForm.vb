@@ -163,15 +163,18 @@ Public Class MarketExchangeForm
 
     Private ReadOnly Property EditMarketExchangeSchema() As MarketExchangeSchema
         Get
-            Return New MarketExchangeSchema(exchangeActiveCheckBox.Checked, schemaNameTextBox.Text, _contractId, _
-                                            _priceListId, If(marketUserComboBox.SelectedIndex <> -1, CInt(marketUserComboBox.SelectedValue), 0), _
-                                            _userPassword, syncFolderPathTextBox.Text, 0,
+            ' Поля, которых нет на форме, остаются как в базе.
+            With _referenceMarketExchangeSchema
+                Return New MarketExchangeSchema(exchangeActiveCheckBox.Checked, schemaNameTextBox.Text, _contractId, _
+                                            .PriceListId, If(marketUserComboBox.SelectedIndex <> -1, CInt(marketUserComboBox.SelectedValue), 0), _
+                                            _userPassword, syncFolderPathTextBox.Text, .FullExportPeriod,
                                             Decimal.ToInt32(depthDeleteOldDocsNumericUpDown.Value), decimalSeparatorComboBox.SelectedIndex = 1, _
-                                            "", "", "", 0, 
-                                            "", CryptData.Empty, False, _
+                                            .EmailAddress, .EmailSenderAddress, .SmtpServer, .SmtpPort,
+                                            .SmtpLogin, _emailSmtpPassword, .SmtpIsSslEnabled, _
                                             WebServiceLoginTextBox.Text, _webServicePassword, WebServiceUrlTextBox.Text, _
-                                            "", 0, "", CryptData.Empty
+                                            .ProxyHost, .ProxyPort, .ProxyLogin, _proxyPassword
                                             )
+            End With
         End Get
     End Property
 
@@ -592,7 +595,7 @@ Public Class MarketExchangeForm
                 With _referenceMarketExchangeSchema
                     .Insert(Conf.ServiceConnectionString, EditMarketExchangeSchema)
                     Dim schemaId As Integer = .Id
-                    My.Forms.menu.AddTreeNodeMarketExchange(_parentNode, .Id, .Name, .Active)
+                    CType(Me.Owner, menu).AddTreeNodeMarketExchange(_parentNode, .Id, .Name, .Active)
                 End With
             Catch ex As Exception
                 FormExtension.ErrorBox(Me, "Ошибка создания новой Схемы Обмена.", ex)
@@ -635,7 +638,7 @@ Public Class MarketExchangeForm
         End If
         If marketUserComboBox.SelectedIndex <> -1 Then
             Dim user As MarketUser = _marketUsers(marketUserComboBox.SelectedIndex)
-            If _currentMarketUser <> user.Cod Then
+            If _currentMarketUser <> marketUserComboBox.SelectedIndex Then
                 If Not EnterUserPassword(user.Name) Then
                     inControlUpdate = True
                     marketUserComboBox.SelectedIndex = _currentMarketUser

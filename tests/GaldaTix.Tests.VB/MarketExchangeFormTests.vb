@@ -1,0 +1,147 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Reflection
+Imports System.Text
+Imports System.Windows.Forms
+Imports GaldaTix.Controls.ScheduleEditor
+Imports GaldaTix.MarketManager
+Imports GaldaTix.Remoting.MarketExchange.Client
+Imports GaldaTix.Tests
+Imports GaldaTix.Utils
+Imports GaldaTix.Utils.Cryptography
+Imports Xunit
+
+''' <summary>
+''' «Схемы обмена» (MarketExchangeForm и его диалоги) из дерева главного окна на своей базе (ExchangeHost) со службой
+''' MarketExchange в хосте: схема создается, меняется, выгружается сейчас и удаляется; строки в базе и файл выгрузки.
+''' </summary>
+<Collection("IPC")>
+<Trait("Category", "SqlServer")>
+Public Class MarketExchangeFormTests
+
+    <Fact>
+    Public Sub SchemaCreatedWithAScheduleActivatedExportedNowAndDeletedFromTheTree()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.NewBase("MexForm")
+            Dim sync As String = bases.SyncFolder(base), export As String = Path.Combine(bases.SyncFolder(base), "export")
+            Directory.CreateDirectory(export)
+            File.WriteAllText(Path.Combine(sync, "docs.csv"), "Номер;Партнер;Сумма" & vbCrLf, Encoding.GetEncoding(1251))
+            ExchangeHost.Execute(base, "INSERT INTO [Схемы экспорта] ([Наименование схемы экспорта], [Наименование файла], [Вид схемы экспорта], [Разделитель]) " &
+                "VALUES (N'Документы CSV', @t, N'Экспорт документов в Excel и DBF', ';'); " &
+                "INSERT INTO [Поля в схемах экспорта] ([Код схемы экспорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 1, N'Номер документа'); " &
+                "INSERT INTO [Поля в схемах экспорта] ([Код схемы экспорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 2, N'Наименование партнера')",
+                New SqlParameter("@t", Path.Combine(sync, "docs.csv")))
+            bases.Start("GaldaTix.MarketExchange.dll")
+
+            Using service As MarketExchangeService = bases.Connect(Function() New MarketExchangeService()), menu As New GaldaTix.MarketManager.menu
+                menu.Show()
+                Dim container As TreeNode = menu.trvMenu.Nodes.Find("Bases", True).Single().Nodes.Cast(Of TreeNode)().Single(Function(n) CStr(n.Tag) = base).
+                    Nodes.Cast(Of TreeNode)().Single(Function(n) n.Name.StartsWith("MarketExchangeSchemas"))
+
+                ' «Добавить Схему обмена...»: расписание выгрузки, в диалоге схем экспорта — папка выгрузки.
+                ContextMenu(menu, container, "Добавить Схему обмена...")
+                Dim form As MarketExchangeForm = menu.OwnedForms.OfType(Of MarketExchangeForm)().Single()
+                form.schemaNameTextBox.Text = "Документы"
+                form.syncFolderPathTextBox.Text = sync
+                form.ValidateChildren()
+                answers.On(Of MarketExchangeScheduleForm)(
+                    Sub(d)
+                        d.ExchangeSchemasButton.PerformClick()
+                        d.okButton.PerformClick()
+                    End Sub)
+                answers.On(Of MarketExchangeExportSchemaForm)(
+                    Sub(d)
+                        d.ExportPathTextBox.Text = export
+                        GetType(Control).GetMethod("OnLeave", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(d.ExportPathTextBox, {EventArgs.Empty})
+                        d.Button1.PerformClick()
+                    End Sub)
+                form.exchangeTabControl.SelectedTab = form.exportTabPage
+                form.addExportScheduleButton.PerformClick()
+                form.changeButton.PerformClick()
+                Assert.True(form.IsDisposed)
+                Dim id As Integer = CInt(ExchangeHost.Scalar(base, "SELECT [Код схемы] FROM [Схемы Обмена] WHERE [Наименование схемы] = N'Документы' AND [Активная] = 0 AND [Путь к папке синхронизации] = @s",
+                    New SqlParameter("@s", sync)))
+                Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена Расписания] WHERE [Код схемы обмена] = @id AND [Код связанной схемы] = 1 AND [Схема импорта] = 0 AND [Период] = 360",
+                    New SqlParameter("@id", id)))
+                Assert.Equal(export, ExchangeHost.Scalar(base, "SELECT [Путь] FROM [Схемы экспорта]"))
+                Dim node As TreeNode = container.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Документы")
+                Assert.Equal(id, CInt(node.Tag))
+                ' Узел добавило открытое окно, а не второе, скрытое (My.Forms.menu).
+                Assert.Null(GaldaTix.MarketManager.My.MyProject.Forms.m_menu)
+
+                ' Пользователь Маркета и его ключ (право входа службы дает только Windows, см. README): местная учетная запись.
+                Dim user As String = "gtmf" & Guid.NewGuid().ToString("N").Substring(0, 8)
+                Run("useradd", "-M -s /usr/sbin/nologin " & user, Nothing)
+                Try
+                    Run("chpasswd", "", user & ":exchange" & vbLf)
+                    ExchangeHost.Execute(base, "UPDATE [Пользователи] SET [Имя пользователя] = @u; UPDATE [Схемы Обмена] SET [Код пользователя] = 1, [Ключ пользователя] = @key",
+                        New SqlParameter("@u", user), New SqlParameter("@key", CryptUtils.EncryptString("exchange").ToByteArray()))
+
+                    ' Схема включается, расписание меняется на каждую минуту: служба ее загружает.
+                    OpenRightForm(menu, node)
+                    form = menu.OwnedForms.OfType(Of MarketExchangeForm)().Single(Function(f) Not f.IsDisposed)
+                    form.exchangeActiveCheckBox.Checked = True
+                    form.exchangeTabControl.SelectedTab = form.exportTabPage
+                    answers.On(Of MarketExchangeScheduleForm)(
+                        Sub(d)
+                            d.exchangeScheduleControl.Schedule = New Schedule(New ScheduleTime(1), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay)
+                            d.ValidateChildren()
+                            d.okButton.PerformClick()
+                        End Sub)
+                    form.ExportSchedulesDataGridView.Rows(0).Selected = True
+                    form.editExportScheduleButton.PerformClick()
+                    form.changeButton.PerformClick()
+                    Assert.True(form.IsDisposed)
+                    Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена] s JOIN [Схемы Обмена Расписания] r ON r.[Код схемы обмена] = s.[Код схемы] " &
+                        "WHERE s.[Активная] = 1 AND r.[Период] = 1"))
+                    Assert.True(ManagerHost.Wait(Function() service.GetExchangeSchema(base, id) IsNot Nothing, 30))
+
+                    ' «Экспортировать сейчас» по выбранному расписанию, затем время последнего обмена.
+                    OpenRightForm(menu, node)
+                    form = menu.OwnedForms.OfType(Of MarketExchangeForm)().Single(Function(f) Not f.IsDisposed)
+                    form.exchangeTabControl.SelectedTab = form.exportTabPage
+                    form.ExportSchedulesDataGridView.Rows(0).Selected = True
+                    form.exportNowButton.PerformClick()
+                    Assert.Equal("Экспорт выполнен.", answers.Shown.Last())
+                    Assert.Contains("Р-1;Магазин у дома & Ко", File.ReadAllText(Directory.GetFiles(export).Single(), Encoding.GetEncoding(1251)))
+                    Assert.True(ManagerHost.Wait(Function() form.lastExportTimeLabel.Text <> "", 15))
+                Finally
+                    Run("userdel", user, Nothing)
+                End Try
+
+                ' «Удалить»: схема уходит из службы, из базы и из дерева.
+                ContextMenu(menu, node, "Удалить")
+                Assert.Equal(0, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена]"))
+                Assert.Equal(0, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена Расписания]"))
+                Assert.Null(service.GetExchangeSchema(base, id))
+                Assert.DoesNotContain(node, container.Nodes.Cast(Of TreeNode)())
+            End Using
+            answers.AssertAllAnswered()
+        End Using
+    End Sub
+
+    ''' <summary>Правый щелчок по узлу дерева (меню строится, как в trvMenu_MouseDown) и пункт меню.</summary>
+    Private Shared Sub ContextMenu(ByVal menu As GaldaTix.MarketManager.menu, ByVal node As TreeNode, ByVal item As String)
+        menu.trvMenu.SelectedNode = node
+        GetType(GaldaTix.MarketManager.menu).GetMethod("CreateContextMenu", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(menu, {node})
+        Dim clicked As ToolStripItem = menu.ContextMenuStrip1.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = item)
+        GetType(ToolStrip).GetMethod("OnItemClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(menu.ContextMenuStrip1, {New ToolStripItemClickedEventArgs(clicked)})
+    End Sub
+
+    ''' <summary>Левый щелчок по узлу дерева: панель справа, как в trvMenu_MouseClick.</summary>
+    Private Shared Sub OpenRightForm(ByVal menu As GaldaTix.MarketManager.menu, ByVal node As TreeNode)
+        menu.trvMenu.SelectedNode = node
+        GetType(GaldaTix.MarketManager.menu).GetMethod("OpenRightForm", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(String), GetType(TreeNode), GetType(TreeNode)}, Nothing).
+            Invoke(menu, {node.Name, node, node.Parent})
+    End Sub
+
+    Private Shared Sub Run(ByVal file As String, ByVal arguments As String, ByVal input As String)
+        Using p As Process = Process.Start(New ProcessStartInfo(file, arguments) With {.UseShellExecute = False, .RedirectStandardInput = True})
+            If input IsNot Nothing Then p.StandardInput.Write(input)
+            p.StandardInput.Close()
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+End Class
