@@ -28,7 +28,7 @@ Public Class EmailSettingsForm
                 Me.emailSmtpServerTextBox.Text, _
                 CInt(Me.emailSmtpPortUpDown.Value), _
                 Me.emailLoginTextBox.Text, _
-                CryptUtils.EncryptString(Me.emailPasswordTextBox.Text), _
+                If(Me.emailPasswordTextBox.Text = PasswordString, Me.referenceEmailSettings.SmtpPassword, CryptUtils.EncryptString(Me.emailPasswordTextBox.Text)), _
                 Me.emailSslEnabledCheckBox.Checked)
         End Get
     End Property
@@ -51,8 +51,20 @@ Public Class EmailSettingsForm
             Me.referenceEmailSettings = EmailSettings.EmptySettings()
         Else
             Me.referenceEmailSettings = emailSettings
+            Me.emailAddressTextBox.Text = emailSettings.EmailAddress.Address
+            Me.emailSenderAddressTextBox.Text = emailSettings.EmailSenderAddress.Address
+            Me.emailSmtpServerTextBox.Text = emailSettings.SmtpServer
+            Me.emailSmtpPortUpDown.Value = emailSettings.SmtpPort
+            Me.emailLoginTextBox.Text = emailSettings.SmtpLogin
+            Me.emailSslEnabledCheckBox.Checked = emailSettings.SmtpIsSslEnabled
         End If
+        Me.DetectChanges()
     End Sub
+
+    ''' <summary>
+    ''' Текст поля пароля, пока пароль не вводили: сохраненный пароль не меняется.
+    ''' </summary>
+    Private Const PasswordString As String = "password"
 #End Region
 #Region "EventHandlers"
     ''' <summary>
@@ -84,7 +96,8 @@ Public Class EmailSettingsForm
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub emailTextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles emailSenderAddressTextBox.Validated, emailSmtpServerTextBox.Validated, emailLoginTextBox.Validated, emailAddressTextBox.Validated
+    Private Sub emailTextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles emailSenderAddressTextBox.Validated, emailSmtpServerTextBox.Validated, emailLoginTextBox.Validated, emailAddressTextBox.Validated,
+            emailPasswordTextBox.Validated, emailSmtpPortUpDown.ValueChanged, emailSslEnabledCheckBox.CheckedChanged
         ' Validated fires only after Validating was not cancelled, so the comparison never sees an
         ' address that was just rejected.
         Me.DetectChanges()
@@ -98,7 +111,10 @@ Public Class EmailSettingsForm
     Private Sub DetectChanges()
         ' OK is enabled only when the entries differ from the settings the form was opened with,
         ' so unchanged settings cannot be confirmed.
-        Me.btnOk.Enabled = (Me.referenceEmailSettings.CompareTo(Me.EditEmailSettings) <> 0)
+        ' Both addresses must be filled in (EditEmailSettings builds them).
+        If Me.referenceEmailSettings Is Nothing Then Return
+        Me.btnOk.Enabled = IsValidEmail(Me.emailAddressTextBox.Text, True) AndAlso IsValidEmail(Me.emailSenderAddressTextBox.Text, True) AndAlso
+            Me.referenceEmailSettings.CompareTo(Me.EditEmailSettings) <> 0
     End Sub
 
     ''' <summary>

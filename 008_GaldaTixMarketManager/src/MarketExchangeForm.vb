@@ -12,6 +12,8 @@ Imports GaldaTix.Remoting.MarketExchange.Client
 Imports System.Transactions
 Imports System.ComponentModel
 Imports System.Threading
+Imports System.Net.Mail
+Imports GaldaTix.Utils.Net
 
 Public Class MarketExchangeForm
 
@@ -169,8 +171,12 @@ Public Class MarketExchangeForm
                                             .PriceListId, If(marketUserComboBox.SelectedIndex <> -1, CInt(marketUserComboBox.SelectedValue), 0), _
                                             _userPassword, syncFolderPathTextBox.Text, .FullExportPeriod,
                                             Decimal.ToInt32(depthDeleteOldDocsNumericUpDown.Value), decimalSeparatorComboBox.SelectedIndex = 1, _
-                                            .EmailAddress, .EmailSenderAddress, .SmtpServer, .SmtpPort,
-                                            .SmtpLogin, _emailSmtpPassword, .SmtpIsSslEnabled, _
+                                            If(_emailSettings Is Nothing, .EmailAddress, _emailSettings.EmailAddress.Address),
+                                            If(_emailSettings Is Nothing, .EmailSenderAddress, _emailSettings.EmailSenderAddress.Address),
+                                            If(_emailSettings Is Nothing, .SmtpServer, _emailSettings.SmtpServer),
+                                            If(_emailSettings Is Nothing, .SmtpPort, _emailSettings.SmtpPort),
+                                            If(_emailSettings Is Nothing, .SmtpLogin, _emailSettings.SmtpLogin), _emailSmtpPassword,
+                                            If(_emailSettings Is Nothing, .SmtpIsSslEnabled, _emailSettings.SmtpIsSslEnabled), _
                                             WebServiceLoginTextBox.Text, _webServicePassword, WebServiceUrlTextBox.Text, _
                                             .ProxyHost, .ProxyPort, .ProxyLogin, _proxyPassword
                                             )
@@ -190,6 +196,8 @@ Public Class MarketExchangeForm
     Private _priceListId As Integer
 
     Private _emailSmtpPassword As CryptData
+    ' Настройки почты из диалога; Nothing - как в базе.
+    Private _emailSettings As EmailSettings
     Private _webServicePassword As CryptData
     Private _proxyPassword As CryptData
 
@@ -236,6 +244,7 @@ Public Class MarketExchangeForm
             _currentMarketUser = SafeMarketUser(.MarketUserId)
             _contractId = .ContractId
             _emailSmtpPassword = .SmtpPassword
+            EmailTextBox.Text = .EmailAddress
 
             WebServiceUrlTextBox.Text = .WebServiceUrl
             WebServiceLoginTextBox.Text = .WebServiceLogin
@@ -1200,9 +1209,19 @@ Public Class MarketExchangeForm
 
     Private Sub EmailSettingsButton_Click(sender As System.Object, e As System.EventArgs) Handles EmailSettingsButton.Click
 
-        Dim dlg As New EmailSettingsForm(Nothing)
+        Dim current As EmailSettings = _emailSettings
+        With _referenceMarketExchangeSchema
+            If current Is Nothing AndAlso .EmailAddress <> "" AndAlso .EmailSenderAddress <> "" Then
+                current = New EmailSettings(New MailAddress(.EmailAddress), New MailAddress(.EmailSenderAddress), .SmtpServer, .SmtpPort, .SmtpLogin, .SmtpPassword, .SmtpIsSslEnabled)
+            End If
+        End With
+        Dim dlg As New EmailSettingsForm(current)
         If dlg.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            MsgBox(dlg.EditEmailSettings.EmailAddress)
+            _emailSettings = dlg.EditEmailSettings
+            _emailSmtpPassword = _emailSettings.SmtpPassword
+            EmailTextBox.Text = _emailSettings.EmailAddress.Address
+            MsgBox(dlg.EditEmailSettings.EmailAddress.Address)
+            DetectChanges()
         End If
     End Sub
 

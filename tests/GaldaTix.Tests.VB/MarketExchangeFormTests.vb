@@ -120,6 +120,59 @@ Public Class MarketExchangeFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EmailSettingsFromTheDialogAreSavedWithTheSchemaAndShownAgain()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.NewBase("MexMail")
+            ExchangeHost.Execute(base, "INSERT INTO [Схемы Обмена] ([Наименование схемы], [Глубина полного экспорта в днях]) VALUES (N'Почта', 45)")
+            Conf.ActiveBaseName = base
+            Dim parent As TreeNode = New TreeView().Nodes.Add(base)
+            parent.Tag = base
+            Dim okWhenEmpty As Boolean = True
+            Using form As New MarketExchangeForm(parent, 1, False)
+                form.Show()
+                answers.On(Of EmailSettingsForm)(
+                    Sub(d)
+                        ' Пустой адрес получателя при заполненном отправителе: ОК недоступна (а не исключение).
+                        d.emailSenderAddressTextBox.Text = "shop@galdatix.test"
+                        d.ValidateChildren()
+                        okWhenEmpty = d.btnOk.Enabled
+                        d.emailAddressTextBox.Text = "reports@galdatix.test"
+                        d.emailSmtpServerTextBox.Text = "localhost"
+                        d.emailSmtpPortUpDown.Value = 2525
+                        d.emailLoginTextBox.Text = "shop"
+                        d.emailPasswordTextBox.Text = "secret"
+                        d.ValidateChildren()
+                        d.btnOk.PerformClick()
+                    End Sub)
+                form.EmailSettingsButton.PerformClick()
+                Assert.Equal("reports@galdatix.test", form.EmailTextBox.Text)
+                form.changeButton.PerformClick()
+                Assert.True(form.IsDisposed)
+            End Using
+            Assert.False(okWhenEmpty)
+            Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена] WHERE [Email адрес для отправки отчетов] = 'reports@galdatix.test' AND " &
+                "[Email адрес отправителя] = 'shop@galdatix.test' AND [Smtp сервер] = 'localhost' AND [Smtp порт] = 2525 AND [Smtp логин] = 'shop' AND [Глубина полного экспорта в днях] = 45"))
+            Assert.Equal("secret", New CryptData(DirectCast(ExchangeHost.Scalar(base, "SELECT [Smtp пароль] FROM [Схемы Обмена]"), Byte())).DecryptString())
+
+            ' Диалог снова: поля из базы, без изменений ОК недоступна; пароль остается прежним.
+            Dim shown As String = Nothing, okUnchanged As Boolean = True
+            Using form As New MarketExchangeForm(parent, 1, False)
+                form.Show()
+                answers.On(Of EmailSettingsForm)(
+                    Sub(d)
+                        shown = d.emailSmtpServerTextBox.Text & ":" & d.emailSmtpPortUpDown.Value
+                        okUnchanged = d.btnOk.Enabled
+                        d.btnCancel.PerformClick()
+                    End Sub)
+                form.EmailSettingsButton.PerformClick()
+            End Using
+            Assert.Equal("localhost:2525", shown)
+            Assert.False(okUnchanged)
+            answers.AssertAllAnswered()
+        End Using
+    End Sub
+
     ''' <summary>Правый щелчок по узлу дерева (меню строится, как в trvMenu_MouseDown) и пункт меню.</summary>
     Private Shared Sub ContextMenu(ByVal menu As GaldaTix.MarketManager.menu, ByVal node As TreeNode, ByVal item As String)
         menu.trvMenu.SelectedNode = node
