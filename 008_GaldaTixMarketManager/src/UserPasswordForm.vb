@@ -29,6 +29,8 @@ Public Class UserPasswordForm
                     ' domain.
                     CheckLogin(userNameLabel.Text, SystemInformation.UserDomainName, passwordTextBox.Text)
                     canClose = True
+                    ' Mono closes at once when the button sets DialogResult, before canClose is set here.
+                    Me.DialogResult = DialogResult.OK
                     Exit Sub
                 Catch exc As Exception
                     Dim message = String.Format("Ошибка проверки входа пользователя '{0}'", userNameLabel.Text)

@@ -173,6 +173,46 @@ Public Class MarketExchangeFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnotherMarketUserPickedAsksItsPasswordCheckedByTheLogon()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.NewBase("MexUser")
+            Dim user As String = "gtmu" & Guid.NewGuid().ToString("N").Substring(0, 8)
+            ' Схема с пользователем 2 (второй в списке); выбирается первый, местная учетная запись.
+            ExchangeHost.Execute(base, "UPDATE [Пользователи] SET [Имя пользователя] = @u; INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'zz_склад'); " &
+                "INSERT INTO [Схемы Обмена] ([Наименование схемы], [Код пользователя], [Ключ пользователя]) VALUES (N'Пользователи', 2, @key)",
+                New SqlParameter("@u", user), New SqlParameter("@key", CryptUtils.EncryptString("other").ToByteArray()))
+            Run("useradd", "-M -s /usr/sbin/nologin " & user, Nothing)
+            Try
+                Run("chpasswd", "", user & ":exchange" & vbLf)
+                Conf.ActiveBaseName = base
+                Dim asked As String = Nothing, wrongRefused As Boolean
+                answers.On(Of UserPasswordForm)(
+                    Sub(d)
+                        asked = d.userNameLabel.Text
+                        For Each password As String In {"wrong", "exchange"}
+                            ModalAnswers.Find(Of TextBox)(d, "passwordTextBox").Text = password
+                            ModalAnswers.Find(Of TextBox)(d, "confirmPasswordTextBox").Text = password
+                            d.okButton.PerformClick()
+                            If password = "wrong" Then wrongRefused = d.Visible AndAlso answers.Shown.Last().StartsWith("Ошибка проверки входа пользователя")
+                        Next
+                    End Sub)
+                Using form As New MarketExchangeForm(New TreeView().Nodes.Add(base), 1, False)
+                    form.Show()
+                    Assert.Equal(1, form.marketUserComboBox.SelectedIndex)
+                    ModalAnswers.Pick(form.marketUserComboBox, 0)
+                    Assert.Equal(user, asked)
+                    Assert.True(wrongRefused)
+                    ' Право входа службой дает только Windows (LSA): здесь выбор не принимается, ключ прежний.
+                    Assert.True(answers.Shown.Last().StartsWith("Не могу предоставить учетной записи " & user), String.Join(" | ", answers.Shown))
+                    Assert.Equal(1, form.marketUserComboBox.SelectedIndex)
+                End Using
+            Finally
+                Run("userdel", user, Nothing)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Правый щелчок по узлу дерева (меню строится, как в trvMenu_MouseDown) и пункт меню.</summary>
     Private Shared Sub ContextMenu(ByVal menu As GaldaTix.MarketManager.menu, ByVal node As TreeNode, ByVal item As String)
         menu.trvMenu.SelectedNode = node
