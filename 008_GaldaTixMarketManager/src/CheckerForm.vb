@@ -104,7 +104,7 @@ Public Class CheckerForm
     Private Sub WriteLog(ByVal text As String)
         If logTextBox.InvokeRequired Then
             ' Invoke blocks the worker thread until the text has been appended on the UI thread.
-            Me.Invoke(New WriteLogDelegate(AddressOf WriteLog), New Object() {text})
+            logTextBox.Invoke(New WriteLogDelegate(AddressOf WriteLog), New Object() {text})
         Else
             logTextBox.AppendText(text)
         End If
@@ -112,7 +112,7 @@ Public Class CheckerForm
 
     Private Sub WriteLineLog(ByVal text As String)
         If logTextBox.InvokeRequired Then
-            Me.Invoke(New WriteLogDelegate(AddressOf WriteLineLog), New Object() {text})
+            logTextBox.Invoke(New WriteLogDelegate(AddressOf WriteLineLog), New Object() {text})
         Else
             logTextBox.AppendText(text & vbNewLine)
         End If
