@@ -13,24 +13,30 @@ Imports Xunit
 
 ''' <summary>
 ''' «Схемы обмена» (MarketExchangeForm и его диалоги) из дерева главного окна на своей базе (ExchangeHost) со службой
-''' MarketExchange в хосте: схема создается, меняется, выгружается сейчас и удаляется; строки в базе и файл выгрузки.
+''' MarketExchange в хосте: схема создается, меняется, выгружается и загружается сейчас и удаляется; строки в базе и файл выгрузки.
 ''' </summary>
 <Collection("IPC")>
 <Trait("Category", "SqlServer")>
 Public Class MarketExchangeFormTests
 
     <Fact>
-    Public Sub SchemaCreatedWithAScheduleActivatedExportedNowAndDeletedFromTheTree()
+    Public Sub SchemaCreatedWithSchedulesActivatedExportedAndImportedNowAndDeletedFromTheTree()
         Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
             Dim base As String = bases.NewBase("MexForm")
             Dim sync As String = bases.SyncFolder(base), export As String = Path.Combine(bases.SyncFolder(base), "export")
             Directory.CreateDirectory(export)
             File.WriteAllText(Path.Combine(sync, "docs.csv"), "Номер;Партнер;Сумма" & vbCrLf, Encoding.GetEncoding(1251))
+            File.WriteAllText(Path.Combine(sync, "partners.txt"), "Наименование;ИНН;Адрес" & vbLf & "ИП Новый;7701000003;Казань" & vbLf)
             ExchangeHost.Execute(base, "INSERT INTO [Схемы экспорта] ([Наименование схемы экспорта], [Наименование файла], [Вид схемы экспорта], [Разделитель]) " &
                 "VALUES (N'Документы CSV', @t, N'Экспорт документов в Excel и DBF', ';'); " &
                 "INSERT INTO [Поля в схемах экспорта] ([Код схемы экспорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 1, N'Номер документа'); " &
                 "INSERT INTO [Поля в схемах экспорта] ([Код схемы экспорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 2, N'Наименование партнера')",
                 New SqlParameter("@t", Path.Combine(sync, "docs.csv")))
+            ExchangeHost.Execute(base, "INSERT INTO [Схемы импорта] ([Наименование схемы импорта], [Наименование файла], [Операция], [Кодировка]) VALUES (N'Партнеры', @t, N'Партнеры', 65001); " &
+                "INSERT INTO [Поля в схемах импорта] ([Код схемы импорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 1, N'Наименование партнера'); " &
+                "INSERT INTO [Поля в схемах импорта] ([Код схемы импорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 2, N'ИНН'); " &
+                "INSERT INTO [Поля в схемах импорта] ([Код схемы импорта], [Номер поля в таблице], [Поле в Маркете]) VALUES (1, 3, N'Адрес')",
+                New SqlParameter("@t", Path.Combine(sync, "partners.txt")))
             bases.Start("GaldaTix.MarketExchange.dll")
 
             Using service As MarketExchangeService = bases.Connect(Function() New MarketExchangeService()), menu As New GaldaTix.MarketManager.menu
@@ -90,10 +96,14 @@ Public Class MarketExchangeFormTests
                         End Sub)
                     form.ExportSchedulesDataGridView.Rows(0).Selected = True
                     form.editExportScheduleButton.PerformClick()
+                    answers.On(Of MarketExchangeScheduleForm)(Sub(d) d.okButton.PerformClick())
+                    form.exchangeTabControl.SelectedTab = form.importTabPage
+                    form.addImportScheduleButton.PerformClick()
                     form.changeButton.PerformClick()
                     Assert.True(form.IsDisposed)
                     Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена] s JOIN [Схемы Обмена Расписания] r ON r.[Код схемы обмена] = s.[Код схемы] " &
-                        "WHERE s.[Активная] = 1 AND r.[Период] = 1"))
+                        "WHERE s.[Активная] = 1 AND r.[Период] = 1 AND r.[Схема импорта] = 0"))
+                    Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена Расписания] WHERE [Схема импорта] = 1 AND [Код связанной схемы] = 1 AND [Период] = 5"))
                     Assert.True(ManagerHost.Wait(Function() service.GetExchangeSchema(base, id) IsNot Nothing, 30))
 
                     ' «Экспортировать сейчас» по выбранному расписанию, затем время последнего обмена.
@@ -105,6 +115,11 @@ Public Class MarketExchangeFormTests
                     Assert.Equal("Экспорт выполнен.", answers.Shown.Last())
                     Assert.Contains("Р-1;Магазин у дома & Ко", File.ReadAllText(Directory.GetFiles(export).Single(), Encoding.GetEncoding(1251)))
                     Assert.True(ManagerHost.Wait(Function() form.lastExportTimeLabel.Text <> "", 15))
+                    form.exchangeTabControl.SelectedTab = form.importTabPage
+                    form.ImportSchedulesDataGridView.Rows(0).Selected = True
+                    form.importNowButton.PerformClick()
+                    Assert.Equal("Импорт выполнен.", answers.Shown.Last())
+                    Assert.Equal("Казань", ExchangeHost.Scalar(base, "SELECT [Адрес] FROM [Партнеры] WHERE [ИНН] = '7701000003'"))
                 Finally
                     Run("userdel", user, Nothing)
                 End Try
