@@ -19,7 +19,7 @@ namespace GaldaTix.Tests
 
         public HostProcess(string serviceDll)
         {
-            string source = Path.GetDirectoryName(typeof(HostProcess).Assembly.Location);
+            string source = Path.GetDirectoryName(new Uri(typeof(HostProcess).Assembly.CodeBase).LocalPath);
             while (!File.Exists(Path.Combine(source, "bin", "MarketService", "GaldaTix.MarketService.exe")))
                 source = Path.GetDirectoryName(source.TrimEnd(Path.DirectorySeparatorChar));
             source = Path.Combine(source, "bin", "MarketService");

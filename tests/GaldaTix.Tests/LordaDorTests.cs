@@ -42,7 +42,7 @@ namespace GaldaTix.Tests
                 listener.Stop();
                 eedc = Process.Start(new ProcessStartInfo("mono", string.Format("Eedc.exe --port {0} --orders \"{1}\" --login eedc --password пароль", port, OrdersFile))
                 {
-                    WorkingDirectory = Path.GetDirectoryName(typeof(Bases).Assembly.Location),
+                    WorkingDirectory = Path.GetDirectoryName(new Uri(typeof(Bases).Assembly.CodeBase).LocalPath),
                     UseShellExecute = false
                 });
                 string url = string.Format("http://127.0.0.1:{0}/SMS_Server.asmx", port);
