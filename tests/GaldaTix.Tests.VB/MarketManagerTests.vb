@@ -4,7 +4,6 @@ Imports GaldaTix.MarketService.Remoting
 Imports GaldaTix.Remoting.MarketBackup.Client
 Imports GaldaTix.Utils
 Imports GaldaTix.MarketManager
-Imports GaldaTix.Utils.Db
 Imports Xunit
 
 ''' <summary>
@@ -16,10 +15,7 @@ Public Class MarketManagerTests
     <Fact>
     Public Sub MenuShowsServerWithItsDatabases()
         Dim added As String = "Менеджер_" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Using connection = DbUtils.CreateServiceConnection("master")
-            connection.Open()
-            connection.ExecuteNonQuery("CREATE DATABASE [" & added & "]")
-        End Using
+        ManagerHost.Sql("master", "CREATE DATABASE [" & added & "]")
         Try
             ' Как App.Main: службы резервирования (GV), затем главное окно; Load строит дерево сервера.
             Assert.True(GV.IsInitialized)
@@ -36,13 +32,7 @@ Public Class MarketManagerTests
                 Assert.DoesNotContain("master", bases)
             End Using
         Finally
-            ' Дерево открывало соединения с базой; пул держит их, пока его не очистить.
-            System.Data.SqlClient.SqlConnection.ClearAllPools()
-            Using connection = DbUtils.CreateServiceConnection("master")
-                connection.Open()
-                connection.ExecuteNonQuery("ALTER DATABASE [" & added & "] SET SINGLE_USER WITH ROLLBACK IMMEDIATE")
-                connection.ExecuteNonQuery("DROP DATABASE [" & added & "]")
-            End Using
+            ManagerHost.DropBase(added)
         End Try
     End Sub
 
