@@ -479,7 +479,7 @@ Partial Class MarketExchangeExportSchemaForm
         '
         Me.SchemaTypeComboBox.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.SchemaTypeComboBox.FormattingEnabled = True
-        Me.SchemaTypeComboBox.Items.AddRange(New Object() {"Экспорт документов в Excel", "Экспорт отчетов в Excel", "Экспорт документов в XML", "Экспорт документов в TMS", "Экспорт маршрутных листов в TMS"})
+        Me.SchemaTypeComboBox.Items.AddRange(New Object() {"Экспорт документов в Excel и DBF", "Экспорт отчетов в Excel и DBF", "Экспорт документов в XML", "Экспорт документов в TMS", "Экспорт маршрутных листов в TMS"})
         Me.SchemaTypeComboBox.Location = New System.Drawing.Point(148, 43)
         Me.SchemaTypeComboBox.Name = "SchemaTypeComboBox"
         Me.SchemaTypeComboBox.Size = New System.Drawing.Size(168, 21)

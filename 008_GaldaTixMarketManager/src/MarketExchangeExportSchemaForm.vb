@@ -277,9 +277,11 @@ Public Class MarketExchangeExportSchemaForm
         If _exportSchema.ReportId < 1 Then
             FieldsDataGrid.Visible = False
             fieldsGridLabel.Visible = False
+            FilterEditButton.Visible = False
             Return
         Else
             Me.FieldsDataGrid.Visible = True
+            Me.fieldsGridLabel.Visible = True
             Me.FilterEditButton.Visible = True
         End If
         '   Очищаем таблицу полей
@@ -638,6 +640,7 @@ Public Class MarketExchangeExportSchemaForm
                     cmd.CommandType = CommandType.Text
                     cmd.ExecuteNonQuery()
                 End Using
+                _exportSchema.ExportedStatus = status
             Catch ex As Exception
                 MsgBox("Ошибка:" & vbCrLf & ex.ToString, MsgBoxStyle.Exclamation)
             Finally

@@ -228,6 +228,112 @@ Public Class MarketExchangeFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ExportSchemaAddedInTheDialogKeepsItsSettingsAndReportFieldsAndTheServiceExportsWithThem()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.NewBase("MexXml")
+            Dim file As String = Path.Combine(bases.SyncFolder(base), "docs.xml")
+            Dim user As String = "gtmx" & Guid.NewGuid().ToString("N").Substring(0, 8)
+            ' Расход 40 дней назад (вне интервала «Текущий месяц»), отчет пересчета прайса пользователя, активная схема обмена
+            ' с пользователем Маркета (местная учетная запись) и его ключом.
+            ExchangeHost.Execute(base, "INSERT INTO [Документы] ([Код типа операции], [Номер документа], [Дата], [Код партнера], [Сумма]) VALUES (2, N'Р-0', DATEADD(day, -40, GETDATE()), 1, 7); " &
+                "INSERT INTO [Настраиваемые отчеты] ([Наименование отчета], [Справочник], [Код пользователя]) VALUES (N'Опт +10%', N'Прайсы', 1); UPDATE [Пользователи] SET [Имя пользователя] = @u; " &
+                "INSERT INTO [Схемы Обмена] ([Наименование схемы], [Активная], [Код пользователя], [Ключ пользователя], [Путь к папке синхронизации]) VALUES (N'XML', 1, 1, @key, @s)",
+                New SqlParameter("@u", user), New SqlParameter("@key", CryptUtils.EncryptString("exchange").ToByteArray()), New SqlParameter("@s", bases.SyncFolder(base)))
+            Conf.ActiveBaseName = base
+            Dim row As Func(Of String, Object) = Function(column) ExchangeHost.Scalar(base, "SELECT [" & column & "] FROM [Схемы экспорта]")
+            Dim chosen As String = Nothing, excel As String = Nothing, tms As Object = Nothing, action As String = Nothing, ticked As String = Nothing, fields As String = Nothing
+            Dim checkedFields As Func(Of MarketExchangeExportSchemaForm, String) =
+                Function(d) String.Join(",", d.FieldsDataGrid.Rows.Cast(Of DataGridViewRow)().Where(Function(r) CBool(r.Cells(d.SelectedCol.Index).Value)).Select(Function(r) CStr(r.Cells(d.NameCol.Index).Value)))
+            answers.On(Of MarketExchangeScheduleForm)(
+                Sub(d)
+                    d.ExchangeSchemasButton.PerformClick()
+                    chosen = d.exchangeSchemaComboBox.Text
+                    d.okButton.PerformClick()
+                End Sub)
+            answers.On(Of MarketExchangeExportSchemaForm)(
+                Sub(d)
+                    d.AddSchemaButton.PerformClick()
+                    d.TemplateFilePathTextBox.Text = file
+                    GetType(Control).GetMethod("OnLeave", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(d.TemplateFilePathTextBox, {EventArgs.Empty})
+                    Choose(d.EncodingComboBox, "UTF-8")
+                    Choose(d.DecimalSeparatorComboBox, ",")
+                    Choose(d.DateFormatComboBox, "dd.MM.yyyy")
+                    Choose(d.dateIntervalComboBox, "Текущий месяц")
+                    ' Вид схемы: Excel здесь не выбирается (сообщение, прежний вид), TMS записывается, затем снова XML.
+                    ModalAnswers.Pick(d.SchemaTypeComboBox, 0)
+                    excel = d.SchemaTypeComboBox.Text
+                    ModalAnswers.Pick(d.SchemaTypeComboBox, 3)
+                    tms = row("Вид схемы экспорта")
+                    ModalAnswers.Pick(d.SchemaTypeComboBox, 2)
+                    ' Действие перед выгрузкой: пересчет по отчету прайсов, затем снова без действий.
+                    Choose(d.ActionTypeComboBox, "Пересчет прайса")
+                    Choose(d.ActionItemIdComboBox, "Опт +10%[" & user & "]")
+                    action = row("Действие_Тип") & ":" & row("Действие_Код_записи")
+                    Choose(d.ActionTypeComboBox, "<Нет действий>")
+                    ' «Проставить поля» структуры XML в отчет, затем без даты и с адресом партнера.
+                    d.CheckStructureFieldsButton.PerformClick()
+                    ticked = checkedFields(d)
+                    For Each name As String In {"Дата", "Адрес"}
+                        Dim cell As DataGridViewCell = d.FieldsDataGrid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(d.NameCol.Index).Value) = name).Cells(d.SelectedCol.Index)
+                        cell.Value = Not CBool(cell.Value)
+                    Next
+                    fields = checkedFields(d)
+                    d.Button1.PerformClick()
+                End Sub)
+            ' Наименование новой схемы (InputBox).
+            answers.On(Of Form)(
+                Sub(f)
+                    f.Controls.OfType(Of TextBox)().Single().Text = "Документы XML"
+                    CType(f.AcceptButton, Button).PerformClick()
+                End Sub)
+            Using form As New MarketExchangeForm(New TreeView().Nodes.Add(base), 1, False)
+                form.Show()
+                form.exchangeTabControl.SelectedTab = form.exportTabPage
+                form.addExportScheduleButton.PerformClick()
+                form.changeButton.PerformClick()
+                Assert.True(form.IsDisposed)
+            End Using
+            answers.AssertAllAnswered()
+            ' Без сообщений об ошибках: только отказ от Excel, вопрос «Проставить поля» и сохранение схемы обмена.
+            Assert.Equal({"Расписание экспорта", "Схемы экспорта", "GaldaTix.MarketManager", "Экспорт в Excel и DBF создается только в Маркете.",
+                "Проставить поля используемые в схеме в конструктор?", "Изменить Схему Обмена?"}, answers.Shown)
+            Assert.Equal("Документы XML", chosen)
+            Assert.Equal("Экспорт документов в XML", excel)
+            Assert.Equal("Экспорт документов в TMS", tms)
+            Assert.Equal("1:1", action)
+            Assert.Equal("Номер документа,Дата,Сумма,Наименование партнера", ticked)
+            Assert.Equal("Номер документа,Сумма,Наименование партнера,Адрес", fields)
+            Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы экспорта] с JOIN [Настраиваемые отчеты] о ON о.[Код отчета] = с.[Код отчета] " &
+                "WHERE с.[Наименование схемы экспорта] = N'Документы XML' AND о.[Справочник] = N'Экспорт XML' AND о.[Интервал дат] = N'Текущий месяц' AND с.[Наименование файла] = @f " &
+                "AND с.[Кодировка] = 65001 AND с.[Разделитель дроби] = ',' AND с.[Формат_даты] = 'dd.MM.yyyy' " &
+                "AND с.[Вид схемы экспорта] = N'Экспорт документов в XML' AND с.[Действие_Тип] = 0", New SqlParameter("@f", file)))
+
+            ' Выгрузка службы MarketExchange по расписанию с новой схемой: поля отчета (без даты), документы интервала, кодировка и разделитель схемы.
+            Run("useradd", "-M -s /usr/sbin/nologin " & user, Nothing)
+            Try
+                Run("chpasswd", "", user & ":exchange" & vbLf)
+                bases.Start("GaldaTix.MarketExchange.dll")
+                Using service As MarketExchangeService = bases.Connect(Function() New MarketExchangeService())
+                    Assert.True(ManagerHost.Wait(Function() service.GetExchangeSchema(base, 1) IsNot Nothing, 30))
+                    service.GetExchangeSchema(base, 1).ForceExport(CInt(ExchangeHost.Scalar(base, "SELECT [Код записи] FROM [Схемы Обмена Расписания] WHERE [Код связанной схемы] = 1")))
+                End Using
+            Finally
+                Run("userdel", user, Nothing)
+            End Try
+            Dim xml As String = System.IO.File.ReadAllText(file)
+            Assert.Contains("encoding=""utf-8""", xml)
+            Assert.Contains("<Документ Номер=""Р-1""><Дата>[Дата]</Дата><Партнер>Магазин у дома &amp; Ко</Партнер><Сумма>125,00</Сумма></Документ>", xml)
+            Assert.DoesNotContain("Р-0", xml)
+        End Using
+    End Sub
+
+    ''' <summary>Выбор в списке с фокусом на нем, как пользователем: обработчики списков диалога пишут только выбор в фокусе.</summary>
+    Private Shared Sub Choose(ByVal combo As ComboBox, ByVal item As String)
+        combo.Focus()
+        combo.SelectedIndex = combo.Items.Cast(Of Object)().Select(Function(i) combo.GetItemText(i)).ToList().IndexOf(item)
+    End Sub
+
     ''' <summary>Правый щелчок по узлу дерева (меню строится, как в trvMenu_MouseDown) и пункт меню.</summary>
     Private Shared Sub ContextMenu(ByVal menu As GaldaTix.MarketManager.menu, ByVal node As TreeNode, ByVal item As String)
         menu.trvMenu.SelectedNode = node
