@@ -66,7 +66,7 @@ Public Class MarketExchangeImportSchemaForm
             ' A report is created only for this operation with no linked report, and it is tied to
             ' the schema by its Id.
             If _importSchema.ReportId = 0 And _importSchema.Operation = "Veeroute Статусы Документов" Then 'создаем отчет
-                Dim parMessage As New SqlParameter("Сообщение", SqlDbType.VarChar, 300)
+                Dim parMessage As New SqlParameter("Сообщение", SqlDbType.VarChar, 300) With {.Direction = ParameterDirection.Output}
 
                 Dim r1 = ExecuteNonQuerySp("Настраиваемый_отчет_создание_без_пользователя",
                                            New SqlParameter("@Справочник", "Схема_импорта"),

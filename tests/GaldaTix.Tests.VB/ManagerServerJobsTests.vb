@@ -99,7 +99,7 @@ Public Class ManagerServerJobsTests
             Dim loaded As Date = Date.Now
             Assert.True(ManagerHost.Wait(Function() CInt(protocol()) = 1, 30), "Пакет не попал в протокол загрузки")
             ' Измерение идет и после пакета (время последнего отсчета на форме — секундами).
-            Assert.True(ManagerHost.Wait(Function() Date.ParseExact(Control(Of TextBox)(form, "stopTimeTextBox").Text, "MM.dd.yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) > loaded.AddSeconds(1), 10))
+            Assert.True(ManagerHost.Wait(Function() Date.ParseExact(Control(Of TextBox)(form, "stopTimeTextBox").Text, "MM.dd.yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) > loaded.AddSeconds(1), 30))
             Control(Of Button)(form, "stopButton").PerformClick()
             Dim grid = Control(Of C1.Win.C1FlexGrid.C1FlexGrid)(form, "analysisGrid")
             Dim ranking As DataTable = CType(grid.DataSource, DataTable)

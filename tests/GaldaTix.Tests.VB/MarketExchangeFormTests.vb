@@ -228,6 +228,67 @@ Public Class MarketExchangeFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ImportSchemaAddedFromTheScheduleDialogGetsItsReportAndKeepsTheChosenDateInterval()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.NewBase("MexImport")
+            ExchangeHost.Execute(base, "INSERT INTO [Схемы Обмена] ([Наименование схемы]) VALUES (N'Статусы')")
+            Conf.ActiveBaseName = base
+            Dim linked As String = Nothing, intervals As String() = Nothing, chosen As String = Nothing, reopened As Object = Nothing
+            ' «Добавить схему импорта»: операция Veeroute в списке, имя в InputBox (так же и второй раз, с тем же именем).
+            Dim addSchema As Action(Of MarketExchangeImportSchemaForm) =
+                Sub(d)
+                    answers.On(Of SelectorForm)(Sub(s) s.okButton.PerformClick())
+                    answers.On(Of Form)(
+                        Sub(f)
+                            f.Controls.OfType(Of TextBox)().Single().Text = "Статусы из Veeroute"
+                            CType(f.AcceptButton, Button).PerformClick()
+                        End Sub)
+                    d.AddSchemaButton.PerformClick()
+                End Sub
+            answers.On(Of MarketExchangeScheduleForm)(
+                Sub(d)
+                    answers.On(Of MarketExchangeImportSchemaForm)(
+                        Sub(i)
+                            addSchema(i)
+                            addSchema(i)
+                            intervals = i.dateIntervalComboBox.Items.Cast(Of String)().ToArray()
+                            i.dateIntervalComboBox.Focus()
+                            i.dateIntervalComboBox.SelectedIndex = 8
+                            chosen = CStr(i.dateIntervalComboBox.SelectedItem)
+                            i.Button1.PerformClick()
+                        End Sub)
+                    d.ExchangeSchemasButton.PerformClick()
+                    linked = d.exchangeSchemaComboBox.Text
+                    answers.On(Of MarketExchangeImportSchemaForm)(
+                        Sub(i)
+                            reopened = i.dateIntervalComboBox.SelectedItem
+                            i.Button1.PerformClick()
+                        End Sub)
+                    d.ExchangeSchemasButton.PerformClick()
+                    d.cancelChangesButton.PerformClick()
+                End Sub)
+            Using form As New MarketExchangeForm(New TreeView().Nodes.Add(base), 1, False)
+                form.Show()
+                form.exchangeTabControl.SelectedTab = form.importTabPage
+                form.addImportScheduleButton.PerformClick()
+            End Using
+            Assert.Equal("Статусы из Veeroute", linked)
+            ' Список интервалов: относительные, затем 12 месяцев от текущего.
+            Assert.Equal(19, intervals.Length)
+            Assert.Equal("Прошлый месяц", intervals(5))
+            Assert.Equal(String.Join(" ", {"Январь", "Февраль", "Март", "Апрель", "Май", "Июнь", "Июль", "Август", "Сентябрь", "Октябрь", "Ноябрь", "Декабрь"}(Date.Now.Month - 1), Date.Now.Year), intervals(7))
+            Assert.Equal(chosen, reopened)
+            Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы импорта] s JOIN [Настраиваемые отчеты] r ON r.[Код отчета] = s.[Код_отчета] " &
+                "WHERE s.[Наименование схемы импорта] = N'Статусы из Veeroute' AND s.[Операция] = N'Veeroute Статусы Документов' AND r.[Интервал дат] = @i",
+                New SqlParameter("@i", chosen)))
+            Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Настраиваемые отчеты]"))
+            ' Та же схема второй раз: процедура отказывает, ее сообщение показано.
+            Assert.Contains(answers.Shown, Function(t) t.StartsWith("Ошибка создания схемы импорта:Схема импорта"))
+            answers.AssertAllAnswered()
+        End Using
+    End Sub
+
     ''' <summary>Правый щелчок по узлу дерева (меню строится, как в trvMenu_MouseDown) и пункт меню.</summary>
     Private Shared Sub ContextMenu(ByVal menu As GaldaTix.MarketManager.menu, ByVal node As TreeNode, ByVal item As String)
         menu.trvMenu.SelectedNode = node
