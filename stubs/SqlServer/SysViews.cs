@@ -80,7 +80,7 @@ namespace GaldaTix.Stubs.SqlServer
 
 		static long Pages(string file)
 		{
-			return File.Exists(file) ? Math.Max(1, new FileInfo(file).Length / 8192) : 0;
+			return File.Exists(file) ? Math.Max(1, (new FileInfo(file).Length + 8191) / 8192) : 0;
 		}
 
 		ResultSet Build(string view, DbInfo db, SqliteConnection c)

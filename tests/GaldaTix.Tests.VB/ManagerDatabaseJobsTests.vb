@@ -138,7 +138,8 @@ Public Class ManagerDatabaseJobsTests
         Next
         ' PC3 работает с таблицами (открыта транзакция): его не отключают.
         connections(2).ExecuteNonQuery("BEGIN TRANSACTION UPDATE [Пользователи] SET [Администратор] = 0")
-        Dim computers As Func(Of DataGridView, String()) = Function(g) g.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).OrderBy(Function(x) x).ToArray()
+        ' Подключения с других компьютеров (с этой машины в базу заходит и сам менеджер).
+        Dim computers As Func(Of DataGridView, String()) = Function(g) g.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).Where(Function(x) x.StartsWith("PC")).OrderBy(Function(x) x).ToArray()
 
         Dim form As DetachDbForm = ContextItem(Of DetachDbForm)(BaseNode(base), "Отключить")
         Dim grid As DataGridView = form.connectionsDataGridView
