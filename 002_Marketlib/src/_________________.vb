@@ -182,10 +182,11 @@ err_:
     ''' colors, so the list shows no highlight.
     ''' </summary>
     Sub Init_Сохраненные_фильтры()
-        strSQL = "exec RS_Список_сохраненных_фильтров '" & Replace(myfilter.Наименование_формы, "'", "''") & "'"
+        ' A local: clearing the list raises TextChanged, whose reload sets the shared strSQL.
+        Dim sql As String = "exec RS_Список_сохраненных_фильтров '" & Replace(myfilter.Наименование_формы, "'", "''") & "'"
         With Сохраненные_фильтры
             .ClearItems()
-            Заполнить_DataSource(.DataSource, strSQL)
+            Заполнить_DataSource(.DataSource, sql)
             .ColumnHeaders = False
             .ColumnFooters = False
             .ExtendRightColumn = True
@@ -1365,6 +1366,8 @@ err_:
     ''' before saving.
     ''' </summary>
     Private Sub Значение1_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Значение1.Validating
+        ' Mono validates every box when the form closes, hidden ones too: a hidden editor holds nothing to check.
+        If Not Значение1.Visible Then Exit Sub
         Dim RateStr As String = Конвертация_текста_в_число(Значение1.Text)
         If String.IsNullOrEmpty(RateStr) Then
             MsgBox("Введите число")
@@ -1396,6 +1399,7 @@ err_:
     End Function
 
     Private Sub Значение2_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Значение2.Validating
+        If Not Значение2.Visible Then Exit Sub
         Dim RateStr As String = Конвертация_текста_в_число(Значение2.Text)
         If String.IsNullOrEmpty(RateStr) Then
             MsgBox("Введите число")
@@ -1422,7 +1426,7 @@ err_:
     ''' comparing.
     ''' </summary>
     Private Sub НачальнаяДата_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles НачальнаяДата.Validating
-        If Не_обновлять Then Exit Sub
+        If Не_обновлять OrElse Not НачальнаяДата.Visible Then Exit Sub
         If Not IsDate(НачальнаяДата.Text) Then
             MsgBox("Введите дату")
             e.Cancel = True
@@ -1442,7 +1446,7 @@ err_:
     End Sub
 
     Private Sub КонечнаяДата_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles КонечнаяДата.Validating
-        If Не_обновлять Then Exit Sub
+        If Не_обновлять OrElse Not КонечнаяДата.Visible Then Exit Sub
         If Not IsDate(КонечнаяДата.Text) Then
             MsgBox("Введите дату")
             e.Cancel = True
@@ -1500,7 +1504,7 @@ err_:
     End Sub
 
     Private Sub Время1_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Время1.Validating
-        If Не_обновлять Then Exit Sub
+        If Не_обновлять OrElse Not Время1.Visible Then Exit Sub
         If Not IsDate(Время1.Text) Then
             MsgBox("Введите время")
             e.Cancel = True
@@ -1520,7 +1524,7 @@ err_:
     End Sub
 
     Private Sub Время2_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Время2.Validating
-        If Не_обновлять Then Exit Sub
+        If Не_обновлять OrElse Not Время2.Visible Then Exit Sub
         If Not IsDate(Время2.Text) Then
             MsgBox("Введите время")
             e.Cancel = True

@@ -160,9 +160,12 @@ Public NotInheritable Class ModalAnswers
     End Sub
 
     Private Sub timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timer.Tick
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+        Dim forms = Application.OpenForms.Cast(Of Form)().ToArray()
+        ' Отвечают верхнему модальному окну: окно, чья загрузка открыла свое (сообщение), ждет его закрытия.
+        Dim top As Form = forms.LastOrDefault(Function(m) m.Modal AndAlso m.Visible)
+        For Each f As Form In forms
             ' Окну отвечают через полсекунды: Mono показывает его, прокачивая сообщения, еще до модального цикла.
-            If f.Modal AndAlso f.Visible AndAlso Not handled.Contains(f) AndAlso seen.ContainsKey(f) AndAlso DateTime.Now > seen(f).AddMilliseconds(500) Then
+            If f Is top AndAlso Not handled.Contains(f) AndAlso seen.ContainsKey(f) AndAlso DateTime.Now > seen(f).AddMilliseconds(500) Then
                 handled.Add(f)
                 Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Shown.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
@@ -207,5 +210,20 @@ Public NotInheritable Class ModalAnswers
     Public Sub Dispose() Implements IDisposable.Dispose
         timer.Dispose()
     End Sub
+
+    ''' <summary>Диалог фильтра 002: строка аналитики в дереве, как мышью, и отметка записи value в ее списке.</summary>
+    Public Shared Sub PickInFilter(ByVal dialog As Form, ByVal analytics As String, ByVal value As String)
+        Dim tree = Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(dialog, "Дерево"), list = Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(dialog, "Список")
+        tree.Row = tree.FindRow(analytics, 0, 0, False, True, False)
+        list.Rows(list.FindRow(value, 1, 1, False, True, False)).Selected = True
+    End Sub
+
+    ''' <summary>«Выход» диалога фильтра; False, если он не закрылся (тогда диалог закрывается без проверки полей).</summary>
+    Public Shared Function LeaveFilter(ByVal dialog As Form) As Boolean
+        Find(Of Button)(dialog, "Выход").PerformClick()
+        If Not dialog.Visible Then Return True
+        dialog.DialogResult = DialogResult.Cancel
+        Return False
+    End Function
 
 End Class

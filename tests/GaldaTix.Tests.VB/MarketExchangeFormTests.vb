@@ -136,6 +136,33 @@ Public Class MarketExchangeFormTests
     End Sub
 
     <Fact>
+    Public Sub ReportFilterOfAnExportSchemaIsEditedInTheFilterDialogAndSavedWithTheReport()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers()
+            Dim base As String = bases.NewBase("MexFilter")
+            ' Отчет схемы с условием «По складам» = «Основной»: диалог открывается с ним, к нему добавляется партнер.
+            ExchangeHost.Execute(base, "INSERT INTO [Настраиваемые отчеты] ([Наименование отчета]) VALUES (N'Отгрузки'); " &
+                "INSERT INTO [Фильтры настраиваемых отчетов] ([Код отчета], [Код аналитики], [Код], [Наименование]) VALUES (1, 6, 1, N'Основной'); " &
+                "INSERT INTO [Схемы экспорта] ([Наименование схемы экспорта], [Код отчета], [Вид схемы экспорта]) VALUES (N'Отгрузки XML', 1, N'Экспорт документов в XML')")
+            Conf.ActiveBaseName = base
+            Dim restored, left As Boolean
+            answers.On(Of Market_lib.Работа_с_фильтром)(
+                Sub(d)
+                    restored = ModalAnswers.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(d, "Дерево").FindRow("Основной", 0, 0, False, True, False) > 0
+                    ModalAnswers.PickInFilter(d, "По партнерам", "ООО Лютик")
+                    left = ModalAnswers.LeaveFilter(d)
+                End Sub)
+            Using form As New MarketExchangeExportSchemaForm(Utils.MarketExchange.MarketExportSchema.SelectById(Conf.ServiceConnectionString, 1))
+                form.Show()
+                form.FilterEditButton.PerformClick()
+            End Using
+            answers.AssertAllAnswered()
+            Assert.True(restored AndAlso left)
+            Assert.Equal(2, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Фильтры настраиваемых отчетов] WHERE [Код отчета] = 1 AND " &
+                "([Код аналитики] = 6 AND [Код] = 1 OR [Код аналитики] = 4 AND [Код] = 1 AND [Наименование] = N'ООО Лютик')"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EmailSettingsFromTheDialogAreSavedWithTheSchemaAndShownAgain()
         Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
             Dim base As String = bases.NewBase("MexMail")
