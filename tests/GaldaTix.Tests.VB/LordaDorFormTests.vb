@@ -52,4 +52,34 @@ Public Class LordaDorFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SavedFilterPickedInTheFilterDialogIsRewrittenAndKeptInTheSettings()
+        Using bases As New LordaDorTests.Bases(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.Rests
+            ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ВЕДК', N'Напитки'); " &
+                "INSERT INTO [Фильтр_в_формах_значения] ([Код фильтра в форме], [Код аналитики], [Код], [Наименование]) VALUES (1, 1, 1, N'Чай')")
+            Conf.ActiveBaseName = base
+            Dim restored, left As Boolean
+            ' Выбранный в диалоге фильтр «Напитки» (чай) дополняется кофе и переписывается («Да»).
+            answers.On(Of Market_lib.Работа_с_фильтром)(
+                Sub(d)
+                    ModalAnswers.Find(Of Control)(d, "Сохраненные_фильтры").Text = "Напитки"
+                    restored = ModalAnswers.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(d, "Дерево").FindRow("Чай", 0, 0, False, True, False) > 0
+                    ModalAnswers.PickInFilter(d, "По товарам", "Кофе")
+                    ModalAnswers.Find(Of Button)(d, "Запись_фильтра").PerformClick()
+                    left = ModalAnswers.LeaveFilter(d)
+                End Sub)
+            Using form As New LordaDorForm()
+                form.Show()
+                ModalAnswers.Find(Of TabControl)(form, "lordaDorTabControl").SelectedIndex = 1
+                ModalAnswers.Find(Of Button)(form, "changeFilterButton").PerformClick()
+                ModalAnswers.Find(Of Button)(form, "changeButton").PerformClick()
+                Assert.True(form.IsDisposed)
+            End Using
+            Assert.True(restored AndAlso left)
+            Assert.Equal(2, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [vedkНастройки] v JOIN [Фильтр_в_формах_значения] f ON f.[Код фильтра в форме] = v.[Фильтр] " &
+                "WHERE v.[Фильтр] = 1 AND f.[Код аналитики] = 1 AND f.[Наименование] IN (N'Чай', N'Кофе')"))
+        End Using
+    End Sub
+
 End Class
