@@ -160,12 +160,9 @@ Public NotInheritable Class ModalAnswers
     End Sub
 
     Private Sub timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timer.Tick
-        Dim forms = Application.OpenForms.Cast(Of Form)().ToArray()
-        ' Отвечают верхнему модальному окну: окно, чья загрузка открыла свое (сообщение), ждет его закрытия.
-        Dim top As Form = forms.LastOrDefault(Function(m) m.Modal AndAlso m.Visible)
-        For Each f As Form In forms
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
             ' Окну отвечают через полсекунды: Mono показывает его, прокачивая сообщения, еще до модального цикла.
-            If f Is top AndAlso Not handled.Contains(f) AndAlso seen.ContainsKey(f) AndAlso DateTime.Now > seen(f).AddMilliseconds(500) Then
+            If f.Modal AndAlso f.Visible AndAlso Not handled.Contains(f) AndAlso seen.ContainsKey(f) AndAlso DateTime.Now > seen(f).AddMilliseconds(500) Then
                 handled.Add(f)
                 Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Shown.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))

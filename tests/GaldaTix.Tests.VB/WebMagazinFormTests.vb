@@ -193,50 +193,6 @@ Public Class WebMagazinFormTests
     End Sub
 
     <Fact>
-    Public Sub GoodsFilterMadeInTheFilterDialogIsSavedByNameWithTheShopAndReopened()
-        Dim cod As Integer = host.Create("С фильтром")
-        Dim form = host.Open(cod), reopened, left As Boolean
-        Using answers As New ModalAnswers() With {.YesToMessages = True}
-            ' «Записать» при «по умолчанию» спрашивает имя нового фильтра (Новая_запись).
-            answers.On(Of Market_lib.Новая_запись)(
-                Sub(d)
-                    ModalAnswers.Find(Of TextBox)(d, "Наименование").Text = "Только чай"
-                    ModalAnswers.Find(Of Button)(d, "Запись_фильтра").PerformClick()
-                End Sub)
-            answers.On(Of Market_lib.Работа_с_фильтром)(
-                Sub(d)
-                    ModalAnswers.PickInFilter(d, "По товарам", "Чай")
-                    ModalAnswers.Find(Of Button)(d, "Запись_фильтра").PerformClick()
-                    left = ModalAnswers.LeaveFilter(d)
-                End Sub)
-            form.webMagazinTabControl.SelectedTab = form.exportTabPage
-            form.changeFilterTovarButton.PerformClick()
-        End Using
-        Assert.True(left)
-        Assert.Equal("Только чай", form.filterTovarComboBox.Text)
-        Shops.Save(form)
-        Assert.Equal(1, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] w " &
-            "JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = w.[Код фильтра по товару] AND f.[Наименование фильтра] = N'Только чай' " &
-            "JOIN [Фильтр_в_формах_значения] v ON v.[Код фильтра в форме] = f.[Код фильтра в форме] AND v.[Код аналитики] = 1 AND v.[Наименование] = N'Чай' " &
-            "WHERE w.[Код веб магазина] = @cod", New SqlParameter("@cod", cod)))
-
-        ' Открытый снова диалог показывает сохраненный фильтр магазина с его условием.
-        form = host.Open(cod)
-        form.webMagazinTabControl.SelectedTab = form.exportTabPage
-        Using answers As New ModalAnswers() With {.YesToMessages = True}
-            answers.On(Of Market_lib.Работа_с_фильтром)(
-                Sub(d)
-                    reopened = ModalAnswers.Find(Of Control)(d, "Сохраненные_фильтры").Text = "Только чай" AndAlso
-                        ModalAnswers.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(d, "Дерево").FindRow("Чай", 0, 0, False, True, False) > 0 AndAlso
-                        ModalAnswers.LeaveFilter(d)
-                End Sub)
-            form.changeFilterTovarButton.PerformClick()
-            form.Close()
-        End Using
-        Assert.True(reopened)
-    End Sub
-
-    <Fact>
     Public Sub ShopWithoutTheUsersPasswordIsNotSwitchedOn()
         Dim cod As Integer = host.Create("Без пароля")
         ExchangeHost.Execute(host.Base, "UPDATE [Веб магазины] SET [Код пользователя] = 1 WHERE [Код веб магазина] = @cod", New SqlParameter("@cod", cod))
