@@ -208,4 +208,19 @@ Public NotInheritable Class ModalAnswers
         timer.Dispose()
     End Sub
 
+    ''' <summary>Диалог фильтра 002: строка аналитики в дереве, как мышью, и отметка записи value в ее списке.</summary>
+    Public Shared Sub PickInFilter(ByVal dialog As Form, ByVal analytics As String, ByVal value As String)
+        Dim tree = Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(dialog, "Дерево"), list = Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(dialog, "Список")
+        tree.Row = tree.FindRow(analytics, 0, 0, False, True, False)
+        list.Rows(list.FindRow(value, 1, 1, False, True, False)).Selected = True
+    End Sub
+
+    ''' <summary>«Выход» диалога фильтра; False, если он не закрылся (тогда диалог закрывается без проверки полей).</summary>
+    Public Shared Function LeaveFilter(ByVal dialog As Form) As Boolean
+        Find(Of Button)(dialog, "Выход").PerformClick()
+        If Not dialog.Visible Then Return True
+        dialog.DialogResult = DialogResult.Cancel
+        Return False
+    End Function
+
 End Class
