@@ -5,6 +5,8 @@ using Xunit;
 
 namespace GaldaTix.Tests
 {
+    // Формы Mono (одно соединение с X) — из одного потока за раз: классы с формами в одной коллекции.
+    [Collection("WinForms")]
     public class FSTreeViewTests
     {
         [Fact]

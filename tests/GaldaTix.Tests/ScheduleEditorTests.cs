@@ -7,6 +7,7 @@ using Xunit;
 
 namespace GaldaTix.Tests
 {
+    [Collection("WinForms")]
     public class ScheduleEditorTests
     {
         [Fact]
