@@ -263,26 +263,21 @@ Public Class MarketExchangeFormTests
             Conf.ActiveBaseName = base
             Dim linked As String = Nothing, intervals As String() = Nothing, chosen As String = Nothing, reopened As Object = Nothing
             ' «Добавить схему импорта»: операция Veeroute в списке, имя в InputBox (так же и второй раз, с тем же именем).
-            Dim addSchema As Action(Of MarketExchangeImportSchemaForm) =
-                Sub(d)
-                    answers.On(Of SelectorForm)(Sub(s) s.okButton.PerformClick())
-                    answers.On(Of Form)(
-                        Sub(f)
-                            f.Controls.OfType(Of TextBox)().Single().Text = "Статусы из Veeroute"
-                            CType(f.AcceptButton, Button).PerformClick()
-                        End Sub)
-                    d.AddSchemaButton.PerformClick()
-                End Sub
+            answers.On(Of SelectorForm)(Sub(s) s.okButton.PerformClick())
+            answers.On(Of Form)(
+                Sub(f)
+                    f.Controls.OfType(Of TextBox)().Single().Text = "Статусы из Veeroute"
+                    CType(f.AcceptButton, Button).PerformClick()
+                End Sub)
             answers.On(Of MarketExchangeScheduleForm)(
                 Sub(d)
                     answers.On(Of MarketExchangeImportSchemaForm)(
                         Sub(i)
-                            addSchema(i)
-                            addSchema(i)
+                            i.AddSchemaButton.PerformClick()
+                            i.AddSchemaButton.PerformClick()
                             intervals = i.dateIntervalComboBox.Items.Cast(Of String)().ToArray()
-                            i.dateIntervalComboBox.Focus()
-                            i.dateIntervalComboBox.SelectedIndex = 8
-                            chosen = CStr(i.dateIntervalComboBox.SelectedItem)
+                            chosen = intervals(8)
+                            Choose(i.dateIntervalComboBox, chosen)
                             i.Button1.PerformClick()
                         End Sub)
                     d.ExchangeSchemasButton.PerformClick()
