@@ -181,8 +181,8 @@ Public Class WebMagazinFormTests
         Assert.Equal("Основной", form.storeUserForGuestOrderLabel.Text)
         form.webMagazinNameTextBox.Text = "Изменен"
         form.exchangeOnCheckBox.Checked = True
-        ModalAnswers.Pick(form.filterTovarComboBox, 1)
-        ModalAnswers.Pick(form.filterClientComboBox, 1)
+        ModalAnswers.Pick(form.filterTovarComboBox, form.filterTovarComboBox.FindStringExact("Чай и кофе"))
+        ModalAnswers.Pick(form.filterClientComboBox, form.filterClientComboBox.FindStringExact("Тверь"))
         Shops.Save(form)
         Assert.Equal(1, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] w " &
             "JOIN [Фильтр_в_формах] t ON t.[Код фильтра в форме] = w.[Код фильтра по товару] AND t.[Наименование фильтра] = N'Чай и кофе' " &
@@ -190,6 +190,36 @@ Public Class WebMagazinFormTests
             "WHERE w.[Код веб магазина] = @cod AND w.[Активный] = 1 AND w.[Наименование веб магазина] = N'Изменен'", New SqlParameter("@cod", cod)))
         Assert.Equal("Изменен", host.ShopNode(cod).Text)
         Assert.NotNull(host.Service.GetWebMagazin(host.Base, cod))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsFilterMadeInTheFilterDialogIsSavedByNameWithTheShop()
+        Dim cod As Integer = host.Create("С фильтром")
+        Dim form = host.Open(cod)
+        Dim left As Boolean
+        Using answers As New ModalAnswers() With {.YesToMessages = True}
+            ' «Записать» при «по умолчанию» спрашивает имя нового фильтра (Новая_запись).
+            answers.On(Of Market_lib.Новая_запись)(
+                Sub(d)
+                    ModalAnswers.Find(Of TextBox)(d, "Наименование").Text = "Только кофе"
+                    ModalAnswers.Find(Of Button)(d, "Запись_фильтра").PerformClick()
+                End Sub)
+            answers.On(Of Market_lib.Работа_с_фильтром)(
+                Sub(d)
+                    ModalAnswers.PickInFilter(d, "По товарам", "Кофе")
+                    ModalAnswers.Find(Of Button)(d, "Запись_фильтра").PerformClick()
+                    left = ModalAnswers.LeaveFilter(d)
+                End Sub)
+            form.webMagazinTabControl.SelectedTab = form.exportTabPage
+            form.changeFilterTovarButton.PerformClick()
+        End Using
+        Assert.True(left)
+        Assert.Equal("Только кофе", form.filterTovarComboBox.Text)
+        Shops.Save(form)
+        Assert.Equal(1, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] w " &
+            "JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = w.[Код фильтра по товару] AND f.[Наименование фильтра] = N'Только кофе' " &
+            "JOIN [Фильтр_в_формах_значения] v ON v.[Код фильтра в форме] = f.[Код фильтра в форме] AND v.[Код аналитики] = 1 AND v.[Наименование] = N'Кофе' " &
+            "WHERE w.[Код веб магазина] = @cod", New SqlParameter("@cod", cod)))
     End Sub
 
     <Fact>
