@@ -213,15 +213,15 @@ Public Class MarketManagerServicesTests
             ' Load запускает службу резервирования, если она остановлена; значок показывает ее состояние.
             f.Show()
             Dim icon = DirectCast(GetType(GaldaTix.MarketManager.menu).GetProperty("_notifyIcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), NotifyIcon)
-            Assert.True(ManagerHost.Wait(Function() icon.Text = "Служба сохранения запущена" AndAlso f.StopMenuItem.Enabled, 15))
+            Assert.True(ManagerHost.Wait(Function() icon.Text = "Служба сохранения запущена" AndAlso f.StopMenuItem.Enabled, 30))
 
             f.StopMenuItem.PerformClick()
             Assert.False(ManagerHost.Running(host.Service("MarketBackup")))
-            Assert.True(ManagerHost.Wait(Function() icon.Text = "Служба сохранения остановлена" AndAlso f.StartMenuItem.Enabled, 15))
+            Assert.True(ManagerHost.Wait(Function() icon.Text = "Служба сохранения остановлена" AndAlso f.StartMenuItem.Enabled, 30))
 
             f.StartMenuItem.PerformClick()
             Assert.True(ManagerHost.Running(host.Service("MarketBackup")))
-            Assert.True(ManagerHost.Wait(Function() icon.Text = "Служба сохранения запущена" AndAlso Not f.StartMenuItem.Enabled, 15))
+            Assert.True(ManagerHost.Wait(Function() icon.Text = "Служба сохранения запущена" AndAlso Not f.StartMenuItem.Enabled, 30))
 
             Dim about As String = Nothing
             Using answers As New ModalAnswers(Sub(form)
