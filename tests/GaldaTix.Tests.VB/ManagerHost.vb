@@ -161,15 +161,16 @@ Public NotInheritable Class ModalAnswers
 
     Private Sub timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timer.Tick
         Dim forms = Application.OpenForms.Cast(Of Form)().ToArray()
-        Dim isMessage As Func(Of Form, Boolean) = Function(m) m.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance) IsNot Nothing
+        ' Текст окна сообщения (Nothing у других окон).
+        Dim messageText As Func(Of Form, FieldInfo) = Function(m) m.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         ' Окно, чья загрузка открыла сообщение, отвечает после его закрытия.
-        Dim messageOpen As Boolean = forms.Any(Function(m) m.Visible AndAlso isMessage(m))
+        Dim messageOpen As Boolean = forms.Any(Function(m) m.Visible AndAlso messageText(m) IsNot Nothing)
         For Each f As Form In forms
+            Dim text As FieldInfo = messageText(f)
             ' Окну отвечают через полсекунды: Mono показывает его, прокачивая сообщения, еще до модального цикла.
             If f.Modal AndAlso f.Visible AndAlso Not handled.Contains(f) AndAlso seen.ContainsKey(f) AndAlso DateTime.Now > seen(f).AddMilliseconds(500) AndAlso
-                    (isMessage(f) OrElse Not messageOpen) Then
+                    (text IsNot Nothing OrElse Not messageOpen) Then
                 handled.Add(f)
-                Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Shown.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
                 Dim answer As Action(Of Form) = Nothing
                 If answers.Count > 0 Then
