@@ -77,6 +77,8 @@ if ! _hosts_up "$FTP_PORT"; then
   echo "$GALDATIX_FTP_USER:$GALDATIX_FTP_PASSWORD" | chpasswd
   mkdir -p "$GALDATIX_FTP_DIR" "$GALDATIX_HOSTS_DATA/vsftpd-empty"
   chown "$GALDATIX_FTP_USER" "$GALDATIX_FTP_DIR"
+  # учётная запись должна пройти к корню FTP через все папки над ним (папка данных в /root закрыта)
+  _d="$GALDATIX_FTP_DIR"; while _d="$(dirname "$_d")"; [ "$_d" != / ]; do find "$_d" -maxdepth 0 ! -perm -o+x -exec chmod o+x {} +; done
   cat > "$GALDATIX_HOSTS_DATA/vsftpd.conf" <<CONF
 listen=YES
 listen_ipv6=NO

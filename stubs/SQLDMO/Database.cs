@@ -276,7 +276,9 @@ namespace SQLDMO
 
         public SQLDMO_DBSTATUS_TYPE Status
         {
-            get { return (SQLDMO_DBSTATUS_TYPE)Convert.ToInt32(Scalar("status")); }
+            // Состояние DMO - только биты состояния из sysdatabases.status (загрузка 32, восстановление 64|128,
+            // подозрительная 256, вне сети 512, аварийный режим 32768); у обычной базы 0.
+            get { return (SQLDMO_DBSTATUS_TYPE)(Convert.ToInt32(Scalar("status")) & (32 | 64 | 128 | 256 | 512 | 32768)); }
         }
 
         public string PrimaryFilePath

@@ -95,6 +95,7 @@ Public Class ManagerDatabaseJobsTests
 
         Dim info As String = ClickNode(Of BaseInfo)(node).infoRichTextBox.Text
         Assert.Contains("База данных -- " & base, info)
+        Assert.Matches("Статус -- 0\s", info)
         Assert.Matches("Доступно Мб -- \d", info)
     End Sub
 
