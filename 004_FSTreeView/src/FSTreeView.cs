@@ -172,7 +172,7 @@ namespace FSTreeView
 
         private int GetImageIndexFor(String path)
         {
-            // В Mono вне Windows нет shell32: папки остаются без значков.
+            // Mono outside Windows has no shell32: folders get no icons.
             if (Environment.OSVersion.Platform == PlatformID.Unix) { return 0; }
 
             SafeNativeMethods.SHFILEINFO info = new SafeNativeMethods.SHFILEINFO();

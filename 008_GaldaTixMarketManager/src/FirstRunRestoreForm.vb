@@ -531,7 +531,7 @@ Public Class FirstRunRestoreForm
         Try
             GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
         Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
-            ' Вне Windows (Mono) функции kernel32 нет: размеры диска, на котором лежит путь, дает DriveInfo.
+            ' Outside Windows (Mono) there is no kernel32: DriveInfo gives the sizes of the path's drive.
             Dim drive As New DriveInfo(System.IO.Path.GetPathRoot(System.IO.Path.GetFullPath(path)))
             totalNumberOfBytes = CULng(drive.TotalSize)
             totalNumberOfFreeBytes = CULng(drive.TotalFreeSpace)
@@ -597,7 +597,7 @@ GoOut:
 
         End Try
         Try
-            ' Маска без учета регистра, как в Windows: копии программы называются *.BAK (вне Windows маска его учитывает).
+            ' Case-insensitive mask as on Windows: the program's backups are *.BAK (outside Windows masks are case-sensitive).
             For Each file In Directory.GetFiles(path).Where(Function(f) f.EndsWith(".bak", StringComparison.OrdinalIgnoreCase))
                 fileList.Add(file)
                 _searchProgressSize += CULng(New System.IO.FileInfo(file).Length)

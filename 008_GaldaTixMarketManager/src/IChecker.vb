@@ -1,13 +1,13 @@
 ''' <summary>
-''' Последовательность шагов проверки, которую выполняет CheckerForm (Reset, затем MoveNext и
-''' Current.DoWork до первого False).
+''' The check steps CheckerForm runs (Reset, then MoveNext and
+''' Current.DoWork until the first False).
 ''' </summary>
 Public Interface IChecker
     Inherits IEnumerator(Of ICheckerStep)
 End Interface
 
 ''' <summary>
-''' Шаг проверки: пишет ход работы в log и возвращает False, чтобы остановить проверку.
+''' A check step: writes its progress to log and returns False to stop the check.
 ''' </summary>
 Public Interface ICheckerStep
     Function DoWork(ByVal log As GaldaTix.Utils.Logging.ISimpleLog) As Boolean

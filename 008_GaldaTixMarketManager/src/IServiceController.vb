@@ -1,5 +1,5 @@
 ''' <summary>
-''' Управление службой: состояние, запуск и остановка.
+''' Controls a service: its state, start and stop.
 ''' </summary>
 Public Interface IServiceController
     ReadOnly Property RunState() As Boolean

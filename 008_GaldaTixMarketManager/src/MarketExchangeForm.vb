@@ -12,8 +12,6 @@ Imports GaldaTix.Remoting.MarketExchange.Client
 Imports System.Transactions
 Imports System.ComponentModel
 Imports System.Threading
-Imports System.Net.Mail
-Imports GaldaTix.Utils.Net
 
 Public Class MarketExchangeForm
 

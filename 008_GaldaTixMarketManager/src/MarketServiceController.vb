@@ -1,6 +1,5 @@
 Imports System.ServiceProcess
 Imports GaldaTix.Configs
-Imports GaldaTix.MarketService.Remoting
 
 ''' <summary>
 ''' Wraps the Windows service control for the back-office service and supplies the running,

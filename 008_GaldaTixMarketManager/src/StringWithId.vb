@@ -1,5 +1,5 @@
 ''' <summary>
-''' Элемент списка: текст с кодом записи; в списке показывается текст.
+''' A list item: a text with its record's code; the list shows the text.
 ''' </summary>
 Public Class StringWithId
 

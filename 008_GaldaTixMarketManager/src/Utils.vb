@@ -7,16 +7,16 @@ Imports GaldaTix.Utils.Db
 Namespace Global.GaldaTix.Utils
 
     ''' <summary>
-    ''' Помощники Менеджера, вызываемые как Utils.X: модуль в пространстве имен GaldaTix.Utils, чтобы
-    ''' Utils.X и Utils.Forms.X находили одно и то же пространство имен.
+    ''' The manager's helpers called as Utils.X: a module in namespace GaldaTix.Utils, so that
+    ''' Utils.X and Utils.Forms.X resolve to the same namespace.
     ''' </summary>
     Public Module MarketManagerUtils
 
 #Region "SQL Server"
         ''' <summary>
-        ''' Строка соединения с базой <paramref name="base"/> на сервере <paramref name="server"/>, как у
-        ''' служб (DbUtils.CreateServiceConnectionString): проверка подлинности Windows. Без пула: закрытые
-        ''' соединения дерева баз не держат базы, которые Менеджер восстанавливает и отключает.
+        ''' Connection string to <paramref name="base"/> on <paramref name="server"/> with Windows
+        ''' authentication, as the services build it. Not pooled, so closed connections do not hold the
+        ''' databases the manager restores and detaches.
         ''' </summary>
         Public Function BuildServiceConnectionString(ByVal server As String, ByVal base As String) As String
             Dim builder As New SqlConnectionStringBuilder()
@@ -28,8 +28,8 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Дополняет список пользователей Маркета пользователями базы из роли Market_Client. Базы без
-        ''' таблицы пользователей Маркета не меняются; недоступная база пропускается.
+        ''' Adds the database's Market_Client users to the Market user list. A database without that
+        ''' list is left as is; one that cannot be reached is skipped.
         ''' </summary>
         Public Sub RefreshMarketUserList(ByVal base As String)
             Try
@@ -42,7 +42,7 @@ Namespace Global.GaldaTix.Utils
         End Sub
 
         ''' <summary>
-        ''' @@SPID соединения.
+        ''' The connection's @@SPID.
         ''' </summary>
         <System.Runtime.CompilerServices.Extension()> _
         Public Function ConnectionSpid(ByVal connection As SqlConnection) As Integer
@@ -50,7 +50,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Выполняет процедуру в текущей базе (Conf.ServiceConnectionString) и возвращает ее RETURN.
+        ''' Runs a procedure in the current database (Conf.ServiceConnectionString); returns its RETURN value.
         ''' </summary>
         Public Function ExecuteNonQuerySp(ByVal spName As String, ByVal ParamArray parameters() As SqlParameter) As Integer
             Using connection As New SqlConnection(Global.GaldaTix.MarketManager.Conf.ServiceConnectionString)
@@ -60,7 +60,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Выполняет команду в текущей базе (Conf.ServiceConnectionString) и возвращает число строк.
+        ''' Runs a command in the current database (Conf.ServiceConnectionString); returns the rows affected.
         ''' </summary>
         Public Function ExecuteNonQuerySql(ByVal sql As String) As Integer
             Using connection As New SqlConnection(Global.GaldaTix.MarketManager.Conf.ServiceConnectionString)
@@ -72,7 +72,7 @@ Namespace Global.GaldaTix.Utils
 
 #Region "SQL-DMO"
         ''' <summary>
-        ''' Отключается от сервера и освобождает объект; ошибки пропускаются, Nothing допустим.
+        ''' Disconnects and releases the server object, ignoring errors; Nothing is allowed.
         ''' </summary>
         <CLSCompliant(False)> _
         Public Sub SafeCloseSqlServer(ByRef server As SQLDMO.SQLServer)
@@ -90,7 +90,7 @@ Namespace Global.GaldaTix.Utils
         End Sub
 
         ''' <summary>
-        ''' Делает владельцем базы вход служб 'service', если он есть на сервере.
+        ''' Makes the services' login 'service' the database owner, if the server has that login.
         ''' </summary>
         <CLSCompliant(False)> _
         Public Sub SetOwnerDBToService(ByVal server As SQLDMO.SQLServer, ByVal base As String)
@@ -108,7 +108,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Мультистрока SQL-DMO: "[a],[b]", закрывающая скобка внутри удваивается.
+        ''' SQL-DMO multistring "[a],[b]"; a closing bracket inside a part is doubled.
         ''' </summary>
         Public Function CreateSqlMultistring(ByVal ParamArray parts() As String) As String
             Dim items As New List(Of String)
@@ -121,7 +121,7 @@ Namespace Global.GaldaTix.Utils
 
 #Region "Files and paths"
         ''' <summary>
-        ''' Файл данных (name.mdf) или журнала (name_log.ldf) базы в папке <paramref name="dir"/>.
+        ''' The database's data file (name.mdf) or log file (name_log.ldf) in <paramref name="dir"/>.
         ''' </summary>
         Public Function MakeDBFileName(ByVal base As String, ByVal dir As String, ByVal isDataFile As Boolean) As String
             Return Path.Combine(dir, base & If(isDataFile, ".mdf", "_log.ldf"))
@@ -137,8 +137,8 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Папка <paramref name="relPath"/> в корне готового несъемного диска: первая, где есть файлы
-        ''' *.<paramref name="ext"/>, иначе первая найденная, иначе пустая строка.
+        ''' Folder <paramref name="relPath"/> at the root of a ready fixed drive: the first one holding
+        ''' *.<paramref name="ext"/> files, else the first found, else an empty string.
         ''' </summary>
         Public Function FindDirectoryPathOnRoot(ByVal relPath As String, ByVal ext As String) As String
             Dim firstFound As String = String.Empty
@@ -156,7 +156,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Размер в байтах, Кб, Мб или Гб.
+        ''' Size in bytes, KB, MB or GB.
         ''' </summary>
         Public Function ConvertFileSizeToString(ByVal size As Long) As String
             If size < 1024 Then Return size & " байт"
@@ -166,7 +166,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Строка с заглавной первой буквой.
+        ''' The string with its first letter in upper case.
         ''' </summary>
         Public Function Capitalize(ByVal value As String) As String
             If String.IsNullOrEmpty(value) Then Return value
@@ -180,7 +180,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Выводит окно на передний план; вне Windows - активацией формы.
+        ''' Brings the window to the front; outside Windows by activating its form.
         ''' </summary>
         Public Function SetForegroundWindow(ByVal hWnd As IntPtr) As Boolean
             If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return NativeSetForegroundWindow(hWnd)
@@ -191,7 +191,7 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Показывает диалог выбора папки из потока STA (диалогу оболочки нужен STA).
+        ''' Shows the folder dialog from an STA thread (the shell dialog needs STA).
         ''' </summary>
         Public Function MTAShowFolderBrowserDialog(ByVal dialog As FolderBrowserDialog, ByVal owner As IWin32Window) As DialogResult
             If Thread.CurrentThread.GetApartmentState() = ApartmentState.STA Then Return dialog.ShowDialog(owner)
@@ -238,9 +238,8 @@ Namespace Global.GaldaTix.Utils
         End Function
 
         ''' <summary>
-        ''' Копирует файл, сообщая о ходе копирования <paramref name="progress"/> (с данными
-        ''' <paramref name="data"/>); False - копирование отменено или не удалось. Вне Windows
-        ''' копирует сам, блоками по 1 Мб.
+        ''' Copies a file, reporting progress to <paramref name="progress"/> with <paramref name="data"/>;
+        ''' False if cancelled or failed. Outside Windows it copies itself in 1 MB blocks.
         ''' </summary>
         Public Function CopyFileEx(ByVal source As String, ByVal destination As String, ByVal progress As CopyProgressRoutine, _
             ByVal data As Object, ByRef cancel As Integer, ByVal flags As CopyFileFlags) As Boolean
@@ -273,7 +272,7 @@ Namespace Global.GaldaTix.Utils
                 copied = True
                 Return True
             Finally
-                ' Прерванная копия не остается на диске, как у CopyFileEx.
+                ' An interrupted copy is not left on disk, as with CopyFileEx.
                 If created AndAlso Not copied Then File.Delete(destination)
             End Try
         End Function
@@ -281,7 +280,7 @@ Namespace Global.GaldaTix.Utils
 
 #Region "Forms"
         ''' <summary>
-        ''' Заполняет список значениями перечисления: SelectedValue - значение, текст - его имя.
+        ''' Fills the combo with the enum's values: SelectedValue is the value, the text its name.
         ''' </summary>
         Public Sub LoadEnumToComboBox(ByVal combo As ComboBox, ByVal enumType As Type)
             Dim items As New List(Of KeyValuePair(Of Object, String))

@@ -4,7 +4,7 @@ namespace FSTreeView.Properties
     using System.Globalization;
     using System.Resources;
 
-    // Картинки состояний флажков дерева (индекс 0 не используется, 1 - снят, 2 - установлен, 3 - неопределен).
+    // The tree's check box state images (index 0 unused, 1 unchecked, 2 checked, 3 indeterminate).
     internal static class Resources
     {
         private static ResourceManager resourceManager;

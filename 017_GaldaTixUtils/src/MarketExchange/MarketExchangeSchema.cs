@@ -238,8 +238,9 @@ namespace GaldaTix.Utils.MarketExchange
                     if (!string.IsNullOrEmpty(updateText))
                     {
                         using (var command = CreateCommand(connection, transaction,
-                            string.Format("{0} WHERE [Код схемы]={1}", updateText, Id)))
+                            updateText + " WHERE [Код схемы]=@id"))
                         {
+                            command.Parameters.AddWithValue("@id", Id);
                             command.ExecuteNonQuery();
                         }
                     }
