@@ -75,17 +75,30 @@ Public Class MarketExchangeFormTests
                 ' Узел добавило открытое окно, а не второе, скрытое (My.Forms.menu).
                 Assert.Null(GaldaTix.MarketManager.My.MyProject.Forms.m_menu)
 
-                ' Пользователь Маркета и его ключ (право входа службы дает только Windows, см. README): местная учетная запись.
+                ' Пользователь Маркета — местная учетная запись: выбирается в форме, его пароль проверяет вход (PAM), неверный отвергнут.
                 Dim user As String = "gtmf" & Guid.NewGuid().ToString("N").Substring(0, 8)
                 Run("useradd", "-M -s /usr/sbin/nologin " & user, Nothing)
                 Try
                     Run("chpasswd", "", user & ":exchange" & vbLf)
-                    ExchangeHost.Execute(base, "UPDATE [Пользователи] SET [Имя пользователя] = @u; UPDATE [Схемы Обмена] SET [Код пользователя] = 1, [Ключ пользователя] = @key",
-                        New SqlParameter("@u", user), New SqlParameter("@key", CryptUtils.EncryptString("exchange").ToByteArray()))
+                    ExchangeHost.Execute(base, "UPDATE [Пользователи] SET [Имя пользователя] = @u", New SqlParameter("@u", user))
+                    Dim asked As String = Nothing, wrongRefused As Boolean
+                    answers.On(Of UserPasswordForm)(
+                        Sub(d)
+                            asked = d.userNameLabel.Text
+                            For Each password As String In {"wrong", "exchange"}
+                                ModalAnswers.Find(Of TextBox)(d, "passwordTextBox").Text = password
+                                ModalAnswers.Find(Of TextBox)(d, "confirmPasswordTextBox").Text = password
+                                d.okButton.PerformClick()
+                                If password = "wrong" Then wrongRefused = d.Visible AndAlso answers.Shown.Last().StartsWith("Ошибка проверки входа пользователя")
+                            Next
+                        End Sub)
 
-                    ' Схема включается, расписание меняется на каждую минуту: служба ее загружает.
+                    ' Схема включается с выбранным пользователем, расписание меняется на каждую минуту: служба ее загружает.
                     OpenRightForm(menu, node)
                     form = menu.OwnedForms.OfType(Of MarketExchangeForm)().Single(Function(f) Not f.IsDisposed)
+                    ModalAnswers.Pick(form.marketUserComboBox, 0)
+                    Assert.Equal(user, asked)
+                    Assert.True(wrongRefused)
                     form.exchangeActiveCheckBox.Checked = True
                     form.exchangeTabControl.SelectedTab = form.exportTabPage
                     answers.On(Of MarketExchangeScheduleForm)(
@@ -104,6 +117,7 @@ Public Class MarketExchangeFormTests
                     Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена] s JOIN [Схемы Обмена Расписания] r ON r.[Код схемы обмена] = s.[Код схемы] " &
                         "WHERE s.[Активная] = 1 AND r.[Период] = 1 AND r.[Схема импорта] = 0"))
                     Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы Обмена Расписания] WHERE [Схема импорта] = 1 AND [Код связанной схемы] = 1 AND [Период] = 5"))
+                    Assert.Equal("exchange", New CryptData(DirectCast(ExchangeHost.Scalar(base, "SELECT [Ключ пользователя] FROM [Схемы Обмена] WHERE [Код пользователя] = 1"), Byte())).DecryptString())
                     Assert.True(ManagerHost.Wait(Function() service.GetExchangeSchema(base, id) IsNot Nothing, 30))
 
                     ' «Экспортировать сейчас» по выбранному расписанию, затем время последнего обмена.
@@ -212,46 +226,6 @@ Public Class MarketExchangeFormTests
             Assert.Equal("localhost:2525", shown)
             Assert.False(okUnchanged)
             answers.AssertAllAnswered()
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AnotherMarketUserPickedAsksItsPasswordCheckedByTheLogon()
-        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
-            Dim base As String = bases.NewBase("MexUser")
-            Dim user As String = "gtmu" & Guid.NewGuid().ToString("N").Substring(0, 8)
-            ' Схема с пользователем 2 (второй в списке); выбирается первый, местная учетная запись.
-            ExchangeHost.Execute(base, "UPDATE [Пользователи] SET [Имя пользователя] = @u; INSERT INTO [Пользователи] ([Имя пользователя]) VALUES (N'zz_склад'); " &
-                "INSERT INTO [Схемы Обмена] ([Наименование схемы], [Код пользователя], [Ключ пользователя]) VALUES (N'Пользователи', 2, @key)",
-                New SqlParameter("@u", user), New SqlParameter("@key", CryptUtils.EncryptString("other").ToByteArray()))
-            Run("useradd", "-M -s /usr/sbin/nologin " & user, Nothing)
-            Try
-                Run("chpasswd", "", user & ":exchange" & vbLf)
-                Conf.ActiveBaseName = base
-                Dim asked As String = Nothing, wrongRefused As Boolean
-                answers.On(Of UserPasswordForm)(
-                    Sub(d)
-                        asked = d.userNameLabel.Text
-                        For Each password As String In {"wrong", "exchange"}
-                            ModalAnswers.Find(Of TextBox)(d, "passwordTextBox").Text = password
-                            ModalAnswers.Find(Of TextBox)(d, "confirmPasswordTextBox").Text = password
-                            d.okButton.PerformClick()
-                            If password = "wrong" Then wrongRefused = d.Visible AndAlso answers.Shown.Last().StartsWith("Ошибка проверки входа пользователя")
-                        Next
-                    End Sub)
-                Using form As New MarketExchangeForm(New TreeView().Nodes.Add(base), 1, False)
-                    form.Show()
-                    Assert.Equal(1, form.marketUserComboBox.SelectedIndex)
-                    ModalAnswers.Pick(form.marketUserComboBox, 0)
-                    Assert.Equal(user, asked)
-                    Assert.True(wrongRefused)
-                    ' Право входа службой дает только Windows (LSA): здесь выбор не принимается, ключ прежний.
-                    Assert.True(answers.Shown.Last().StartsWith("Не могу предоставить учетной записи " & user), String.Join(" | ", answers.Shown))
-                    Assert.Equal(1, form.marketUserComboBox.SelectedIndex)
-                End Using
-            Finally
-                Run("userdel", user, Nothing)
-            End Try
         End Using
     End Sub
 

@@ -22,7 +22,7 @@ Public Class PdaExchangeFormTests
             Dim base As String = bases.NewBase("PdaForm")
             Dim mySql As String = HostProcess.CreateMySqlDatabase("galdatix_" & base.ToLower())
             Try
-                ' Пользователь Маркета и его ключ уже записаны (право входа службы дает только Windows, см. README).
+                ' Пользователь Маркета и его ключ уже записаны (выбор в форме — MarketExchangeFormTests).
                 ExchangeHost.Execute(base,
                     "INSERT INTO [mb_Таблицы_экспорта] ([Наименование таблицы], [Хранимая процедура], [Тип таблицы]) VALUES ('Товары', 'mb_Экспорт_товаров', 'Основная'); " &
                     "INSERT INTO [mb_Таблицы_экспорта] ([Наименование таблицы], [Хранимая процедура], [Тип таблицы]) VALUES ('Остатки', 'mb_Экспорт_остатков', 'Остатки'); " &

@@ -133,7 +133,7 @@ Public Class WebMagazinFormTests
         End Sub
 
         ''' <summary>
-        ''' Пользователь Маркета и его ключ записаны в базу (право входа службы дает только Windows, см. README); active —
+        ''' Пользователь Маркета и его ключ записаны в базу (выбор в форме — MarketExchangeFormTests); active —
         ''' магазин включен и служба о нем знает.
         ''' </summary>
         Public Sub GiveUser(ByVal cod As Integer, ByVal active As Boolean)

@@ -76,11 +76,18 @@ namespace GaldaTix.Utils.Security
 
         /// <summary>
         /// Проверяет вход пользователя и добавляет его учетной записи права (LSA).
+        /// Под Mono на Linux местной учетной записи права не нужны: только проверка, что она есть.
         /// </summary>
         public static void AddAccountRights(string user, string domain, string password, params Privilege[] privileges)
         {
             using (LogonUser(user, domain, StringToSecureString(password), LogonType.Network))
             {
+            }
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT)
+            {
+                if (getpwnam(user) == IntPtr.Zero)
+                    throw new IdentityNotMappedException("Cannot map account name: " + user);
+                return;
             }
 
             var account = string.IsNullOrEmpty(domain) ? user : domain + "\\" + user;
@@ -252,6 +259,9 @@ namespace GaldaTix.Utils.Security
 
         [DllImport("advapi32.dll")]
         private static extern int LsaNtStatusToWinError(uint status);
+
+        [DllImport("libc")]
+        private static extern IntPtr getpwnam(string name);
 
         [DllImport("libpam.so.0")]
         private static extern int pam_start(string service, string user, IntPtr conversation, out IntPtr handle);
