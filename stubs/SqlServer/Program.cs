@@ -41,7 +41,7 @@ namespace GaldaTix.Stubs.SqlServer
 			int port = int.Parse(get("port", "SQLSERVER_PORT", "1433"));
 			string data = get("data", "SQLSERVER_DATA", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "GaldaTix", "SqlServer"));
 			UsersFile = get("users", "NTLM_USER_FILE", null);
-			string admins = get("admins", "SQLSERVER_ADMINS", Name + "\\" + Environment.UserName);
+			string admins = get("admins", "SQLSERVER_ADMINS", Environment.UserDomainName + "\\" + Environment.UserName);
 			string saPassword = get("sa-password", "SQLSERVER_SA_PASSWORD", "GaldaTix-sa1");
 			string initial = get("databases", "SQLSERVER_DATABASES", "Market");
 

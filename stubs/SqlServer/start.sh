@@ -23,8 +23,8 @@ fi
 if [ -z "${NTLM_USER_FILE:-}" ]; then
   export NTLM_USER_FILE="$SQLSERVER_DATA/ntlm_users"
   if [ ! -f "$NTLM_USER_FILE" ]; then
-    _sql_host="$(hostname -s)"
-    echo "${_sql_host^^}:$(id -un):$(head -c 12 /dev/urandom | base64 | tr -dc 'A-Za-z0-9')" > "$NTLM_USER_FILE"
+    # Домен — имя машины, как его дает Environment.UserDomainName под Mono (в том же регистре).
+    echo "$(hostname -s):$(id -un):$(head -c 12 /dev/urandom | base64 | tr -dc 'A-Za-z0-9')" > "$NTLM_USER_FILE"
     chmod 600 "$NTLM_USER_FILE"
   fi
 fi
