@@ -49,37 +49,49 @@ Public Class ManagerServerJobsTests
         Return CType(form.Controls.Find(name, True).Single(), T)
     End Function
 
-    ''' <summary>Что делает кнопка "Добавить" с выбранным в диалоге входом: добавляет его и заново строит таблицу.</summary>
-    Private Shared Sub AddUser(ByVal form As Form, ByVal login As String)
-        GetType(Users).GetMethod("AddNewUser", NP).Invoke(form, New Object() {login})
-        GetType(Users).GetMethod("FilleUsersDb", NP).Invoke(form, Nothing)
-    End Sub
-
     <Fact>
     Public Sub UsersAddsLoginGivesItDatabasesAndRemovesIt()
         Dim base As String = NewBase("Пользователи")
-        Dim login As String = Environment.MachineName & "\кассир" & Guid.NewGuid().ToString("N").Substring(0, 4)
-        Dim form As Form = OpenServerPanel("Users")
-        Assert.IsType(Of Users)(form)
-        Dim grid As DataGridView = Control(Of DataGridView)(form, "usersDbDataGridView")
-        Assert.Contains(base, grid.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.Name))
+        ' Учетная запись этой машины, выбранная в диалоге "Добавить" (ее список дает замена WMI, stubs/Management).
+        Dim user As String = "nobody"
+        Dim login As String = Environment.UserDomainName & "\" & user
+        Dim pick As Action(Of Form) =
+            Sub(dialog)
+                Dim accounts As DataGridView = Control(Of DataGridView)(dialog, "usersDataGridView")
+                accounts.ClearSelection()
+                accounts.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = user).Selected = True
+                Control(Of Button)(dialog, "addButton").PerformClick()
+            End Sub
+        Using answers As New ModalAnswers(pick, ModalAnswers.Yes)
+            Dim form As Form = OpenServerPanel("Users")
+            Assert.IsType(Of Users)(form)
+            Dim grid As DataGridView = Control(Of DataGridView)(form, "usersDbDataGridView")
+            Assert.Contains(base, grid.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.Name))
 
-        ' Список пользователей домена дает WMI, которого здесь нет: выбранный в диалоге вход форма добавляет сама.
-        AddUser(form, login)
-        Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = login)
-        Assert.Equal(1, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.syslogins WHERE name = @login AND isntuser = 1", New SqlParameter("@login", login)))
+            Control(Of Button)(form, "addUserButton").PerformClick()
+            Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = login)
+            Assert.Equal(1, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.syslogins WHERE name = @login AND isntuser = 1", New SqlParameter("@login", login)))
 
-        row.Cells(base).Value = True
-        Dim user As String = login.Substring(login.IndexOf("\") + 1)
-        Assert.Equal(user, ManagerHost.Sql(base, "SELECT u.name FROM sysusers u JOIN sysmembers m ON m.memberuid = u.uid JOIN sysusers r ON r.uid = m.groupuid AND r.name = N'Market_Client' WHERE SUSER_SNAME(u.sid) = @login", New SqlParameter("@login", login)))
-        Assert.Equal(1, ManagerHost.Sql(base, "SELECT COUNT(*) FROM [Пользователи] WHERE [Имя пользователя] = @user", New SqlParameter("@user", user)))
+            row.Cells(base).Value = True
+            Assert.Equal(user, ManagerHost.Sql(base, "SELECT u.name FROM sysusers u JOIN sysmembers m ON m.memberuid = u.uid JOIN sysusers r ON r.uid = m.groupuid AND r.name = N'Market_Client' WHERE SUSER_SNAME(u.sid) = @login", New SqlParameter("@login", login)))
+            Assert.Equal(1, ManagerHost.Sql(base, "SELECT COUNT(*) FROM [Пользователи] WHERE [Имя пользователя] = @user", New SqlParameter("@user", user)))
 
-        grid.ClearSelection()
-        grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = login).Selected = True
-        Control(Of Button)(form, "removeUserButton").PerformClick()
-        Assert.DoesNotContain(login, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)))
-        Assert.Equal(0, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.syslogins WHERE name = @login", New SqlParameter("@login", login)))
-        Assert.Equal(0, ManagerHost.Sql(base, "SELECT COUNT(*) FROM sysusers WHERE name = @user", New SqlParameter("@user", user)))
+            grid.ClearSelection()
+            grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = login).Selected = True
+            Control(Of Button)(form, "removeUserButton").PerformClick()
+            Assert.DoesNotContain(login, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)))
+            Assert.Equal(0, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.syslogins WHERE name = @login", New SqlParameter("@login", login)))
+            Assert.Equal(0, ManagerHost.Sql(base, "SELECT COUNT(*) FROM sysusers WHERE name = @user", New SqlParameter("@user", user)))
+
+            ' Свой вход (под ним идет менеджер) не удаляется: предупреждение, вход остается.
+            Dim own As String = Environment.UserDomainName & "\" & Environment.UserName
+            grid.ClearSelection()
+            grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = own).Selected = True
+            Control(Of Button)(form, "removeUserButton").PerformClick()
+            Assert.Equal("Нельзя удалять своего пользователя так как доступ к серверу будет закрыт.", answers.Shown.Last())
+            Assert.Equal(1, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.syslogins WHERE name = @login", New SqlParameter("@login", own)))
+            answers.AssertAllAnswered()
+        End Using
     End Sub
 
     <Fact>
