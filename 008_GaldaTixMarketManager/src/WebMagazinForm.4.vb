@@ -6,7 +6,7 @@ Partial Public Class WebMagazinForm
 
 #Region "Lists"
     ''' <summary>
-    ''' Запись списка по коду (ValueMember "Cod", DisplayMember "Name").
+    ''' A list entry by code (ValueMember "Cod", DisplayMember "Name").
     ''' </summary>
     Private MustInherit Class CodName
         Protected Sub New(ByVal cod As Integer, ByVal name As String)
@@ -18,11 +18,11 @@ Partial Public Class WebMagazinForm
     End Class
 
     ''' <summary>
-    ''' Прайс Маркета в списке гостевого прайса.
+    ''' A Market price in the guest price list.
     ''' </summary>
     Private Class Price
         Inherits CodName
-        ' Код 2 - прайс, который получает новый Веб магазин (FillWebMagazin).
+        ' Code 2 is the price a new web shop gets (FillWebMagazin).
         Public Shared ReadOnly DefaultPrice As New Price(2, "по умолчанию")
 
         Public Sub New(ByVal cod As Integer, ByVal name As String)
@@ -31,7 +31,7 @@ Partial Public Class WebMagazinForm
     End Class
 
     ''' <summary>
-    ''' Сохраненный фильтр формы; код 0 - по умолчанию.
+    ''' A saved filter of the form; code 0 is the default.
     ''' </summary>
     Private Class Filter
         Inherits CodName
@@ -43,7 +43,7 @@ Partial Public Class WebMagazinForm
     End Class
 
     ''' <summary>
-    ''' Что выгружается деревом товаров (ForTovarTreeUse): 0 - группы товаров, 1 - группы типов.
+    ''' What the product tree exports (ForTovarTreeUse): 0 goods groups, 1 type groups.
     ''' </summary>
     Private NotInheritable Class TovarTree
         Public Shared ReadOnly Property DefaultValues As IList(Of TovarTree)
@@ -61,7 +61,7 @@ Partial Public Class WebMagazinForm
     End Class
 
     ''' <summary>
-    ''' Снимает привязку списков, чтобы закрытая форма не держала их источники данных.
+    ''' Unbinds the lists, so a closed form does not keep their data sources.
     ''' </summary>
     Private Sub UnbindComboBox()
         For Each cbx As ComboBox In New ComboBox() {marketUserComboBox, guestPriceComboBox, tovarTreeComboBox, filterTovarComboBox, filterClientComboBox, filterStoreComboBox}
@@ -108,7 +108,7 @@ Partial Public Class WebMagazinForm
     End Sub
 
     Private Sub emailManagerTextBox_Validating(ByVal sender As Object, ByVal e As CancelEventArgs) Handles emailManagerNewClientTextBox.Validating, emailManagerNewOrderTextBox.Validating
-        ' Как и для адреса отправителя: пустое поле допустимо, неверный адрес держит фокус.
+        ' As with the sender's address, an empty box is allowed and a wrong address keeps the focus.
         Dim box As TextBox = CType(sender, TextBox)
         e.Cancel = Not String.IsNullOrEmpty(box.Text.Trim) AndAlso Not IsValidEmails(box.Text)
     End Sub

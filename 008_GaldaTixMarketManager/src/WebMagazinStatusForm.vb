@@ -3,34 +3,17 @@ Imports MySql.Data.MySqlClient
 Imports GaldaTix.Utils.Forms
 
 ''' <summary>
-''' Соответствие статусов заказов Веб магазина (таблица `статусы` его базы MySQL) статусам документов
-''' Маркета: по нему служба WebMagazinSync переносит статусы документов Маркета на сайт.
+''' Maps the web shop's order statuses (table `статусы` of its MySQL database) to the Market's document
+''' statuses; WebMagazinSync carries Market statuses over to the site by this mapping.
 ''' </summary>
 Public Class WebMagazinStatusForm
-    Inherits Form
 
     Private ReadOnly mySqlConnectionString As String
     Private ReadOnly webStatuses As New DataTable
-    Private ReadOnly statusGrid As New DataGridView With {.Dock = DockStyle.Fill, .AutoGenerateColumns = False, .AllowUserToAddRows = False, _
-        .AllowUserToDeleteRows = False, .RowHeadersVisible = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
-    Private ReadOnly okButton As New Button With {.Text = "Сохранить", .AutoSize = True}
-    Private ReadOnly closeButton As New Button With {.Text = "Отмена", .AutoSize = True, .DialogResult = DialogResult.Cancel}
 
     Public Sub New(ByVal mySqlConnectionString As String)
+        InitializeComponent()
         Me.mySqlConnectionString = mySqlConnectionString
-        Text = "Соответствие статусов заказов Веб магазина и Маркета"
-        Size = New Size(500, 400)
-        StartPosition = FormStartPosition.CenterParent
-        CancelButton = closeButton
-        statusGrid.Columns.Add(New DataGridViewTextBoxColumn With {.HeaderText = "Статус Веб магазина", .DataPropertyName = "Наименование_статуса", .ReadOnly = True})
-        statusGrid.Columns.Add(New DataGridViewComboBoxColumn With {.HeaderText = "Статус Маркета", .DataPropertyName = "Код_статуса_маркета", _
-            .ValueMember = "Код статуса", .DisplayMember = "Статусы документа"})
-        Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True, .FlowDirection = FlowDirection.RightToLeft}
-        buttons.Controls.AddRange(New Control() {closeButton, okButton})
-        Controls.Add(statusGrid)
-        Controls.Add(buttons)
-        AddHandler okButton.Click, AddressOf okButton_Click
-        AddHandler statusGrid.DataError, AddressOf statusGrid_DataError
     End Sub
 
     Private Sub WebMagazinStatusForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
@@ -39,12 +22,12 @@ Public Class WebMagazinStatusForm
             Using adapter As New SqlDataAdapter(My.Resources.WebMagazin_SelectMarketStatus, Conf.ServiceConnectionString)
                 adapter.Fill(marketStatuses)
             End Using
-            ' Код 0 - статус Веб магазина ничему в Маркете не соответствует.
+            ' Code 0: the web status matches no Market status.
             Dim none As DataRow = marketStatuses.NewRow()
             none("Код статуса") = 0
             none("Статусы документа") = "<нет>"
             marketStatuses.Rows.InsertAt(none, 0)
-            CType(statusGrid.Columns(1), DataGridViewComboBoxColumn).DataSource = marketStatuses
+            marketStatusColumn.DataSource = marketStatuses
             Using adapter As New MySqlDataAdapter(My.Resources.WebMagazin_SelectWmStatus, mySqlConnectionString)
                 adapter.Fill(webStatuses)
             End Using
@@ -55,9 +38,9 @@ Public Class WebMagazinStatusForm
         End Try
     End Sub
 
-    Private Sub okButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub okButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles okButton.Click
         statusGrid.EndEdit()
-        ' Строка, которую правили последней, остается в правке, пока ее не закончит список.
+        ' The row edited last stays in edit until the list ends it.
         BindingContext(webStatuses).EndCurrentEdit()
         Try
             Using connection As New MySqlConnection(mySqlConnectionString)
@@ -79,9 +62,9 @@ Public Class WebMagazinStatusForm
     End Sub
 
     ''' <summary>
-    ''' Статус Маркета, которого нет в списке, показывается пустым, а не ошибкой.
+    ''' A Market status missing from the list shows empty rather than as an error.
     ''' </summary>
-    Private Sub statusGrid_DataError(ByVal sender As Object, ByVal e As DataGridViewDataErrorEventArgs)
+    Private Sub statusGrid_DataError(ByVal sender As Object, ByVal e As DataGridViewDataErrorEventArgs) Handles statusGrid.DataError
         e.ThrowException = False
     End Sub
 

@@ -278,9 +278,8 @@ Public Class WebMagazinFormTests
             ' Статус заказа сайта «Получен» соответствует статусу документа Маркета «Отгружен».
             answers.On(Of WebMagazinStatusForm)(
                 Sub(f)
-                    Dim grid = ModalAnswers.Field(Of DataGridView)(f, "statusGrid")
-                    grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "Получен").Cells(1).Value = 1
-                    ModalAnswers.Field(Of Button)(f, "okButton").PerformClick()
+                    f.statusGrid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "Получен").Cells(1).Value = 1
+                    f.okButton.PerformClick()
                 End Sub)
             form.webMagazinTabControl.SelectedTab = form.exportTabPage
             form.exportNowButton.PerformClick()
