@@ -55,11 +55,9 @@ Partial Class WebMagazinStatusForm
         '
         'marketStatusColumn
         '
-        Me.marketStatusColumn.DataPropertyName = "Код_статуса_маркета"
-        Me.marketStatusColumn.DisplayMember = "Статусы документа"
+        Me.marketStatusColumn.DataPropertyName = "Статус_маркета"
         Me.marketStatusColumn.HeaderText = "Статус Маркета"
         Me.marketStatusColumn.Name = "marketStatusColumn"
-        Me.marketStatusColumn.ValueMember = "Код статуса"
         '
         'buttonsPanel
         '

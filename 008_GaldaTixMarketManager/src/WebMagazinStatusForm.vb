@@ -10,6 +10,7 @@ Public Class WebMagazinStatusForm
 
     Private ReadOnly mySqlConnectionString As String
     Private ReadOnly webStatuses As New DataTable
+    Private ReadOnly marketStatuses As New DataTable
 
     Public Sub New(ByVal mySqlConnectionString As String)
         InitializeComponent()
@@ -18,7 +19,6 @@ Public Class WebMagazinStatusForm
 
     Private Sub WebMagazinStatusForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Try
-            Dim marketStatuses As New DataTable
             Using adapter As New SqlDataAdapter(My.Resources.WebMagazin_SelectMarketStatus, Conf.ServiceConnectionString)
                 adapter.Fill(marketStatuses)
             End Using
@@ -27,10 +27,19 @@ Public Class WebMagazinStatusForm
             none("Код статуса") = 0
             none("Статусы документа") = "<нет>"
             marketStatuses.Rows.InsertAt(none, 0)
-            marketStatusColumn.DataSource = marketStatuses
             Using adapter As New MySqlDataAdapter(My.Resources.WebMagazin_SelectWmStatus, mySqlConnectionString)
                 adapter.Fill(webStatuses)
             End Using
+            ' Mono's combo cell neither shows a value by its DisplayMember nor parses the chosen text back by
+            ' its ValueMember, so the cells hold Market status names, mapped to their codes on Save.
+            webStatuses.Columns.Add("Статус_маркета", GetType(String))
+            For Each status As DataRow In marketStatuses.Rows
+                marketStatusColumn.Items.Add(status("Статусы документа"))
+                For Each row As DataRow In webStatuses.Rows
+                    If CInt(row("Код_статуса_маркета")) = CInt(status("Код статуса")) Then row("Статус_маркета") = status("Статусы документа")
+                Next
+            Next
+            webStatuses.AcceptChanges()
             statusGrid.DataSource = webStatuses
         Catch ex As Exception
             Me.ErrorBox("Ошибка получения статусов заказов", ex)
@@ -46,9 +55,10 @@ Public Class WebMagazinStatusForm
             Using connection As New MySqlConnection(mySqlConnectionString)
                 connection.Open()
                 For Each row As DataRow In webStatuses.Rows
-                    If row.RowState <> DataRowState.Modified Then Continue For
+                    Dim index As Integer = marketStatusColumn.Items.IndexOf(row("Статус_маркета"))
+                    If row.RowState <> DataRowState.Modified OrElse index < 0 Then Continue For
                     Using command As New MySqlCommand(My.Resources.WebMagazin_WmUpdateStatus, connection)
-                        command.Parameters.AddWithValue("@marketStatus", row("Код_статуса_маркета"))
+                        command.Parameters.AddWithValue("@marketStatus", marketStatuses.Rows(index)("Код статуса"))
                         command.Parameters.AddWithValue("@status", row("Код_статуса"))
                         command.ExecuteNonQuery()
                     End Using

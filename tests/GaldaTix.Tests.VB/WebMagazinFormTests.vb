@@ -36,8 +36,7 @@ Public Class WebMagazinFormTests
                 "UPDATE [Пользователи] SET [Имя пользователя] = @user, [Склад по умолчанию] = 1; " &
                 "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Веб магазин.По товару', N'Чай и кофе'); " &
                 "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Веб магазин.По партнеру', N'Тверь'); " &
-                "INSERT INTO [wm_Таблицы_экспорта_Веб_магазина] ([Наименование таблицы в MySql], [Хранимая процедура]) VALUES ('товары', 'wm_Товары'); " &
-                "INSERT INTO [Статусы документов] ([Код типа операции], [Наименование]) VALUES (2, N'Отгружен')",
+                "INSERT INTO [wm_Таблицы_экспорта_Веб_магазина] ([Наименование таблицы в MySql], [Хранимая процедура]) VALUES ('товары', 'wm_Товары')",
                 New SqlParameter("@user", FtpUser))
             Using cnn As New MySqlConnection(MySql.ConnectionString)
                 cnn.Open()
@@ -274,11 +273,17 @@ Public Class WebMagazinFormTests
         Dim cod As Integer = host.Create("Обмен")
         host.GiveUser(cod, True)
         Dim form = host.Open(cod)
+        Dim shown As String = Nothing
         Using answers As New ModalAnswers() With {.Password = "", .YesToMessages = True}
-            ' Статус заказа сайта «Получен» соответствует статусу документа Маркета «Отгружен».
+            ' Статус заказа сайта «Получен» (пока «<нет>») соответствует статусу документа Маркета «Отгружен»: ячейка выбирается
+            ' в правке таблицы, как мышью, и ее список берет строку.
             answers.On(Of WebMagazinStatusForm)(
                 Sub(f)
-                    f.statusGrid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "Получен").Cells(1).Value = 1
+                    f.statusGrid.CurrentCell = f.statusGrid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = "Получен").Cells(1)
+                    shown = CStr(f.statusGrid.CurrentCell.FormattedValue)
+                    f.statusGrid.BeginEdit(True)
+                    Dim combo = DirectCast(f.statusGrid.EditingControl, ComboBox)
+                    combo.SelectedIndex = combo.FindStringExact("Отгружен")
                     f.okButton.PerformClick()
                 End Sub)
             form.webMagazinTabControl.SelectedTab = form.exportTabPage
@@ -291,7 +296,9 @@ Public Class WebMagazinFormTests
             form.Close()
         End Using
         Assert.Equal("Чай;Кофе", host.MySqlScalar("SELECT GROUP_CONCAT(`Наименование` ORDER BY `Код_товара` SEPARATOR ';') FROM `товары`"))
-        Assert.Equal(1, host.MySqlScalar("SELECT `Код_статуса_маркета` FROM `статусы` WHERE `Наименование_статуса` = 'Получен'"))
+        Assert.Equal("<нет>", shown)
+        Assert.Equal(ExchangeHost.Scalar(host.Base, "SELECT [Код статуса] FROM [Статусы документов] WHERE [Код типа операции] = 2 AND [Наименование] = N'Отгружен'"),
+            host.MySqlScalar("SELECT `Код_статуса_маркета` FROM `статусы` WHERE `Наименование_статуса` = 'Получен'"))
     End Sub
 
 End Class
