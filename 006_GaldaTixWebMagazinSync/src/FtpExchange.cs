@@ -142,8 +142,7 @@ namespace GaldaTix.WebMagazinSync
             if (ExsistJob(marketBaseName, webMagazin.Cod, ftpFileName, localFileName, guid))
                 return;
             string tempFileName = Path.GetTempFileName();
-            Uri ftpUrl = 
-                new Uri(webMagazin.FtpUrl + webMagazin.FtpDirectory + "att/" + ftpFileName);
+            Uri ftpUrl = AttachmentUrl(webMagazin.FtpUrl, webMagazin.FtpDirectory, webMagazin.FtpPort, ftpFileName);
             FtpConnectionInfo ftpConnectionInfo = new FtpConnectionInfo(webMagazin.FtpUrl, webMagazin.FtpDirectory,
                     webMagazin.FtpPort, webMagazin.FtpLogin, webMagazin.FtpPassword);
 
@@ -155,6 +154,15 @@ namespace GaldaTix.WebMagazinSync
             FtpJob ftpJob = ftpManager.DownloadFile(ftpUrl, tempFileName, ftpConnectionInfo.Credential,
                action.FtpCompletedHandler);
             AddFtpJob(marketBaseName, webMagazin.Cod, new FtpJobInfo(ftpJob, action));
+		}
+		
+		// Адрес вложения на FTP; порт, кроме 0 (не задан) и 21, входит в адрес, как при проверке FTP в менеджере.
+		private static Uri AttachmentUrl(string ftpUrl, string ftpDirectory, int port, string fileName)
+		{
+			UriBuilder url = new UriBuilder(ftpUrl + ftpDirectory + "att/" + fileName);
+			if (port != 0 && port != 21)
+				url.Port = port;
+			return url.Uri;
 		}
 		
 		private bool ExsistJob(string baseName, int idWebMagazin, string ftpFileName, string localFileName, string guid)
@@ -427,7 +435,7 @@ namespace GaldaTix.WebMagazinSync
 			{
 				try
 				{
-					Uri ftpFileUrl = new Uri(ftpConnectionInfo.FtpUrl + ftpConnectionInfo.FtpDirectory + "att/" + this.remoteFileName);
+					Uri ftpFileUrl = AttachmentUrl(ftpConnectionInfo.FtpUrl, ftpConnectionInfo.FtpDirectory, ftpConnectionInfo.Port, this.remoteFileName);
 					NetworkCredential credentials = new NetworkCredential(ftpConnectionInfo.FtpUserName, ftpConnectionInfo.FtpUserPassword);
 					FtpManager.DeleteFile(ftpFileUrl, credentials);
 				}

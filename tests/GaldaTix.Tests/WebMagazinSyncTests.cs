@@ -17,7 +17,8 @@ namespace GaldaTix.Tests
     /// <summary>
     /// The WebMagazinSync service in the host (child process) with one web shop: a Market database of its own on the
     /// SQL Server stand-in, the shop's MySQL database (006's MySql/WebMagazin.sql), its files on the FTP server and
-    /// its mails through the SMTP server. The import runs on its schedule, the export is forced over IPC.
+    /// its mails through the SMTP server. The import runs on its schedule, the export is forced over IPC. The shop's FTP
+    /// port is a setting of its own, not part of its FTP address.
     /// </summary>
     [Collection("IPC")]
     [Trait("Category", "SqlServer")]
@@ -107,7 +108,7 @@ namespace GaldaTix.Tests
                 var shop = new WebMagazin("Тестовый магазин", "", true, 1, false, "localhost", (int)builder.Port, builder.Database, builder.UserID, builder.Password,
                     0, 0, new Schedule(new ScheduleTime(1), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay),
                     new Schedule(new ScheduleTime(60), ScheduleTime.Zero, ScheduleTime.Zero, elsewhen), false,
-                    "ftp://localhost:" + HostProcess.Env("FTP_PORT", "21"), FtpUser.UserName, FtpUser.Password, int.Parse(HostProcess.Env("FTP_PORT", "21")),
+                    "ftp://localhost", FtpUser.UserName, FtpUser.Password, int.Parse(HostProcess.Env("FTP_PORT", "21")),
                     "/" + BaseName + "/", LocalDirectory, 0, false, "shop.test", 3, true, "localhost", int.Parse(HostProcess.Env("SMTP_PORT", "25")), "shop" + Domain,
                     false, false, 0, true, "manager" + Domain, true, "manager" + Domain, false, true, false);
                 shop.Insert(Market);
