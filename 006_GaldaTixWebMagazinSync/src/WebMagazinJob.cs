@@ -136,7 +136,8 @@ namespace GaldaTix.WebMagazinSync
 					worker = new ExportWorker(sqlConnection, webMagazin, this.marketConnection.BaseName, JobTypeString, debugLog);
 					break;
 			}
-			worker.SetForceParams(forceParams);
+			// параметры принудительного выполнения - только для него, не для работы по расписанию
+			worker.SetForceParams(IsForced ? forceParams : null);
 			return worker;
 		}
 

@@ -25,7 +25,7 @@ namespace GaldaTix.Tests
     [Trait("Category", "Hosts")]
     public class WebMagazinSyncTests : IClassFixture<WebMagazinSyncTests.Shop>
     {
-        public sealed class Shop : IDisposable
+        public class Shop : IDisposable
         {
             public readonly string BaseName = "Web" + Guid.NewGuid().ToString("N").Substring(0, 8);
             public readonly string Market, MySql, Domain, LocalDirectory;
@@ -34,7 +34,12 @@ namespace GaldaTix.Tests
             public readonly IWebMagazin Jobs;
             private readonly HostProcess host;
 
-            public Shop()
+            public Shop() : this(false)
+            {
+            }
+
+            /// <param name="exportEveryMinute">the export also runs on its schedule, every minute</param>
+            protected Shop(bool exportEveryMinute)
             {
                 Domain = "@" + BaseName.ToLower() + ".test";
                 LocalDirectory = Path.Combine(Path.GetTempPath(), BaseName);
@@ -102,12 +107,12 @@ namespace GaldaTix.Tests
                 }
                 ftp.UploadData(new Uri(FtpFolder, "att/a1.jpg"), Encoding.ASCII.GetBytes("JPEG"));
 
-                // the import runs every minute, the export only when forced (its day of the week is three days off)
-                var elsewhen = (ScheduleDayOfWeek)(1 << ((int)DateTime.Now.AddDays(3).DayOfWeek + 6) % 7);
+                // the import runs every minute, the export every minute as well or only when forced (its day of the week is three days off)
+                var elsewhen = exportEveryMinute ? ScheduleDayOfWeek.EveryDay : (ScheduleDayOfWeek)(1 << ((int)DateTime.Now.AddDays(3).DayOfWeek + 6) % 7);
                 var builder = new MySqlConnectionStringBuilder(MySql);
                 var shop = new WebMagazin("Тестовый магазин", "", true, 1, false, "localhost", (int)builder.Port, builder.Database, builder.UserID, builder.Password,
                     0, 0, new Schedule(new ScheduleTime(1), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay),
-                    new Schedule(new ScheduleTime(60), ScheduleTime.Zero, ScheduleTime.Zero, elsewhen), false,
+                    new Schedule(new ScheduleTime(exportEveryMinute ? 1 : 60), ScheduleTime.Zero, ScheduleTime.Zero, elsewhen), false,
                     "ftp://localhost", FtpUser.UserName, FtpUser.Password, int.Parse(HostProcess.Env("FTP_PORT", "21")),
                     "/" + BaseName + "/", LocalDirectory, 0, false, "shop.test", 3, true, "localhost", int.Parse(HostProcess.Env("SMTP_PORT", "25")), "shop" + Domain,
                     false, false, 0, true, "manager" + Domain, true, "manager" + Domain, false, true, false);
@@ -268,6 +273,37 @@ namespace GaldaTix.Tests
             Assert.Equal("1:4.000:182.00;2:2.000:160.00", shop.Scalar("SELECT GROUP_CONCAT(CONCAT(`Код_товара`, ':', `Количество`, ':', `Сумма`) ORDER BY `Код_товара` SEPARATOR ';') FROM `отчеты`"));
             Assert.Equal(4, shop.MarketScalar("SELECT COUNT(*) FROM [wm_Экспорт]"));
             Assert.Equal(false, shop.Scalar("SELECT `блокировка_обновления` FROM `настройки`"));
+        }
+    }
+
+    /// <summary>The shop of <see cref="WebMagazinSyncTests"/> whose export also runs every minute.</summary>
+    [Collection("IPC")]
+    [Trait("Category", "SqlServer")]
+    [Trait("Category", "Hosts")]
+    public class WebMagazinScheduledExportTests : IClassFixture<WebMagazinScheduledExportTests.ExportingShop>
+    {
+        public sealed class ExportingShop : WebMagazinSyncTests.Shop
+        {
+            public ExportingShop() : base(true)
+            {
+            }
+        }
+
+        private readonly ExportingShop shop;
+
+        public WebMagazinScheduledExportTests(ExportingShop shop)
+        {
+            this.shop = shop;
+        }
+
+        [Fact]
+        public void ScheduledExportAfterAForcedResetKeepsAPendingOrder()
+        {
+            shop.Jobs.ForceExport(false, true);
+            // an order the site has not sent yet; the reports, cleared here, are written again after the documents
+            shop.Scalar("INSERT INTO `документы` (`Номер_документа`, `guid`, `Код_статуса`) VALUES ('W-5', 'p5', 2); DELETE FROM `отчеты`");
+            Assert.True(WebMagazinSyncTests.Shop.WaitFor(TimeSpan.FromMinutes(3), () => !shop.Scalar("SELECT COUNT(*) FROM `отчеты`").Equals(0L)));
+            Assert.Equal("W-5", shop.Scalar("SELECT `Номер_документа` FROM `документы` WHERE `guid` = 'p5'"));
         }
     }
 }
