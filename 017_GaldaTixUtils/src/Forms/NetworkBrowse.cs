@@ -94,6 +94,10 @@ namespace GaldaTix.Utils.Forms
         /// <returns>true, если путь выбран</returns>
         protected override bool RunDialog(IntPtr hwndOwner)
         {
+            // без shell32 (Mono на Linux) папку выбирают в FolderBrowserDialog
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+                return RunFolderBrowserDialog(hwndOwner);
+
             // указатель на корневую иерархию
             IntPtr rootItemIDListPtr = IntPtr.Zero;
 
@@ -164,6 +168,17 @@ namespace GaldaTix.Utils.Forms
         #endregion
 
         #region private
+
+        private bool RunFolderBrowserDialog(IntPtr hwndOwner)
+        {
+            using (FolderBrowserDialog dialog = new FolderBrowserDialog { SelectedPath = selectedPath, Description = descriptionText })
+            {
+                if (dialog.ShowDialog(Control.FromHandle(hwndOwner)) != DialogResult.OK)
+                    return false;
+                selectedPath = dialog.SelectedPath;
+                return true;
+            }
+        }
 
         private int BrowseCallbackProc(IntPtr hwnd, int msg, IntPtr lParam, IntPtr lpData)
         {
