@@ -922,10 +922,12 @@ Public Class menu
                 Try
                     With rightForm
                         ' Full-view panels keep their own border and size. All others are fixed at
-                        ' RightFormMaxSize.
+                        ' RightFormMaxSize, scaled as the panel's controls were by its font: the
+                        ' designers measured it at 6x13 (AutoScaleDimensions), Mono measures the
+                        ' DejaVu Sans it takes for Microsoft Sans Serif 8.25 at 7x14.
                         If Not isFullView Then
                             .FormBorderStyle = Windows.Forms.FormBorderStyle.FixedToolWindow
-                            .Size = RightFormMaxSize
+                            .Size = Drawing.Size.Round(New SizeF(RightFormMaxSize.Width * .AutoScaleDimensions.Width / 6, RightFormMaxSize.Height * .AutoScaleDimensions.Height / 13))
                         End If
                         .ShowInTaskbar = False
                         ' As an owned form, the panel stays above the menu and is closed with it.
