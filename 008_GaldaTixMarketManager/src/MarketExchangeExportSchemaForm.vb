@@ -284,6 +284,9 @@ Public Class MarketExchangeExportSchemaForm
             Me.fieldsGridLabel.Visible = True
             Me.FilterEditButton.Visible = True
         End If
+        ' The grid leaves the edit of a ticked cell first (its value is committed already): Mono's
+        ' grid refilled under an open edit fails on the next click (OnCellLeave of a row gone).
+        FieldsDataGrid.CancelEdit()
         '   Очищаем таблицу полей
         _fieldsDataTable.Clear()
         '   Загружаем список полей отчета

@@ -354,12 +354,11 @@ Public Class MarketExchangeFormTests
                     Choose(d.ActionItemIdComboBox, "Опт +10%[" & user & "]")
                     action = row("Действие_Тип") & ":" & row("Действие_Код_записи")
                     Choose(d.ActionTypeComboBox, "<Нет действий>")
-                    ' «Проставить поля» структуры XML в отчет, затем без даты и с адресом партнера.
+                    ' «Проставить поля» структуры XML в отчет, затем мышью, одно за другим: без даты, с ИНН и адресом партнера.
                     d.CheckStructureFieldsButton.PerformClick()
                     ticked = checkedFields(d)
-                    For Each name As String In {"Дата", "Адрес"}
-                        Dim cell As DataGridViewCell = d.FieldsDataGrid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(d.NameCol.Index).Value) = name).Cells(d.SelectedCol.Index)
-                        cell.Value = Not CBool(cell.Value)
+                    For Each name As String In {"Дата", "ИНН", "Адрес"}
+                        ClickCell(d.FieldsDataGrid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(d.NameCol.Index).Value) = name).Cells(d.SelectedCol.Index))
                     Next
                     fields = checkedFields(d)
                     d.Button1.PerformClick()
@@ -386,7 +385,7 @@ Public Class MarketExchangeFormTests
             Assert.Equal("Экспорт документов в TMS", tms)
             Assert.Equal("1:1", action)
             Assert.Equal("Номер документа,Дата,Сумма,Наименование партнера", ticked)
-            Assert.Equal("Номер документа,Сумма,Наименование партнера,Адрес", fields)
+            Assert.Equal("Номер документа,Сумма,Наименование партнера,ИНН,Адрес", fields)
             Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [Схемы экспорта] с JOIN [Настраиваемые отчеты] о ON о.[Код отчета] = с.[Код отчета] " &
                 "WHERE с.[Наименование схемы экспорта] = N'Документы XML' AND о.[Справочник] = N'Экспорт XML' AND о.[Интервал дат] = N'Текущий месяц' AND с.[Наименование файла] = @f " &
                 "AND с.[Кодировка] = 65001 AND с.[Разделитель дроби] = ',' AND с.[Формат_даты] = 'dd.MM.yyyy' " &
@@ -415,6 +414,14 @@ Public Class MarketExchangeFormTests
     Private Shared Sub Choose(ByVal combo As ComboBox, ByVal item As String)
         combo.Focus()
         combo.SelectedIndex = combo.Items.Cast(Of Object)().Select(Function(i) combo.GetItemText(i)).ToList().IndexOf(item)
+    End Sub
+
+    ''' <summary>Щелчок мышью по ячейке таблицы: нажатие, отпускание и щелчок в ее середине.</summary>
+    Private Shared Sub ClickCell(ByVal cell As DataGridViewCell)
+        Dim grid As DataGridView = cell.DataGridView, bounds As Drawing.Rectangle = grid.GetCellDisplayRectangle(cell.ColumnIndex, cell.RowIndex, False)
+        For Each method As String In {"OnMouseDown", "OnMouseUp", "OnMouseClick"}
+            GetType(DataGridView).GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, {New MouseEventArgs(MouseButtons.Left, 1, bounds.X + bounds.Width \ 2, bounds.Y + bounds.Height \ 2, 0)})
+        Next
     End Sub
 
     ''' <summary>Правый щелчок по узлу дерева (меню строится, как в trvMenu_MouseDown) и пункт меню.</summary>
