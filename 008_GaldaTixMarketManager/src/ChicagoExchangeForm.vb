@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Data.SqlClient
-Imports GaldaTix.Controls.ScheduleEditor
 Imports GaldaTix.Remoting.ChicagoExchange
 Imports GaldaTix.Remoting.ChicagoExchange.Client
 Imports GaldaTix.Utils
@@ -11,14 +10,13 @@ Imports GaldaTix.Utils.Forms
 Imports GaldaTix.Utils.Security
 
 ''' <summary>
-''' Настройки обмена с ST-Чикаго базы Conf.ActiveBaseName ([chicagoНастройки]), как LordaDorForm для
-''' ВЕДК: сохранение уведомляет службу ChicagoExchange, "сейчас" запускает ее экспорт или импорт.
+''' ST-Chicago exchange settings of the database Conf.ActiveBaseName ([chicagoНастройки]), like LordaDorForm for
+''' VEDK: saving notifies the ChicagoExchange service, "now" runs its export or import.
 ''' </summary>
 Public Class ChicagoExchangeForm
-    Inherits Form
 
     ''' <summary>
-    ''' Ключ сохраненных фильтров этой формы.
+    ''' Key of this form's saved filters.
     ''' </summary>
     Const FilterFormName As String = "Экспорт в ST-Чикаго"
 
@@ -29,84 +27,13 @@ Public Class ChicagoExchangeForm
     Private currentMarketUser As Integer
     Private chicagoService As ChicagoExchangeService
 
-    Private ReadOnly exchangeActiveCheckBox As New CheckBox With {.Text = "Обмен включен", .AutoSize = True}
-    Private ReadOnly syncFolderPathTextBox As New TextBox With {.Width = 200}
-    Private ReadOnly syncFolderPathBrowseButton As New Button With {.Text = "...", .Width = 30}
-    Private ReadOnly marketUserComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 200}
-    Private ReadOnly changeMarketUserPasswordButton As New Button With {.Text = "Пароль...", .Width = 70}
-    Private ReadOnly filterComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 200}
-    Private ReadOnly priceListNumericUpDown As New NumericUpDown With {.Maximum = Integer.MaxValue}
-    Private ReadOnly depthOfFullExportNumericUpDown As New NumericUpDown With {.Maximum = ChicagoExchangeInfo.MaxExportDepthInDays}
-    Private ReadOnly depthDeleteOldDocsNumericUpDown As New NumericUpDown With {.Maximum = Integer.MaxValue}
-    Private ReadOnly exportScheduleControl As New ScheduleControl With {.Width = 240, .Height = 23, .EditorTitle = "Расписание экспорта"}
-    Private ReadOnly exportRestScheduleControl As New ScheduleControl With {.Width = 240, .Height = 23, .EditorTitle = "Расписание экспорта остатков"}
-    Private ReadOnly importScheduleControl As New ScheduleControl With {.Width = 240, .Height = 23, .EditorTitle = "Расписание импорта"}
-    Private ReadOnly lastExportTimeLabel As New Label With {.AutoSize = True}
-    Private ReadOnly lastExportRestTimeLabel As New Label With {.AutoSize = True}
-    Private ReadOnly lastImportTimeLabel As New Label With {.AutoSize = True}
-    Private ReadOnly exportNowTypeComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}
-    Private ReadOnly exportNowButton As New Button With {.Text = "Экспортировать сейчас", .AutoSize = True}
-    Private ReadOnly importNowButton As New Button With {.Text = "Импортировать сейчас", .AutoSize = True}
-    Private ReadOnly changeButton As New Button With {.Text = "Изменить", .AutoSize = True}
-    Private ReadOnly cancelEditButton As New Button With {.Text = "Отмена", .AutoSize = True}
-    Private ReadOnly updateLastTimeTimer As New Timer With {.Interval = 10000}
-
     Public Sub New()
-        inControlUpdate = True
-        Text = "Обмен с ST-Чикаго"
-        exportNowTypeComboBox.Items.AddRange(New Object() {"Полный экспорт", "Товарные остатки"})
+        InitializeComponent()
         exportNowTypeComboBox.SelectedIndex = 0
-        Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .AutoScroll = True, .Padding = New Padding(8)}
-        AddRow(layout, Nothing, exchangeActiveCheckBox)
-        AddRow(layout, "Папка синхронизации:", Pair(syncFolderPathTextBox, syncFolderPathBrowseButton))
-        AddRow(layout, "Пользователь Маркета:", Pair(marketUserComboBox, changeMarketUserPasswordButton))
-        AddRow(layout, "Фильтр:", filterComboBox)
-        AddRow(layout, "Код прайса:", priceListNumericUpDown)
-        AddRow(layout, "Глубина полного экспорта, дней:", depthOfFullExportNumericUpDown)
-        AddRow(layout, "Удалять документы старше, дней:", depthDeleteOldDocsNumericUpDown)
-        AddRow(layout, "Расписание экспорта:", exportScheduleControl)
-        AddRow(layout, "Расписание экспорта остатков:", exportRestScheduleControl)
-        AddRow(layout, "Расписание импорта:", importScheduleControl)
-        AddRow(layout, "Последний экспорт:", lastExportTimeLabel)
-        AddRow(layout, "Последний экспорт остатков:", lastExportRestTimeLabel)
-        AddRow(layout, "Последний импорт:", lastImportTimeLabel)
-        AddRow(layout, Nothing, Pair(exportNowTypeComboBox, exportNowButton))
-        AddRow(layout, Nothing, importNowButton)
-        AddRow(layout, Nothing, Pair(changeButton, cancelEditButton))
-        Controls.Add(layout)
-        AddHandler exchangeActiveCheckBox.CheckedChanged, AddressOf ValueChanged
-        AddHandler syncFolderPathTextBox.Validated, AddressOf ValueChanged
-        AddHandler filterComboBox.SelectionChangeCommitted, AddressOf ValueChanged
-        AddHandler priceListNumericUpDown.ValueChanged, AddressOf ValueChanged
-        AddHandler depthOfFullExportNumericUpDown.ValueChanged, AddressOf ValueChanged
-        AddHandler depthDeleteOldDocsNumericUpDown.ValueChanged, AddressOf ValueChanged
-        AddHandler exportScheduleControl.Validated, AddressOf ValueChanged
-        AddHandler exportRestScheduleControl.Validated, AddressOf ValueChanged
-        AddHandler importScheduleControl.Validated, AddressOf ValueChanged
-        AddHandler syncFolderPathBrowseButton.Click, AddressOf syncFolderPathBrowseButton_Click
-        AddHandler marketUserComboBox.SelectionChangeCommitted, AddressOf marketUserComboBox_SelectionChangeCommitted
-        AddHandler changeMarketUserPasswordButton.Click, AddressOf changeMarketUserPasswordButton_Click
-        AddHandler exportNowButton.Click, AddressOf exportNowOrImportNowButton_Click
-        AddHandler importNowButton.Click, AddressOf exportNowOrImportNowButton_Click
-        AddHandler changeButton.Click, AddressOf changeButton_Click
-        AddHandler cancelEditButton.Click, AddressOf cancelEditButton_Click
-        AddHandler updateLastTimeTimer.Tick, AddressOf updateLastTimeTimer_Tick
-        inControlUpdate = False
     End Sub
-
-    Private Shared Sub AddRow(ByVal layout As TableLayoutPanel, ByVal caption As String, ByVal control As Control)
-        layout.Controls.Add(New Label With {.Text = If(caption, String.Empty), .AutoSize = True, .Anchor = AnchorStyles.Left})
-        layout.Controls.Add(control)
-    End Sub
-
-    Private Shared Function Pair(ByVal ParamArray controls() As Control) As Control
-        Dim panel As New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Margin = Padding.Empty}
-        panel.Controls.AddRange(controls)
-        Return panel
-    End Function
 
     ''' <summary>
-    ''' Правки собираются заново при каждом чтении; без выбранного пользователя его код 0.
+    ''' The edits are gathered anew on each read; with no user chosen its code is 0.
     ''' </summary>
     Private ReadOnly Property EditInfo() As ChicagoExchangeInfo
         Get
@@ -191,7 +118,7 @@ Public Class ChicagoExchangeForm
             For i As Integer = 0 To marketUsers.Count - 1
                 If marketUsers(i).Cod = .IdMarketUser Then currentMarketUser = i
             Next
-            ' Ключ сохраненного пользователя берется, только если пользователь найден в списке.
+            ' The saved user's key is taken only when the user is found in the list.
             userKey = If(currentMarketUser <> -1, .UserKey, Nothing)
             changeMarketUserPasswordButton.Enabled = currentMarketUser <> -1
             marketUserComboBox.SelectedIndex = currentMarketUser
@@ -206,12 +133,26 @@ Public Class ChicagoExchangeForm
         changeButton.Enabled = changed
     End Sub
 
-    Private Sub ValueChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles exchangeActiveCheckBox.CheckedChanged, _
+        syncFolderPathTextBox.Validated, filterComboBox.SelectionChangeCommitted, priceListNumericUpDown.ValueChanged, _
+        depthOfFullExportNumericUpDown.ValueChanged, depthDeleteOldDocsNumericUpDown.ValueChanged, _
+        exportScheduleControl.Validated, exportRestScheduleControl.Validated, importScheduleControl.Validated
         If inControlUpdate OrElse referenceInfo Is Nothing Then Exit Sub
         DetectChanges()
     End Sub
 
-    Private Sub syncFolderPathBrowseButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    ''' <summary>
+    ''' A typed number is taken when the field is left, as typed text is in the other forms: Mono's NumericUpDown
+    ''' leaves the first edit after it set its own text unparsed (a one-digit code typed over the loaded 0).
+    ''' </summary>
+    Private Sub numericUpDown_Validated(ByVal sender As Object, ByVal e As EventArgs) Handles priceListNumericUpDown.Validated, _
+        depthOfFullExportNumericUpDown.Validated, depthDeleteOldDocsNumericUpDown.Validated
+        Dim box As NumericUpDown = CType(sender, NumericUpDown)
+        Dim typed As Decimal
+        If Decimal.TryParse(box.Text, typed) Then box.Value = Math.Min(Math.Max(typed, box.Minimum), box.Maximum)
+    End Sub
+
+    Private Sub syncFolderPathBrowseButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles syncFolderPathBrowseButton.Click
         Using dialog As New FolderBrowserDialog With {.SelectedPath = syncFolderPathTextBox.Text}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
             syncFolderPathTextBox.Text = dialog.SelectedPath
@@ -219,9 +160,9 @@ Public Class ChicagoExchangeForm
         DetectChanges()
     End Sub
 
-    Private Sub marketUserComboBox_SelectionChangeCommitted(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub marketUserComboBox_SelectionChangeCommitted(ByVal sender As Object, ByVal e As EventArgs) Handles marketUserComboBox.SelectionChangeCommitted
         If inControlUpdate OrElse marketUserComboBox.SelectedIndex = -1 Then Exit Sub
-        ' Новый пользователь принимается только после ввода его пароля.
+        ' A new user is taken only after its password is entered.
         If currentMarketUser <> marketUserComboBox.SelectedIndex Then
             If EnterUserPassword(marketUsers(marketUserComboBox.SelectedIndex).Name) Then
                 currentMarketUser = marketUserComboBox.SelectedIndex
@@ -235,12 +176,12 @@ Public Class ChicagoExchangeForm
         DetectChanges()
     End Sub
 
-    Private Sub changeMarketUserPasswordButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub changeMarketUserPasswordButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles changeMarketUserPasswordButton.Click
         If EnterUserPassword(marketUsers(marketUserComboBox.SelectedIndex).Name) Then DetectChanges()
     End Sub
 
     ''' <summary>
-    ''' Дает учетной записи право входа в качестве службы и хранит ее пароль зашифрованным.
+    ''' Grants the account the service logon right and keeps its password encrypted.
     ''' </summary>
     Private Function EnterUserPassword(ByVal userName As String) As Boolean
         Using userPassword As New UserPasswordForm(userName)
@@ -258,7 +199,7 @@ Public Class ChicagoExchangeForm
         Return True
     End Function
 
-    Private Sub changeButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub changeButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles changeButton.Click
         If marketUserComboBox.SelectedIndex = -1 OrElse userKey Is Nothing Then
             FormExtension.ErrorBox(Me, "Не выбран 'Пользователь Маркета' или не введен его пароль." & vbNewLine & _
                                    "Изменение настроек 'Обмен с ST-Чикаго' не возможно!")
@@ -271,7 +212,7 @@ Public Class ChicagoExchangeForm
             FormExtension.ErrorBox(Me, "Ошибка изменения настроек 'Обмен с ST-Чикаго'.", ex)
             Exit Sub
         End Try
-        ' Настройки уже записаны: недоступная служба узнает о них при следующем запуске.
+        ' The settings are saved already: a service out of reach reads them on its next start.
         If InitRemoting(False) Then
             Try
                 chicagoService.SettingsChanged(Conf.ActiveBaseName)
@@ -284,15 +225,15 @@ Public Class ChicagoExchangeForm
         Me.Close()
     End Sub
 
-    Private Sub cancelEditButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub cancelEditButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cancelEditButton.Click
         If HaveChanges AndAlso FormExtension.AskBoxYesNo(Me, "Настройки 'Обмен с ST-Чикаго' изменены." & vbNewLine & "Отменить изменения?") = DialogResult.No Then Exit Sub
         Me.Close()
     End Sub
 
-    Private Sub exportNowOrImportNowButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub exportNowOrImportNowButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles exportNowButton.Click, importNowButton.Click
         Dim isExport As Boolean = exportNowButton.Equals(sender)
         Dim action As String = If(isExport, "экспорт", "импорт")
-        ' Служба работает с сохраненными настройками, поэтому правки сначала подтверждаются.
+        ' The service works with the saved settings, so the edits are confirmed first.
         If HaveChanges OrElse Not exchangeActiveCheckBox.Checked Then
             FormExtension.InfoBox(Me, "Для {0}а сейчас необходимо выполнить условия:" & vbNewLine & _
                           "1. Изменения должны быть подтверждены" & vbNewLine & "2. Обмен должен быть включен", action)
@@ -316,7 +257,7 @@ Public Class ChicagoExchangeForm
         End Using
     End Sub
 
-    Private Sub updateLastTimeTimer_Tick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub updateLastTimeTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles updateLastTimeTimer.Tick
         lastExportTimeLabel.Text = String.Empty
         lastExportRestTimeLabel.Text = String.Empty
         lastImportTimeLabel.Text = String.Empty
@@ -336,7 +277,7 @@ Public Class ChicagoExchangeForm
     End Sub
 
     ''' <summary>
-    ''' Время в базе - UTC; пусто, если обмена еще не было.
+    ''' Times in the database are UTC; empty when no exchange has run yet.
     ''' </summary>
     Private Shared Function PrintUtcTime(ByVal time As DateTime) As String
         If time = DateTime.MinValue Then Return String.Empty

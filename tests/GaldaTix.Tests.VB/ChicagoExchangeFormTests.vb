@@ -17,26 +17,30 @@ Public Class ChicagoExchangeFormTests
     Public Sub SettingsSavedAndExchangeRunFromTheForm()
         Using bases As New ChicagoExchangeTests.Bases(), dialogs As New ModalAnswers() With {.YesToMessages = True}
             Dim base As String = bases.Import
-            ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ST-Чикаго', N'Только чай')")
+            ExchangeHost.Execute(base, "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра]) VALUES (N'Экспорт в ST-Чикаго', N'Только чай'); " &
+                "UPDATE [chicagoНастройки] SET [Код прайса] = 0")
             bases.Connect(Function() New ChicagoExchangeService()).Dispose()
             Conf.ActiveBaseName = base
             Using form As New ChicagoExchangeForm()
                 form.Show()
-                ModalAnswers.Pick(ModalAnswers.Field(Of ComboBox)(form, "filterComboBox"), 1)
-                ModalAnswers.Field(Of NumericUpDown)(form, "depthOfFullExportNumericUpDown").Value = 10
-                ModalAnswers.Field(Of Button)(form, "changeButton").PerformClick()
+                ModalAnswers.Pick(form.filterComboBox, 1)
+                form.depthOfFullExportNumericUpDown.Value = 10
+                ' Код прайса набран в его поле (одна цифра поверх загруженного 0), поле покинуто.
+                form.priceListNumericUpDown.Controls.OfType(Of TextBox)().Single().Text = "1"
+                form.ValidateChildren()
+                form.changeButton.PerformClick()
                 Assert.True(form.IsDisposed)
             End Using
             Assert.Equal(1, ExchangeHost.Scalar(base, "SELECT COUNT(*) FROM [chicagoНастройки] c JOIN [Фильтр_в_формах] f ON f.[Код фильтра в форме] = c.[Фильтр] " &
-                "WHERE f.[Наименование фильтра] = N'Только чай' AND c.[Глубина полного экспорта в днях] = 10"))
+                "WHERE f.[Наименование фильтра] = N'Только чай' AND c.[Глубина полного экспорта в днях] = 10 AND c.[Код прайса] = 1"))
 
             Using form As New ChicagoExchangeForm()
                 form.Show()
-                ModalAnswers.Field(Of ComboBox)(form, "exportNowTypeComboBox").SelectedIndex = 1
-                ModalAnswers.Field(Of Button)(form, "exportNowButton").PerformClick()
-                ModalAnswers.Field(Of Button)(form, "importNowButton").PerformClick()
+                form.exportNowTypeComboBox.SelectedIndex = 1
+                form.exportNowButton.PerformClick()
+                form.importNowButton.PerformClick()
                 Assert.Equal({"Экспорт выполнен.", "Импорт выполнен."}, dialogs.Shown.Skip(dialogs.Shown.Count - 2))
-                Dim lastImport As Label = ModalAnswers.Field(Of Label)(form, "lastImportTimeLabel")
+                Dim lastImport As Label = form.lastImportTimeLabel
                 Assert.True(ManagerHost.Wait(Function() lastImport.Text <> "", 15))
             End Using
             Assert.True(File.Exists(Path.Combine(bases.SyncFolder(base), "rests.xml")))
