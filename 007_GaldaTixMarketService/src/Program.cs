@@ -1,5 +1,7 @@
 using System;
 using System.Threading;
+using GaldaTix.HostRuntime.AppDomains;
+using GaldaTix.HostRuntime.Remoting;
 
 namespace GaldaTix.MarketService
 {
@@ -10,10 +12,39 @@ namespace GaldaTix.MarketService
     {
         private static void Main()
         {
-            Startup startup = new Startup();
-            startup.Start();
+            // The native host started Startup in a domain of its own.
+            AppDomain domain = AppDomain.CreateDomain("GaldaTix.MarketService", null, AppDomain.CurrentDomain.SetupInformation);
+            StartupDomain startup = (StartupDomain)domain.CreateInstanceAndUnwrap(typeof(StartupDomain).Assembly.FullName, typeof(StartupDomain).FullName);
+            startup.Start(AppDomainManagerServer.Instance);
             WaitForStop();
             startup.Stop();
+        }
+
+        /// <summary>
+        /// Startup in its domain, given the host's server of the default domain. The domain's files are shadow-copied
+        /// from the start on (this assembly, loaded before, stays in the host's folder, which Config.CurrentPath names):
+        /// the service domains copy its setup, so a service DLL overwritten in place loads its new build.
+        /// </summary>
+        private sealed class StartupDomain : MarshalByRefObject
+        {
+            private readonly Startup startup = new Startup();
+
+            public void Start(IAppDomainManagerServer server)
+            {
+                AppDomain.CurrentDomain.SetShadowCopyFiles();
+                RemotingClient.HostServer = server;
+                startup.Start();
+            }
+
+            public void Stop()
+            {
+                startup.Stop();
+            }
+
+            public override object InitializeLifetimeService()
+            {
+                return null;
+            }
         }
 
         private static void WaitForStop()

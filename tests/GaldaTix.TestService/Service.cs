@@ -4,7 +4,8 @@ using GaldaTix.MarketService;
 namespace GaldaTix.TestService
 {
     /// <summary>
-    /// Test-only service: its description is the name of the domain the host loaded it into.
+    /// Test-only service: its description is the name of the domain the host loaded it into; its changed build
+    /// (UPDATED) has another name.
     /// </summary>
     public class Service : MarshalByRefObject, IMarketService
     {
@@ -18,7 +19,11 @@ namespace GaldaTix.TestService
 
         public string Name
         {
+#if UPDATED
+            get { return "TestService 2"; }
+#else
             get { return "TestService"; }
+#endif
         }
 
         public string Description

@@ -12,11 +12,11 @@ namespace GaldaTix.Tests
     [Collection("IPC")]
     public class MarketServiceTests
     {
-        [Fact]
-        public void HostLoadsServiceDllAndManagerDrivesItOverIpc()
+        // The host's folder: the exe, the contracts, a test service and, scanned before and after it, files that are no assembly.
+        private readonly string folder = Path.Combine(Path.GetTempPath(), "MarketServiceHost_" + Guid.NewGuid().ToString("N"));
+
+        private Process StartHost()
         {
-            // The host's folder: the exe, the contracts, a test service and, scanned before and after it, files that are no assembly.
-            string folder = Path.Combine(Path.GetTempPath(), "MarketServiceHost_" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder);
             foreach (string file in new[] { "GaldaTix.MarketService.exe", "GaldaTix.Remoting.dll", "GaldaTix.Utils.dll", "GaldaTix.TestService.dll" })
             {
@@ -40,26 +40,40 @@ namespace GaldaTix.Tests
             host.ErrorDataReceived += (s, e) => { };
             host.BeginOutputReadLine();
             host.BeginErrorReadLine();
+            return host;
+        }
+
+        /// <summary>The test service of the host's folder once it answers with the name (a minute at most).</summary>
+        private IService WaitForService(Process host, string name)
+        {
+            var manager = (IServiceManager)Activator.GetObject(typeof(IServiceManager), "ipc://GaldaTix.MarketServices/ServiceManager");
+            for (DateTime until = DateTime.Now.AddSeconds(60); DateTime.Now < until; Thread.Sleep(500))
+            {
+                try
+                {
+                    string answer;
+                    IService service = manager.GetServices(false).FirstOrDefault(s => s.DllPath.StartsWith(folder));
+                    if (service != null && service.GetName(out answer).IsSuccess && answer == name)
+                        return service;
+                }
+                catch (Exception) when (!host.HasExited)
+                {
+                }
+            }
+            return null;
+        }
+
+        [Fact]
+        public void HostLoadsServiceDllAndManagerDrivesItOverIpc()
+        {
+            Process host = StartHost();
             try
             {
-                var manager = (IServiceManager)Activator.GetObject(typeof(IServiceManager), "ipc://GaldaTix.MarketServices/ServiceManager");
-                IService service = null;
-                for (DateTime until = DateTime.Now.AddSeconds(60); service == null && DateTime.Now < until; Thread.Sleep(500))
-                {
-                    try
-                    {
-                        service = manager.GetServices(false).FirstOrDefault(s => s.DllPath.StartsWith(folder));
-                    }
-                    catch (Exception) when (!host.HasExited)
-                    {
-                    }
-                }
+                IService service = WaitForService(host, "TestService");
                 Assert.NotNull(service);
 
-                string name, description;
+                string description;
                 bool running, started;
-                Assert.True(service.GetName(out name).IsSuccess);
-                Assert.Equal("TestService", name);
                 Assert.True(service.GetDescription(out description).IsSuccess);
                 Assert.StartsWith("GaldaTix.TestService_GaldaTix.TestService.Service_", description);
                 Assert.True(service.GetRunning(out running).IsSuccess && running);
@@ -82,6 +96,30 @@ namespace GaldaTix.Tests
                 Process.Start("sh", "-c \"kill -TERM " + host.Id + "\"").WaitForExit();
                 Assert.True(host.WaitForExit(30000));
                 Assert.Equal(0, host.ExitCode);
+            }
+            finally
+            {
+                if (!host.HasExited)
+                    host.Kill();
+                Directory.Delete(folder, true);
+            }
+        }
+
+        [Fact]
+        public void ServiceDllOverwrittenWhileTheHostRunsIsReinstalledAndRunsItsNewBuild()
+        {
+            Process host = StartHost();
+            try
+            {
+                Assert.NotNull(WaitForService(host, "TestService"));
+                // The changed build (tests/GaldaTix.TestService, UPDATED) written over the loaded file, as a copy does.
+                using (var target = new FileStream(Path.Combine(folder, "GaldaTix.TestService.dll"), FileMode.Truncate))
+                using (var source = File.OpenRead(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Updated", "GaldaTix.TestService.dll")))
+                    source.CopyTo(target);
+                IService service = WaitForService(host, "TestService 2");
+                Assert.NotNull(service);
+                bool running;
+                Assert.True(service.GetRunning(out running).IsSuccess && running);
             }
             finally
             {

@@ -10,15 +10,18 @@ namespace GaldaTix.HostRuntime.Remoting
     }
 
     /// <summary>
-    /// Connection to the host's server; Startup runs in the default domain, beside the server.
+    /// Connection to the host's server; Startup runs in a domain of its own, the server in the default domain.
     /// </summary>
     public static class RemotingClient
     {
+        /// <summary>The server, as the host hands it to Startup's domain (Program).</summary>
+        internal static IAppDomainManagerServer HostServer;
+
         public static IAppDomainManagerServer AppDomainManagerServer { get; private set; }
 
         public static void Init()
         {
-            AppDomainManagerServer = AppDomains.AppDomainManagerServer.Instance;
+            AppDomainManagerServer = HostServer;
         }
 
         public static void Done()
