@@ -31,7 +31,7 @@ namespace Excel {
 		/// </summary>
 		public Application() {
 			_workbooks = new Workbooks(this);
-			var numberFormat = CultureInfo.CurrentCulture.NumberFormat;
+			var numberFormat = Regional.NumberFormat;
 			DecimalSeparator = numberFormat.NumberDecimalSeparator;
 			ThousandsSeparator = numberFormat.NumberGroupSeparator;
 			UseSystemSeparators = true;
@@ -98,11 +98,22 @@ namespace Excel {
 		}
 
 		/// <summary>
+		/// Региональные настройки, под которыми работает Excel: язык процесса, а где он не задан (инвариантный, как
+		/// под Mono без LANG) - русские, как на машинах магазинов.
+		/// </summary>
+		internal static CultureInfo Regional {
+			get {
+				var culture = CultureInfo.CurrentCulture;
+				return culture.Equals(CultureInfo.InvariantCulture) ? CultureInfo.GetCultureInfo("ru-RU") : culture;
+			}
+		}
+
+		/// <summary>
 		/// Числовой формат, которым приложение читает числа из текста.
 		/// </summary>
 		internal NumberFormatInfo NumberFormat {
 			get {
-				var numberFormat = (NumberFormatInfo)CultureInfo.CurrentCulture.NumberFormat.Clone();
+				var numberFormat = (NumberFormatInfo)Regional.NumberFormat.Clone();
 				if (!UseSystemSeparators) {
 					numberFormat.NumberDecimalSeparator = DecimalSeparator;
 					numberFormat.NumberGroupSeparator = ThousandsSeparator;
@@ -186,7 +197,7 @@ namespace Excel {
 			if (codePage == 1) {
 				encoding = Encoding.GetEncoding(10000);
 			} else if (codePage == 3) {
-				encoding = Encoding.GetEncoding(CultureInfo.CurrentCulture.TextInfo.OEMCodePage);
+				encoding = Encoding.GetEncoding(Application.Regional.TextInfo.OEMCodePage);
 			} else if (codePage > 3) {
 				encoding = Encoding.GetEncoding(codePage);
 			}

@@ -19,10 +19,10 @@ namespace Excel {
 		internal const int Csv = 6, Text = -4158;
 
 		/// <summary>
-		/// Кодировка текстовых файлов: ANSI-кодировка текущего языка (для русского - 1251).
+		/// Кодировка текстовых файлов: ANSI-кодировка региональных настроек (для русских - 1251).
 		/// </summary>
 		internal static Encoding AnsiEncoding {
-			get { return Encoding.GetEncoding(CultureInfo.CurrentCulture.TextInfo.ANSICodePage); }
+			get { return Encoding.GetEncoding(Application.Regional.TextInfo.ANSICodePage); }
 		}
 
 		internal static int Check(int format) {
@@ -310,7 +310,7 @@ namespace Excel {
 		internal static void Write(Workbook workbook, string path, bool csv, bool local) {
 			var book = workbook.Book;
 			var sheet = book.GetSheetAt(book.ActiveSheetIndex);
-			var culture = local ? CultureInfo.CurrentCulture : CultureInfo.GetCultureInfo("en-US");
+			var culture = local ? Application.Regional : CultureInfo.GetCultureInfo("en-US");
 			string separator = csv ? (local ? culture.TextInfo.ListSeparator : ",") : "\t";
 			var formatter = new DataFormatter(culture);
 			var evaluator = book.GetCreationHelper().CreateFormulaEvaluator();

@@ -96,7 +96,7 @@ namespace Excel {
 				var cell = GetCell(Row1, Column1);
 				return cell == null
 					? ""
-					: new DataFormatter(CultureInfo.CurrentCulture).FormatCellValue(cell, Cells.Evaluator(Workbook));
+					: new DataFormatter(Application.Regional).FormatCellValue(cell, Cells.Evaluator(Workbook));
 			}
 		}
 

@@ -107,14 +107,18 @@ namespace GaldaTix.Tests
             Assert.Equal(100m, Number(debt.Element("debt")));
             Assert.Equal(3, XElement.Load(Path.Combine(folder, "rests.xml")).Element("rests").Elements("SKU").Count());
 
+            // The reports' numbers come as text with a decimal comma, which Excel reads under the shops' Russian settings.
             string report = Assert.Single(Directory.GetFiles(Path.Combine(folder, "Отчеты_для_сверки"), "Состояние_складов_на_*.xls"));
             using (var stream = File.OpenRead(report))
             {
                 var sheet = new HSSFWorkbook(stream).GetSheetAt(0);
                 Assert.Equal("Склад", sheet.GetRow(2).GetCell(0).StringCellValue);
                 Assert.Equal("Кофе", sheet.GetRow(3).GetCell(1).StringCellValue);
+                Assert.Equal(5, sheet.GetRow(3).GetCell(2).NumericCellValue);
             }
-            Assert.Single(Directory.GetFiles(Path.Combine(folder, "Отчеты_для_сверки"), "Долги_партнеров_по_документам_на_*.xls"));
+            report = Assert.Single(Directory.GetFiles(Path.Combine(folder, "Отчеты_для_сверки"), "Долги_партнеров_по_документам_на_*.xls"));
+            using (var stream = File.OpenRead(report))
+                Assert.Equal(100, new HSSFWorkbook(stream).GetSheetAt(0).GetRow(3).GetCell(3).NumericCellValue);
         }
 
         [Fact]
