@@ -108,6 +108,7 @@ namespace GaldaTix.Tests
                 Insert("Документы", "Номер документа, Код типа операции, Код партнера, Дата, Сумма", "A-2", 2, lyutik, new DateTime(2026, 12, 11), 99.9m);
                 Insert("Маршрутные листы", "Номер маршрутного листа, Дата, Водитель, Транспорт", "M-1", new DateTime(2026, 12, 15), "Сидоров", "А001АА");
                 int report = Insert("Настраиваемые отчеты", "Наименование отчета", "Продажи по партнерам");
+                Insert("Товары", "Наименование товара, Артикул", "Фильтр масляный", "0451");
 
                 // Structures: 1 - documents file, 2 - TMS orders, 3 - TMS route sheets.
                 Structure(1, "Документы", "{Query}", "Документ", Tuple.Create("Номер", "[Номер документа]", "", true),
@@ -480,10 +481,13 @@ namespace GaldaTix.Tests
         }
 
         [Fact]
-        public void ForcedAbcpImportCreatesTodaysOrdersWithTheirCustomersManagersAndCars()
+        public void ForcedAbcpImportCreatesTodaysOrdersWithTheirLinesCustomersManagersAndCars()
         {
             var orders = exchange.Rows("SELECT д.[Номер документа], п.[Наименование партнера], д.[Сумма] FROM [Документы] д JOIN [Партнеры] п ON п.[Код партнера] = д.[Код партнера] WHERE д.[Код типа операции] = 7");
             Assert.Equal("1001 ООО Авто 150.50", string.Join(" ", orders.Single()));
+            var lines = exchange.Rows("SELECT г.[Наименование товара], т.[Количество], т.[Цена] FROM [Товарооборот] т JOIN [Документы] д ON д.[Код документа] = т.[Код документа] " +
+                "JOIN [Товары] г ON г.[Код товара] = т.[Код товара] WHERE д.[Код типа операции] = 7");
+            Assert.Equal("Фильтр масляный 2.000 75.25", string.Join(" ", lines.Single()));
             var persons = exchange.Rows("SELECT [Внутренний код], [ФИО] FROM [Физические_лица] ORDER BY [Внутренний код]");
             Assert.Equal(new[] { "501 Иванов Иван Иванович", "9 Петров Петр Менеджер" }, persons.Select(p => string.Join(" ", p)));
             Assert.Equal("Лада Веста XTA000000000000077", string.Join(" ", exchange.Rows("SELECT [Марка], [Модель], [VIN] FROM [Транспорт]").Single()));
