@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Logging;
 using GaldaTix.Utils.Threading;
@@ -45,8 +46,9 @@ namespace GaldaTix.MarketBackup {
 		}
 
 		protected override void OnException(Exception exception) {
-			Service.Log.WriteException(exception, "План '{0}': ошибка резервного копирования {1} '{2}'",
-				plan.Name, isLog ? "журнала базы" : "базы", plan.BaseName);
+			var message = string.Format("План '{0}': ошибка резервного копирования {1} '{2}'", plan.Name, isLog ? "журнала базы" : "базы", plan.BaseName);
+			Service.Log.WriteException(exception, message);
+			Service.WriteEvent(EventLogEntryType.Error, message, exception);
 		}
 	}
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Security.Permissions;
 using GaldaTix.Configs.MarketBackup;
@@ -34,6 +35,7 @@ namespace GaldaTix.MarketBackup {
 					}
 					catch (Exception e) {
 						Service.Log.WriteException(e, "Ошибка загрузки планов резервного копирования");
+						Service.WriteEvent(EventLogEntryType.Error, "Ошибка загрузки планов резервного копирования", e);
 					}
 				}
 
@@ -42,6 +44,7 @@ namespace GaldaTix.MarketBackup {
 			}
 			catch (Exception e) {
 				Service.Log.WriteException(e, "Ошибка запуска MarketBackupService");
+				Service.WriteEvent(EventLogEntryType.Error, "Ошибка запуска MarketBackupService", e);
 			}
 		}
 
@@ -161,7 +164,9 @@ namespace GaldaTix.MarketBackup {
 				return true;
 			}
 			catch (Exception e) {
-				Service.Log.WriteException(e, "Ошибка загрузки плана '{0}'", planName);
+				var message = string.Format("Ошибка загрузки плана '{0}'", planName);
+				Service.Log.WriteException(e, message);
+				Service.WriteEvent(EventLogEntryType.Error, message, e);
 				return false;
 			}
 		}

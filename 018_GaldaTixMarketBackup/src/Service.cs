@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using GaldaTix.MarketService;
 using GaldaTix.Utils.Logging;
@@ -55,6 +56,7 @@ namespace GaldaTix.MarketBackup {
 				if (mainThread == null) {
 					InitLog();
 					mainThread = new MarketBackupService();
+					WriteEvent(EventLogEntryType.Information, "Служба запущена.");
 					Log.WriteLine("Служба запущена.");
 				}
 			}
@@ -68,11 +70,17 @@ namespace GaldaTix.MarketBackup {
 					return;
 				mainThread.Dispose();
 				mainThread = null;
+				WriteEvent(EventLogEntryType.Information, "Служба остановлена");
 				Log.WriteLine("Служба остановлена");
 				DoneLog();
 			}
 		}
 		#endregion
+
+		// Запись в журнал приложений под именем службы, как у других служб хоста
+		internal static void WriteEvent(EventLogEntryType type, string message, Exception exception = null) {
+			EventLog.WriteEntry(MarketBackupLogName, exception == null ? message : string.Format("{0}\nИсключение:\n{1}", message, exception.Message), type);
+		}
 
 		private static void InitLog() {
 			lock (SyncLog) {

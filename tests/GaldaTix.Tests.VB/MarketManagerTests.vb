@@ -110,9 +110,10 @@ Public Class MarketManagerServicesTests
             f.servicesTabControl.SelectedTab = f.eventsTabPage
             Dim grid = f.eventsDataGridView
             Dim entries = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) DirectCast(r.DataBoundItem, EventEntryProxy)).ToList()
-            ' Служба LordaDor пишет о запуске в журнал под своим именем.
+            ' Службы LordaDor и MarketBackup пишут о запуске в журнал под своими именами.
             Dim started = entries.FindIndex(Function(e) e.EventSource = "LordaDor" AndAlso e.EventMessage = "Служба запущена.")
             Assert.True(started >= 0, String.Join(" | ", entries.Select(Function(e) e.EventSource & ": " & e.EventMessage)))
+            Assert.Contains(entries, Function(e) e.EventSource = "MarketBackup" AndAlso e.EventMessage = "Служба запущена.")
             Assert.Equal(String.Empty, grid.Columns.Cast(Of DataGridViewColumn)().Single(Function(c) c.DataPropertyName = "ImageType").HeaderText)
 
             grid.CurrentCell = grid.Rows(started).Cells(1)
