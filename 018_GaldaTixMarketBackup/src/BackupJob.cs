@@ -2,6 +2,7 @@ using System;
 using System.Data.SqlClient;
 using System.IO;
 using System.Security.Permissions;
+using System.Threading;
 using GaldaTix.Remoting.MarketBackup;
 using GaldaTix.Utils;
 using GaldaTix.Utils.Db;
@@ -91,8 +92,13 @@ namespace GaldaTix.MarketBackup {
 			}
 		}
 
-		// Копия журнала транзакций; копии журнала старше DeleteOldLogDays дней удаляются
+		// Копия журнала транзакций; копии журнала старше DeleteOldLogDays дней удаляются.
+		// Полная копия, пришедшая в ту же минуту (планировщик ставит ее в очередь раньше), делается первой:
+		// без нее журнал не копируется
 		internal void BackupLog(BackupPlan backupPlan) {
+			var current = jobs;
+			while (current.Length > 0 && !current[0].Frozen && (current[0].InQueue || current[0].Executing))
+				Thread.Sleep(100);
 			lock (syncBackup) {
 				var now = DateTime.Now;
 				Backup(backupPlan, "BACKUP LOG [{0}] TO DISK = @path", "{0}_tlog_{1:yyyyMMddHHmm}.trn", now);

@@ -83,11 +83,12 @@ namespace GaldaTix.Tests
                     new BackupPlan(name, baseName, backupPath, EveryMinute, 1, 3, copyPath).SaveTo(PlansPath);
                     Assert.True(service.AddBackupJob(name));
                     IBackupJob job = service.GetBackupJob(name);
-                    // The first run comes one to two minutes after the job is added; the log backup waits for the full one.
+                    // The first run comes one to two minutes after the job is added; the log backup waits for the full one
+                    // of the same minute (made first, it would fail without a database backup and come a minute later).
                     for (DateTime until = DateTime.Now.AddMinutes(3); job.LastLogTime == DateTime.MinValue && DateTime.Now < until; )
                         Thread.Sleep(1000);
-                    Assert.NotEqual(DateTime.MinValue, job.LastBackTime);
                     Assert.NotEqual(DateTime.MinValue, job.LastLogTime);
+                    Assert.Equal(job.LastBackTime.ToString("yyyyMMddHHmm"), job.LastLogTime.ToString("yyyyMMddHHmm"));
                     Assert.True(service.RemoveBackupJob(name));
                 }
                 string full = Assert.Single(Directory.GetFiles(backupPath, baseName.ToLower() + "_db_*.BAK"));
