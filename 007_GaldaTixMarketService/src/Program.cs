@@ -12,8 +12,12 @@ namespace GaldaTix.MarketService
     {
         private static void Main()
         {
-            // The native host started Startup in a domain of its own.
-            AppDomain domain = AppDomain.CreateDomain("GaldaTix.MarketService", null, AppDomain.CurrentDomain.SetupInformation);
+            // The native host started Startup in a domain of its own; the shadow copies of the domains' files (below)
+            // are kept in the host's folder, under ShadowCopy.
+            AppDomainSetup setup = AppDomain.CurrentDomain.SetupInformation;
+            setup.CachePath = setup.ApplicationBase;
+            setup.ApplicationName = "ShadowCopy";
+            AppDomain domain = AppDomain.CreateDomain("GaldaTix.MarketService", null, setup);
             StartupDomain startup = (StartupDomain)domain.CreateInstanceAndUnwrap(typeof(StartupDomain).Assembly.FullName, typeof(StartupDomain).FullName);
             startup.Start(AppDomainManagerServer.Instance);
             WaitForStop();
