@@ -1,5 +1,7 @@
 using System;
 using System.Threading;
+using GaldaTix.HostRuntime.AppDomains;
+using GaldaTix.HostRuntime.Remoting;
 
 namespace GaldaTix.MarketService
 {
@@ -10,10 +12,43 @@ namespace GaldaTix.MarketService
     {
         private static void Main()
         {
-            Startup startup = new Startup();
-            startup.Start();
+            // The native host started Startup in a domain of its own; the shadow copies of the domains' files (below)
+            // are kept in the host's folder, under ShadowCopy.
+            AppDomainSetup setup = AppDomain.CurrentDomain.SetupInformation;
+            setup.CachePath = setup.ApplicationBase;
+            setup.ApplicationName = "ShadowCopy";
+            AppDomain domain = AppDomain.CreateDomain("GaldaTix.MarketService", null, setup);
+            StartupDomain startup = (StartupDomain)domain.CreateInstanceAndUnwrap(typeof(StartupDomain).Assembly.FullName, typeof(StartupDomain).FullName);
+            startup.Start(AppDomainManagerServer.Instance);
             WaitForStop();
             startup.Stop();
+        }
+
+        /// <summary>
+        /// Startup in its domain, given the host's server of the default domain. The domain's files are shadow-copied
+        /// from the start on (this assembly, loaded before, stays in the host's folder, which Config.CurrentPath names):
+        /// the service domains copy its setup, so a service DLL overwritten in place loads its new build.
+        /// </summary>
+        private sealed class StartupDomain : MarshalByRefObject
+        {
+            private readonly Startup startup = new Startup();
+
+            public void Start(IAppDomainManagerServer server)
+            {
+                AppDomain.CurrentDomain.SetShadowCopyFiles();
+                RemotingClient.HostServer = server;
+                startup.Start();
+            }
+
+            public void Stop()
+            {
+                startup.Stop();
+            }
+
+            public override object InitializeLifetimeService()
+            {
+                return null;
+            }
         }
 
         private static void WaitForStop()
