@@ -49,4 +49,23 @@ Public Class ChicagoExchangeFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DisposedFormNoLongerReadsTheActiveBase()
+        ' Форма, освобожденная без закрытия (Dispose), не оставляет своего таймера: он читал бы базу, выбранную
+        ' потом в дереве, и держал бы в ней соединение из пула (отключение базы находило его).
+        Dim base As String = "Чикаго_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        ManagerHost.Sql("master", "CREATE DATABASE [" & base & "]")
+        Try
+            Conf.ActiveBaseName = "Market"
+            Using form As New ChicagoExchangeForm()
+                form.Show()
+            End Using
+            Conf.ActiveBaseName = base
+            ManagerHost.Wait(Function() False, 12)
+            Assert.Equal(0, ManagerHost.Sql("master", "SELECT COUNT(*) FROM master.dbo.sysprocesses WHERE dbid = DB_ID(@base)", New SqlClient.SqlParameter("@base", base)))
+        Finally
+            ManagerHost.DropBase(base)
+        End Try
+    End Sub
+
 End Class
