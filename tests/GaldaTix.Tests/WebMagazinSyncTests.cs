@@ -107,12 +107,13 @@ namespace GaldaTix.Tests
                 }
                 ftp.UploadData(new Uri(FtpFolder, "att/a1.jpg"), Encoding.ASCII.GetBytes("JPEG"));
 
-                // the import runs every minute, the export every minute as well or only when forced (its day of the week is three days off)
-                var elsewhen = exportEveryMinute ? ScheduleDayOfWeek.EveryDay : (ScheduleDayOfWeek)(1 << ((int)DateTime.Now.AddDays(3).DayOfWeek + 6) % 7);
+                // the import runs every minute and the export only when forced, or for the exporting shop the other way round
+                // (the job that is not scheduled has its day of the week three days off)
+                var elsewhen = (ScheduleDayOfWeek)(1 << ((int)DateTime.Now.AddDays(3).DayOfWeek + 6) % 7);
                 var builder = new MySqlConnectionStringBuilder(MySql);
                 var shop = new WebMagazin("Тестовый магазин", "", true, 1, false, "localhost", (int)builder.Port, builder.Database, builder.UserID, builder.Password,
-                    0, 0, new Schedule(new ScheduleTime(1), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay),
-                    new Schedule(new ScheduleTime(exportEveryMinute ? 1 : 60), ScheduleTime.Zero, ScheduleTime.Zero, elsewhen), false,
+                    0, 0, new Schedule(new ScheduleTime(1), ScheduleTime.Zero, ScheduleTime.Zero, exportEveryMinute ? elsewhen : ScheduleDayOfWeek.EveryDay),
+                    new Schedule(new ScheduleTime(exportEveryMinute ? 1 : 60), ScheduleTime.Zero, ScheduleTime.Zero, exportEveryMinute ? ScheduleDayOfWeek.EveryDay : elsewhen), false,
                     "ftp://localhost", FtpUser.UserName, FtpUser.Password, int.Parse(HostProcess.Env("FTP_PORT", "21")),
                     "/" + BaseName + "/", LocalDirectory, 0, false, "shop.test", 3, true, "localhost", int.Parse(HostProcess.Env("SMTP_PORT", "25")), "shop" + Domain,
                     false, false, 0, true, "manager" + Domain, true, "manager" + Domain, false, true, false);
@@ -122,7 +123,8 @@ namespace GaldaTix.Tests
                 host = new HostProcess("GaldaTix.WebMagazinSync.dll");
                 Jobs = host.Connect(() => ((IService)Activator.GetObject(typeof(IService),
                     "ipc://" + RemotingSettings.PortName + "/" + RemotingSettings.ObjectName)).GetWebMagazin(BaseName, shop.Cod));
-                Assert.True(WaitFor(TimeSpan.FromMinutes(3), () => Scalar("SELECT SUM(`Изменен`) FROM `партнеры`").Equals(0m)));
+                if (!exportEveryMinute)
+                    Assert.True(WaitFor(TimeSpan.FromMinutes(3), () => Scalar("SELECT SUM(`Изменен`) FROM `партнеры`").Equals(0m)));
             }
 
             public static string Repository
@@ -276,7 +278,7 @@ namespace GaldaTix.Tests
         }
     }
 
-    /// <summary>The shop of <see cref="WebMagazinSyncTests"/> whose export also runs every minute.</summary>
+    /// <summary>The shop of <see cref="WebMagazinSyncTests"/> whose export runs every minute, its import only when forced.</summary>
     [Collection("IPC")]
     [Trait("Category", "SqlServer")]
     [Trait("Category", "Hosts")]
