@@ -5,6 +5,9 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+# Сбой среды Mono в процессе (SIGSEGV) печатает управляемый стек и завершает процесс: без этого Mono собирает
+# дамп потоков и вызывает gdb, а зависший так хост служб держит свой порт IPC, и вызовы теста ждут его без конца.
+export MONO_DEBUG=no-gdb-backtrace
 dotnet build GaldaTix.sln -nologo -v q
 export SQLSERVER_DATA="$(mktemp -d)" GALDATIX_HOSTS_DATA="$(mktemp -d)"
 unset NTLM_USER_FILE
@@ -12,4 +15,5 @@ trap 'stubs/SqlServer/start.sh stop; ./hosts.sh stop; rm -rf "$SQLSERVER_DATA" "
 . stubs/SqlServer/start.sh
 . ./hosts.sh
 # -m:1: проекты тестов по очереди (хосты служб в них занимают одни и те же порты IPC)
-xvfb-run -a dotnet test GaldaTix.sln --no-build -m:1 "$@"
+# Тест, не закончившийся за 15 минут, прерывает прогон своего проекта с его именем в выводе.
+xvfb-run -a dotnet test GaldaTix.sln --no-build -m:1 --blame-hang-timeout 15m --blame-hang-dump-type none "$@"
