@@ -25,13 +25,13 @@ Public Class BaseInfo
                     ' If one property read fails, the lines before it stay and the error message
                     ' is appended after them.
                     Try
-                        .AppendText("База данных -- " & ActiveBaseName & Chr(13))
-                        .AppendText("Местонахождение -- " & db.PrimaryFilePath & Chr(13))
-                        .AppendText("Дата создания -- " & db.CreateDate & Chr(13))
-                        .AppendText("Owner -- " & db.Owner & Chr(13))
-                        .AppendText("Размер -- " & db.Size & Chr(13))
-                        .AppendText("Статус -- " & db.Status & Chr(13))
-                        .AppendText("Доступно Мб -- " & db.SpaceAvailableInMB & Chr(13))
+                        .AppendText("База данных -- " & ActiveBaseName & vbCrLf)
+                        .AppendText("Местонахождение -- " & db.PrimaryFilePath & vbCrLf)
+                        .AppendText("Дата создания -- " & db.CreateDate & vbCrLf)
+                        .AppendText("Owner -- " & db.Owner & vbCrLf)
+                        .AppendText("Размер -- " & db.Size & vbCrLf)
+                        .AppendText("Статус -- " & db.Status & vbCrLf)
+                        .AppendText("Доступно Мб -- " & db.SpaceAvailableInMB & vbCrLf)
                     Catch ex As Exception
                         .AppendText(ex.Message)
                         .AppendText(vbCrLf)

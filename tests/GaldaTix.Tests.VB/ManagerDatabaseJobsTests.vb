@@ -93,7 +93,11 @@ Public Class ManagerDatabaseJobsTests
         Assert.Equal({"Сохранить", "Отключить", "Выполнить скрипт", "Обмен с КПК", "Обмен с ""ST-Чикаго""", "Обмен с ""ВЕДК""", "Веб магазины", "Схемы обмена"},
                      node.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
 
-        Dim info As String = ClickNode(Of BaseInfo)(node).infoRichTextBox.Text
+        Dim box As RichTextBox = ClickNode(Of BaseInfo)(node).infoRichTextBox
+        Dim info As String = box.Text
+        ' Каждое свойство на своей строке (RichTextBox в Mono не переносит строку по одному Chr(13)).
+        Assert.Equal({"База данных", "Местонахождение", "Дата создания", "Owner", "Размер", "Статус", "Доступно Мб"},
+                     box.Lines.Where(Function(l) l <> "").Select(Function(l) l.Split({" -- "}, StringSplitOptions.None)(0)).ToArray())
         Assert.Contains("База данных -- " & base, info)
         Assert.Matches("Статус -- 0\s", info)
         Assert.Matches("Доступно Мб -- \d", info)
