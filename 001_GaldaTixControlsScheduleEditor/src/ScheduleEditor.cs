@@ -323,13 +323,18 @@ namespace GaldaTix.Controls.ScheduleEditor
 
         private void OnceAMonthRadioButtonCheckedChanged(object sender, EventArgs e)
         {
+            var wasLoading = loading;
             loading = true;
             dayOfMonthLabel.Enabled = dayOfMonthUpDown.Enabled = onceAMonthRadioButton.Checked;
             if (onceAMonthRadioButton.Checked)
             {
                 dayOfMonthUpDown.Value = DateTime.Now.Day;
             }
-            loading = false;
+            loading = wasLoading;
+            if (loading)
+            {
+                return;
+            }
             UpdateSchedule();
         }
 
