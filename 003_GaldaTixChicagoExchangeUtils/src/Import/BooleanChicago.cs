@@ -33,6 +33,12 @@ namespace GaldaTix.ChicagoExchangeUtils.Import
 
         public void ReadXml(XmlReader reader) // нужна дл€ использовани€ в XmlSerializer
         {
+            if (reader.IsEmptyElement)
+            {
+                _value = false;
+                reader.Read();
+                return;
+            }
             reader.Read();
             if (reader.EOF)
             {
