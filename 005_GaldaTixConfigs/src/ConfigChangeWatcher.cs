@@ -47,7 +47,7 @@ namespace GaldaTix.Configs {
       private DateTime dueTime;
       private void FileWatcherChanged(object sender, FileSystemEventArgs e) {
          lock (syncCallbackCall) {
-            if (e.FullPath != fileName) {
+            if (callbackCallTimer == null || e.FullPath != fileName) {
                return;
             }
             dueTime = DateTime.UtcNow + callDelay;
@@ -56,7 +56,12 @@ namespace GaldaTix.Configs {
       }
       private void CallbackCallTimerHandler(object unusedState) {
          lock (syncCallbackCall) {
-            if (cancelCall || DateTime.UtcNow < dueTime) {
+            if (cancelCall) {
+               return;
+            }
+            TimeSpan remaining = dueTime - DateTime.UtcNow;
+            if (remaining > TimeSpan.Zero) {
+               callbackCallTimer.Change((int)Math.Ceiling(remaining.TotalMilliseconds), Timeout.Infinite);
                return;
             }
             callback(state);
