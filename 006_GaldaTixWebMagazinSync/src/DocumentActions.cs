@@ -166,6 +166,11 @@ namespace GaldaTix.WebMagazinSync
                 return;
 
             var doc = LoadLightWebDoc(document);
+            if (doc == null)
+            {
+                Log.WriteLine("Не найден документ для уведомления, GUID '{0}'", document.Guid);
+                return;
+            }
             SendEmail(doc);
         }
 
