@@ -91,7 +91,7 @@ namespace GaldaTix.WebMagazinSync.Export
 
         protected override void Dispose(bool disposing)
         {
-            if(marketTablesSchema != null)
+            if(disposing && marketTablesSchema != null)
             {
                 foreach(var table in marketTablesSchema)
                 {
@@ -851,6 +851,13 @@ namespace GaldaTix.WebMagazinSync.Export
                 catch (Exception ex)
                 {
                     exception = ex;
+                    try
+                    {
+                        UnlockMySqlDb();
+                    }
+                    catch
+                    {
+                    }
                     if (iteration != (retryCount - 1))
                     {
                         Utils.ReportException(Log, string.Format("Ошибка обновления таблицы {0}",marketTablesSchema[index].TableName), ex);
@@ -1146,7 +1153,8 @@ namespace GaldaTix.WebMagazinSync.Export
                 sqlFinal.Append(sql);
             }
 
-            result.Add(sqlFinal.ToString());
+            if (table.Rows.Count != 0)
+                result.Add(sqlFinal.ToString());
             return result;
         }
 
