@@ -113,7 +113,8 @@ namespace GaldaTix.WebMagazinSync
             }
             try
             {
-                DeleteFromWmSmtp(job);
+                if (!result.Canceled && result.Exception == null)
+                    DeleteFromWmSmtp(job);
             }
             catch (Exception ex)
             {
