@@ -149,13 +149,16 @@ namespace GaldaTix.WebMagazinSync
 			if ( disposed )
 				return;
 
-			mySqlConnectionController.Dispose();
+			if ( disposing )
+			{
+				mySqlConnectionController.Dispose();
 
-			var endTime = DateTime.Now;
-			log.WriteLine("Длительность {0}", endTime - startTime);
-			log.WriteLine("Конец '{0}' {1}", workerName, endTime);
-			log.WriteLine(logPrefixStartStop);
-			log.Dispose();
+				var endTime = DateTime.Now;
+				log.WriteLine("Длительность {0}", endTime - startTime);
+				log.WriteLine("Конец '{0}' {1}", workerName, endTime);
+				log.WriteLine(logPrefixStartStop);
+				log.Dispose();
+			}
 
 			disposed = true;
 		}
