@@ -153,7 +153,7 @@ namespace GaldaTix.MarketService
 
             // See http://msdn.microsoft.com/msdnmag/issues/02/08/Remoting/ for info on the following formatter+sink props...
             BinaryServerFormatterSinkProvider serverProv = new BinaryServerFormatterSinkProvider();
-            serverProv.TypeFilterLevel = TypeFilterLevel.Full;
+            serverProv.TypeFilterLevel = TypeFilterLevel.Low;
             BinaryClientFormatterSinkProvider clientProv = new BinaryClientFormatterSinkProvider();
 
             ipcChannel = new IpcChannel(tblProps, clientProv, serverProv);
