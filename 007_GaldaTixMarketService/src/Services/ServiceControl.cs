@@ -14,6 +14,8 @@ namespace GaldaTix.MarketService.Services {
         private readonly TimeSpan StopMethodCallTimeout = TimeSpan.FromSeconds(30);
         private readonly object inMethodCallLock = new object();
         private readonly ManualResetEvent endMethodCallEvent = new ManualResetEvent(false);
+        private readonly object methodCallStateLock = new object();
+        private int methodCallGeneration;
         private AppDomain domain;
         private ServiceSponsor service;
         private Exception callException;
@@ -329,11 +331,15 @@ namespace GaldaTix.MarketService.Services {
         private ServiceControlResult CallMethod(CallMethodName methodName) {
             ServiceControlResult result;
             try {
-                this.badMethodCall = false;
-                this.endMethodCallEvent.Reset();
-                this.resultMethodCall = null;
+                int generation;
+                lock (this.methodCallStateLock) {
+                    generation = ++this.methodCallGeneration;
+                    this.badMethodCall = false;
+                    this.endMethodCallEvent.Reset();
+                    this.resultMethodCall = null;
+                }
 
-                ThreadPool.QueueUserWorkItem(this.CallMethodThread, methodName);
+                ThreadPool.QueueUserWorkItem(this.CallMethodThread, new object[] { methodName, generation });
 
                 TimeSpan timeout = (methodName == CallMethodName.Stop) ? this.StopMethodCallTimeout : this.MethodCallTimeout;
                 if (this.endMethodCallEvent.WaitOne(timeout, false) == false) {
@@ -359,24 +365,36 @@ namespace GaldaTix.MarketService.Services {
         }
 
         private void CallMethodThread(object state) {
-            CallMethodName method_name = (CallMethodName)state;
+            object[] call_state = (object[])state;
+            CallMethodName method_name = (CallMethodName)call_state[0];
+            int generation = (int)call_state[1];
+            object call_result = null;
+            Exception call_exception = null;
             try {
                 var worker = (ICrossAppDomainAndThreadCaller)this.domain.CreateInstanceAndUnwrap(Assembly.GetExecutingAssembly().FullName,
                     typeof(CrossAppDomainAndThreadCaller).FullName, false, BindingFlags.CreateInstance, null, new object[] { this.service }, null, null);
                 switch (method_name) {
-                    case CallMethodName.Name: this.resultMethodCall = worker.Name; break;
-                    case CallMethodName.Running: this.resultMethodCall = worker.Running; break;
-                    case CallMethodName.Start: this.resultMethodCall = worker.Start(); break;
+                    case CallMethodName.Name: call_result = worker.Name; break;
+                    case CallMethodName.Running: call_result = worker.Running; break;
+                    case CallMethodName.Start: call_result = worker.Start(); break;
                     case CallMethodName.Stop: worker.Stop(); break;
-                    case CallMethodName.Description: this.resultMethodCall = worker.Description; break;
+                    case CallMethodName.Description: call_result = worker.Description; break;
                 }
             }
             catch (Exception ex) {
-                this.callException = ex;
-                this.badMethodCall = true;
+                call_exception = ex;
             }
             finally {
-                this.endMethodCallEvent.Set();
+                lock (this.methodCallStateLock) {
+                    if (generation == this.methodCallGeneration) {
+                        this.resultMethodCall = call_result;
+                        if (call_exception != null) {
+                            this.callException = call_exception;
+                            this.badMethodCall = true;
+                        }
+                        this.endMethodCallEvent.Set();
+                    }
+                }
             }
         }
 
@@ -385,7 +403,10 @@ namespace GaldaTix.MarketService.Services {
                 this.UnloadService();
             }
 
-            this.endMethodCallEvent.Close();
+            lock (this.methodCallStateLock) {
+                ++this.methodCallGeneration;
+                this.endMethodCallEvent.Close();
+            }
             this.domain = null;
             this.service = null;
         }
