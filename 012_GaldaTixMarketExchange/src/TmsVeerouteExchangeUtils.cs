@@ -832,7 +832,8 @@ namespace GaldaTix.MarketExchange
                 var xmlGenerator = new XmlGenerator(parameters, enc, debugLog, exportSchema.DecimalSeparator);
                 
                 // 1 - Генерация xml
-                xmlGenerator.GenerateXml(sqlCnn, exportSchema.StructureId, exFilePath);
+                if (!xmlGenerator.GenerateXml(sqlCnn, exportSchema.StructureId, exFilePath))
+                    return;
 
                 // 2 - Создание запросов на вставку
                 VeerouteExportDocuments_CreateRequests(sqlCnn, exchangeSchema, exportSchema, tempTable, exFilePath, debugLog);
@@ -1040,13 +1041,14 @@ namespace GaldaTix.MarketExchange
                 //     <orderReference>3445134211</orderReference>
                 //   </order>
                 // </orders>
+                var ordersElement = (XmlElement)apiRequestElement.AppendChild(xmlDocument.CreateElement("orders"));
                 using (var ordersReader =
                     sqlCnn.ExecuteReaderFmt("SELECT [Номер/Дата_TMS] as docNo from [{0}]", tempDataTable.Replace("]", "]]")))
                 {
                     while (ordersReader.Read())
                     {
-                        ((XmlElement) ((XmlElement) ((XmlElement) apiRequestElement.AppendChild(
-                            xmlDocument.CreateElement("orders"))).AppendChild(xmlDocument.CreateElement("order"))).
+                        ((XmlElement) ((XmlElement) ordersElement.AppendChild(
+                            xmlDocument.CreateElement("order"))).
                          AppendChild(xmlDocument.CreateElement("orderReference"))).InnerText =
                             ordersReader["docNo"].ToString();
                     }
@@ -1185,7 +1187,8 @@ namespace GaldaTix.MarketExchange
                 var xmlGenerator = new XmlGenerator(parameters, enc, debugLog, exportSchema.DecimalSeparator);
                 
                 // 1 - Генерация xml
-                xmlGenerator.GenerateXml(sqlCnn, exportSchema.StructureId, exFilePath);
+                if (!xmlGenerator.GenerateXml(sqlCnn, exportSchema.StructureId, exFilePath))
+                    return;
 
                 // 2 - Создание запросов на вставку
                 VeerouteExportRoutes_CreateRequests(sqlCnn, exchangeSchema, exportSchema, tempTable, exFilePath, debugLog);
