@@ -161,6 +161,7 @@ namespace GaldaTix.MarketExchange
             catch (Exception ex)
             {
                 _debugLog.Print("GenerateXML : {0}", ex);
+                return false;
             }
             return true;
         }
@@ -188,6 +189,7 @@ namespace GaldaTix.MarketExchange
             catch (Exception ex)
             {
                 _debugLog.Print("GenerateXML : {0}", ex);
+                return false;
             }
             return true;
         }
@@ -377,6 +379,7 @@ namespace GaldaTix.MarketExchange
                         catch (Exception ex)
                         {
                             _debugLog.Print("GenerateXML : Ошибка получения данных для коллекции сущностей '{0}' : {1}", strName, ex);
+                            if (!string.IsNullOrEmpty(strName)) xmlWriter.WriteEndElement();
                             return false;
                         }
                         if (!string.IsNullOrEmpty(strName)) xmlWriter.WriteEndElement();
@@ -551,6 +554,7 @@ namespace GaldaTix.MarketExchange
         static private string FormatValue(object value, string format)
         {
             if (format == null) format = "";
+            if (value == null) return "";
 
             if (value is float)
             {
@@ -638,7 +642,7 @@ namespace GaldaTix.MarketExchange
                 }
                 double lCount = 0;
                 while (rdr.Read())
-                    if ((rdr[strField] != null))
+                    if ((rdr[strField] != null) && !(rdr[strField] is DBNull))
                         switch (function)
                         {
                             case "&any":
@@ -647,7 +651,7 @@ namespace GaldaTix.MarketExchange
                                 lCount++;
                                 break;
                             case "&sum":
-                                lCount += (double) rdr[strField];
+                                lCount += Convert.ToDouble(rdr[strField]);
                                 break;
                         }
                 return lCount.ToString(format);
