@@ -40,7 +40,15 @@ namespace GaldaTix.PdaExchange.Export
                 var connectioninfo = connections.Find(c => !c.IsUsed);
                 if (connectioninfo == null)
                 {
-                    connectioninfo = new ConnectionInfo(new SqlConnection(connectionString));
+                    try
+                    {
+                        connectioninfo = new ConnectionInfo(new SqlConnection(connectionString));
+                    }
+                    catch
+                    {
+                        limiter.Release();
+                        throw;
+                    }
                     connections.Add(connectioninfo);
                 }
                 connectioninfo.Use();
