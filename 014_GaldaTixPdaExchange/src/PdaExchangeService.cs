@@ -79,7 +79,8 @@ namespace GaldaTix.PdaExchange
 
             lock (syncActiveJobs)
             {
-                remotingServer.Dispose();
+                if (remotingServer != null)
+                    remotingServer.Dispose();
                 scheduler.Dispose();
             }
         }
