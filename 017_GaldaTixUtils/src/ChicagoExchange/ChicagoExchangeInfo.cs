@@ -227,7 +227,7 @@ namespace GaldaTix.Utils.ChicagoExchange
             }
 
             string updateCommand = TheSqlGenerator.BuildUpdate(this, newExchangeInfo);
-            if (string.IsNullOrEmpty(updateCommand))
+            if (string.IsNullOrEmpty(updateCommand) && UserKey == newExchangeInfo.UserKey)
             {
                 return;
             }
@@ -242,7 +242,10 @@ namespace GaldaTix.Utils.ChicagoExchange
                         updateCommandWithKeys.CommandText = updateCommand;
                         updateCommandWithKeys.CommandType = CommandType.Text;
                         updateCommandWithKeys.CommandTimeout = CommandTimeOut;
-                        updateCommandWithKeys.ExecuteNonQuery();
+                        if (!string.IsNullOrEmpty(updateCommand))
+                        {
+                            updateCommandWithKeys.ExecuteNonQuery();
+                        }
 
                         updateCommandWithKeys.CommandText = CmdUpdateUserKey;
                         updateCommandWithKeys.Parameters.AddWithValue("@userKey",
