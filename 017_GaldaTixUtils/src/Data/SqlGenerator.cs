@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Reflection;
 using System.Text;
 
@@ -180,7 +181,7 @@ namespace GaldaTix.Utils.Data
                 return oValue != null ? oValue.ToString() : "null";
             }
 
-            return columnValue.ToString();
+            return Convert.ToString(columnValue, CultureInfo.InvariantCulture);
         }
 
         private object GetColumnValue(object value, ColumnMappingInfo mappingInfo)
