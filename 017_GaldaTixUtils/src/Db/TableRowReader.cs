@@ -92,7 +92,11 @@ namespace GaldaTix.Utils.Db
 
             for (int i = 0; i < this.fields.Count; i++)
             {
-                nameToIndex.Add(this.fields[i].ColumnName.ToLower(), i);
+                string key = this.fields[i].ColumnName.ToLower();
+                if (!nameToIndex.ContainsKey(key))
+                {
+                    nameToIndex.Add(key, i);
+                }
             }
         }
 
