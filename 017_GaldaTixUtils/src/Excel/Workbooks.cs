@@ -94,7 +94,7 @@ namespace GaldaTix.Utils.Excel {
 		                     char otherChar = '/',
 		                     int[,] fieldInfo = null) {
 			
-			return (bool)_workbooks.GetType().InvokeMember(
+			_workbooks.GetType().InvokeMember(
 				"OpenText",
 				BindingFlags.InvokeMethod,
 				null,
@@ -117,6 +117,7 @@ namespace GaldaTix.Utils.Excel {
 					Type.Missing,                                           // Разделитель групп разрядов.
 					Type.Missing,                                           // Минус после числа.
 					false});                                                // Использовать региональные настройки?
+			return true;
 		}
 		#endregion
 	}
