@@ -372,6 +372,7 @@ namespace GaldaTix.Utils.LordaDor
                         if (SmtpPassword != newExchangeInfo.SmtpPassword)
                         {
                             cmd.CommandText = CmdUpdateSmtpPassword;
+                            cmd.Parameters.Clear();
                             cmd.Parameters.AddWithValue("@smtpPsw", newExchangeInfo.SmtpPassword.ToByteArray());
                             cmd.Parameters.AddWithValue("@id", _id);
                             cmd.ExecuteNonQuery();
@@ -380,6 +381,7 @@ namespace GaldaTix.Utils.LordaDor
                         if (ImportPassword != newExchangeInfo.ImportPassword)
                         {
                             cmd.CommandText = CmdUpdateImportPassword;
+                            cmd.Parameters.Clear();
                             cmd.Parameters.AddWithValue("@importPsw", newExchangeInfo.ImportPassword.ToByteArray());
                             cmd.Parameters.AddWithValue("@id", _id);
                             cmd.ExecuteNonQuery();
@@ -388,6 +390,7 @@ namespace GaldaTix.Utils.LordaDor
                         if (ProxyPassword != newExchangeInfo.ProxyPassword)
                         {
                             cmd.CommandText = CmdUpdateProxyPassword;
+                            cmd.Parameters.Clear();
                             cmd.Parameters.AddWithValue("@proxyPsw", newExchangeInfo.ProxyPassword.ToByteArray());
                             cmd.Parameters.AddWithValue("@id", _id);
                             cmd.ExecuteNonQuery();
@@ -408,6 +411,25 @@ namespace GaldaTix.Utils.LordaDor
             ExportRestSchedule = newExchangeInfo.ExportRestSchedule;
             UserKey = newExchangeInfo.UserKey;
             SyncFolderPath = newExchangeInfo.SyncFolderPath;
+            IdMarketUser = newExchangeInfo.IdMarketUser;
+            FormFilter = newExchangeInfo.FormFilter;
+            DepthDeleteOldDocs = newExchangeInfo.DepthDeleteOldDocs;
+            DepthOfFullExport = newExchangeInfo.DepthOfFullExport;
+            Contract = newExchangeInfo.Contract;
+            EmailAddress = newExchangeInfo.EmailAddress;
+            EmailSenderAddress = newExchangeInfo.EmailSenderAddress;
+            SmtpServer = newExchangeInfo.SmtpServer;
+            SmtpPort = newExchangeInfo.SmtpPort;
+            SmtpLogin = newExchangeInfo.SmtpLogin;
+            SmtpPassword = newExchangeInfo.SmtpPassword;
+            SmtpIsSslEnabled = newExchangeInfo.SmtpIsSslEnabled;
+            ImportLogin = newExchangeInfo.ImportLogin;
+            ImportPassword = newExchangeInfo.ImportPassword;
+            WebServiceUrl = newExchangeInfo.WebServiceUrl;
+            ProxyHost = newExchangeInfo.ProxyHost;
+            ProxyPort = newExchangeInfo.ProxyPort;
+            ProxyLogin = newExchangeInfo.ProxyLogin;
+            ProxyPassword = newExchangeInfo.ProxyPassword;
         }
 
         public void UpdateLastExportTime(string connectionString, DateTime lastExportTime)
