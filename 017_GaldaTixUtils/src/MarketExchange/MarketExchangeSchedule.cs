@@ -169,6 +169,12 @@ namespace GaldaTix.Utils.MarketExchange
                     new ScheduleTime((int)reader["Конец"]),
                     (ScheduleDayOfWeek)(int)reader["Дни недели"],
                     (int)reader["День месяца"]));
+            object lastExchangeTime = reader["Время последнего обмена"];
+            if (lastExchangeTime != DBNull.Value)
+            {
+                marketExchangeSchedule.LastExchangeTime = (DateTime)lastExchangeTime;
+            }
+
             return marketExchangeSchedule;
         }
 
