@@ -36,12 +36,17 @@ namespace GaldaTix.Utils.MarketExchange
 
 		internal static string FindByName(string name)
 		{
-			return String.Format("SELECT [Схемы Обмена].[Наименование схемы] FROM [Схемы Обмена] WHERE [Наименование схемы]={0}", name);
+			return String.Format("SELECT [Схемы Обмена].[Наименование схемы] FROM [Схемы Обмена] WHERE [Наименование схемы]={0}", QuoteText(name));
 		}
 
 		internal static string ExistsOther(string name, int currentId)
 		{
-			return String.Format("SELECT [Схемы Обмена].[Наименование схемы] FROM [Схемы Обмена] WHERE ([Наименование схемы]={0}) AND ([Код схемы] <> {1})", name, currentId);
+			return String.Format("SELECT [Схемы Обмена].[Наименование схемы] FROM [Схемы Обмена] WHERE ([Наименование схемы]={0}) AND ([Код схемы] <> {1})", QuoteText(name), currentId);
+		}
+
+		private static string QuoteText(string value)
+		{
+			return "N'" + (value ?? String.Empty).Replace("'", "''") + "'";
 		}
     }
 }
