@@ -134,11 +134,14 @@ namespace GaldaTix.Utils.Net
 
             // Останавливаем все запущенные задания и закрываем их потоки
             stopWorkEvents.Set();
-            foreach (var thread in threads)
-                thread.Dispose();
+            lock (syncScheduler)
+            {
+                foreach (var thread in threads)
+                    thread.Dispose();
 
-            threads.Clear();
-            jobs.Clear();
+                threads.Clear();
+                jobs.Clear();
+            }
 
             stopWorkEvents.Close();
         }
