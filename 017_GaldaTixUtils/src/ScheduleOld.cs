@@ -70,7 +70,7 @@ namespace GaldaTix.Utils
             if (schedule.Begin == schedule.End) // и начало и конец суток
                 return true;
             // расписание "10:00 - 13:00, период 12:00" Верно
-            return schedule.Period >= schedule.Begin && schedule.Period < schedule.End; 
+            return (schedule.Begin + schedule.Period - 1) / schedule.Period * schedule.Period < schedule.End; 
         }
 
         public string ToTextDescription()

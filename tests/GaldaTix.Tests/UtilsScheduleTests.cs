@@ -44,6 +44,14 @@ namespace GaldaTix.Tests
         }
 
         [Fact]
+        public void OldScheduleIsConvertedWhenARunFallsInsideItsWindow()
+        {
+            // старый вид, 10:00 - 13:00 с периодом 4 часа: запуск в 12:00 попадает в окно
+            var schedule = Schedule.FromOldVersion(240, 600, 780, ScheduleDayOfWeek.EveryDay);
+            Assert.Equal("[10:00;13:00],04:00,127", schedule.ToString());
+        }
+
+        [Fact]
         public void IteratorFindsNextRunInsideIntervalAndOnScheduledDays()
         {
             var everyDay = Schedule.Parse("[08:00;20:00],00:30,127");
