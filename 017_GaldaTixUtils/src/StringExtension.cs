@@ -14,12 +14,13 @@ namespace GaldaTix.Utils
         public static string ValueBetween(this string s, string leftBoundary, string rightBoundary)
         {
             int lb = s.IndexOf(leftBoundary);
-            int rb = s.IndexOf(rightBoundary);
+            int start = lb < 0 ? 0 : lb + leftBoundary.Length;
+            int rb = s.IndexOf(rightBoundary, start);
             if (rb < 0)
                 return null;
             if (rb < lb)
                 return null;
-            return s.Substring(lb + 1, rb - lb - 1);
+            return s.Substring(start, rb - start);
         }
     }
 }
