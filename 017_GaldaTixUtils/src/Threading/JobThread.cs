@@ -172,10 +172,11 @@ namespace GaldaTix.Utils.Threading
       debugLog.Print("DisposeCore");
 
       stopEvent.Set();
-      executeThread.Join(JoinTimeout);
-
-      haveJob.Close();
-      stopEvent.Close();
+      if (executeThread.Join(JoinTimeout))
+      {
+        haveJob.Close();
+        stopEvent.Close();
+      }
 
       disposed = true;
     }
