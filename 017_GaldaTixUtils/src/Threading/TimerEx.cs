@@ -222,7 +222,7 @@ namespace GaldaTix.Utils.Threading
         waitableEvents = new WaitHandle[] { stopEvent, newTimerEvent };
         nextInterval = InfiniteTicks;
 
-        thread = new Thread(ThreadBody) {Priority = ThreadPriority.Highest, Name = "TimerEx"};
+        thread = new Thread(ThreadBody) {Priority = ThreadPriority.Highest, Name = "TimerEx", IsBackground = true};
         thread.Start();
       }
 
