@@ -371,6 +371,25 @@ namespace GaldaTix.Utils.VeerouteExchange
             UserKey = newExchangeInfo.UserKey;
 
             SyncFolderPath = newExchangeInfo.SyncFolderPath;
+            IdMarketUser = newExchangeInfo.IdMarketUser;
+            FormFilter = newExchangeInfo.FormFilter;
+            DepthDeleteOldDocs = newExchangeInfo.DepthDeleteOldDocs;
+            DepthOfFullExport = newExchangeInfo.DepthOfFullExport;
+            Contract = newExchangeInfo.Contract;
+            EmailAddress = newExchangeInfo.EmailAddress;
+            EmailSenderAddress = newExchangeInfo.EmailSenderAddress;
+            SmtpServer = newExchangeInfo.SmtpServer;
+            SmtpPort = newExchangeInfo.SmtpPort;
+            SmtpLogin = newExchangeInfo.SmtpLogin;
+            SmtpPassword = newExchangeInfo.SmtpPassword;
+            SmtpIsSslEnabled = newExchangeInfo.SmtpIsSslEnabled;
+            ImportLogin = newExchangeInfo.ImportLogin;
+            ImportPassword = newExchangeInfo.ImportPassword;
+            WebServiceUrl = newExchangeInfo.WebServiceUrl;
+            ProxyHost = newExchangeInfo.ProxyHost;
+            ProxyPort = newExchangeInfo.ProxyPort;
+            ProxyLogin = newExchangeInfo.ProxyLogin;
+            ProxyPassword = newExchangeInfo.ProxyPassword;
         }
 
         /// <summary>
