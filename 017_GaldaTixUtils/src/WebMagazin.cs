@@ -503,7 +503,7 @@ namespace GaldaTix.Utils
 			using (var command = connection.CreateMsSqlCommand(WMR.UpdateUserKey))
 			{
 				command.Parameters.AddWithValue("@Cod", cod);
-				command.Parameters.Add("@userKey", SqlDbType.Binary).Value = userKey == null ? (object) null : userKey.ToByteArray();
+				command.Parameters.Add("@userKey", SqlDbType.Binary).Value = userKey == null ? (object) DBNull.Value : userKey.ToByteArray();
 				command.ExecuteNonQuery();
 			}
 		}
@@ -533,7 +533,7 @@ namespace GaldaTix.Utils
 			using (var command = connection.CreateMsSqlCommand(WMR.UpdateSmtpPassword))
 			{
 				command.Parameters.AddWithValue("@Cod", cod);
-				command.Parameters.Add("@smtpPassword", SqlDbType.Binary).Value = smtpPassword == null ? (object) null : smtpPassword.ToByteArray();
+				command.Parameters.Add("@smtpPassword", SqlDbType.Binary).Value = smtpPassword == null ? (object) DBNull.Value : smtpPassword.ToByteArray();
 				command.ExecuteNonQuery();
 			}
 		}
