@@ -143,11 +143,12 @@ namespace GaldaTix.Utils.Net
                 if (abortSend)
                     sendCompletedEvent.WaitOne(WaitStopTimeout, false);
 
-                thread.Join(WaitStopTimeout);
-
-                stopThreadEvent.Close();
-                sendCompletedEvent.Close();
-                newOrCheckJobEvent.Close();
+                if (thread.Join(WaitStopTimeout))
+                {
+                    stopThreadEvent.Close();
+                    sendCompletedEvent.Close();
+                    newOrCheckJobEvent.Close();
+                }
 
                 disposed = true;
             }
