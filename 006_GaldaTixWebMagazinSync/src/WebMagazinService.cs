@@ -122,10 +122,9 @@ namespace GaldaTix.WebMagazinSync
 
 			//Останавливаем поток обработки событий сервиса и ждем его завершения
 			stopThreadEvent.Set();
-			serviceThread.Join(15000);
-
 			//Освобождаем занятые ресурсы
-			stopThreadEvent.Close();
+			if (serviceThread.Join(15000))
+				stopThreadEvent.Close();
 		}
 
 		/// <summary>
