@@ -47,9 +47,9 @@ namespace GaldaTix.MarketExchange {
 			_disposed = true;
 
 			_stopThreadEvent.Set();
-			_serviceThread.Join(15000);
-
-			_stopThreadEvent.Close();
+			if (_serviceThread.Join(15000)) {
+				_stopThreadEvent.Close();
+			}
 		}
 
 		#region IService Members
