@@ -284,6 +284,16 @@ namespace GaldaTix.PdaExchange.Export
 												catch (Exception ex)
 												{
 													exception = ex;
+													if (iteration == MaxRetryUplodaMySql - 1 && mySqlCnn != null)
+													{
+														try
+														{
+															UnlockMySql(mySqlCnn);
+														}
+														catch
+														{
+														}
+													}
 													if (iteration != MaxRetryUplodaMySql - 1)
 													{
 														log.WriteException(ex, "Ошибка обновления таблицы {0}",
