@@ -54,8 +54,11 @@ namespace GaldaTix.MarketService.Services
             fileWatcher.Changed -= ServiceFolderContentChanged;
             fileWatcher.Dispose();
             fileWatcher = null;
-            readyServiceInstallTimer.Dispose();
-            readyServiceInstallTimer = null;
+            lock (syncFiles)
+            {
+                readyServiceInstallTimer.Dispose();
+                readyServiceInstallTimer = null;
+            }
             stopWatchThreadEvent.Close();
             settingsChangedEvent.Close();
             stopWatchThreadEvent = null;
@@ -90,6 +93,8 @@ namespace GaldaTix.MarketService.Services
         {
             lock (syncFiles)
             {
+                if (readyServiceInstallTimer == null)
+                    return;
                 if (filesMap.ContainsKey(e.FullPath))
                     filesMap.Remove(e.FullPath);
                 FileInfo info = new FileInfo(e.FullPath, DateTime.UtcNow + InstallDelay);
@@ -114,8 +119,12 @@ namespace GaldaTix.MarketService.Services
         private void ReadyServiceInstallHandler(object state)
         {
             List<string> readyList = new List<string>();
+            ServiceManager manager;
             lock (syncFiles)
             {
+                if (readyServiceInstallTimer == null)
+                    return;
+                manager = serviceManager;
                 DateTime now = DateTime.UtcNow;
                 TimeSpan nearestTime = TimeSpan.MaxValue;
                 foreach (KeyValuePair<string, FileInfo> val in new Dictionary<string, FileInfo>(filesMap))
@@ -136,7 +145,7 @@ namespace GaldaTix.MarketService.Services
                     readyServiceInstallTimer.Change(nearestTime, TimeSpan.FromMilliseconds(-1));
             }
             foreach (string serviceDllPath in readyList)
-                serviceManager.AddService(serviceDllPath);
+                manager.AddService(serviceDllPath);
         }
 
         #endregion
