@@ -218,7 +218,7 @@ namespace GaldaTix.Utils
 				throw new PdaExchangeInfoException("Попытка обновления не созданого PdaExchangeInfo");
 			}
 			var updateText = MySqlGenerator.BuildUpdate(this, newExchangeInfo);
-			if (string.IsNullOrEmpty(updateText)) {
+			if (string.IsNullOrEmpty(updateText) && UserKey == newExchangeInfo.UserKey) {
 				return;
 			}
 			using (var transaction = connection.BeginTransaction()) {
@@ -228,7 +228,9 @@ namespace GaldaTix.Utils
 						cmd.CommandText = updateText;
 						cmd.CommandType = CommandType.Text;
 						cmd.CommandTimeout = 360;
-						cmd.ExecuteNonQuery();
+						if (!string.IsNullOrEmpty(updateText)) {
+							cmd.ExecuteNonQuery();
+						}
 						cmd.CommandText = PER.UpdateUserKey;
 						cmd.Parameters.AddWithValue("@userKey", newExchangeInfo.UserKey.ToByteArray());
 						cmd.Parameters.AddWithValue("@id", id);

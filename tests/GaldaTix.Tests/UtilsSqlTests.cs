@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using GaldaTix.Utils;
+using GaldaTix.Utils.ChicagoExchange;
 using GaldaTix.Utils.Cryptography;
 using GaldaTix.Utils.Db;
 using GaldaTix.Utils.MarketExchange;
@@ -40,6 +41,23 @@ namespace GaldaTix.Tests
             Assert.Equal("ключ", read.UserKey.DecryptString());
             Assert.Equal(now, read.LastImportTime);
             Assert.Equal(30, read.DepthDeleteOldDocs);
+        }
+
+        [Fact]
+        public void ChangedUserKeyAloneIsSaved()
+        {
+            // Ключ пользователя не входит в генерируемое обновление: смена одного ключа тоже сохраняется
+            var pda = PdaExchangeInfo.FromDb(ConnectionString);
+            pda.Update(ConnectionString, new PdaExchangeInfo(pda.Active, pda.PrimaryMySql, pda.SecondaryMySql, pda.ExportSchedule,
+                pda.ExportRestSchedule, pda.ImportSchedule, pda.IdMarketUser, CryptUtils.EncryptString("ключ КПК"),
+                pda.CanExportTovarGroups, pda.CanExportReports, pda.DepthReports, pda.DepthDeleteOldDocs));
+            Assert.Equal("ключ КПК", PdaExchangeInfo.FromDb(ConnectionString).UserKey.DecryptString());
+
+            var chicago = ChicagoExchangeInfo.FromDb(ConnectionString);
+            chicago.Update(ConnectionString, new ChicagoExchangeInfo(chicago.Active, chicago.SyncFolderPath, chicago.ExportSchedule,
+                chicago.ExportRestSchedule, chicago.ImportSchedule, chicago.IdMarketUser, CryptUtils.EncryptString("ключ Чикаго"),
+                chicago.FormFilter, chicago.DepthDeleteOldDocs, chicago.DepthOfFullExport, chicago.PriceList));
+            Assert.Equal("ключ Чикаго", ChicagoExchangeInfo.FromDb(ConnectionString).UserKey.DecryptString());
         }
 
         [Fact]
