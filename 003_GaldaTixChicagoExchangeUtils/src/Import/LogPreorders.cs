@@ -64,7 +64,7 @@ namespace GaldaTix.ChicagoExchangeUtils.Import
         {
             foreach (var item in this)
             {
-                writer.WriteStartElement(item.ElementName);
+                writer.WriteStartElement(XmlConvert.EncodeName(item.ElementName));
                 writer.WriteAttributeString(StatusAttrName, item.Status.ToString());
                 if (!string.IsNullOrEmpty(item.Value))
                     writer.WriteValue(item.Value);
