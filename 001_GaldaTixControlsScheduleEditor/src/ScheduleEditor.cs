@@ -29,7 +29,7 @@ namespace GaldaTix.Controls.ScheduleEditor
         private System.Windows.Forms.Button cancelButton;
         private System.Windows.Forms.Label label4;
         private ScheduleView scheduleView;
-        private System.Windows.Forms.CheckBox mondayСheckBox;
+        private System.Windows.Forms.CheckBox mondayCheckBox;
         private System.Windows.Forms.CheckBox tuesdayCheckBox;
         private System.Windows.Forms.CheckBox wednesdayCheckBox;
         private System.Windows.Forms.CheckBox thursdayCheckBox;
@@ -64,7 +64,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             InitializeComponent();
             dayCheckBoxes = new[]
                                 {
-                                    mondayСheckBox,tuesdayCheckBox,wednesdayCheckBox,
+                                    mondayCheckBox,tuesdayCheckBox,wednesdayCheckBox,
                                     thursdayCheckBox,fridayCheckBox,saturdayCheckBox,
                                     sundayCheckBox
                                 };
@@ -216,7 +216,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             UpdateSchedule();
         }
 
-        private void XxxxNumericUpDownValueChanged(object sender, EventArgs e)
+        private void NumericUpDownValueChanged(object sender, EventArgs e)
         {
             if (loading)
             {
@@ -249,7 +249,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             Close();
         }
 
-        private void XxxxdayСheckBoxCheckedChanged(object sender, EventArgs e)
+        private void DayCheckBoxCheckedChanged(object sender, EventArgs e)
         {
             if (loading)
             {
@@ -296,14 +296,13 @@ namespace GaldaTix.Controls.ScheduleEditor
         private void EnableOnce(bool enable)
         {
             loading = true;
-            decimal val;
             if (enable)
             {
                 beginHoursNumericUpDown.Value = endHoursNumericUpDown.Value =
-                    onceHourNumericUpDown.Value = periodHoursNumericUpDown.Value = val =
+                    onceHourNumericUpDown.Value = periodHoursNumericUpDown.Value =
                     periodHoursNumericUpDown.Value;
                 beginMinutesNumericUpDown.Value = endMinutesNumericUpDown.Value =
-                    onceMinutesNumericUpDown.Value = periodMinutesNumericUpDown.Value = val =
+                    onceMinutesNumericUpDown.Value = periodMinutesNumericUpDown.Value =
                     periodMinutesNumericUpDown.Value;
             }
             else
@@ -363,7 +362,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.okButton = new System.Windows.Forms.Button();
             this.cancelButton = new System.Windows.Forms.Button();
             this.label4 = new System.Windows.Forms.Label();
-            this.mondayСheckBox = new System.Windows.Forms.CheckBox();
+            this.mondayCheckBox = new System.Windows.Forms.CheckBox();
             this.tuesdayCheckBox = new System.Windows.Forms.CheckBox();
             this.wednesdayCheckBox = new System.Windows.Forms.CheckBox();
             this.thursdayCheckBox = new System.Windows.Forms.CheckBox();
@@ -434,7 +433,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.beginMinutesNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.beginMinutesNumericUpDown.TabIndex = 5;
             this.beginMinutesNumericUpDown.Value = new decimal(new int[] { 59, 0, 0, 0 });
-            this.beginMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.beginMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // beginHoursNumericUpDown
             // 
@@ -444,7 +443,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.beginHoursNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.beginHoursNumericUpDown.TabIndex = 4;
             this.beginHoursNumericUpDown.Value = new decimal(new int[] { 23, 0, 0, 0 });
-            this.beginHoursNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.beginHoursNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // label2
             // 
@@ -463,7 +462,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.endMinutesNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.endMinutesNumericUpDown.TabIndex = 7;
             this.endMinutesNumericUpDown.Value = new decimal(new int[] { 59, 0, 0, 0 });
-            this.endMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.endMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // endHoursNumericUpDown
             // 
@@ -473,7 +472,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.endHoursNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.endHoursNumericUpDown.TabIndex = 6;
             this.endHoursNumericUpDown.Value = new decimal(new int[] { 23, 0, 0, 0 });
-            this.endHoursNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.endHoursNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // label3
             // 
@@ -492,7 +491,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.periodMinutesNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.periodMinutesNumericUpDown.TabIndex = 9;
             this.periodMinutesNumericUpDown.Value = new decimal(new int[] { 59, 0, 0, 0 });
-            this.periodMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.periodMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // periodHoursNumericUpDown
             // 
@@ -502,7 +501,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.periodHoursNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.periodHoursNumericUpDown.TabIndex = 8;
             this.periodHoursNumericUpDown.Value = new decimal(new int[] { 23, 0, 0, 0 });
-            this.periodHoursNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.periodHoursNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // okButton
             // 
@@ -536,18 +535,18 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.label4.Size = new System.Drawing.Size(370, 2);
             this.label4.TabIndex = 5;
             // 
-            // mondayСheckBox
+            // mondayCheckBox
             // 
-            this.mondayСheckBox.AutoSize = true;
-            this.mondayСheckBox.Enabled = false;
-            this.mondayСheckBox.Location = new System.Drawing.Point(23, 49);
-            this.mondayСheckBox.Margin = new System.Windows.Forms.Padding(1);
-            this.mondayСheckBox.Name = "mondayСheckBox";
-            this.mondayСheckBox.Size = new System.Drawing.Size(92, 17);
-            this.mondayСheckBox.TabIndex = 2;
-            this.mondayСheckBox.Text = "понедельник";
-            this.mondayСheckBox.UseVisualStyleBackColor = true;
-            this.mondayСheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.mondayCheckBox.AutoSize = true;
+            this.mondayCheckBox.Enabled = false;
+            this.mondayCheckBox.Location = new System.Drawing.Point(23, 49);
+            this.mondayCheckBox.Margin = new System.Windows.Forms.Padding(1);
+            this.mondayCheckBox.Name = "mondayCheckBox";
+            this.mondayCheckBox.Size = new System.Drawing.Size(92, 17);
+            this.mondayCheckBox.TabIndex = 2;
+            this.mondayCheckBox.Text = "понедельник";
+            this.mondayCheckBox.UseVisualStyleBackColor = true;
+            this.mondayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // tuesdayCheckBox
             // 
@@ -560,7 +559,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.tuesdayCheckBox.TabIndex = 3;
             this.tuesdayCheckBox.Text = "вторник";
             this.tuesdayCheckBox.UseVisualStyleBackColor = true;
-            this.tuesdayCheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.tuesdayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // wednesdayCheckBox
             // 
@@ -573,7 +572,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.wednesdayCheckBox.TabIndex = 4;
             this.wednesdayCheckBox.Text = "среда";
             this.wednesdayCheckBox.UseVisualStyleBackColor = true;
-            this.wednesdayCheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.wednesdayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // thursdayCheckBox
             // 
@@ -586,7 +585,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.thursdayCheckBox.TabIndex = 5;
             this.thursdayCheckBox.Text = "четверг";
             this.thursdayCheckBox.UseVisualStyleBackColor = true;
-            this.thursdayCheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.thursdayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // saturdayCheckBox
             // 
@@ -599,7 +598,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.saturdayCheckBox.TabIndex = 7;
             this.saturdayCheckBox.Text = "суббота";
             this.saturdayCheckBox.UseVisualStyleBackColor = true;
-            this.saturdayCheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.saturdayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // fridayCheckBox
             // 
@@ -612,7 +611,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.fridayCheckBox.TabIndex = 6;
             this.fridayCheckBox.Text = "пятница";
             this.fridayCheckBox.UseVisualStyleBackColor = true;
-            this.fridayCheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.fridayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // sundayCheckBox
             // 
@@ -625,7 +624,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.sundayCheckBox.TabIndex = 8;
             this.sundayCheckBox.Text = "воскресенье";
             this.sundayCheckBox.UseVisualStyleBackColor = true;
-            this.sundayCheckBox.CheckedChanged += new System.EventHandler(this.XxxxdayСheckBoxCheckedChanged);
+            this.sundayCheckBox.CheckedChanged += new System.EventHandler(this.DayCheckBoxCheckedChanged);
             // 
             // onceInDayRadioButton
             // 
@@ -659,7 +658,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.onceMinutesNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.onceMinutesNumericUpDown.TabIndex = 2;
             this.onceMinutesNumericUpDown.Value = new decimal(new int[] { 59, 0, 0, 0 });
-            this.onceMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.onceMinutesNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // onceHourNumericUpDown
             // 
@@ -669,7 +668,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.onceHourNumericUpDown.Size = new System.Drawing.Size(36, 20);
             this.onceHourNumericUpDown.TabIndex = 1;
             this.onceHourNumericUpDown.Value = new decimal(new int[] { 23, 0, 0, 0 });
-            this.onceHourNumericUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.onceHourNumericUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // label5
             // 
@@ -687,7 +686,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.panel1.Controls.Add(this.onceAMonthRadioButton);
             this.panel1.Controls.Add(this.everyDayRadioButton);
             this.panel1.Controls.Add(this.definedDaysOfWeekRadioButton);
-            this.panel1.Controls.Add(this.mondayСheckBox);
+            this.panel1.Controls.Add(this.mondayCheckBox);
             this.panel1.Controls.Add(this.sundayCheckBox);
             this.panel1.Controls.Add(this.wednesdayCheckBox);
             this.panel1.Controls.Add(this.thursdayCheckBox);
@@ -719,7 +718,7 @@ namespace GaldaTix.Controls.ScheduleEditor
             this.dayOfMonthUpDown.Size = new System.Drawing.Size(36, 20);
             this.dayOfMonthUpDown.TabIndex = 10;
             this.dayOfMonthUpDown.Value = new decimal(new int[] { 23, 0, 0, 0 });
-            this.dayOfMonthUpDown.ValueChanged += new System.EventHandler(this.XxxxNumericUpDownValueChanged);
+            this.dayOfMonthUpDown.ValueChanged += new System.EventHandler(this.NumericUpDownValueChanged);
             // 
             // onceAMonthRadioButton
             // 
