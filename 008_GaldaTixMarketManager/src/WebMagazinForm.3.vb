@@ -199,13 +199,13 @@ Partial Public Class WebMagazinForm
     Private Function LoadFilter(ByVal formName As String, ByVal cbx As ComboBox) As BindingList(Of Filter)
         Dim filters As New BindingList(Of Filter)
 
-        Using сon As New SqlClient.SqlConnection(Conf.ServiceConnectionString)
+        Using con As New SqlClient.SqlConnection(Conf.ServiceConnectionString)
             Try
-                сon.Open()
+                con.Open()
                 ' The default filter always comes first, so a loaded list is never empty, even
                 ' when the form has no saved filters.
                 filters.Add(Filter.DefaultFilter)
-                Using cmd As SqlClient.SqlCommand = сon.CreateMsSqlCommand(String.Format(My.Resources.SelectFilterInForm, formName))
+                Using cmd As SqlClient.SqlCommand = con.CreateMsSqlCommand(String.Format(My.Resources.SelectFilterInForm, formName))
                     Using rd As SqlClient.SqlDataReader = cmd.ExecuteReader
                         While rd.Read
                             filters.Add(New Filter(CType(rd("Код фильтра в форме"), Integer), CType(rd("Наименование фильтра"), String)))
@@ -222,7 +222,7 @@ Partial Public Class WebMagazinForm
                 ' Callers treat Nothing as a load failure and stop.
                 filters = Nothing
             Finally
-                сon.SafeCloseConnection()
+                con.SafeCloseConnection()
             End Try
         End Using
         Return filters

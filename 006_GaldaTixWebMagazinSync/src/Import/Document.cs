@@ -18,7 +18,7 @@ namespace GaldaTix.WebMagazinSync.Import
 		/// <param name="кодТипаОперации">Код типа операции.</param>
 		/// <param name="сумма">Сумма документа.</param>
 		/// <param name="guid">Идентификатор документа.</param>
-		/// <param name="cтатус">Статус документа.</param>
+		/// <param name="статус">Статус документа.</param>
 		/// <param name="фирма">Фирма документа.</param>
 		/// <param name="кодПартнера">Код партнёра.</param>
 		/// <param name="кодФизлица">Код физического лица.</param>
@@ -31,7 +31,7 @@ namespace GaldaTix.WebMagazinSync.Import
 		                int кодТипаОперации,
 		                decimal сумма,
 		                string guid,
-		                string cтатус,
+		                string статус,
 		                string фирма,
 		                int кодПартнера,
 		                int кодФизлица,
@@ -45,7 +45,7 @@ namespace GaldaTix.WebMagazinSync.Import
 			КодТипаОперации = кодТипаОперации;
 			Сумма = сумма;
 			Guid = guid;
-			Статус = cтатус;
+			Статус = статус;
 			Фирма = фирма;
 			КодПартнера = кодПартнера;
 			КодФизлица = кодФизлица;

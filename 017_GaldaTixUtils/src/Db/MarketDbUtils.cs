@@ -78,12 +78,12 @@ namespace GaldaTix.Utils.Db
         {
             var messageParam = DbUtils.NewOutputStringSqlParameter(300, "@Сообщение");
 
-            var сode = sqlCnn.ExecuteNonQuerySp("Настраиваемый_отчет_восстановление_фильтра",
+            var code = sqlCnn.ExecuteNonQuerySp("Настраиваемый_отчет_восстановление_фильтра",
                 new SqlParameter("@spid", spid),
                 new SqlParameter("@Код_отчета", reportId),
                 messageParam);
 
-            if (сode < 0)
+            if (code < 0)
             {
                 message = messageParam.Value.ToString();
                 return false;
@@ -102,13 +102,13 @@ namespace GaldaTix.Utils.Db
         {
             var messageParam = DbUtils.NewOutputStringSqlParameter(300, "@Сообщение");
 
-            var сode = sqlCnn.ExecuteNonQuerySp("Настраиваемый_отчет_запись_фильтра",
+            var code = sqlCnn.ExecuteNonQuerySp("Настраиваемый_отчет_запись_фильтра",
                 new SqlParameter("@spid", spid),
                 new SqlParameter("@Код_отчета", reportId),
                 new SqlParameter("@Только_аналитика", ""),
                 messageParam);
 
-            if (сode < 0)
+            if (code < 0)
             {
                 message = messageParam.Value.ToString();
                 return false;
