@@ -269,7 +269,7 @@ Public Class RestoreDbForm
         Dim restorePar As New SQLDMO.Restore
         Dim ColCount As Integer
 
-        Dim locLastBackupFileName As String = String.Empty
+        Dim fullBackupCheckpointLsn As String = String.Empty
 
         'Причесываем...
         On Error GoTo 0
@@ -312,9 +312,9 @@ Public Class RestoreDbForm
                 Case "LastLsn"
                     bakTrnDataGridView.Item(6, 0).Value = myResult.GetColumnString(1, ColCount)
                 Case "CheckpointLsn"
-                    ' Despite its name, this variable holds the full backup's CheckpointLsn, used
+                    ' Holds the full backup's CheckpointLsn, used
                     ' to find the first log.
-                    locLastBackupFileName = myResult.GetColumnString(1, ColCount)
+                    fullBackupCheckpointLsn = myResult.GetColumnString(1, ColCount)
             End Select
         Next
         myResult = Nothing
@@ -381,7 +381,7 @@ Public Class RestoreDbForm
         For i = 0 To tmpBakTrnList.Count - 1
             ' Picks the first log whose LSN range contains the full backup's CheckpointLsn; that
             ' log starts the chain. LSNs are compared here as strings.
-            If tmpBakTrnList(i).FirstLsn <= locLastBackupFileName AndAlso tmpBakTrnList(i).LastLsn >= locLastBackupFileName Then
+            If tmpBakTrnList(i).FirstLsn <= fullBackupCheckpointLsn AndAlso tmpBakTrnList(i).LastLsn >= fullBackupCheckpointLsn Then
                 bakLastLSN = tmpBakTrnList(i).LastLsn
                 Exit For
             End If

@@ -107,17 +107,17 @@ Public Class ServicePropertiesForm
 
     Private Function UpdateServiceState() As Boolean
         Dim funcError As String = String.Empty
-        Dim noError As Boolean
+        Dim callFailed As Boolean
         Try
             Dim isRunning As Boolean = False
-            noError = ServicesForm.CallServiceParamRunning(service, isRunning, funcError)
-            If noError = False Then
+            callFailed = ServicesForm.CallServiceParamRunning(service, isRunning, funcError)
+            If callFailed = False Then
                 Me.serviceStateLabel.Text = ServicesForm.ServiceRunningToText(isRunning)
             End If
         Catch ex As Exception
             Me.ErrorBox("Не могу получить состояние сервиса.", ex)
         End Try
-        Return Not noError
+        Return Not callFailed
     End Function
 
     Private Sub DetectChanges()
