@@ -131,7 +131,7 @@ Public Class LordaDorForm
 
     End Sub
 
-    Private Sub xxxxNumericUpDown_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _
+    Private Sub NumericUpDown_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _
         depthOfFullExportNumericUpDown.ValueChanged, emailSmtpPortUpDown.ValueChanged, _
         depthDeleteOldDocsNumericUpDown.ValueChanged, proxyPortNumericUpDown.ValueChanged
         If Me.inControlUpdate Then
@@ -148,7 +148,7 @@ Public Class LordaDorForm
         DetectChanges()
     End Sub
 
-    Private Sub xxxxCheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _
+    Private Sub CheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _
         exchangeActiveCheckBox.CheckedChanged, deleteOldDocsCheckBox.CheckedChanged, emailSslEnabledCheckBox.CheckedChanged
         If Me.inControlUpdate Then
             Exit Sub

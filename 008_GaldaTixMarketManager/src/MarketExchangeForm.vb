@@ -520,7 +520,7 @@ Public Class MarketExchangeForm
 
 #Region " Обработка на изменения "
 
-    Private Sub xxxxNumericUpDown_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub NumericUpDown_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles _
             depthDeleteOldDocsNumericUpDown.ValueChanged
         If inControlUpdate Then
@@ -534,7 +534,7 @@ Public Class MarketExchangeForm
         DetectChanges()
     End Sub
 
-    Private Sub xxxxCheckBox_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub CheckBox_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles _
             exchangeActiveCheckBox.CheckedChanged, deleteOldDocsCheckBox.CheckedChanged
         If inControlUpdate Then

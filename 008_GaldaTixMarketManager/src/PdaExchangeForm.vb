@@ -297,14 +297,14 @@ Public Class PdaExchangeForm
             End If
         End Sub
 
-        Private Sub xxxxNumericUpDown_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles mySqlPortNumericUpDown.ValueChanged, depthReportsNumericUpDown.ValueChanged, depthDeleteOldDocsNumericUpDown.ValueChanged
+        Private Sub NumericUpDown_ValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles mySqlPortNumericUpDown.ValueChanged, depthReportsNumericUpDown.ValueChanged, depthDeleteOldDocsNumericUpDown.ValueChanged
             If inControlUpdate Then Return
             ' A zero depth is the same as deleting turned off, so the check box follows it.
             If sender.Equals(depthDeleteOldDocsNumericUpDown) AndAlso depthDeleteOldDocsNumericUpDown.Value = 0 Then deleteOldDocsCheckBox.Checked = False
             DetectChanges()
         End Sub
 
-        Private Sub xxxxCheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles exchangeActiveCheckBox.CheckedChanged, canExportReportsCheckBox.CheckedChanged, canExportTovarGroupsCheckBox.CheckedChanged, deleteOldDocsCheckBox.CheckedChanged
+        Private Sub CheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles exchangeActiveCheckBox.CheckedChanged, canExportReportsCheckBox.CheckedChanged, canExportTovarGroupsCheckBox.CheckedChanged, deleteOldDocsCheckBox.CheckedChanged
             If inControlUpdate Then Return
             If sender.Equals(deleteOldDocsCheckBox) Then
                 inControlUpdate = True

@@ -153,7 +153,7 @@ Public Class ServicePropertiesForm
         restartDelayNumericUpDown.Enabled = IsActiveResetDelay()
     End Sub
 
-    Private Sub xxxxFailureActionComboBox_SelectedValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles firstFailureActionComboBox.SelectedValueChanged, secondFailureActionComboBox.SelectedValueChanged, nextFailureActionComboBox.SelectedValueChanged
+    Private Sub FailureActionComboBox_SelectedValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles firstFailureActionComboBox.SelectedValueChanged, secondFailureActionComboBox.SelectedValueChanged, nextFailureActionComboBox.SelectedValueChanged
         UpdateResetDelay()
 
         ' UpdateResetDelay still runs during filling, but DetectChanges does not.

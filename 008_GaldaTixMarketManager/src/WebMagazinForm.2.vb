@@ -117,7 +117,7 @@ Partial Public Class WebMagazinForm
         inControlsUpdate = False
     End Sub
 
-    Private Sub xxxxTextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub TextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) _
     Handles _
     mySqlUrlTextBox.Validated, _
     mySqlDbNameTextBox.Validated, _
@@ -242,7 +242,7 @@ Partial Public Class WebMagazinForm
     ''' Storing the accepted text means the confirmation dialog comes back only after the password
     ''' is edited again.
     ''' </summary>
-    Private Sub xxxxPasswordTextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles mySqlPasswordTextBox.Validated, ftpPasswordTextBox.Validated
+    Private Sub PasswordTextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles mySqlPasswordTextBox.Validated, ftpPasswordTextBox.Validated
         If (sender.Equals(mySqlPasswordTextBox)) Then
             mySqlPasswordBeforeChange = mySqlPasswordTextBox.Text
         Else
@@ -251,7 +251,7 @@ Partial Public Class WebMagazinForm
         DetectChanges()
     End Sub
 
-    Private Sub xxxxTextBox_Validating(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles mySqlPasswordTextBox.Validating, ftpPasswordTextBox.Validating
+    Private Sub TextBox_Validating(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles mySqlPasswordTextBox.Validating, ftpPasswordTextBox.Validating
         Dim useMySql As Boolean = sender.Equals(mySqlPasswordTextBox)
         ' No confirmation is needed while the password is shown, or when the text equals the value
         ' last accepted. That comparison is case-sensitive.
@@ -385,7 +385,7 @@ Partial Public Class WebMagazinForm
         Me.Close()
     End Sub
 
-    Private Sub xxxxNumericUpDown_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _
+    Private Sub NumericUpDown_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _
     mySqlPortNumericUpDown.ValueChanged, _
     ftpPortNumericUpDown.ValueChanged, _
     smtpPortNumericUpDown.ValueChanged

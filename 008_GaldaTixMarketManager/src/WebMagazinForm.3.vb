@@ -298,12 +298,12 @@ Partial Public Class WebMagazinForm
     ''' <summary>
     ''' Reacts on Validated, so a schedule edit counts only after focus leaves the control.
     ''' </summary>
-    Private Sub xxxxScheduleControl_Validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles exportScheduleControl.Validated, importScheduleControl.Validated
+    Private Sub ScheduleControl_Validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles exportScheduleControl.Validated, importScheduleControl.Validated
         If inControlsUpdate Then Exit Sub
         DetectChanges()
     End Sub
 
-    Private Sub xxxxCheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles smtpSslEnabledCheckBox.CheckedChanged, workWithAgentsCheckBox.CheckedChanged, agentAndContractUserCheckBox.CheckedChanged, withoutOrderLimitationCheckBox.CheckedChanged, exportStoreCheckBox.CheckedChanged, getOrderNewClientCheckBox.CheckedChanged
+    Private Sub CheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles smtpSslEnabledCheckBox.CheckedChanged, workWithAgentsCheckBox.CheckedChanged, agentAndContractUserCheckBox.CheckedChanged, withoutOrderLimitationCheckBox.CheckedChanged, exportStoreCheckBox.CheckedChanged, getOrderNewClientCheckBox.CheckedChanged
         If inControlsUpdate Then Exit Sub
         DetectChanges()
     End Sub
