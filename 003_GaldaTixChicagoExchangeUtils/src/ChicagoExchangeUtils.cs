@@ -95,10 +95,10 @@ namespace GaldaTix.ChicagoExchangeUtils
 
                     #endregion
 
-                    if (exchangeInfo.DepthOfFullExport > 365)
+                    if (exchangeInfo.DepthOfFullExport > ChicagoExchangeInfo.MaxExportDepthInDays)
                     {
-                        state = "3.1 Подготовка документов для выгрузки за " + 365 + " дн.";
-                        docsForExportTable = PrepareDocumentsForExport(cnn, exchangeInfo, spid, date, 365);
+                        state = "3.1 Подготовка документов для выгрузки за " + ChicagoExchangeInfo.MaxExportDepthInDays + " дн.";
+                        docsForExportTable = PrepareDocumentsForExport(cnn, exchangeInfo, spid, date, ChicagoExchangeInfo.MaxExportDepthInDays);
                     }
 
                     state = "4 Документы";
@@ -119,7 +119,7 @@ namespace GaldaTix.ChicagoExchangeUtils
 
                         state = "6 Остатки";
 
-                        ExportRests(exchangeInfo, cnn, Min(exchangeInfo.DepthOfFullExport, 365));
+                        ExportRests(exchangeInfo, cnn, Min(exchangeInfo.DepthOfFullExport, ChicagoExchangeInfo.MaxExportDepthInDays));
 
                         #region Отчеты для проверки
 
