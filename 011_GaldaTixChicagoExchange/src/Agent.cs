@@ -12,9 +12,7 @@ namespace GaldaTix.ChicagoExchange {
 		public string Name { get; private set; }
 	
 		public static ICollection<Agent> LoadAgents(SqlConnection cnn) {
-			List<Agent> ret = new List<Agent>();
-
-			return ret;
+			return new List<Agent>();
 		}
 	}
 }

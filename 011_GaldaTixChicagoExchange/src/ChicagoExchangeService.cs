@@ -145,7 +145,7 @@ namespace GaldaTix.ChicagoExchange {
 						exchangeInfo.IsAdvancedLogging = Service.ServiceUtils.IsAdvancedLogging;
 					}
 					catch (Exception e) {
-						msg = string.Format("Ошибка загрузки настроек");
+						msg = "Ошибка загрузки настроек";
 						sb.AppendLine(msg);
 						log.WriteException(e, msg);
 						continue;

@@ -73,7 +73,7 @@ namespace GaldaTix.LordaDor
                     try {
                         exchangeInfo = GaldaTix.Utils.LordaDor.LordaDorInfo.FromDb(DbUtils.CreateServiceConnectionString(database));
                     } catch (Exception exception) {
-                        message = string.Format("Ошибка загрузки настроек");
+                        message = "Ошибка загрузки настроек";
                         sb.AppendLine(message);
                         log.WriteException(exception, message);
                         continue;

@@ -123,7 +123,7 @@ namespace GaldaTix.PdaExchange
                         }
                         catch (Exception exception)
                         {
-                            message = String.Format("Ошибка загрузки настроек");
+                            message = "Ошибка загрузки настроек";
                             logMessage.AppendLine(message);
                             logContext.WriteException(exception, message);
                             continue;

@@ -526,7 +526,7 @@ namespace GaldaTix.NorsaLio
             catch (Exception e)
             {
                 _debugLog.Print("Execute, Export - GetContractProperties - Exception: {0} {1}", e.GetType(), e.Message);
-                WriteToBaseErrorLog(exchangeInfo, string.Format("Ошибка при получении реквизитов из договора"));
+                WriteToBaseErrorLog(exchangeInfo, "Ошибка при получении реквизитов из договора");
             }
         }
         #endregion

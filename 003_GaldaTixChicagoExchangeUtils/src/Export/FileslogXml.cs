@@ -42,16 +42,14 @@ namespace GaldaTix.ChicagoExchangeUtils.Export
             var ser = new XmlSerializer(typeof(FileslogXml));
             using (var reader = File.OpenRead(filepath))
             {
-                var items = (FileslogXml)ser.Deserialize(reader);
-                return items;
+                return (FileslogXml)ser.Deserialize(reader);
             }
         }
 
         public static FileslogXml ReadFromXML(TextReader reader)
         {
             var ser = new XmlSerializer(typeof(FileslogXml));
-            var items = (FileslogXml)ser.Deserialize(reader);
-            return items;
+            return (FileslogXml)ser.Deserialize(reader);
         }
 
         public void WriteToXML(string filename)

@@ -40,16 +40,14 @@ namespace GaldaTix.ChicagoExchangeUtils.Import
             var ser = new XmlSerializer(typeof(ConfirmationslogXml));
             using (var reader = File.OpenRead(filepath))
             {
-                var items = (ConfirmationslogXml)ser.Deserialize(reader);
-                return items;
+                return (ConfirmationslogXml)ser.Deserialize(reader);
             }
         }
 
         public static ConfirmationslogXml ReadFromXML(TextReader reader)
         {
             var ser = new XmlSerializer(typeof(ConfirmationslogXml));
-            var items = (ConfirmationslogXml)ser.Deserialize(reader);
-            return items;
+            return (ConfirmationslogXml)ser.Deserialize(reader);
         }
 
         public void WriteToXML(string filename)

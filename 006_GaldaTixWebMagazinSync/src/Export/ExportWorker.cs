@@ -742,7 +742,7 @@ namespace GaldaTix.WebMagazinSync.Export
             }
             catch (Exception ex)
             {
-                var str = string.Format("Не могу получить информацию о таблицах MySql.");
+                var str = "Не могу получить информацию о таблицах MySql.";
                 ServiceEventLog.Error(str, ex);
                 Log.WriteException(ex, str);
 
