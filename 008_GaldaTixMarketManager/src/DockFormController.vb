@@ -74,8 +74,6 @@ Public NotInheritable Class DockFormController
     End Sub
 
     Private Sub mainFormValue_Resize(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim windowState As FormWindowState = mainFormValue.WindowState
-
         MoveRightForm()
     End Sub
 

@@ -587,8 +587,6 @@ Public Class MarketExchangeForm
             Return
         End If
 
-        Dim tran As String = If(_createNew, "Создание Схемы обмена", "Изменение Схемы обмена")
-
         If _referenceMarketExchangeSchema.FullExportPeriod <> EditMarketExchangeSchema.FullExportPeriod _
             And EditMarketExchangeSchema.FullExportPeriod > 92 Then
             FormExtension.InfoBox(Me, "Выбран период полной выгрузки больше 92 дня." & vbCrLf & _
@@ -601,7 +599,6 @@ Public Class MarketExchangeForm
             Try
                 With _referenceMarketExchangeSchema
                     .Insert(Conf.ServiceConnectionString, EditMarketExchangeSchema)
-                    Dim schemaId As Integer = .Id
                     CType(Me.Owner, menu).AddTreeNodeMarketExchange(_parentNode, .Id, .Name, .Active)
                 End With
             Catch ex As Exception

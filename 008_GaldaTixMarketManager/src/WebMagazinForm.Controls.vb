@@ -35,8 +35,6 @@ Partial Public Class WebMagazinForm
 
     Private Sub UpdateSmtpControls()
 
-        Dim useSmpt As Boolean = notifyStatusChangedByEmailCheckBox.Checked OrElse notifyManagerNewClientCheckBox.Checked OrElse notifyManagerNewOrderCheckBox.Checked
-
         useEmailManagerRadioButton.Enabled = notifyManagerNewOrderCheckBox.Checked
         ' The address box is active only when new-order notices are on and the manager address
         ' option is chosen.
