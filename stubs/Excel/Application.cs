@@ -184,8 +184,7 @@ namespace Excel {
 		/// <summary>
 		/// Открыть текстовый файл с разделителями (аргументы - как у Excel Workbooks.OpenText).
 		/// </summary>
-		/// <returns>true, когда файл открыт как книга.</returns>
-		public bool OpenText(string fileName, object origin = null, object startRow = null, object dataType = null,
+		public void OpenText(string fileName, object origin = null, object startRow = null, object dataType = null,
 		                     object textQualifier = null, object consecutiveDelimiter = null, object tab = null,
 		                     object semicolon = null, object comma = null, object space = null, object other = null,
 		                     object otherChar = null, object fieldInfo = null, object textVisualLayout = null,
@@ -226,7 +225,6 @@ namespace Excel {
 
 			OpenDelimited(Path.GetFullPath(fileName), encoding, startRow == null ? 1 : Convert.ToInt32(startRow), quote,
 				delimiters.ToString(), IsTrue(consecutiveDelimiter), fieldInfo as int[,], numberFormat);
-			return true;
 		}
 
 		/// <summary>
