@@ -119,11 +119,11 @@ Module Главный
         cmd.CommandTimeout = 300
         Try
             i = cmd.ExecuteNonQuery()
-        Catch
+        Finally
+            cmd.Dispose()
         End Try
-        cmd.Dispose()
         cmd = Nothing
-        ' Returns the row count from ExecuteNonQuery. It stays 0 if the call does not complete.
+        ' Returns the row count from ExecuteNonQuery. If the call fails, its exception passes to the caller.
         Cmd_ExecuteNonQuery = i
     End Function
     '******************************************************************************
