@@ -65,8 +65,8 @@ Public Class Интервалы_дат
 
         НачальнаяДата.ShowToday = False      'запрещаем отображение сегодняшней даты на календарях
         НачальнаяДата.ShowTodayCircle = False
-        КонечнаяДата.ShowToday = True
-        НачальнаяДата.ShowTodayCircle = True
+        КонечнаяДата.ShowToday = False
+        КонечнаяДата.ShowTodayCircle = False
     End Sub
     'конструктор форм, вызываемых из таб-страниц
     Public Sub New(ByVal f As System.Windows.Forms.TabPage)
@@ -92,8 +92,8 @@ Public Class Интервалы_дат
 
         НачальнаяДата.ShowToday = False      'запрещаем отображение сегодняшней даты на календарях
         НачальнаяДата.ShowTodayCircle = False
-        КонечнаяДата.ShowToday = True
-        НачальнаяДата.ShowTodayCircle = True
+        КонечнаяДата.ShowToday = False
+        КонечнаяДата.ShowTodayCircle = False
     End Sub
     '----------------------------------------------------------------------------
     'Обработчик нажатия кнопки закрытия окна
