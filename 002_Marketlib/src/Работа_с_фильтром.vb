@@ -78,13 +78,15 @@ err_:
     End Sub
 
     ''' <summary>
-    ''' KeyPreview is on, so Delete pressed in any child control, text boxes included, reaches this
-    ''' handler.
+    ''' KeyPreview is on, so Delete pressed in any child control reaches this handler. In a text
+    ''' box, the date editors included, it only edits the text.
     ''' </summary>
     Private Sub Работа_с_фильтром_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
             Case Windows.Forms.Keys.Delete
-                Delete_filter()
+                If Not TypeOf Me.ActiveControl Is TextBoxBase Then
+                    Delete_filter()
+                End If
         End Select
     End Sub
 
@@ -979,7 +981,7 @@ err_:
                                     ' Text criteria are matched by name in column 1 and list
                                     ' criteria by code in column 0. Row 0 is skipped, as in the
                                     ' select-all loops that start at 1.
-                                    j = Список.FindRow(CStr(.Item(i, Дерево_Наименование)), 1, 0, False, True, True)
+                                    j = Список.FindRow(CStr(.Item(i, Дерево_Наименование)), 1, 1, False, True, True)
                                     If j > 0 Then
                                         Список.Rows.Item(j).Selected = True
                                     End If
@@ -1208,7 +1210,9 @@ err_:
                 .ShowCell(0, 0)
                 .Redraw = True
             Catch ex As Exception
-
+                If rdr IsNot Nothing AndAlso Not rdr.IsClosed Then rdr.Close()
+                .Redraw = True
+                MessageBox.Show(Me, String.Format("Ошибка" & vbNewLine & "{0}", ex.Message), String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
 
         End With
@@ -1465,6 +1469,7 @@ err_:
         Не_обновлять = True
         f = New Интервалы_дат(Me)
         f.ShowDialog()
+        f.Dispose()
         Не_обновлять = False
         Проверка_Дат()
     End Sub
@@ -1669,7 +1674,7 @@ err_:
                         cmd.CommandTimeout = 3600
                         cmd.Parameters.AddWithValue("@spid", spid)
                         cmd.Parameters.AddWithValue("@Наименование_формы", myfilter.Наименование_формы)
-                        cmd.Parameters.AddWithValue("@Наименование", Сохраненные_фильтры.SelectedText)
+                        cmd.Parameters.AddWithValue("@Наименование", Сохраненные_фильтры.Text)
                         cmd.Parameters.Add("Return", SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         cmd.Parameters.Add("@Сообщение", SqlDbType.VarChar, 300).Direction = ParameterDirection.Output
                         cmd.ExecuteNonQuery()
