@@ -58,8 +58,7 @@ Public Class AttachDbForm
                 Try
                     CType(.Databases.Item(txtBaseName.Text).DBOption, SQLDMO.DBOption2).RecoveryModel = CType(2, SQLDMO.SQLDMO_RECOVERY_TYPE)
                 Catch ex As Exception
-                    Me.ErrorBox("Ошибка подключения базы", ex)
-                    Exit Sub
+                    Me.ErrorBox("База подключена, но не удалось установить модель восстановления", ex)
                 End Try
 
                 SetOwnerDBToService(dmo.Value, txtBaseName.Text)
