@@ -56,7 +56,7 @@ Partial Class BackupDbForm
         '
         'sfdBakFileName
         '
-        Me.sfdBakFileName.DefaultExt = "1"
+        Me.sfdBakFileName.DefaultExt = "BAK"
         Me.sfdBakFileName.Filter = "Файлы резервных копий SQL |*.BAK"
         Me.sfdBakFileName.FilterIndex = 0
         Me.sfdBakFileName.RestoreDirectory = True
