@@ -28,6 +28,13 @@ Public Class BackupDbForm
         End Try
     End Sub
 
+    Private Sub BackupDbForm_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+        If galdaTixKey IsNot Nothing Then
+            galdaTixKey.Close()
+            galdaTixKey = Nothing
+        End If
+    End Sub
+
 
     ''' <summary>
     ''' Установка полного пути к резервной копии по умолчанию
