@@ -264,8 +264,8 @@ Public Class BakFileInfo
     End Function
 
     ''' <summary>
-    ''' Nothing sorts before any instance. FinishDate is compared as text, as read from the
-    ''' header.
+    ''' Nothing sorts before any instance. FinishDate is compared as a date when both values
+    ''' parse, otherwise as text, as read from the header.
     ''' </summary>
     Public Shared Function CompareByFinishDateAsc(ByVal a As BakFileInfo, ByVal b As BakFileInfo) As Integer
         If a Is Nothing Then
@@ -277,8 +277,17 @@ Public Class BakFileInfo
         ElseIf b Is Nothing Then
             Return 1
         Else
-            Return a.FinishDate.CompareTo(b.FinishDate)
+            Return CompareFinishDates(a.FinishDate, b.FinishDate)
         End If
+    End Function
+
+    Private Shared Function CompareFinishDates(ByVal x As String, ByVal y As String) As Integer
+        Dim dx As Date
+        Dim dy As Date
+        If Date.TryParse(x, dx) AndAlso Date.TryParse(y, dy) Then
+            Return dx.CompareTo(dy)
+        End If
+        Return x.CompareTo(y)
     End Function
 
     ''' <summary>
@@ -295,7 +304,7 @@ Public Class BakFileInfo
         ElseIf b Is Nothing Then
             Return 1
         Else
-            Return a.FinishDate.CompareTo(b.FinishDate)
+            Return CompareFinishDates(a.FinishDate, b.FinishDate)
         End If
     End Function
 End Class
