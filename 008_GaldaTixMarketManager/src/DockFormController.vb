@@ -54,6 +54,7 @@ Public NotInheritable Class DockFormController
 
         ' The previous form's handlers are removed first so it stops driving the controller.
         UnsubscribeRightFormEvents()
+        haveDockedForm = False
         rightFormValue = frm
         SubscribeRightFormEvents()
     End Sub
