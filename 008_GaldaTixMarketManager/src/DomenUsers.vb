@@ -38,15 +38,16 @@ Public Class DomenUsers
             ' WQL string literals treat \ and ' as special, so both are escaped to keep the name
             ' inside the quotes.
             Dim strQuery As String = String.Format("SELECT * FROM Win32_UserAccount WHERE Domain='{0}'", domensComboBox.Text.Replace("\", "\\").Replace("'", "\'"))
-            Dim objSearch As New ManagementObjectSearcher(strQuery)
             Dim objValue As Object
 
             Dim mangObjectList As New List(Of ManagementObject)
             ' WQL has no ORDER BY, so results are collected here and sorted by Name.
-            For Each objValue In objSearch.Get
-                Dim object1 As ManagementObject = DirectCast(objValue, ManagementObject)
-                mangObjectList.Add(object1)
-            Next objValue
+            Using objSearch As New ManagementObjectSearcher(strQuery), objResults As ManagementObjectCollection = objSearch.Get
+                For Each objValue In objResults
+                    Dim object1 As ManagementObject = DirectCast(objValue, ManagementObject)
+                    mangObjectList.Add(object1)
+                Next objValue
+            End Using
 
             mangObjectList.Sort(Function(ByVal a As ManagementObject, ByVal b As ManagementObject) _
                                          String.Compare(CStr(a("Name")), CStr(b("Name"))))

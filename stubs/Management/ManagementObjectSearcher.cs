@@ -4,6 +4,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
@@ -14,7 +15,7 @@ namespace System.Management
     /// Запрос WQL к классу Win32_UserAccount; условие WHERE — одно сравнение свойства со строкой
     /// (в кавычках ' с экранированием \), без учёта регистра, как в WQL.
     /// </summary>
-    public class ManagementObjectSearcher
+    public class ManagementObjectSearcher : Component
     {
         private static readonly Regex Wql = new Regex(@"^\s*SELECT\s+\*\s+FROM\s+Win32_UserAccount(?:\s+WHERE\s+(\w+)\s*=\s*'((?:[^'\\]|\\.)*)')?\s*$",
             RegexOptions.IgnoreCase);
@@ -54,7 +55,7 @@ namespace System.Management
     /// <summary>
     /// Найденные объекты WMI.
     /// </summary>
-    public class ManagementObjectCollection : IEnumerable
+    public class ManagementObjectCollection : IEnumerable, IDisposable
     {
         private readonly List<ManagementObject> objects;
 
@@ -66,6 +67,13 @@ namespace System.Management
         public IEnumerator GetEnumerator()
         {
             return objects.GetEnumerator();
+        }
+
+        /// <summary>
+        /// Список объектов в памяти; освобождать, в отличие от перечислителя WMI, нечего.
+        /// </summary>
+        public void Dispose()
+        {
         }
     }
 
