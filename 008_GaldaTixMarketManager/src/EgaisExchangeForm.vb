@@ -485,6 +485,7 @@ Public Class EgaisExchangeForm
                 Me.UseWaitCursor = False
                 Me.InfoBox("{0} выполнен.", Utils.Capitalize(ImportExportTtl))
             Catch ex As Exception
+                Me.UseWaitCursor = False
                 Dim msg As String = String.Format("Не удалось выполнить {0} сейчас." & vbNewLine & _
                     "Попробуйте перезапустить службу.", ImportExportTtl)
                 Me.ErrorBox(msg, ex)
