@@ -136,6 +136,7 @@ Public Class FirstRunRestoreForm
         ' cancel it.
         If (m.Msg = WM_NCLBUTTONDOWN And m.WParam = New IntPtr(HTCLOSE)) Then
             Close()
+            Return
         End If
 
         MyBase.WndProc(m)
@@ -777,6 +778,9 @@ GoOut:
         RestoreBakEnableDisableControls(True)
         SetStatus(String.Empty)
         SetProgressVisibility(False)
+        If (e.Error IsNot Nothing) Then
+            FormExtension.ErrorBox(Me, "При восстановлении произошла ошибка", e.Error)
+        End If
     End Sub
 
     Private Function RestoreFile(ByVal fileName As String, ByVal dbName As String, ByVal isBakFile As Boolean, _
@@ -1041,55 +1045,61 @@ GoOut:
                 .LoginSecure = True
                 .Connect()
             Catch exInner As Exception
+                ThreadSafeMessageBoxShow("Не удалось подключится к SQL серверу" & vbCrLf & exInner.Message, _
+                                         MessageBoxButtons.OK, _
+                                         MessageBoxIcon.Error)
                 Return False
             End Try
         End With
 
         _isGridUserChange = False
-        i = 0
+        Try
+            i = 0
 
-        ' Share of the bar for one grid row. With 4 rows each takes 25.
-        _restoreProgressSmallStep = 100.0 / grvFoundBases.Rows.Count
-        While i < grvFoundBases.Rows.Count
-            _restoreProgressOffset = i
-            SetProgressValue((_restoreProgressOffset * 100) \ (grvFoundBases.Rows.Count))
-            ' UpdateRestoreColumn keeps the checked rows of a group contiguous from its full
-            ' backup, so every run of checked rows starts at a backup row.
-            If grvFoundBases(COL_RESTORE, i).Value = True Then
-                bakGroupFiles = New List(Of String)
-                While i < grvFoundBases.Rows.Count AndAlso grvFoundBases(COL_RESTORE, i).Value = True
+            ' Share of the bar for one grid row. With 4 rows each takes 25.
+            _restoreProgressSmallStep = 100.0 / grvFoundBases.Rows.Count
+            While i < grvFoundBases.Rows.Count
+                _restoreProgressOffset = i
+                SetProgressValue((_restoreProgressOffset * 100) \ (grvFoundBases.Rows.Count))
+                ' UpdateRestoreColumn keeps the checked rows of a group contiguous from its full
+                ' backup, so every run of checked rows starts at a backup row.
+                If grvFoundBases(COL_RESTORE, i).Value = True Then
+                    bakGroupFiles = New List(Of String)
+                    While i < grvFoundBases.Rows.Count AndAlso grvFoundBases(COL_RESTORE, i).Value = True
 
-                    If bakGroupFiles.Count <> 0 Then
-                        ' Another full backup row ends the current group even when it is checked.
-                        ' It opens the next group on the following pass.
-                        If (grvFoundBases.Rows(i).Tag = -1) Then
-                            Exit While
+                        If bakGroupFiles.Count <> 0 Then
+                            ' Another full backup row ends the current group even when it is checked.
+                            ' It opens the next group on the following pass.
+                            If (grvFoundBases.Rows(i).Tag = -1) Then
+                                Exit While
+                            End If
                         End If
+
+                        bakGroupFiles.Add(CType(grvFoundBases(COL_FILENAME, i).Value, String))
+
+                        If String.IsNullOrEmpty(dbName) Then
+                            ' A group's database name comes from its first row.
+                            dbName = CType(grvFoundBases(COL_DBNAME, i).Value, String)
+                        End If
+
+                        i += 1
+                    End While
+
+                    If Not RestoreBakGroup(bakGroupFiles.ToArray(), dbName, worker, e) Then
+                        Exit While
                     End If
 
-                    bakGroupFiles.Add(CType(grvFoundBases(COL_FILENAME, i).Value, String))
-
-                    If String.IsNullOrEmpty(dbName) Then
-                        ' A group's database name comes from its first row.
-                        dbName = CType(grvFoundBases(COL_DBNAME, i).Value, String)
-                    End If
-
+                    dbName = String.Empty
+                Else
                     i += 1
-                End While
-
-                If Not RestoreBakGroup(bakGroupFiles.ToArray(), dbName, worker, e) Then
-                    Exit While
                 End If
+            End While
 
-                dbName = String.Empty
-            Else
-                i += 1
-            End If
-        End While
-
-        _oSqlServer.Close()
-        _oSqlServer = Nothing
-        _isGridUserChange = True
+        Finally
+            _oSqlServer.Close()
+            _oSqlServer = Nothing
+            _isGridUserChange = True
+        End Try
         SetFoundBasesGridSelectionMode(DataGridViewSelectionMode.CellSelect)
         SetProgressValue(100)
         SetStatus(String.Empty)
