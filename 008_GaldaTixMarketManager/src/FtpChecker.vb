@@ -44,6 +44,7 @@ Public Class FtpChecker
       ' Later steps come from state.NextStep, which a step sets; Nothing ends the sequence.
       If Me.state.NextStep Is Nothing Then Return False
       currentValue = Me.state.NextStep
+      Return True
     End Function
 
     Public Sub Reset() Implements System.Collections.IEnumerator.Reset
