@@ -130,6 +130,9 @@ Public NotInheritable Class MarketBackupServiceController
       ' When the host is down, the backup service is treated as already stopped and no remote
       ' call is made.
       If marketService.RunState Then
+        If backupService Is Nothing Then
+          InitRemoting(True)
+        End If
         Dim r As IServiceResult = backupService.Stop()
         If r.IsSuccess Then
           Return True
@@ -239,10 +242,15 @@ Public NotInheritable Class GV
 
   Public Shared Sub Done()
     SyncLock (syncInstance)
+      Dim oldInstance As GV = instanceValue
       instanceValue = Nothing
       ' This is set under the same lock as the creation check, so no instance can be created
       ' once Done has returned.
       stoped = True
+      If Not oldInstance Is Nothing AndAlso Not oldInstance.backupServiceValue Is Nothing Then
+        oldInstance.backupServiceValue.Dispose()
+        oldInstance.backupServiceValue = Nothing
+      End If
     End SyncLock
   End Sub
 
