@@ -46,6 +46,7 @@ Public Class MarketExchangeImportSchemaForm
     Private Sub Переход_на_запись(Optional ByVal importSchema As MarketImportSchema = Nothing)
         ' Everything is hidden first, so only the parts that fit the current schema show up.
         dateIntervalComboBox.Visible = False
+        dateIntervalComboBox.Enabled = True
         FilterEditButton.Visible = False
         DescriptionLabel.Visible = False
 
