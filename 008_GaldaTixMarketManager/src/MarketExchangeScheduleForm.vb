@@ -154,7 +154,7 @@ Public Class MarketExchangeScheduleForm
 
     Private Sub RefreshPathLabel()
         Dim schema As IMarketSchema = CType(exchangeSchemaComboBox.SelectedItem, IMarketSchema)
-        If schema.TemplateFilePath Is Nothing Then
+        If schema Is Nothing OrElse schema.TemplateFilePath Is Nothing Then
             lblFilePath.Text = "Путь:"
         Else
             lblFilePath.Text = String.Concat("Путь: ", schema.TemplateFilePath)
@@ -168,11 +168,12 @@ Public Class MarketExchangeScheduleForm
     End Sub
 
     ''' <summary>
-    ''' The flag is recomputed from the stored schedule each time the control is validated.
+    ''' The flag is set when the edited schedule differs from the stored one on validation. An
+    ''' earlier change, such as another schema, is kept.
     ''' </summary>
     Private Sub scheduleControl_Validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles exchangeScheduleControl.Validated
         If Not _inControlUpdate Then
-            _haveChanges = Not Me._exchangeSchedule.Schedule.Equals(exchangeScheduleControl.Schedule)
+            _haveChanges = _haveChanges OrElse Not Me._exchangeSchedule.Schedule.Equals(exchangeScheduleControl.Schedule)
         End If
     End Sub
 
