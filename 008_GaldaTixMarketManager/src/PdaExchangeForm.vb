@@ -150,6 +150,7 @@ Public Class PdaExchangeForm
                 depthDeleteOldDocsNumericUpDown.Value = .DepthDeleteOldDocs
                 ' A stored depth of zero means deleting old documents is off.
                 deleteOldDocsCheckBox.Checked = (depthDeleteOldDocsNumericUpDown.Value <> 0)
+                depthDeleteOldDocsNumericUpDown.Enabled = deleteOldDocsCheckBox.Checked
                 ' An unknown or non-positive stored user gives -1; the stored key is then dropped,
                 ' so saving requires choosing a user and entering a password again.
                 currentMarketUser = SafeMarketUser(.IdMarketUser)
