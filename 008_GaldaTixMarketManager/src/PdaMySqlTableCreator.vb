@@ -112,7 +112,8 @@ Public Class PdaMySqlTableCreator
         ' Nothing means the sequence has not started, so the first step is always
         ' CleanMySqlTables.
         If currentValue Is Nothing Then
-            ' The constructor leaves state unset, so Reset must run before the first MoveNext.
+            ' The constructor leaves state unset, so it is built here when Reset has not run.
+            If state Is Nothing Then state = New MySqlTableCreateState(msSqlCnnString, mySqlCnnString)
             currentValue = New CleanMySqlTables(state)
             Return True
         Else
