@@ -28,6 +28,8 @@ Public Class SelectorForm
             res = selectorDialog.SelectedItem
         End If
 
+        selectorDialog.Dispose()
+
         Return res
     End Function
 
