@@ -101,6 +101,7 @@ Public Class ServicePropertiesForm
 
         Dim result As Boolean = UpdateServiceState()
         inControlUpdate = False
+        UpdateResetDelay()
 
         Return result
     End Function
