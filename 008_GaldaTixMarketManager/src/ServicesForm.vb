@@ -129,6 +129,7 @@ Public Class ServicesForm
             End If
         Catch ex As Exception
             servicesListView.EndUpdate()
+            Utils.Forms.FormExtension.ErrorBox(Me, "Не могу получить список служб", ex)
             Return False
         End Try
 
@@ -450,7 +451,7 @@ Public Class ServicesForm
         Dim firstDisplayedScrollingRowIndex = eventsDataGridView.FirstDisplayedScrollingRowIndex
         If index < firstDisplayedScrollingRowIndex Then
             firstDisplayedScrollingRowIndex = index
-        ElseIf index > (firstDisplayedScrollingRowIndex + displayedRowCount) Then
+        ElseIf index >= (firstDisplayedScrollingRowIndex + displayedRowCount) Then
             firstDisplayedScrollingRowIndex = firstDisplayedScrollingRowIndex + 1
         End If
         'After the DataGridView has scrolled, the value of the FirstDisplayedScrollingRowIndex is updated to the row that was scrolled into view.
