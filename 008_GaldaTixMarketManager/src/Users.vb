@@ -33,6 +33,7 @@ Public Class Users
             ' Refresh makes the new login visible in the Logins collection for the grid refill.
             Me.sqlServer.Logins.Refresh()
         Catch ex As Exception
+            ErrorBox("Не могу добавить пользователя", ex)
             Return False
         End Try
 
