@@ -67,6 +67,7 @@ Public Class script
         Catch ex As Exception
             ' Returning here means the rights procedure is skipped when the script fails.
             Me.UseWaitCursor = False
+            SafeCloseSqlServer(sql)
 
             Me.ErrorBox("Ошибка выполнения скрипта", ex)
             Return
@@ -84,6 +85,8 @@ Public Class script
         Catch ex As Exception
             Me.ErrorBox("Ошибка выполнения скрипта", ex)
             Return
+        Finally
+            SafeCloseSqlServer(sql)
         End Try
 
         Me.UseWaitCursor = False
