@@ -530,6 +530,7 @@ Public Class LordaDorForm
             ' ports. A stored value outside its range makes this load fail.
             Me.depthDeleteOldDocsNumericUpDown.Value = .DepthDeleteOldDocs
             Me.deleteOldDocsCheckBox.Checked = Me.depthDeleteOldDocsNumericUpDown.Value <> 0
+            Me.depthDeleteOldDocsNumericUpDown.Enabled = Me.deleteOldDocsCheckBox.Checked
             Me.depthOfFullExportNumericUpDown.Value = .DepthOfFullExport
             Me.lastFullExportTimeLabel.Text = Me.PrintUtcTime(.LastExportTime)
             Me.lastRestExportTimeLabel.Text = Me.PrintUtcTime(.LastExportRestTime)

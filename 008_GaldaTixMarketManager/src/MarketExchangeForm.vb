@@ -239,6 +239,7 @@ Public Class MarketExchangeForm
             decimalSeparatorComboBox.SelectedIndex = If(.UseCommaDecimalSeparator, 1, 0)
             depthDeleteOldDocsNumericUpDown.Value = .OldDocsDeletePeriod
             deleteOldDocsCheckBox.Checked = (depthDeleteOldDocsNumericUpDown.Value <> 0)
+            depthDeleteOldDocsNumericUpDown.Enabled = deleteOldDocsCheckBox.Checked
             _currentMarketUser = SafeMarketUser(.MarketUserId)
             _contractId = .ContractId
             _emailSmtpPassword = .SmtpPassword
