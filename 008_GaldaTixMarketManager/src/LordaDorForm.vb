@@ -311,6 +311,7 @@ Public Class LordaDorForm
 
                 FormExtension.InfoBox(Me, "{0} выполнен.", Utils.Capitalize(action))
             Catch ex As Exception
+                Me.UseWaitCursor = False
                 Const ErrorFormat As String = "Не удалось выполнить {0} сейчас." + vbNewLine + _
                     "Попробуйте перезапустить службу."
 
