@@ -6,8 +6,8 @@ Imports System.Text
 Imports System.IO
 
 ''' <summary>
-''' Steps through FTP checks for one shop. State is created only by Reset, so Reset must run before
-''' the first MoveNext.
+''' Steps through FTP checks for one shop. State is created by Reset, or by the first MoveNext when
+''' Reset has not run.
 ''' </summary>
 Public Class FtpChecker
     Implements IChecker
@@ -38,6 +38,7 @@ Public Class FtpChecker
     Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
       ' The first call yields the connect step bound to the current state.
       If currentValue Is Nothing Then
+        If Me.state Is Nothing Then Me.state = New FtpCheckState(Me.Magazine)
         currentValue = New FtpCheckConnect(Me.state)
         Return True
       End If
