@@ -208,12 +208,6 @@ namespace C1.Win.C1List
 			}
 		}
 
-		/// <summary>Текст выбранной строки (значение столбца показа).</summary>
-		public new string SelectedText
-		{
-			get { return SelectedIndex >= 0 ? Items[SelectedIndex].ToString() : string.Empty; }
-		}
-
 		/// <summary>В списке без ввода текст выбирает строку с таким значением столбца показа.</summary>
 		public override string Text
 		{
