@@ -60,10 +60,13 @@ Public Class LordaDorFormTests
                 "INSERT INTO [Фильтр_в_формах_значения] ([Код фильтра в форме], [Код аналитики], [Код], [Наименование]) VALUES (1, 1, 1, N'Чай')")
             Conf.ActiveBaseName = base
             Dim restored, left As Boolean
-            ' Выбранный в диалоге фильтр «Напитки» (чай) дополняется кофе и переписывается («Да»).
+            ' Выбранный в диалоге фильтр «Напитки» (чай) дополняется кофе и переписывается («Да»), хотя в поле
+            ' его имени ничего не выделено (курсор за именем).
             answers.On(Of Market_lib.Работа_с_фильтром)(
                 Sub(d)
-                    ModalAnswers.Find(Of Control)(d, "Сохраненные_фильтры").Text = "Напитки"
+                    Dim saved As ComboBox = ModalAnswers.Find(Of ComboBox)(d, "Сохраненные_фильтры")
+                    saved.Text = "Напитки"
+                    saved.Select(saved.Text.Length, 0)
                     restored = ModalAnswers.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(d, "Дерево").FindRow("Чай", 0, 0, False, True, False) > 0
                     ModalAnswers.PickInFilter(d, "По товарам", "Кофе")
                     ModalAnswers.Find(Of Button)(d, "Запись_фильтра").PerformClick()
