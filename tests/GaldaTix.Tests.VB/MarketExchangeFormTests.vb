@@ -150,6 +150,34 @@ Public Class MarketExchangeFormTests
     End Sub
 
     <Fact>
+    Public Sub AnotherSchemaPickedForAnExistingScheduleIsSavedWhenTheScheduleStaysTheSame()
+        Using bases As New ExchangeHost(), answers As New ModalAnswers() With {.YesToMessages = True}
+            Dim base As String = bases.NewBase("MexRelink")
+            ExchangeHost.Execute(base, "INSERT INTO [Схемы экспорта] ([Наименование схемы экспорта], [Наименование файла]) VALUES (N'Первая', N'a.csv'); " &
+                "INSERT INTO [Схемы экспорта] ([Наименование схемы экспорта], [Наименование файла]) VALUES (N'Вторая', N'b.csv'); " &
+                "INSERT INTO [Схемы Обмена] ([Наименование схемы]) VALUES (N'Обмен'); " &
+                "INSERT INTO [Схемы Обмена Расписания] ([Код схемы обмена], [Код связанной схемы]) VALUES (1, 1)")
+            Conf.ActiveBaseName = base
+            ' Другая схема выбрана, расписание проверено при уходе с него без изменений.
+            answers.On(Of MarketExchangeScheduleForm)(
+                Sub(d)
+                    Choose(d.exchangeSchemaComboBox, "Вторая")
+                    d.ValidateChildren()
+                    d.okButton.PerformClick()
+                End Sub)
+            Using form As New MarketExchangeForm(New TreeView().Nodes.Add(base), 1, False)
+                form.Show()
+                form.exchangeTabControl.SelectedTab = form.exportTabPage
+                form.ExportSchedulesDataGridView.Rows(0).Selected = True
+                form.editExportScheduleButton.PerformClick()
+                form.changeButton.PerformClick()
+            End Using
+            Assert.Equal(2, ExchangeHost.Scalar(base, "SELECT [Код связанной схемы] FROM [Схемы Обмена Расписания]"))
+            answers.AssertAllAnswered()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReportFilterOfAnExportSchemaIsEditedInTheFilterDialogAndSavedWithTheReport()
         Using bases As New ExchangeHost(), answers As New ModalAnswers()
             Dim base As String = bases.NewBase("MexFilter")
