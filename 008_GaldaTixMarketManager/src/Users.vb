@@ -28,7 +28,7 @@ Public Class Users
         dmoUser.Name = userName
 
         Try
-            ' 038714: Добавляем пользователя в таблицу пользователей SQL-сервера (System->Security->Logins)
+            ' Добавляем пользователя в таблицу пользователей SQL-сервера (System->Security->Logins)
             Me.sqlServer.Logins.Add(dmoUser)
             ' Refresh makes the new login visible in the Logins collection for the grid refill.
             Me.sqlServer.Logins.Refresh()
@@ -37,7 +37,7 @@ Public Class Users
             Return False
         End Try
 
-        ' 038714: Удаляем пользователя из списка пользователей всех баз
+        ' Удаляем пользователя из списка пользователей всех баз
         RemoveNewUserFromAllDatabases(userName)
         Return True
     End Function
@@ -126,7 +126,7 @@ Public Class Users
                     checkCol.HeaderText = Me.sqlServer.Databases.Item(indexValue).Name
                     ' Kept so CellValueChanged can reach the database by index without a name
                     ' lookup.
-                    checkCol.Tag = indexValue ' 038714: Запоминаем индекс базы сразу.
+                    checkCol.Tag = indexValue ' Запоминаем индекс базы сразу.
 
                     Me.usersDbDataGridView.Columns.Add(checkCol)
                     database = Nothing
@@ -188,7 +188,7 @@ Public Class Users
             Dim bdName As String = Me.usersDbDataGridView.Columns(e.ColumnIndex).Name
             ' The Tag holds the 1-based Databases index stored when the column was built; it stays
             ' valid only until the database list changes.
-            Dim dbIndex As Integer = CInt(Me.usersDbDataGridView.Columns(e.ColumnIndex).Tag) ' 038714: Берем индекс сразу
+            Dim dbIndex As Integer = CInt(Me.usersDbDataGridView.Columns(e.ColumnIndex).Tag) ' Берем индекс сразу
 
             If CBool(Me.usersDbDataGridView.Item(e.ColumnIndex, e.RowIndex).Value) = True Then
                 Dim user As New SQLDMO.User
