@@ -144,9 +144,9 @@ Public Class ServicePropertiesForm
     Private ReadOnly Property IsActiveResetDelay() As Boolean
         Get
             ' Always False while controls are being filled.
-            Return Not inControlUpdate AndAlso (CInt(firstFailureActionComboBox.SelectedValue) = 1 _
-                    OrElse CInt(secondFailureActionComboBox.SelectedValue) = 1 _
-                    OrElse CInt(nextFailureActionComboBox.SelectedValue) = 1)
+            Return Not inControlUpdate AndAlso (CInt(firstFailureActionComboBox.SelectedValue) = ServiceFailureAction.Restart _
+                    OrElse CInt(secondFailureActionComboBox.SelectedValue) = ServiceFailureAction.Restart _
+                    OrElse CInt(nextFailureActionComboBox.SelectedValue) = ServiceFailureAction.Restart)
         End Get
     End Property
 
