@@ -61,6 +61,23 @@ namespace GaldaTix.Tests
         }
 
         [Fact]
+        public void MoneyColumnIsExportedAsItsDecimalValue()
+        {
+            // SqlClient отдаёт money как decimal: выгрузки ST-Chicago и LordaDor читают его так же, как numeric
+            using (var cn = new System.Data.SqlClient.SqlConnection(ConnectionString))
+            using (var cmd = new System.Data.SqlClient.SqlCommand("SELECT CAST(12.5 AS money)", cn))
+            {
+                cn.Open();
+                using (var reader = cmd.ExecuteReader())
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal(Formater.ToString(12.5000m, true), ChicagoExchangeUtils.Export.ExportUtils.ExtractString(reader, 0));
+                    Assert.Equal(Formater.ToString(12.5000m), NorsaLio.Export.ExportUtils.ExtractString(reader, 0));
+                }
+            }
+        }
+
+        [Fact]
         public void MarketExchangeSchemaIsInsertedWithSchedulesReadAndUpdated()
         {
             Assert.True(MarketExchangeSchema.IsSupported(ConnectionString));

@@ -36,9 +36,9 @@ namespace GaldaTix.ChicagoExchangeUtils.Export
                         return i.ToString();
                     case @"decimal":
                     case @"numeric":
+                    case @"money":
                         return Formater.ToString(reader.GetDecimal(index), true);
                     case @"float":
-                    case @"money":
                         return Formater.ToString(reader.GetDouble(index), true);
                     case @"date":
                     case @"datetime":

@@ -757,11 +757,11 @@ namespace GaldaTix.NorsaLio.Export
 
 						case @"decimal":
 						case @"numeric":
+						case @"money":
 							result = Formater.ToString(reader.GetDecimal(index), false);
 							break;
 
 						case @"float":
-						case @"money":
 							result = Formater.ToString(reader.GetDouble(index), false);
 							break;
 
