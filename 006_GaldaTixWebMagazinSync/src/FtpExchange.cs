@@ -229,7 +229,6 @@ namespace GaldaTix.WebMagazinSync
                          if (jobInfo.CompletedAction.IdWebMagazin == idWebMagazin)
                         {
                             jobInfo.FtpJob.Cancel();
-                            break;
                         }
                     }
                     webMagazinJobs.Remove(idWebMagazin);
@@ -238,6 +237,23 @@ namespace GaldaTix.WebMagazinSync
                     ftpJobs.Remove(baseName.ToLower());
             }
         }        
+
+        // Закачка завершилась: из отслеживания убирается только её задание, остальные закачки магазина идут дальше.
+        private void RemoveJob(string baseName, int idWebMagazin, FtpCompletedAction completedAction)
+        {
+            lock (syncFtpJobs)
+            {
+                Dictionary<int, List<FtpJobInfo>> webMagazinJobs;
+                List<FtpJobInfo> jobs;
+                if (!ftpJobs.TryGetValue(baseName.ToLower(), out webMagazinJobs) || !webMagazinJobs.TryGetValue(idWebMagazin, out jobs))
+                    return;
+                jobs.RemoveAll(jobInfo => jobInfo.CompletedAction == completedAction);
+                if (jobs.Count == 0)
+                    webMagazinJobs.Remove(idWebMagazin);
+                if (webMagazinJobs.Count == 0)
+                    ftpJobs.Remove(baseName.ToLower());
+            }
+        }
         
         
         private sealed class FtpJobInfo
@@ -313,7 +329,7 @@ namespace GaldaTix.WebMagazinSync
                 
                 if (result.Canceled)
                 {
-                    ftpExchange.RemoveJobs(marketBaseName, idWebMagazin);
+                    ftpExchange.RemoveJob(marketBaseName, idWebMagazin, this);
                     Utils.DeleteFileSilent(tempFileName);
                     Service.Log.WriteLine("Закачка отменена для файла '{0}'", localFileName);
                     return;
@@ -321,7 +337,7 @@ namespace GaldaTix.WebMagazinSync
                 
                 if (result.Exception != null)
                 {
-                    ftpExchange.RemoveJobs(marketBaseName, idWebMagazin);
+                    ftpExchange.RemoveJob(marketBaseName, idWebMagazin, this);
                     Utils.DeleteFileSilent(tempFileName);
                     Service.Log.WriteException(result.Exception, "Ошибка закачки файла '{0}' ({1})", localFileName, remoteFileName);
                     return;
@@ -340,7 +356,7 @@ namespace GaldaTix.WebMagazinSync
                 }
                 catch (Exception ex)
                 {
-                    ftpExchange.RemoveJobs(marketBaseName, idWebMagazin);
+                    ftpExchange.RemoveJob(marketBaseName, idWebMagazin, this);
                     Utils.DeleteFileSilent(tempFileName);
                     string msg = string.Format("Ошибка создания директории '{0}' перемещения файла '{1}' => '{2}'",
                                 fileDirectory, tempFileName, fileName);
@@ -414,7 +430,7 @@ namespace GaldaTix.WebMagazinSync
                     Utils.DeleteFileSilent(fileName);
                 }
                 
-                ftpExchange.RemoveJobs(marketBaseName, idWebMagazin);
+                ftpExchange.RemoveJob(marketBaseName, idWebMagazin, this);
 		    }
 
             private static bool IsInsideDirectory(string baseDirectory, string path)
