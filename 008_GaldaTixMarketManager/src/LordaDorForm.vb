@@ -930,7 +930,10 @@ Public Class LordaDorForm
 
         If Me.contractId > 0 Then
             Me.contractComboBox.SelectedValue = Me.contractId
-            Me.SenderIdLabel.Text = String.Format("Sender ID : {0}", CType(Me.contractComboBox.SelectedItem, Contract).SenderId)
+            ' A stored contract that is not in the list, or a list that failed to load, leaves no item selected.
+            If Me.contractComboBox.SelectedItem IsNot Nothing Then
+                Me.SenderIdLabel.Text = String.Format("Sender ID : {0}", CType(Me.contractComboBox.SelectedItem, Contract).SenderId)
+            End If
         End If
 
         Return True
