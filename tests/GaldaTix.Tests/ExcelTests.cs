@@ -26,6 +26,7 @@ namespace GaldaTix.Tests
                     total.FormulaCulture = new CultureInfo("en-US");
                     total.Formula = "=SUM(B1:B2)";
                     total.Font.Bold = true;
+                    sheet.GetRange("A1").Font = new Font("Arial", 14);
                     sheet.GetRange("A1:A2").SetMerge(XlHorisontalAlignment.xlGeneral, XlVerticalAlignment.xlCenter);
                     app.Workbooks.GetWorkbook(1).SaveAs(file);
                 }
@@ -38,6 +39,8 @@ namespace GaldaTix.Tests
                     Assert.Equal(15.0, read.GetCell(3, 2).Value);
                     Assert.Equal("=SUM(B1:B2)", read.GetCell(3, 2).Formula);
                     Assert.True(read.GetCell(3, 2).Font.Bold);
+                    Assert.Equal("Arial", read.GetCell(1, 1).Font.Name);
+                    Assert.Equal(14, read.GetCell(1, 1).Font.Size);
                     Assert.Equal(XlVerticalAlignment.xlCenter, read.GetCell(1, 1).VerticalAlignment);
                     Assert.Equal(3, read.GetUsedRange().SpecialCells(XlCellType.xlCellTypeLastCell).Row);
                 }

@@ -25,6 +25,7 @@ namespace GaldaTix.Utils.Excel {
 		/// <param name="name"></param>
 		/// <param name="size"></param>
 		public Font(string name = "", int size = 0) {
+			_font = new FontValues();
 			Name = name;
 			Size = size;
 		}
@@ -115,6 +116,17 @@ namespace GaldaTix.Utils.Excel {
 					_font,
 					new object[] { value });
 			}
+		}
+
+		/// <summary>
+		/// Значения шрифта, не связанного с ячейками: их переносит в диапазон Range.Font.
+		/// </summary>
+		private class FontValues
+		{
+			public string Name { get; set; }
+			public int Size { get; set; }
+			public bool Bold { get; set; }
+			public bool Italic { get; set; }
 		}
 	}
 }
