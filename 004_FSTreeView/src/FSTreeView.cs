@@ -18,6 +18,7 @@ namespace FSTreeView
         private FSTreeNode rootNode = null;
 
         private readonly ImageList folderIcons = null;
+        private readonly Dictionary<int, int> folderIconIndexes = new Dictionary<int, int>();
         private readonly ImageList checkBoxImages = null;
         private readonly List<String> checkedNodes = new List<String>();
 
@@ -182,9 +183,18 @@ namespace FSTreeView
 
             if (info.hIcon == IntPtr.Zero) { return 0; }
 
-            folderIcons.Images.Add(Icon.FromHandle(info.hIcon));
+            // The image list keeps its own copy of the icon, so the shell's handle is destroyed.
+            // Folders with the same system icon share one image.
+            int index;
+            if (!folderIconIndexes.TryGetValue(info.iIcon, out index))
+            {
+                folderIcons.Images.Add(Icon.FromHandle(info.hIcon));
+                index = folderIcons.Images.Count - 1;
+                folderIconIndexes.Add(info.iIcon, index);
+            }
+            UnsafeNativeMethods.DestroyIcon(info.hIcon);
 
-            return folderIcons.Images.Count - 1;
+            return index;
         }
 
         private static void SetTreeNodeAndChildrenStateRecursively(FSTreeNode node, FSTreeState state)

@@ -22,5 +22,9 @@ namespace FSTreeView
         [DllImport("user32.dll")]
         public static extern IntPtr SendMessage(IntPtr hwnd, UInt32 wMsg, UInt32 wParam,
             ref SafeNativeMethods.TVHITTESTINFO lParam);
+
+        [DllImport("user32.dll")]
+        [return: MarshalAs(UnmanagedType.Bool)]
+        public static extern bool DestroyIcon(IntPtr hIcon);
     }
 }
