@@ -1125,6 +1125,8 @@ namespace GaldaTix.MarketExchange
 			catch (Exception e)
 			{
 				_debugLog.Print("Execute, Export - Exception: Ошибка открытия текстового файла '{0}' : {1}", filePath, e);
+				// Импорт не продолжается с частично загруженными строками
+				throw;
 			}
 		}
 		
