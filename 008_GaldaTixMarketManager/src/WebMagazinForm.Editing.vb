@@ -187,7 +187,8 @@ Partial Public Class WebMagazinForm
             End If
         ElseIf (siteUrlTextBox.Equals(sender)) Then
             Dim siteUrl As String = siteUrlTextBox.Text.Trim()
-            If Not String.IsNullOrEmpty(siteUrl) AndAlso Not siteUrl.StartsWith("http://", StringComparison.CurrentCultureIgnoreCase) Then
+            If Not String.IsNullOrEmpty(siteUrl) AndAlso Not siteUrl.StartsWith("http://", StringComparison.CurrentCultureIgnoreCase) _
+                    AndAlso Not siteUrl.StartsWith("https://", StringComparison.CurrentCultureIgnoreCase) Then
                 siteUrl = "http://" & siteUrlTextBox.Text.Trim()
             End If
             If Not String.IsNullOrEmpty(siteUrl) AndAlso siteUrl.Chars(siteUrl.Length - 1) = "/"c Then

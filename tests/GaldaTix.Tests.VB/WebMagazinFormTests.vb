@@ -182,11 +182,14 @@ Public Class WebMagazinFormTests
         form.exchangeOnCheckBox.Checked = True
         ModalAnswers.Pick(form.filterTovarComboBox, form.filterTovarComboBox.FindStringExact("Чай и кофе"))
         ModalAnswers.Pick(form.filterClientComboBox, form.filterClientComboBox.FindStringExact("Тверь"))
+        ' Адрес сайта проверяется, когда поле теряет фокус: https остается, последняя косая черта снимается.
+        form.ActiveControl = form.siteUrlTextBox
+        form.siteUrlTextBox.Text = "https://shop.test/"
         Shops.Save(form)
         Assert.Equal(1, ExchangeHost.Scalar(host.Base, "SELECT COUNT(*) FROM [Веб магазины] w " &
             "JOIN [Фильтр_в_формах] t ON t.[Код фильтра в форме] = w.[Код фильтра по товару] AND t.[Наименование фильтра] = N'Чай и кофе' " &
             "JOIN [Фильтр_в_формах] p ON p.[Код фильтра в форме] = w.[Код фильтра по партнерам] AND p.[Наименование фильтра] = N'Тверь' " &
-            "WHERE w.[Код веб магазина] = @cod AND w.[Активный] = 1 AND w.[Наименование веб магазина] = N'Изменен'", New SqlParameter("@cod", cod)))
+            "WHERE w.[Код веб магазина] = @cod AND w.[Активный] = 1 AND w.[Наименование веб магазина] = N'Изменен' AND w.[Адрес сайта] = 'https://shop.test'", New SqlParameter("@cod", cod)))
         Assert.Equal("Изменен", host.ShopNode(cod).Text)
         Assert.NotNull(host.Service.GetWebMagazin(host.Base, cod))
     End Sub
