@@ -117,7 +117,8 @@ namespace GaldaTix.MarketExchange {
 
 			using( SqlTransaction transaction = sqlCnn.BeginTransaction( "ABCPInsertDocs" ) ) {
 				try {
-					sqlCnn.ExecuteNonQuery( transaction, insertDocQueryText.ToString() );
+					// Без заказов или без товаров в них INSERT остался бы без SELECT: такой запрос не выполняется
+					if( !isFirstDoc ) sqlCnn.ExecuteNonQuery( transaction, insertDocQueryText.ToString() );
 				} catch( Exception e ) {
 					transaction.Rollback();
 					debugLog.Print( "Ошибка записи документов ABCP: {0}", e );
@@ -126,7 +127,7 @@ namespace GaldaTix.MarketExchange {
 				}
 
 				try {
-					sqlCnn.ExecuteNonQuery( transaction, insertProductQueryText.ToString() );
+					if( !isFirstProd ) sqlCnn.ExecuteNonQuery( transaction, insertProductQueryText.ToString() );
 					transaction.Commit();
 				} catch( Exception e ) {
 					transaction.Rollback();

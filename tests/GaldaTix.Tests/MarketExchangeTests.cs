@@ -72,7 +72,9 @@ namespace GaldaTix.Tests
                 string veeroute = Start("Veeroute.exe", "veeroute.xml", VeerouteLog, string.Format(VeerouteData,
                     DateTime.Today.ToString("dd.MM.yyyy"), DateTime.UtcNow.AddHours(-1).ToString("yyyy-MM-ddTHH:mm:ssZ")));
                 string abcp = Start("Abcp.exe", "abcp.json", AbcpLog, AbcpData.Replace("TODAY", DateTime.Today.ToString("yyyy-MM-dd")));
-                Seed(password, veeroute, abcp);
+                string abcpWithoutLines = Start("Abcp.exe", "abcp-without-lines.json", Path.Combine(Folder, "abcp-without-lines.log"),
+                    AbcpWithoutLinesData.Replace("TODAY", DateTime.Today.ToString("yyyy-MM-dd")));
+                Seed(password, veeroute, abcp, abcpWithoutLines);
                 StartHost();
 
                 using (var service = Connect())
@@ -99,7 +101,7 @@ namespace GaldaTix.Tests
                 processes.Last().WaitForExit();
             }
 
-            private void Seed(string password, string veeroute, string abcp)
+            private void Seed(string password, string veeroute, string abcp, string abcpWithoutLines)
             {
                 int userId = Insert("Пользователи", "Имя пользователя", user);
                 int romashka = Insert("Партнеры", "Наименование партнера, ИНН, Адрес", "ООО Ромашка", "7701000001", "Москва");
@@ -123,6 +125,7 @@ namespace GaldaTix.Tests
                 Template(Path.Combine(Sync, "report.xls"), "Партнер", "Документов", "Сумма");
                 File.WriteAllText(Path.Combine(Sync, "partners.txt"), "Наименование;ИНН;Адрес;Код\nИП Новый;7701000003;Казань;N-3\n" +
                     "ООО Ромашка;7701000001;Москва, Тверская 1;R-1\nЛютик и К;7701000002;Тула;L-2\n");
+                File.WriteAllText(Path.Combine(Sync, "short.txt"), "Наименование;ИНН;Адрес;Код\nИП Полный;7702000004;Омск;F-4\nИП Обрезанный;7702000005\n");
 
                 int xml = Export("XML", "Экспорт документов в XML", "docs.xml", 1, 65001);
                 int tms = Export("TMS", "Экспорт документов в TMS", "tms.xml", 2, 65001);
@@ -144,17 +147,22 @@ namespace GaldaTix.Tests
                 int parameters = Import("Параметры", "Veeroute Параметры документов по AOC", "", 0, 0);
                 int zones = Import("Территории", "Veeroute Территории", "", 0, 0);
                 int web = Import("ABCP", "Веб-сервис", "", 7, (int)MarketSchemaGroup.ABCP);
+                int webWithoutLines = Import("ABCP без товаров", "Веб-сервис", "", 8, (int)MarketSchemaGroup.ABCP);
                 int partners = Import("Партнеры", "Партнеры", Path.Combine(Sync, "partners.txt"), 0, 0);
                 Fields("импорта", partners, "Наименование партнера", "ИНН", "Адрес", "Внутренний код партнера");
+                int shortLines = Import("Партнеры без полей", "Партнеры", Path.Combine(Sync, "short.txt"), 0, 0);
+                Fields("импорта", shortLines, "Наименование партнера", "ИНН", "Адрес", "Внутренний код партнера");
 
                 var never = new Schedule(new ScheduleTime(60), new ScheduleTime(180), new ScheduleTime(180), ScheduleDayOfWeek.EveryDay,
                     DateTime.Today.Day <= 14 ? 25 : 5);
                 var everyMinute = new Schedule(new ScheduleTime(1), ScheduleTime.Zero, ScheduleTime.Zero, ScheduleDayOfWeek.EveryDay);
                 ExchangeSchema(userId, password, "Файлы", "", "", new[] { Tuple.Create("xml", xml, everyMinute), Tuple.Create("csv", csv, never),
-                    Tuple.Create("xlsx", xlsx, never), Tuple.Create("report", reports, never), Tuple.Create("import partners", partners, never) });
+                    Tuple.Create("xlsx", xlsx, never), Tuple.Create("report", reports, never), Tuple.Create("import partners", partners, never),
+                    Tuple.Create("import short lines", shortLines, never) });
                 ExchangeSchema(userId, password, "Veeroute", veeroute, "acc.login", new[] { Tuple.Create("tms", tms, never), Tuple.Create("routes", routes, never),
                     Tuple.Create("import statuses", statuses, never), Tuple.Create("import parameters", parameters, never), Tuple.Create("import zones", zones, never) });
                 ExchangeSchema(userId, password, "ABCP", abcp, "abcp", new[] { Tuple.Create("import abcp", web, never) });
+                ExchangeSchema(userId, password, "ABCP без товаров", abcpWithoutLines, "abcp", new[] { Tuple.Create("import abcp without lines", webWithoutLines, never) });
                 wrongPasswordSchema = ExchangeSchema(userId, password + "x", "Чужой пароль", "", "", new Tuple<string, int, Schedule>[0]);
                 ExportSchemas["tms"] = tms;
                 ExportSchemas["routes"] = routes;
@@ -379,6 +387,12 @@ namespace GaldaTix.Tests
     ""bankName"": """", ""correspondentAccount"": """", ""bik"": """" } ],
   ""garage"": [ { ""userId"": 501, ""garageCarId"": 77, ""manufacturer"": ""Лада"", ""model"": ""Веста"", ""modification"": ""1.6"", ""vin"": ""XTA000000000000077"",
     ""frame"": ""А077АА"", ""mileage"": ""12000"" } ] }";
+
+            // Сегодняшний заказ без строк товара, единственный в ответе.
+            private const string AbcpWithoutLinesData = @"{ ""userlogin"": ""abcp"", ""userpsw"": ""secret"",
+  ""orders"": [ { ""number"": 1002, ""userId"": 501, ""sum"": 0, ""date"": ""TODAY 10:00:00"", ""dateUpdated"": ""TODAY 10:30:00"",
+    ""comment"": """", ""deliveryOfficeId"": 7, ""positions"": [] } ],
+  ""managers"": [], ""users"": [], ""garage"": [] }";
         }
 
         private readonly Exchange exchange;
@@ -498,6 +512,18 @@ namespace GaldaTix.Tests
         {
             var partners = exchange.Rows("SELECT [Наименование партнера], [Адрес], [Внутренний код партнера] FROM [Партнеры] WHERE [ИНН] LIKE '7701%' ORDER BY [ИНН]");
             Assert.Equal(new[] { "ООО Ромашка Москва, Тверская 1 R-1", "ИП Лютик Тула L-2", "ИП Новый Казань N-3" }, partners.Select(p => string.Join(" ", p)));
+        }
+
+        [Fact]
+        public void ForcedAbcpImportCreatesAnOrderThatHasNoLines()
+        {
+            Assert.Equal("1002", exchange.Rows("SELECT [Номер документа] FROM [Документы] WHERE [Код типа операции] = 8").Single().Single());
+        }
+
+        [Fact]
+        public void PartnersImportStopsWhenALineLacksAMappedField()
+        {
+            Assert.Empty(exchange.Rows("SELECT [Наименование партнера] FROM [Партнеры] WHERE [ИНН] LIKE '7702%'"));
         }
 
         [Fact]
