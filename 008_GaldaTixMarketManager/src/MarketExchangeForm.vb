@@ -685,12 +685,12 @@ Public Class MarketExchangeForm
                 Return
             End If
             Dim schema As GaldaTix.Remoting.MarketExchange.IMarketExchange = Nothing
-            schema = _marketExchangeService.GetExchangeSchema(Conf.ActiveBaseName, _referenceMarketExchangeSchema.Id)
-            If schema Is Nothing Then
-                FormExtension.ErrorBox(Me, "Не удалось получить схему обмена.")
-                Return
-            End If
             Try
+                schema = _marketExchangeService.GetExchangeSchema(Conf.ActiveBaseName, _referenceMarketExchangeSchema.Id)
+                If schema Is Nothing Then
+                    FormExtension.ErrorBox(Me, "Не удалось получить схему обмена.")
+                    Return
+                End If
                 If isExportNow Then
                     For Each rw As DataGridViewRow In ExportSchedulesDataGridView.SelectedRows
                         Dim es As MarketExchangeSchedule = rw.DataBoundItem
@@ -769,7 +769,10 @@ Public Class MarketExchangeForm
         _contracts = LoadContracts(_partnerId, contractComboBox)
         If _contractId > 0 Then
             contractComboBox.SelectedValue = _contractId
-            SenderIdLabel.Text = String.Format("Sender ID : {0}", DirectCast(contractComboBox.SelectedItem, MarketExchangeForm.Contract).SenderId)
+            ' A stored contract that is not in the list, or a list that failed to load, leaves no item selected.
+            If contractComboBox.SelectedItem IsNot Nothing Then
+                SenderIdLabel.Text = String.Format("Sender ID : {0}", DirectCast(contractComboBox.SelectedItem, MarketExchangeForm.Contract).SenderId)
+            End If
         End If
 
         Return True
@@ -839,7 +842,7 @@ Public Class MarketExchangeForm
         _partnerId = CInt(partnerComboBox.SelectedValue)
 
         _contracts = LoadContracts(_partnerId, contractComboBox)
-        If (_contracts Is Nothing) Or (_contracts.Count = 0) Then
+        If (_contracts Is Nothing) OrElse (_contracts.Count = 0) Then
             contractComboBox.SelectedIndex = -1
             Return
         End If
