@@ -69,7 +69,8 @@ namespace GaldaTix.Tests
                 using (var cnn = new MySqlConnection(Primary))
                 {
                     cnn.Open();
-                    // a good order, one on a closed contract, one still being written by the handheld, one processed long ago
+                    // a good order, one on a closed contract, one still being written by the handheld, one processed long ago;
+                    // and a sale of agent 1 that the Market database no longer gives him
                     cnn.ExecuteNonQuery(@"
                         INSERT INTO `mbдокументы` (`Номер документа`, `Дата`, `Примечание к заказу`, `Код договора`, `Код агента`, `GUID`)
                             VALUES ('К-1', '2026-03-05', 'до обеда', 1, 1, 'g1'), ('К-2', NOW(), '', 3, 2, 'g2'), ('К-3', NOW(), '', 1, 1, 'g3');
@@ -77,7 +78,9 @@ namespace GaldaTix.Tests
                         INSERT INTO `mbдокументы` (`Номер документа`, `Дата`, `Код договора`, `GUID`, `Обработка`, `Дата вставки`)
                             VALUES ('К-0', NOW(), 1, 'g0', 1, NOW() - INTERVAL 40 DAY);
                         INSERT INTO `mbтоварооборот` (`Код записи документа`, `Код товара`, `Количество`, `Цена шт`)
-                            VALUES (1, 1, 2, 45.5), (1, 2, 1, 80), (2, 1, 1, 45.5), (4, 2, 1, 80);");
+                            VALUES (1, 1, 2, 45.5), (1, 2, 1, 80), (2, 1, 1, 45.5), (4, 2, 1, 80);
+                        INSERT INTO `продажи` (`Код документа`, `Номер документа`, `Дата`, `Код партнера`, `Сумма`, `Код агента`)
+                            VALUES (9, 'Р-0', NOW(), 1, 50, 1);");
                 }
 
                 // the full export runs every minute, the others only when forced (their day of the week is three days off)

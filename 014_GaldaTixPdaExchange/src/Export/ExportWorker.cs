@@ -354,6 +354,7 @@ namespace GaldaTix.PdaExchange.Export
 			if (srcTableData.Rows.Count == 0)
 			{
 				log.WriteLine("'{0}' пустая у агента '{1}'", dstTableSchema.TableName, agent.Name);
+				ClearTableForAgent(cnn, dstTableSchema.TableName, agent.Id);
 				return;
 			}
 
@@ -385,6 +386,7 @@ namespace GaldaTix.PdaExchange.Export
 			if (srcTableData.Rows.Count == 0)
 			{
 				log.WriteLine("'{0}' пустая", dstTableSchema.TableName);
+				ClearTable(cnn, dstTableSchema.TableName);
 				return;
 			}
 
