@@ -304,7 +304,7 @@ namespace GaldaTix.NorsaLio
             _debugLog.Print("Execute, Export - Экспорт Прайсов");
             var attachmentFiles = new List<string>();
             var startdate = new DateTime(2000, 1, 1);
-            var enddate = new DateTime(2020, 1, 1);
+            var enddate = new DateTime(2100, 1, 1);
 
             var priceList = new ExportTable(ExportTableType.Прайсы, cnn, exchangeInfo.FormFilter, exchangeInfo.Contract, docsForExportTable);
             for (var l = 0; l < priceList.Items.Count; l++)

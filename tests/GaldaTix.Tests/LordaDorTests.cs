@@ -144,6 +144,7 @@ namespace GaldaTix.Tests
             XElement price = XElement.Load(Path.Combine(folder, "price_Опт.xml"));
             Assert.Equal("Опт", (string)price.Descendants("PriceList").Single().Element("PriceListName"));
             Assert.Equal(new[] { "A-7", "B-8" }, price.Descendants("PriceListRow").Select(r => (string)r.Element("Article")));
+            Assert.True(DateTime.Parse((string)price.Descendants("EndDate").Single()) > DateTime.Today);
 
             XElement shipping = XElement.Load(Assert.Single(Directory.GetFiles(folder, "documents_Отгрузка_*.xml"))).Descendants("Shipping").Single();
             Assert.Equal("Р-1", (string)shipping.Element("ShippingHeader").Element("ShippingNumber"));
