@@ -273,9 +273,13 @@ Public Class LordaDorForm
 
         If isExport And Me.exportNowTypeComboBox.SelectedIndex = 2 Then
             Using New WaitCursor(Me)
-                Dim exchangeUtils As New GaldaTix.NorsaLio.NorsaLio()
-                exchangeUtils.ExportFull(Conf.ActiveBaseName, Me.referenceLordaDorInfo)
-                FormExtension.InfoBox(Me, "{0} выполнен.", Utils.Capitalize(action))
+                Try
+                    Dim exchangeUtils As New GaldaTix.NorsaLio.NorsaLio()
+                    exchangeUtils.ExportFull(Conf.ActiveBaseName, Me.referenceLordaDorInfo)
+                    FormExtension.InfoBox(Me, "{0} выполнен.", Utils.Capitalize(action))
+                Catch ex As Exception
+                    FormExtension.ErrorBox(Me, String.Format("Не удалось выполнить {0}.", action), ex)
+                End Try
             End Using
             Exit Sub
         End If

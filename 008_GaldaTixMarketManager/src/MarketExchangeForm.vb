@@ -1106,7 +1106,11 @@ Public Class MarketExchangeForm
         
         Dim isImport As Boolean = exchangeTabControl.SelectedTab.Equals(importTabPage)
         Dim lastExchange As String = ""
-        GetLastExecuteTime(_currentScheduleId, lastExchange)
+        ' A failed read leaves the label blank, and the timer keeps running.
+        Try
+            GetLastExecuteTime(_currentScheduleId, lastExchange)
+        Catch
+        End Try
 
         If isImport Then
             lastImportTimeLabel.Text = lastExchange

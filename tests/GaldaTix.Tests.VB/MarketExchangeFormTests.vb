@@ -169,6 +169,10 @@ Public Class MarketExchangeFormTests
                 form.Show()
                 form.exchangeTabControl.SelectedTab = form.exportTabPage
                 form.ExportSchedulesDataGridView.Rows(0).Selected = True
+                ' Пока база недоступна, время обмена не читается, а таймер идет дальше.
+                Conf.ActiveBaseName = base & "_нет"
+                Assert.True(ManagerHost.Wait(Function() form.LastExchangeTimeUpdateTimer.Interval = 10000, 10))
+                Conf.ActiveBaseName = base
                 form.editExportScheduleButton.PerformClick()
                 form.changeButton.PerformClick()
             End Using
